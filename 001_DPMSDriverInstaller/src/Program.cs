@@ -1,0 +1,12 @@
+using Taltetra;
+
+namespace DPMSDriverInstaller
+{
+    class Program
+    {
+        static void Main(string[] args)
+        {
+            DPMSMonitor.UpdateDriver();
+        }
+    }
+}

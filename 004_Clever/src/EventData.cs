@@ -1,0 +1,7 @@
+namespace Clever
+{
+	public class EventData
+	{
+
+	}
+}

@@ -1,0 +1,7 @@
+namespace Clever
+{
+    public interface IEntity
+    {
+        string Id { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Clever.ImportClients
+{
+    public class CsvImport
+    {
+        public const string CsvToken = "CsvToken";
+    }
+}

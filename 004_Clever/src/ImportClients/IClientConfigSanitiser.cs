@@ -1,0 +1,9 @@
+using Clever.ImportConfiguration;
+
+namespace Clever.ImportClients
+{
+    public interface IClientConfigSanitiser
+    {
+        ImportClientConfiguration SanitiseConfig(ImportClientConfiguration config);
+    }
+}

@@ -1,0 +1,7 @@
+namespace Clever.ImportClients
+{
+    public interface IImportClientFactory
+    {
+        ICleverClient Build(string token);
+    }
+}

@@ -1,0 +1,10 @@
+using Newtonsoft.Json;
+
+namespace Clever
+{
+	public class UserCredentials
+	{
+		[JsonProperty("district_username")]
+		public string DistrictUsername { get; set; }
+	}
+}

@@ -1,0 +1,10 @@
+using System;
+using System.Timers;
+
+namespace Client.CloudBroadcast
+{
+    public interface IBroadcastWatchdog : IDisposable
+    {
+        void Reset();
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace Client.DeviceStats
+{
+    public interface IDriveInfoFactory
+    {
+        IEnumerable<IDriveInfo> GetDrives();
+    }
+}

@@ -1,0 +1,7 @@
+namespace Client.DeviceStats
+{
+    public interface IMessageSender
+    {
+        void Send(string commandName, string data);
+    }
+}

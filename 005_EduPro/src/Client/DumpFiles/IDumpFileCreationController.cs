@@ -1,0 +1,7 @@
+namespace Client.DumpFiles
+{
+    internal interface IDumpFileCreationController
+    {
+        void HandleExe(string executableName);
+    }
+}

@@ -1,0 +1,9 @@
+using GarneRo.Core;
+
+namespace Client
+{
+    public interface IConsoleUserSearchFactory
+    {
+        IConsoleUserSearch Build();
+    }
+}

@@ -1,0 +1,7 @@
+namespace Client
+{
+    public interface IPipeMessageSender
+    {
+        bool SendMessage(PipeMessage message);
+    }
+}

@@ -1,0 +1,9 @@
+using WebAppAccessTokenValidator;
+
+namespace Client.TabControl
+{
+    public interface ITokenValidatorFactory
+    {
+        ITokenValidator BuildTokenValidator();
+    }
+}

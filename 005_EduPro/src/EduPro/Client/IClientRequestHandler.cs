@@ -1,0 +1,7 @@
+namespace EduPro.Client
+{
+    public interface IClientRequestHandler
+    {
+        void AddHandlersTo(IClientRequestPump pump);
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace EduPro.Client.RemoteControl
+{
+    public interface IDataUseageReporter
+    {
+        void ReportDataSent(List<int> bytesUsed, string connectionId);
+    }
+}

@@ -1,0 +1,7 @@
+namespace EduPro.Client.RemoteControl
+{
+    public interface IRemoteControlMessage
+    {
+        byte[] Payload { get; }
+    }
+}

@@ -1,0 +1,9 @@
+namespace EduPro.Client.RemoteControl
+{
+    public enum MouseButton
+    {
+        Left,
+        Middle,
+        Right
+    }
+}

@@ -1,0 +1,9 @@
+namespace ClientExam.QuestionEditors.DragDropUI {
+    public enum AnswerView {
+        None,
+        Fixed,
+        Locations,
+        Answers,
+        Correct
+    };
+}

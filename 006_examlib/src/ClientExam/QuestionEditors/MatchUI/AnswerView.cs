@@ -1,0 +1,7 @@
+namespace ClientExam.QuestionEditors.MatchUI {
+	public enum AnswerView {
+		None,
+		Items,
+		Correct
+	};
+}

@@ -1,0 +1,7 @@
+namespace ClientExam.QuestionEditors.OrderRankUI {
+	public enum AnswerView {
+		Items,
+		StartOrder,
+		Correct
+	};
+}

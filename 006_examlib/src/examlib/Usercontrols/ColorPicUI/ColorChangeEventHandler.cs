@@ -1,0 +1,3 @@
+namespace examlib.UserControls.ColorPicUI {
+    public delegate void ColorChangeEventHandler(object sender, ColorChangeEventArgs e);
+}

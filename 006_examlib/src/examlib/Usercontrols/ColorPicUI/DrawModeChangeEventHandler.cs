@@ -1,0 +1,3 @@
+namespace examlib.UserControls.ColorPicUI {
+    public delegate void DrawModeChangeEventHandler(object sender, DrawModeChangeEventArgs e);
+}

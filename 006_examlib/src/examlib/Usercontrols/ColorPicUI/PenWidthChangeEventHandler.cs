@@ -1,0 +1,3 @@
+namespace examlib.UserControls.ColorPicUI {
+    public delegate void PenWidthChangeEventHandler(object sender, PenWidthChangeEventArgs e);
+}

@@ -1,0 +1,3 @@
+namespace examlib.UserControls.ColorPicUI {
+    public delegate void ResetChangeEventHandler(object sender, System.EventArgs e);
+}

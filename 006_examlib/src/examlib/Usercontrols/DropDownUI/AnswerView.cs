@@ -1,0 +1,6 @@
+namespace examlib.UserControls.DropDownUI {
+    public enum AnswerView {
+        None,
+        Answers
+    };
+}

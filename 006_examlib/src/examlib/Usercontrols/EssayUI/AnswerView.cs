@@ -1,0 +1,6 @@
+namespace examlib.UserControls.EssayUI {
+    public enum AnswerView {
+        Keywords,
+        Template
+    };
+}

@@ -1,0 +1,11 @@
+using System.Windows.Forms;
+
+using examdata.client.examProperties;
+
+namespace examlib.UserControls
+{
+	interface IEditMode
+	{
+		ClientExam.QuestionWizard.SuperEditPanel[] GetEditPanels();
+	}
+}

@@ -1,0 +1,7 @@
+namespace examlib.UserControls.MultiChoiceUI {
+    public enum AnswerView {
+        None,
+        Order,
+        Correct
+    };
+}

@@ -1,0 +1,3 @@
+namespace examlib.UserControls.PaintControls {
+    public delegate void TextChangeEventHandler(object sender, TextChangedEventArgs e);
+}

@@ -1,0 +1,10 @@
+using System;
+
+namespace ConnectionServiceClient
+{
+    public class Binding
+    {
+        public string Request;
+        public Func<IHubProxyWrapper, IDisposable> BindingFunction;
+    }
+}

@@ -1,0 +1,10 @@
+namespace ConnectionServiceClient
+{
+    public enum FeaturePermission
+    {
+        LogViewerRead,
+        LogViewerFullAccess,
+        ResourceGraphs,
+        LogOn
+   }
+}

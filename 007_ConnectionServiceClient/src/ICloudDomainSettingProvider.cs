@@ -1,0 +1,7 @@
+namespace ConnectionServiceClient
+{
+    public interface ICloudDomainSettingProvider
+    {
+        string Domain();
+    }
+}

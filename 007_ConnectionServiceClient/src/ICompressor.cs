@@ -1,0 +1,7 @@
+namespace ConnectionServiceClient
+{
+    public interface ICompressor
+    {
+        byte[] Compress(byte[] bytesToCompress);
+    }
+}

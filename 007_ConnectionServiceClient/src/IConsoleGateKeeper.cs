@@ -1,0 +1,9 @@
+using ConnectionServiceClient.Models;
+
+namespace ConnectionServiceClient
+{
+    public interface IConsoleGateKeeper
+    {
+        bool CanAccessConsole(UserIdentity identity);
+    }
+}

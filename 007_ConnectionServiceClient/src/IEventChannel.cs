@@ -1,0 +1,9 @@
+using System.Threading.Tasks;
+
+namespace ConnectionServiceClient
+{
+    public interface IEventChannel
+    {
+        Task SendEvent(ServerEvent serverEvent);
+    }
+}

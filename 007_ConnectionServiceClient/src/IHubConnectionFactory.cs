@@ -1,0 +1,7 @@
+namespace ConnectionServiceClient
+{
+    public interface IHubConnectionFactory
+    {
+        IHubConnectionWrapper Build(string url, string queryString);
+    }
+}

@@ -1,0 +1,12 @@
+using SignalR;
+
+namespace ConnectionServiceClient
+{
+    public class MessageIdProvider : IMessageIdProvider
+    {
+        public string GetId()
+        {
+            return System.Guid.NewGuid().ToString();
+        }
+    }
+}

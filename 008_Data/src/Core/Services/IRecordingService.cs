@@ -1,0 +1,11 @@
+using Data.Models;
+using System.Collections.Generic;
+using Data.PseudoModels;
+
+namespace Data.Core.Services
+{
+    public interface IRecordingService
+    {
+        IEnumerable<Recording> GetAllRecordings();
+    }
+}

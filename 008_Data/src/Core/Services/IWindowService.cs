@@ -1,0 +1,11 @@
+using System;
+using System.Collections.Generic;
+using Data.Models;
+
+namespace Data.Core.Services
+{
+    public interface IWindowService
+    {
+        IEnumerable<Window> GetWindowsAtOrAfterTime(DateTime time);
+    }
+}

@@ -1,0 +1,7 @@
+namespace Data {
+    public static class EntityExtensions {
+        public static DatabaseIndexed<T> ToDatabaseIndexed<T>(this T entity, long databaseId) {
+            return new DatabaseIndexed<T>(entity, databaseId);
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Data
+{
+    public interface IEntity
+    {
+        long Id { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Data
+{
+    public interface IQuery<out T>
+    {
+        T Execute(ISession session);
+    }
+}

@@ -1,0 +1,7 @@
+namespace Data.Models
+{
+    public interface ICommonIdEntity
+    {
+        long CommonId { get; set; }
+    }
+}

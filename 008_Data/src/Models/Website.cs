@@ -1,0 +1,19 @@
+using System;
+
+namespace Data.Models
+{
+    public class Website : IEntity, ICommonIdEntity
+    {
+        public long Id { get; set; }
+
+        public string Host { get; set; }
+
+        public string User { get; set; }
+
+        public string Url { get; set; }
+
+        public long CommonId { get; set; }
+
+        public DateTime Time { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace DataAccessLayer.Models.Permissions
+{
+    public class Claim
+    {
+        public string Name { get; set; }
+        public string Level { get; set; }
+    }
+}

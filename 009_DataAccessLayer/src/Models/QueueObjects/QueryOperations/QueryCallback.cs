@@ -1,0 +1,7 @@
+namespace DataAccessLayer.Models.QueueObjects.QueryOperations
+{
+    /// <summary>
+    /// Default callback, used for all query objects
+    /// </summary>
+    public delegate void ResultCallbackDelegate(IQueryResult result);
+}

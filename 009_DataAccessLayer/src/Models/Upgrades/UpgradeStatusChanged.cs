@@ -1,0 +1,4 @@
+namespace DataAccessLayer.Models.Upgrades
+{
+    public delegate void UpgradeStatusChanged(object sender, UpgradingOperationStatus newStatus);
+}

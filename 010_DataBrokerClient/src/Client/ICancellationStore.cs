@@ -1,0 +1,11 @@
+using System.Threading;
+
+namespace DataBrokerClient.Client
+{
+	public interface ICancellationStore
+	{
+		CancellationToken BuildToken(string requestId);
+		void Cancel(string requestID);
+		void RemoveRequest(string requestID);
+	}
+}

@@ -1,0 +1,10 @@
+using System.Net.Http;
+
+namespace DataBrokerClient.Client
+{
+	public interface IHttpClientFactory
+	{
+		IHttpClientWrapper GetHttpClient();
+		IHttpClientWrapper GetHttpClient(WebRequestHandler handler);
+	}
+}

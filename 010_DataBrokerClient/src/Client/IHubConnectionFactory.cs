@@ -1,0 +1,7 @@
+namespace DataBrokerClient.Client
+{
+	public interface IHubConnectionFactory
+	{
+		IHubConnectionWrapper GetConnection(string hubUrl, string queryString);
+	}
+}

@@ -1,0 +1,7 @@
+namespace DataBrokerClient.Client
+{
+    public interface IPagingDataSerializer
+    {
+        string Next();
+    }
+}

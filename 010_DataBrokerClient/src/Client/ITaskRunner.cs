@@ -1,0 +1,9 @@
+using System;
+
+namespace DataBrokerClient.Client
+{
+	public interface ITaskRunner
+	{
+		void RunTask(Action action);
+	}
+}

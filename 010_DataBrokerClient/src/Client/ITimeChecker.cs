@@ -1,0 +1,8 @@
+namespace DataBrokerClient.Client
+{
+	public interface ITimeChecker
+	{
+		void Start();
+		bool IsTimedOut();
+	}
+}

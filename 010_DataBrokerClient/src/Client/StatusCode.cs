@@ -1,0 +1,11 @@
+namespace DataBrokerClient.Client
+{
+    public enum StatusCode
+    {
+        Connected,
+        ConnectionFailed,
+        NotStarted,
+        NotRunning,
+        NotConnected
+    }
+}

@@ -1,0 +1,11 @@
+using Newtonsoft.Json;
+
+namespace DownloadService.RequestModel.Models
+{
+    public class CheckinLicenceResponseModel : LicenceResponseModel
+    {
+        [JsonProperty("licence", NullValueHandling = NullValueHandling.Ignore)]
+        public EndUserLicenceModel Licence { get; set; }
+    }
+   
+}

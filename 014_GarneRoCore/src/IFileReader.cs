@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace GarneRo.Core
+{
+    public interface IFileReader
+    {
+        IEnumerable<string> ReadAllLines();
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace GarneRo.Core
+{
+    public interface IFileWriter
+    {
+        void WriteLines(IEnumerable<string> lines);
+    }
+}

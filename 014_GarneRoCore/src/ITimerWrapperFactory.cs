@@ -1,0 +1,9 @@
+using System;
+
+namespace GarneRo.Core
+{
+    public interface ITimerWrapperFactory
+    {
+        ITimerWrapper CreateTimer(TimeSpan period);
+    }
+}

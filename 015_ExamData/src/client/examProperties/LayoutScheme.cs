@@ -1,0 +1,8 @@
+namespace examdata.client.examProperties
+{
+    public enum LayoutScheme
+    {
+        ONEBYONELAYOUT = 1,
+        ALLSCROLLINGLAYOUT = 2
+    };
+}

@@ -1,0 +1,11 @@
+namespace examdata.client.examProperties
+{
+    public enum ValidateResult
+    {
+        Good,
+        MissingQuestionText,
+        MissingCorrectAnswer,
+        MissingAnAnswer,
+        MissingQuestions
+    };
+}

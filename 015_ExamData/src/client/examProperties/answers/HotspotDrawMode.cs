@@ -1,0 +1,9 @@
+using utils;
+
+namespace examdata.client.examProperties.answers
+{
+    public enum HotspotDrawMode
+    {
+        None, OutLine, Filled
+    }
+}

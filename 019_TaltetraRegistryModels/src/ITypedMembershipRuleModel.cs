@@ -1,0 +1,7 @@
+namespace Taltetra.Registry.Models
+{
+    public interface ITypedMembershipRuleModel
+    {
+        MembershipRuleType Type { get; set; }
+    }
+}

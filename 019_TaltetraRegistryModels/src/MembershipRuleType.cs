@@ -1,0 +1,8 @@
+namespace Taltetra.Registry.Models
+{
+    public enum MembershipRuleType
+    {
+        Domain,
+        Username
+    }
+}

@@ -1,0 +1,8 @@
+using System;
+
+namespace Taltetra.Service.Common.Models
+{
+    public class PatchableAttribute : Attribute
+    {
+    }
+}

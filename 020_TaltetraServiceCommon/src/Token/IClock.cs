@@ -1,0 +1,9 @@
+using System;
+
+namespace Taltetra.Service.Common.Token
+{
+    public interface IClock
+    {
+        DateTime GetCurrentTime();
+    }
+}

@@ -1,0 +1,8 @@
+namespace FenviRen.Providers
+{
+    public enum ProductStatus
+    {
+        Enabled,
+        Disabled,
+    }
+}

@@ -1,0 +1,16 @@
+namespace NorraTor.Comms.Messages.DTOs
+{
+    internal class Thumbnail
+    {
+        public int Width { get; }
+        public int Height { get; }
+        public string ThumbnailData { get; }
+
+        public Thumbnail(int width, int height, string thumbnailData)
+        {
+            Width = width;
+            Height = height;
+            ThumbnailData = thumbnailData;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+using System.Threading.Tasks;
+
+namespace NorraTor.Comms.WebSockets
+{
+    internal interface IWebSocketServer
+    {
+        Task Start();
+        Task Stop();
+    }
+}

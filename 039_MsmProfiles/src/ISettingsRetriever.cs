@@ -1,0 +1,7 @@
+namespace MsmProfiles
+{
+    public interface ISettingsRetriever
+    {
+        object GetSetting(string identifier);
+    }
+}

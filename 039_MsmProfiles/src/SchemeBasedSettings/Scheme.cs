@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace MsmProfiles.SchemeBasedSettings
+{
+    public class Scheme
+    {
+        public List<SchemeGroup> Groups;
+    }
+}

@@ -1,0 +1,8 @@
+namespace MsmProfiles.SchemeBasedSettings
+{
+    public class SchemeItem
+    {
+        public string Name;
+        public string PropertyPath;
+    }
+}

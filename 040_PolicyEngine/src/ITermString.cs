@@ -1,0 +1,8 @@
+namespace PolicyEngine
+{
+    public interface ITermString
+    {
+        string ToString();
+        bool Equals(object obj);
+    }
+}

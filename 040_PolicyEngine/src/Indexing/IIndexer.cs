@@ -1,0 +1,7 @@
+namespace PolicyEngine.Indexing
+{
+    public interface IIndexer
+    {
+        IIndex<string> Index(string text);
+    }
+}

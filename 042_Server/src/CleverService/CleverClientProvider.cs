@@ -1,0 +1,12 @@
+using Clever;
+
+namespace Server.CleverService
+{
+    public class CleverClientProvider : ICleverClientProvider
+    {
+        ICleverClient ICleverClientProvider.BuildClient(string token)
+        {
+            return new CleverClient(token, null);
+        }
+    }
+}

@@ -1,0 +1,9 @@
+using Clever;
+
+namespace Server.CleverService
+{
+    public interface ICleverClientProvider
+    {
+        ICleverClient BuildClient(string token);
+    }
+}

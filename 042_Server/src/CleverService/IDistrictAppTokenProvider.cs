@@ -1,0 +1,7 @@
+namespace Server.CleverService
+{
+    public interface IDistrictAppTokenProvider
+    {
+        string GetDistrictAppToken(string districtId);
+    }
+}

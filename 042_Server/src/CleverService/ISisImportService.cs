@@ -1,0 +1,11 @@
+using ServerApp.Clever;
+
+namespace Server.CleverService
+{
+    public interface ISisImportService
+    {
+        string ReadImportSourceConfiguration();
+        SisImportOption ReadImportSourceOption();
+        bool DoCsvFilesExist();
+    }
+}

@@ -1,0 +1,23 @@
+using System;
+using log4net;
+using System.Reflection;
+
+namespace Server.CleverService
+{
+    public class MessageHandlers
+    {
+        private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
+        public static string ExceptionSafeHandler(string data, Func<string, string> handler)
+        {
+            try
+            {
+                return handler(data);
+            }
+            catch (Exception ex)
+            {
+                Log.Error("Message failed: ", ex);
+                return "ERROR";
+            }
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Server.ClientRequests
+{
+    public interface IClientResponseAwaiter
+    {
+        ClientRequestToken CreateRequestToken();
+    }
+}

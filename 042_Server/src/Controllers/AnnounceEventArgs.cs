@@ -1,0 +1,9 @@
+using System;
+
+namespace Server.Controllers
+{
+    public class AnnounceEventArgs : EventArgs
+    {
+        public int ClientId { get; set; }
+    }
+}

@@ -1,0 +1,9 @@
+using System;
+
+namespace Server.Controllers.Stats
+{
+    public interface IDeviceLastInUseProvider
+    {
+        DateTime GetLastInUseTime(DateTime start, int clientID);
+    }
+}

@@ -1,0 +1,17 @@
+using Data;
+
+namespace Server.Data
+{
+    public interface IIndexRangeWalker
+    {
+        long LowestIndex { get; }
+
+        IndexRange GetNextRange();
+
+        void SetNextRange(long lowestIndexReturned);
+
+        void AllDataReturned();
+
+        string ToString();
+    }
+}

@@ -1,0 +1,11 @@
+using Data.Core.Stores;
+
+namespace Server.Data
+{
+    public interface ILastIdService
+    {
+        void SetLastId(string source, long lastId);
+
+        long GetLastId(string source);
+    }
+}

@@ -1,0 +1,7 @@
+namespace Server
+{
+    public interface IClientConnectionBase
+    {
+        bool SendData(string pData, int pReplayingToConfirmationCode = -1);
+    }
+}

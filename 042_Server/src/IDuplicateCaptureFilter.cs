@@ -1,0 +1,9 @@
+using DorsaTra.DataAccess.DTO;
+
+namespace Server
+{
+    public interface IDuplicateCaptureFilter
+    {
+        bool ShouldLogCapture(ClientLog log);
+    }
+}

@@ -1,0 +1,9 @@
+namespace Server
+{
+    public interface ILessonExpirer
+    {
+        void StartThread();
+        void StopThread();
+        void TestExpiryNow();
+    }
+}

@@ -1,0 +1,9 @@
+using ApplicationDataDLL;
+
+namespace Server
+{
+    public interface IPolicyToGroupFinder
+    {
+        clsGroup FindGroup(clsPolicy policy);
+    }
+}

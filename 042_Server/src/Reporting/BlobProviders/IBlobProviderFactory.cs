@@ -1,0 +1,7 @@
+namespace Server.Reporting.BlobProviders
+{
+    public interface IBlobProviderFactory
+    {
+        IBlobProvider GetBlobProvider(string source);
+    }
+}

@@ -1,0 +1,9 @@
+using DataBrokerClient.DataProvider;
+
+namespace Server.Reporting.ResultsProviders
+{
+    public interface IResultsProvider
+    {
+        ReportResults GetResults();
+    }
+}

@@ -1,0 +1,7 @@
+namespace Server.Reporting.ResultsProviders
+{
+    public interface IResultsProviderFactory
+    {
+        IResultsProvider GetResultsProvider(string source);
+    }
+}

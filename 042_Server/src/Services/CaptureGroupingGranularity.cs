@@ -1,0 +1,9 @@
+namespace Server.Services
+{
+    public enum CaptureGroupingGranularity
+    {
+        Day,
+        Month,
+        Year
+    }
+}

@@ -1,0 +1,8 @@
+namespace Server.Services
+{
+    public enum ClientAuthLevel
+    {
+        Workstation,
+        Console,
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace Server
+{
+    public class TimeTabler
+    {
+        public List<TimeTableRecord> Data { get; set; }
+    }
+}

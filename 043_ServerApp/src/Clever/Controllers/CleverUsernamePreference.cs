@@ -1,0 +1,8 @@
+namespace ServerApp.Clever.Controllers
+{
+    public enum CleverUsernamePreference
+    {
+        DistrictUsername,
+        Email
+    }
+}

@@ -1,0 +1,7 @@
+namespace ServerApp.Clever
+{
+    public class CsvImport
+    {
+        public const string CsvToken = "CsvToken";
+    }
+}

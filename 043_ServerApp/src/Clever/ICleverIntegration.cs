@@ -1,0 +1,7 @@
+namespace ServerApp.Clever
+{
+    public interface ICleverIntegration
+    {
+        RetrieveInfo GetCleverIds(string districtId);
+    }
+}

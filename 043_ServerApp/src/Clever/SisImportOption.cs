@@ -1,0 +1,8 @@
+namespace ServerApp.Clever
+{
+    public enum SisImportOption
+    {
+        Clever,
+        Csv
+    }
+}

@@ -1,0 +1,9 @@
+namespace ServerApp.Reporting
+{
+    public class UnmappedUser : UserToGroup
+    {
+        public UnmappedUser(string username) : base(UnallocatedIndex, username, UnallocatedIndex)
+        {
+        }
+    }
+}

@@ -1,0 +1,13 @@
+namespace SharedDataModels
+{
+    public enum CaptureField
+    {
+        Hostname,
+        User,
+        ViolationType,
+        Severity,
+        ViolationStatus,
+        Trigger,
+        PolicyName,
+    }
+}

@@ -1,0 +1,8 @@
+namespace SharedDataModels
+{
+    public enum ErrorCode
+    {
+        NotInAnOrganisation,
+        NotAuthorizedForAnyServers,
+    }
+}

@@ -1,0 +1,10 @@
+namespace Utilities
+{
+    public static class Confirm
+    {
+        public static bool IsInteger(string value)
+        {
+            return int.TryParse(value, out int result);
+        }        
+    }
+}

@@ -1,0 +1,10 @@
+using System.Threading.Tasks;
+using Microsoft.IdentityModel.Protocols.OpenIdConnect;
+
+namespace WebAppAccessTokenValidator
+{
+    public interface ISigningKeyConfigurationManager
+    {
+        Task<OpenIdConnectConfiguration> GetConfigurationAsync(string metadataAddress);
+    }
+}

@@ -1,0 +1,6 @@
+namespace WebsocketProxy.Configuration.Server;
+
+public interface IServerConfigurationProvider
+{
+	ServerConfiguration GetServerConfiguration();
+}

@@ -1,0 +1,16 @@
+namespace WebsocketProxy.DTO
+{
+    public class EdProThumbnail
+    {
+        public byte[] Data { get; }
+        public int Width { get; }
+        public int Height { get; }
+
+        public EdProThumbnail(byte[] data, int width, int height)
+        {
+            Data = data;
+            Width = width;
+            Height = height;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace WebsocketProxy.GPS;
+
+public enum AllowedBookingTypes
+{
+	Single_PC,
+	Room,
+	Drop_In,
+	Drop_In_Room,
+	Unavailable,
+}

@@ -1,0 +1,7 @@
+namespace WebsocketProxy.GPS;
+
+public enum AnswerType
+{
+	No,
+	Yes,
+}

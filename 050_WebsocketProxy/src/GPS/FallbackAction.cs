@@ -1,0 +1,7 @@
+namespace WebsocketProxy.GPS;
+
+public enum FallbackAction
+{
+	DoNotMonitor,
+	Monitor,
+}

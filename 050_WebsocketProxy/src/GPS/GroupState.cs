@@ -1,0 +1,8 @@
+namespace WebsocketProxy.GPS;
+
+public enum GroupState
+{
+	Disabled,
+	Enabled,
+	Scheduled,
+}

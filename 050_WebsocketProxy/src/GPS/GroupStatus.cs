@@ -1,0 +1,7 @@
+namespace WebsocketProxy.GPS;
+
+public enum GroupStatus
+{
+	Locked,
+	Open,
+}

@@ -1,0 +1,11 @@
+namespace WebsocketProxy.GPS;
+
+public enum GroupType
+{
+	EntireNetwork,
+	BuiltinUserGroup,
+	BuiltinComputerGroup,
+	UserGroup,
+	ComputerGroup,
+	GroupUnknown,
+}

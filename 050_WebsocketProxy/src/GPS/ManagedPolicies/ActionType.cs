@@ -1,0 +1,8 @@
+namespace WebsocketProxy.GPS.ManagedPolicies;
+
+public enum ActionType
+{
+	RecordScreen,
+	TakeScreenShot,
+	EmailAlert,
+}

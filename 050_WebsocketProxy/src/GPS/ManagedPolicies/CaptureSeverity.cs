@@ -1,0 +1,8 @@
+namespace WebsocketProxy.GPS.ManagedPolicies;
+
+public enum CaptureSeverity
+{
+	Minor,
+	Moderate,
+	Severe,
+}

@@ -1,0 +1,6 @@
+namespace WebsocketProxy.GPS.ManagedPolicies;
+
+public interface ILogger
+{
+	void Log(string message);
+}

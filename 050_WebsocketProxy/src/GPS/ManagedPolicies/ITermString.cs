@@ -1,0 +1,7 @@
+namespace WebsocketProxy.GPS.ManagedPolicies;
+
+public interface ITermString
+{
+	string ToString();
+	bool Equals(object obj);
+}

@@ -1,0 +1,7 @@
+namespace WebsocketProxy.GPS.ManagedPolicies;
+
+public enum TermType
+{
+	Hashed,
+	Encrypted,
+}

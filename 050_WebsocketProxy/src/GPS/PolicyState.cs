@@ -1,0 +1,8 @@
+namespace WebsocketProxy.GPS;
+
+public enum PolicyState
+{
+	Disabled,
+	Enabled,
+	Scheduled,
+}

@@ -1,0 +1,8 @@
+namespace WebsocketProxy.GPS;
+
+public enum SeverityLevel
+{
+	Minor,
+	Moderate,
+	Severe,
+}

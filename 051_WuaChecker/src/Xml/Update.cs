@@ -1,0 +1,27 @@
+using System;
+using System.Collections.Generic;
+using System.Xml.Serialization;
+
+namespace WuaChecker.Xml
+{
+    [Serializable]
+    public class Update
+    {
+        [XmlAttribute]
+        public int IsInstalled { get; set; }
+
+
+        [XmlAttribute]
+        public string UpdateID { get; set; }
+
+
+        [XmlAttribute]
+        public int RevisionNumber { get; set; }
+
+
+        public List<BundledUpdate> BundledUpdates { get; set; }
+
+
+        public List<SupersededUpdate> SupersededUpdates { get; set; }
+    }
+}
