@@ -15,10 +15,10 @@ namespace Utilities
         public string ServerPath { get; set; }
         public string LogsPath { get; set; }
 
-        public string ImagesPath => LogsPath + @"Images\";
-        public string ComputerLogPath => LogsPath + @"ComputerLoggingV2\";
-        public string ReportsPath => ServerPath + @"ScheduledReports\";
-        public string RecordingsPath => ServerPath + @"Recordings\PUBLIC\";
+        public string ImagesPath => Path.Combine(LogsPath, "Images");
+        public string ComputerLogPath => Path.Combine(LogsPath, "ComputerLoggingV2");
+        public string ReportsPath => Path.Combine(ServerPath, "ScheduledReports");
+        public string RecordingsPath => Path.Combine(ServerPath, "Recordings", "PUBLIC");
 
         private DateTime ExpiryDate => DateTime.Now - RetentionPeriod;
 
@@ -27,7 +27,7 @@ namespace Utilities
         public ExpiredFileDeletor(string serverPath = TaltetraServerBasePath)
         {
             ServerPath = serverPath;
-            LogsPath = ServerPath + @"Data\Logs\";
+            LogsPath = Path.Combine(ServerPath, "Data", "Logs");
         }
 
         public void PerformDeletion()

@@ -78,8 +78,8 @@ namespace GarneRo.Core.Extensions
                 .Replace(((char) 7).ToString(), @"<7>")
                 .Replace(((char) 8).ToString(), @"<8>")
                 .Replace(((char) 9).ToString(), @"<9>")
-                .Replace(((char) 13).ToString(), @"<LF>")
-                .Replace(((char) 10).ToString(), @"<CR>");
+                .Replace(((char) 13).ToString(), @"<CR>")
+                .Replace(((char) 10).ToString(), @"<LF>");
         }
 
         public static unsafe string GetSplitAtIndex(this string toSplit, char splitCharacter, int targetSplitIndex)

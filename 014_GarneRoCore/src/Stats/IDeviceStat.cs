@@ -1,0 +1,6 @@
+namespace GarneRo.Core.Stats
+{
+    public interface IDeviceStat
+    {
+    }
+}

@@ -1,0 +1,7 @@
+namespace TaltetraCommon
+{
+    public class clsUtils
+    {
+        public delegate void delString(string text);
+    }
+}
