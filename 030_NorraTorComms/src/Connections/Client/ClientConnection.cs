@@ -84,7 +84,14 @@ namespace NorraTor.Comms.Connections.Client
         public async Task Close()
         {
             this._cancellationTokenSource.Cancel();
-            await _webSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, "Closing", CancellationToken.None);
+            try
+            {
+                await _webSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, "Closing", CancellationToken.None);
+            }
+            catch (Exception)
+            {
+                _logger.LogInformation($"Connection already broken, closed without handshake ({_uri})");
+            }
             _webSocket.Dispose();
 
             this.ConnectionClosed?.Invoke(this, "ConnectionManager closed");
