@@ -184,7 +184,7 @@ namespace InventoryDllTest
                             }
                         }
 
-                        if (currResult.Contains(checkString))
+                        if (currResult == checkString)
                         {
                             foreach (SingleQueryResult currResultInList in queryResult.SingleResults)
                             {

@@ -212,6 +212,10 @@ Public Class Form1
 
     End Sub
 
+    Private Sub ButtonItem4_Click(sender As Object, e As EventArgs) Handles ButtonItem4.Click
+        Me.Close()
+    End Sub
+
     Private Sub tv_Click(sender As Object, e As EventArgs) Handles tv.Click
 
     End Sub

@@ -1,5 +1,6 @@
 using Data.Models;
 using Data.PseudoModels;
+using Capture = Data.Models.Capture;
 
 namespace Data.Extensions
 {

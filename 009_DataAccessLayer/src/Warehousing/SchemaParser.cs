@@ -33,6 +33,10 @@ namespace DataAccessLayer.Warehousing
                     ParseColumnAttributes(columnAttr, ref table, columnName);
                 }
             }
+            if (tableObj is IIDTable && Schema.GetPrimaryKeyForTable(table.Name) == null)
+            {
+                Schema.AddIndex(new Index(GenerateConstraintName(table.Name, "ID", "PK"), table.Name, "ID", Index.IndexType.PrimaryAuto));
+            }
             Schema.AddTable(table);
         }
 
@@ -131,11 +135,11 @@ namespace DataAccessLayer.Warehousing
                 Index.IndexType indexType;
                 if(primaryKeyAttr.AutoIncrement)
                 {
-                    indexType = Index.IndexType.PrimaryKeyAutoIncrement;
+                    indexType = Index.IndexType.PrimaryAuto;
                 }
                 else
                 {
-                    indexType = Index.IndexType.PrimaryKeyClustered;
+                    indexType = Index.IndexType.Primary;
                 }
                 Index index = new Index(pkName, table.Name, columnName);
                 index.ConstraintType = indexType;
@@ -155,11 +159,11 @@ namespace DataAccessLayer.Warehousing
                 Index.IndexType indexType;
                 if (indexAttr.IsUnique)
                 {
-                    indexType = Index.IndexType.Unique;
+                    indexType = Index.IndexType.UniqueIndex;
                 }
                 else
                 {
-                    indexType = Index.IndexType.Regular;
+                    indexType = Index.IndexType.NonUniqueIndex;
                 }
                 Index index = new Index(ixName, table.Name, columnName, indexType);
                 Schema.AddIndex(index);

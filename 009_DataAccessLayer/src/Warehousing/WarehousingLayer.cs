@@ -980,7 +980,7 @@ namespace DataAccessLayer.Warehousing
 
 					datasource.EndingDateRange = maxRange;
 					datasource.StartingDateRange = minRange;
-					datasource.SizeInMb = (int)translator.GetDatabaseSize();
+					datasource.SizeInMb = (int)(translator.GetDatabaseSize() / 1024);
 
 					DataManager.UpdateDatasource(datasource);
 				} //USING: Datamanager.GetConnection

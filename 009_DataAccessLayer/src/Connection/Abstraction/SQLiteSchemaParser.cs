@@ -114,7 +114,7 @@ namespace DataAccessLayer.Connection.Abstraction
                     if (this.Schema.Indexes.ContainsKey(indexname))
                     {
                         this.Schema.Indexes[indexname].Column = columnname;
-                        if (this.Schema.Indexes[indexname].ConstraintType == Index.IndexType.NoIndex)
+                        if (this.Schema.Indexes[indexname].ConstraintType == Index.IndexType.Primary)
                         {
                             var table_name = this.Schema.Indexes[indexname].Table;
                             if (this.Schema.GetTableByName(table_name).GetColumnByName(columnname).DataType == SQLDatatypes.Integer)

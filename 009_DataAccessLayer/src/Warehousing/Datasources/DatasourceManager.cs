@@ -171,11 +171,11 @@ namespace DataAccessLayer.Warehousing.Datasources
                     {
                         data.Id,
                         data.Name,
-                        data.StartingDateRange,
-                        data.EndingDateRange,
-                        data.SizeInMb,
+                        start = data.StartingDateRange,
+                        end = data.EndingDateRange,
+                        size = data.SizeInMb,
                         data.State,
-                        ConStringId = data.ConnectionString == null ? 0 : data.ConnectionString.Id,
+                        conn = data.ConnectionString == null ? 0 : data.ConnectionString.Id,
                         data.Active
                     });
                 }
@@ -200,9 +200,9 @@ namespace DataAccessLayer.Warehousing.Datasources
                     this.ExecuteNonQuery(repository, Models.Queries.DataSourceQueries.InsertDatasource, out affected, new
                     {
                         data.Name,
-                        data.StartingDateRange,
-                        data.EndingDateRange,
-                        data.SizeInMb,
+                        start = data.StartingDateRange,
+                        end = data.EndingDateRange,
+                        size = data.SizeInMb,
                         data.State,
                         data.Active
                     });
@@ -249,7 +249,7 @@ namespace DataAccessLayer.Warehousing.Datasources
                 {                
                     connectionString.Name,
                     connectionString.Provider,
-                    connectionString.ConnectionString
+                    conn = connectionString.ConnectionString
                 });
             }
 
@@ -267,7 +267,7 @@ namespace DataAccessLayer.Warehousing.Datasources
                 {
                     connectionString.Name,
                     connectionString.Provider,
-                    connectionString.ConnectionString,
+                    conn = connectionString.ConnectionString,
                     connectionString.Id
                 });
             }
@@ -289,7 +289,7 @@ namespace DataAccessLayer.Warehousing.Datasources
                 this.ExecuteNonQuery(repository, Models.Queries.DataSourceQueries.RemoveReferencesToConnectionString, out affected, new
                 {
                     connectionString.Id,
-                    State.NoConnectionString
+                    state = State.NoConnectionString
                 });
             }
 
@@ -385,7 +385,7 @@ namespace DataAccessLayer.Warehousing.Datasources
                 if (index > 0)
                 {
                     conString = conString.Substring(index + 1);
-                    index = conString.LastIndexOf("\\");
+                    index = conString.LastIndexOf(Path.DirectorySeparatorChar);
                     if (index > 0)
                     {
                         conString = conString.Substring(0, index);

@@ -20,6 +20,7 @@ public static class TriggerExtensions
             from Triggers tt in Enum.GetValues(typeof(Triggers))
             where (tt & triggers) == tt
             where tt != Triggers.All
+            where tt != Triggers.None
             select tt
         );
     }
