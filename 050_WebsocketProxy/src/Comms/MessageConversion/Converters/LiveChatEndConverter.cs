@@ -1,0 +1,4 @@
+namespace WebsocketProxy.Comms.MessageConversion.Converters;
+
+/// <summary>LIVECHATEND: the live chat ends.</summary>
+public class LiveChatEndConverter() : DelimitedMessageConverter(false);

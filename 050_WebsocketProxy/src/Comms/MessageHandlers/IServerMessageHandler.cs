@@ -1,0 +1,6 @@
+namespace WebsocketProxy.Comms.MessageHandlers;
+
+public interface IServerMessageHandler
+{
+    void HandleMessage(string message);
+}

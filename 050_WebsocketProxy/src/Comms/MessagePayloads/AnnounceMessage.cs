@@ -1,0 +1,6 @@
+namespace WebsocketProxy.Comms.MessagePayloads;
+
+public class AnnounceMessage(int permanentClientID)
+{
+    public int PermanentClientID { get; } = permanentClientID;
+}
