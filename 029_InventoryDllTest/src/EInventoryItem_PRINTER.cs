@@ -1,0 +1,45 @@
+namespace InventoryDllTest
+{
+    /// <summary>
+    /// Enumaration of items in the family
+    /// </summary>    
+    public enum EInventoryItem_PRINTER
+	{
+		NONE = 0,
+		AVAILABILITY = 1,
+		DEVICEID = 2,
+		DRIVERNAME = 3,
+		NAME = 4,
+		NETWORK = 5,
+		PORTNAME = 6,
+		PRINTERSTATUS = 7,
+		PRINTPROCESSOR = 8,
+		SERVERNAME = 9,
+		QUEUED = 10,
+		SENTDIRECT = 11,
+		DEFAULTPRINTER = 12,
+		SHARED = 13,
+		HIDDEN = 14,
+		LOCAL = 15,
+		ENABLEDEVQ = 16,
+		KEEPPRINTEDJOBS = 17,
+		DOCOMPLETEFIRST = 18,
+		WORKOFFLINE = 19,
+		ENABLEBIDI = 20,
+		RAWONLY = 21,
+		PUBLISHED = 22,
+		COLLATE = 23,
+		COLOUR = 24,
+		DRIVERVERSION = 25,
+		DUPLEX = 26,
+		HORIZONTALRESOLUTION = 27,
+		VERTICALRESOLUTION = 28,
+		ICMINTENT = 29,
+		ICMMETHOD = 30,
+		MEDIATYPE = 31,
+		ORIENTATION = 32,
+		PAPERSIZE = 33,
+		SCALE = 34,
+		TRUETYPEOPTION = 35
+	}
+}

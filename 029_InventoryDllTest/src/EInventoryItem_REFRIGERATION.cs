@@ -1,0 +1,16 @@
+namespace InventoryDllTest
+{
+    /// <summary>
+    /// Enumaration of items in the family
+    /// </summary>    
+    public enum EInventoryItem_REFRIGERATION
+	{
+		NONE = 0,
+		ACTIVECOOLING = 1,
+		AVAILABILITY = 2,
+		DEVICEID = 3,
+		NAME = 4,
+		PNPDEVICEID = 5,
+		STATUS = 6
+	}
+}
