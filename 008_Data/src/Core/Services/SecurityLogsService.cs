@@ -41,7 +41,7 @@ namespace Data.Core.Services
 
         public IndexRange GetCommonIdRangeForItemsNewerThan(DateTime dateTime, long indexToStartFrom)
         {
-            return _database.Query(new GetRangeForTimesNewerThan("ID", dateTime, "SecurityLogs", indexToStartFrom)).First();
+            return _database.Query(new GetRangeForTimesNewerThan("CommonID", dateTime, "SecurityLogs", indexToStartFrom)).First();
         }
     }
 }
