@@ -7,9 +7,9 @@ using utils;
 
 using examdata.client.examProperties;
 using examdata.client.examProperties.answers;
-using examdata.client.examProperties.answers.Match;
-using examdata.client.examProperties.answers.DropDown;
-using examdata.client.examProperties.answers.PaletteConfig;
+using static examdata.client.examProperties.answers.Match;
+using static examdata.client.examProperties.answers.DropDown;
+using static examdata.client.examProperties.answers.PaletteConfig;
 
 namespace examdata
 {
@@ -19,11 +19,11 @@ namespace examdata
     /// </summary>
     public static class StaticValues
     {
-        public static string StandAloneMassStoreDir = Path.GetDirectoryName(Application.ExecutablePath) + "\\StandaloneExamMassStore" + "\\";
-        public static string FileSendPath = Path.GetDirectoryName(Application.ExecutablePath) + "\\TaltetraExamSend" + "\\";
-        public static string FileRecvPath = Path.GetDirectoryName(Application.ExecutablePath) + "\\TaltetraExamSend" + "\\client" + "\\";
+        public static string StandAloneMassStoreDir = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "StandaloneExamMassStore") + Path.DirectorySeparatorChar;
+        public static string FileSendPath = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "TaltetraExamSend") + Path.DirectorySeparatorChar;
+        public static string FileRecvPath = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "TaltetraExamSend", "client") + Path.DirectorySeparatorChar;
 
-        public static string StoresSaveLocation = Path.GetDirectoryName(Application.ExecutablePath) + "\\Exam" + "\\";
+        public static string StoresSaveLocation = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "Exam") + Path.DirectorySeparatorChar;
 
         public static string MassStoreFileName = "ServerExamMassStore" + ExamConstVariables.taltetraExamStoreExt;
         public static string FileStoreName = "FileStore";

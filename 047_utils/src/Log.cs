@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Windows.Forms;
 using System.Text.RegularExpressions;
 using System.IO;
@@ -8,21 +9,6 @@ using System.Xml;
 
 namespace utils
 {
-    // standard log - any global log here
-    [Flags]
-    public enum LogLevel
-    {
-        None = 0,
-        Verbose = 2,
-        Error = 4,
-        Serialize = 8,
-        Backend = 16,
-        UI = 32,
-        Comms = 64,
-        FileTransfer = 128,
-        Impersonate = 256,
-    }
-
     public class Log : IDisposable
     {
 
@@ -30,8 +16,9 @@ namespace utils
                                      | LogLevel.Backend | LogLevel.UI
                                      | LogLevel.Comms | LogLevel.FileTransfer | LogLevel.Impersonate;
 
-        public const string LogFileLocation = "C:/Exam.Logging";
-        public const string ErrorLoggingFile = "C:/TaltetraCriticalErrors.txt";
+        public static readonly string LogRoot = Path.DirectorySeparatorChar == '\\' ? "C:/" : Path.GetTempPath();
+        public static readonly string LogFileLocation = Path.Combine(LogRoot, "Exam.Logging");
+        public static readonly string ErrorLoggingFile = Path.Combine(LogRoot, "TaltetraCriticalErrors.txt");
         protected static List<LogCategory> cats = new List<LogCategory>();
         private static int iRefCount = 0;
         public static Thread thLogWorkerThread = null;
@@ -42,9 +29,11 @@ namespace utils
             LogCritialError("Error in Log " + str);
         }
 
+        private static readonly object oCriticalLock = new object();
         public static void LogCritialError(string str)
         {
-            File.AppendAllText(ErrorLoggingFile, DateTime.Now.ToString("yyMMdd hh:mm:ss") + " " + str + Environment.NewLine);
+            lock (oCriticalLock)
+                File.AppendAllText(ErrorLoggingFile, DateTime.Now.ToString("yyMMdd hh:mm:ss") + " " + str + Environment.NewLine);
         }
 
         private static void LogLog(string text)
@@ -100,14 +89,17 @@ namespace utils
                 if (LogFilestamp.CompareTo(LogFileLastReadin) > 0)
                 {
                     // clear out the current lot
-                    cats.Clear();
-                    readLogCfgFile(LogFileLocation);
+                    lock (cats)
+                    {
+                        cats.Clear();
+                        readLogCfgFile(LogFileLocation);
+                    }
                 }
             }
             else
             {
                 // no file - clear out everything
-                cats.Clear();
+                lock (cats) cats.Clear();
             }
         }
 
@@ -151,7 +143,7 @@ namespace utils
                                             szLogName = reader.Value;
                                             break;
                                         case "Levels":
-                                            Array levels = Enum.GetValues(typeof(LogLevel));
+                                            Array levels = Enum.GetValues(typeof(LogLevel)).Cast<LogLevel>().Distinct().ToArray();
                                             char[] values = reader.Value.ToCharArray();
                                             for(int i=0; i<values.Length && i+1< levels.Length; i++)
                                             {

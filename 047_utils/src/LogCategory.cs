@@ -63,7 +63,7 @@ namespace utils
             }
 
             DateTime now = DateTime.Today; // new day every day for log-filename
-            filenameFullLogPath = String.Format("{0}_{1}.log", "C:/taltetra" + thing + "_" + _FileName, now.ToString("yyyy-MM-dd"));
+            filenameFullLogPath = String.Format("{0}_{1}.log", Path.Combine(Log.LogRoot, "taltetra" + thing) + "_" + _FileName, now.ToString("yyyy-MM-dd"));
         }
 
         public void WriteLn(LogLevel level, string format, params object[] args)

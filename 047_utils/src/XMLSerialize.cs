@@ -66,6 +66,7 @@ namespace utils
                     iv[i] = (byte)(((m_z << 16) + m_w & 0x1FE00) >> 9);
                 }
                 Rijndael rijndael = Rijndael.Create();
+                rijndael.BlockSize = 256;
 
                 rijndael.Key = key;
                 rijndael.IV = iv;
@@ -172,6 +173,7 @@ namespace utils
                                 using (MemoryStream ms1 = new MemoryStream())
                                 {
                                     Rijndael rijndael = Rijndael.Create();
+                                    rijndael.BlockSize = 256;
 
                                     rijndael.Key = key;
                                     rijndael.IV = iv;
@@ -283,6 +285,7 @@ namespace utils
                                 using (MemoryStream ms1 = new MemoryStream())
                                 {
                                     Rijndael rijndael = Rijndael.Create();
+                                    rijndael.BlockSize = 256;
 
                                     rijndael.Key = key;
                                     rijndael.IV = iv;

@@ -8,12 +8,10 @@ using System.Xml;
 using serverstores;
 using ExamData;
 using examdata;
-using examdata.client.NotificationClasses;
 using examdata.client.examProperties;
 using examdata.client.examProperties.answers;
 using utils;
 using System.Threading;
-using examdata.client.request;
 using stores;
 
 namespace ServerExam
@@ -208,7 +206,7 @@ namespace ServerExam
                             Log.LogMessage("exam.server.shell", LogLevel.FINEST, "filePull");
                             base.FilePull(int.Parse(strClientIp), fileFromClient.Split(new char[] { ',' }), recvPath);
                             Log.LogMessage("exam.server.shell", LogLevel.FINEST, "updatefromdat");
-                            AttachmentItem p = ServerExamMassStore.getServerExamMassStore().getFileStore().UpdateFileFromDat(id,
+                            AttachmentItem p = ((ServerFileStore)ServerExamMassStore.getServerExamMassStore().getFileStore()).UpdateFileFromDat(id,
                                 recvPath, originalName, fileType, typeDescription);
 
                             Log.LogMessage("exam.server.shell", LogLevel.FINEST, "updatefile finished");
@@ -293,7 +291,7 @@ namespace ServerExam
                                 return "-1";
                             }
                             Log.LogMessage("exam.server.shell", LogLevel.FINEST, "updatefromdat");
-                            AttachmentItem p = ServerExamMassStore.getServerExamMassStore().getFileStore().UpdateFileFromDat(id,
+                            AttachmentItem p = ((ServerFileStore)ServerExamMassStore.getServerExamMassStore().getFileStore()).UpdateFileFromDat(id,
                                 recvPath, originalName, fileType, typeDescription);
                             if (this.cancelAddFile)
                             {
@@ -436,7 +434,7 @@ namespace ServerExam
                     ret.Append('©');
                     ret.Append(exam.Name);
                     ret.Append('©');
-                    ret.Append(exam.validate() != ValidateResult.CanDeploy ? "NotDeployable" : "Deployable");
+                    ret.Append(exam.validate() != ValidateResult.Good ? "NotDeployable" : "Deployable");
                     ret.Append('©');
                     ret.Append(isExamIpadCompatable(exam));
                     ret.Append('©');

@@ -66,7 +66,7 @@ namespace serverstores
             {
                 string massStoreBackupFile = StaticValues.MassStoreFile.Substring(0, StaticValues.MassStoreFile.LastIndexOf(ExamConstVariables.taltetraExamStoreExt)) + "Backup" + DateTime.Now.ToString("yyyyMMddHHmmss") + ExamConstVariables.taltetraExamStoreExt;
                 File.Copy(StaticValues.MassStoreFile, massStoreBackupFile, true);
-                string fileStoreBackup = StaticValues.FileStoreDirectory + "Backup" + DateTime.Now.ToString("yyyyMMddHHmmss") + "\\";
+                string fileStoreBackup = StaticValues.FileStoreDirectory + "Backup" + DateTime.Now.ToString("yyyyMMddHHmmss") + Path.DirectorySeparatorChar;
                 Directory.CreateDirectory(fileStoreBackup);
                 foreach (var item in Directory.GetFiles(StaticValues.FileStoreDirectory))
                 {
@@ -128,7 +128,7 @@ namespace serverstores
             GradingScheme NewGradeScheme;
             lock (lockObj)
             {
-                NewGradeScheme = new GradingScheme(grades._nextID, this);
+                NewGradeScheme = new GradingScheme(grades.NextID, this);
                 grades.addItem(NewGradeScheme);
             }
 
@@ -142,7 +142,7 @@ namespace serverstores
             ExamDetail NewExam;
             lock (lockObj)
             {
-                NewExam = new ExamDetail(exams._nextID, this);
+                NewExam = new ExamDetail(exams.NextID, this);
                 exams.addItem(NewExam);
             }
 
@@ -158,7 +158,7 @@ namespace serverstores
             Question NewQuestion;
             lock (lockObj)
             {
-                NewQuestion = new Question(questions._nextID, this);
+                NewQuestion = new Question(questions.NextID, this);
                 questions.addItem(NewQuestion);
             }
 
@@ -173,9 +173,9 @@ namespace serverstores
          * */
         public override void updateQuestion(uint curInd, global::examdata.client.examProperties.Question updatedQuestion)
         {
-            if (curInd >= questions._nextID)
+            if (curInd >= questions.NextID)
             {
-                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateQuestion called with curInd={0} higher than nextID={1}", curInd, questions._nextID);
+                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateQuestion called with curInd={0} higher than nextID={1}", curInd, questions.NextID);
                 return;
             }
             lock (lockObj)
@@ -189,9 +189,9 @@ namespace serverstores
 
         public override void updateGrade(uint curInd, global::examdata.client.examProperties.GradingScheme updatedGrade)
         {
-            if (curInd >= grades._nextID)
+            if (curInd >= grades.NextID)
             {
-                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateGrade called with curInd={0} higher than nextID={1}", curInd, grades._nextID);
+                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateGrade called with curInd={0} higher than nextID={1}", curInd, grades.NextID);
                 return;
             }
             lock (lockObj)
@@ -205,9 +205,9 @@ namespace serverstores
 
         public override void updateExam(uint curInd, global::examdata.client.examProperties.ExamDetail updatedExam)
         {
-            if (curInd >= exams._nextID)
+            if (curInd >= exams.NextID)
             {
-                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateExam called with curInd={0} higher than nextID={1}", curInd, exams._nextID);
+                Log.LogMessage("exam.server.massstore", LogLevel.l2, "ERROR updateExam called with curInd={0} higher than nextID={1}", curInd, exams.NextID);
                 return;
             }
             lock (lockObj)
@@ -422,12 +422,12 @@ namespace serverstores
                                     var eDetail = new global::examdata.client.examProperties.ExamDetail(this, reader.ReadSubtree());
                                     lock (lockObj)
                                     {
-                                        if (exams._nextID <= eDetail.GetID())
+                                        if (exams.NextID <= eDetail.GetID())
                                         {
-                                            exams._nextID = eDetail.GetID() + 1; // somehow nextid has become less than an existing key
+                                            exams.NextID = eDetail.GetID() + 1; // somehow nextid has become less than an existing key
                                         }
                                         exams.updateItem(eDetail.GetID(), eDetail);
-                                        Log.LogMessage("exam.server.massstore", LogLevel.l4, "exam load id={0} nextid={1}", eDetail.GetID(), exams._nextID);
+                                        Log.LogMessage("exam.server.massstore", LogLevel.l4, "exam load id={0} nextid={1}", eDetail.GetID(), exams.NextID);
                                     }
                                 }
                             } while (SubExamReader.Read());
@@ -449,12 +449,12 @@ namespace serverstores
                                     {
                                         lock (lockObj)
                                         {
-                                            if (questions._nextID <= Question.GetID())
+                                            if (questions.NextID <= Question.GetID())
                                             {
-                                                questions._nextID = Question.GetID() + 1; // somehow nextid has become less than an existing key
+                                                questions.NextID = Question.GetID() + 1; // somehow nextid has become less than an existing key
                                             }
                                             questions.updateItem(Question.GetID(), Question);
-                                            Log.LogMessage("exam.server.massstore", LogLevel.l4, "question load id={0} nextid={1}", Question.GetID(), questions._nextID);
+                                            Log.LogMessage("exam.server.massstore", LogLevel.l4, "question load id={0} nextid={1}", Question.GetID(), questions.NextID);
                                         }
                                     }
                                 }
@@ -471,12 +471,12 @@ namespace serverstores
                                     var GradingScheme = new global::examdata.client.examProperties.GradingScheme(this, reader.ReadSubtree());
                                     lock (lockObj)
                                     {
-                                        if (grades._nextID <= GradingScheme.GetID())
+                                        if (grades.NextID <= GradingScheme.GetID())
                                         {
-                                            grades._nextID = GradingScheme.GetID() + 1; // somehow nextid has become less than an existing key
+                                            grades.NextID = GradingScheme.GetID() + 1; // somehow nextid has become less than an existing key
                                         }
                                         grades.updateItem(GradingScheme.GetID(), GradingScheme);
-                                        Log.LogMessage("exam.server.massstore", LogLevel.l4, "grade load id={0} nextid={1}", GradingScheme.GetID(), grades._nextID);
+                                        Log.LogMessage("exam.server.massstore", LogLevel.l4, "grade load id={0} nextid={1}", GradingScheme.GetID(), grades.NextID);
                                     }
                                 }
                             } while (SubGradeReader.Read());
@@ -545,9 +545,9 @@ namespace serverstores
 
         internal void CopyNextIDs(ServerExamMassStore ServerMassStore)
         {
-            exams._nextID = ServerMassStore.exams._nextID;
-            questions._nextID = ServerMassStore.questions._nextID;
-            grades._nextID = ServerMassStore.grades._nextID;
+            exams.NextID = ServerMassStore.exams.NextID;
+            questions.NextID = ServerMassStore.questions.NextID;
+            grades.NextID = ServerMassStore.grades.NextID;
 
             getServerFileStore().CopyNextID(ServerMassStore.getServerFileStore());
         }

@@ -229,7 +229,7 @@ namespace serverstores
             string backupFolder = null;
             if (backupExists)
             {
-                backupFolder = StaticValues.FileStoreDirectory + "Copy\\";
+                backupFolder = StaticValues.FileStoreDirectory + "Copy" + Path.DirectorySeparatorChar;
                 Log.LogMessage("exam.server.filestore", LogLevel.DEBUG, "Save Resources- backup old saves file={0}", backupFolder);
                 try
                 {
@@ -356,7 +356,7 @@ namespace serverstores
                     var aItem = fileStore.getByID(key);
                     if (aItem != null)
                     {
-                        if (iType == (int)AttachmentType.Generic ||
+                        if (iType == (int)AttachmentType.ANY ||
                             (int)aItem.AttachType == iType)
                         {
                             dictionary.Add(key, AnswerUtils.generateSummaryXML(aItem));

@@ -160,7 +160,7 @@ namespace examdata.client.examProperties.answers
                         XmlReader inner = reader.ReadSubtree();
                         using (inner)
                         {
-                            attachment = new utils.AttachmentItem();
+                            attachment = new AttachmentItem();
                             attachment.PopulateFromXmlSerializer(inner);
                             utils.Log.LogMessage("exam.client.filestore", utils.LogLevel.DEBUG, "attachment desirialized id=" + attachment.GetID());
                         }

@@ -4,7 +4,7 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Xml;
-using examdata.stores;
+using stores;
 using System.Drawing;
 using utils;
 

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using examdata.stores;
+using stores;
 
 namespace examdata.client.examProperties.answers
 {

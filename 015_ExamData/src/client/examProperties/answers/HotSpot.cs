@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using System.Xml;
-using examdata.stores;
+using stores;
 using System.Drawing;
 
 namespace examdata.client.examProperties.answers
@@ -140,7 +140,7 @@ namespace examdata.client.examProperties.answers
                 writer.WriteAttributeString(XML_UserTag, notUsed.ToString());
             }
 
-            if (this.hotSpotMode == HotspotDrawMode.HotSpot)
+            if (this.hotSpotMode == HotspotDrawMode.None)
                 if (this._selectedPoint != null)
                 {
                     if (this._selectedPoint.Count > 0)

@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-using examdata.stores;
+using stores;
 using utils;
 using System.Xml;
 using System.Drawing;

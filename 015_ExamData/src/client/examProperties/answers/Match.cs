@@ -83,8 +83,8 @@ namespace examdata.client.examProperties.answers
                         item.ImageID = idDict[item.ImageID];
                     else
                     {
-                        examdata.AttachmentItem tmpAttachment = massStore.getFileStore().getFileByID(item.ImageID);
-                        examdata.AttachmentItem newAttachment = iFileStore.addFile(tmpAttachment.Clone());
+                        AttachmentItem tmpAttachment = massStore.getFileStore().getFileByID(item.ImageID);
+                        AttachmentItem newAttachment = iFileStore.addFile(tmpAttachment.Clone());
                         idDict.Add(item.ImageID, newAttachment.GetID());
                         item.ImageID = newAttachment.GetID();
                     }

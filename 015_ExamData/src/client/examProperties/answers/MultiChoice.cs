@@ -64,8 +64,8 @@ namespace examdata.client.examProperties.answers
                         item.ImageID = idDict[item.ImageID];
                     else
                     {
-                        examdata.AttachmentItem tmpAttachment = massStore.getFileStore().getFileByID(item.ImageID);
-                        examdata.AttachmentItem newAttachment = iFileStore.addFile(tmpAttachment.Clone());
+                        AttachmentItem tmpAttachment = massStore.getFileStore().getFileByID(item.ImageID);
+                        AttachmentItem newAttachment = iFileStore.addFile(tmpAttachment.Clone());
                         idDict.Add(item.ImageID, newAttachment.GetID());
                         item.ImageID = newAttachment.GetID();
                     }
@@ -230,27 +230,27 @@ namespace examdata.client.examProperties.answers
                             {
                                 switch (reader.Name)
                                 {
-                                    case Choice.XML_MarkLaterTag: this._markLater = Convert.ToBoolean(reader.Value); break;
-                                    case Choice.XML_Mark: this.setMark(Convert.ToInt32(reader.Value)); break;
-                                    case Choice.XML_TimeAllowedTag: this.TimeAllowed = Convert.ToInt32(reader.Value); break;
-                                    case Choice.XML_MarksPerItemTag: this._marksPerItem = Convert.ToInt32(reader.Value); break;
-                                    case Choice.XML_BackImgTag: this.background = uint.Parse(reader.Value); break;
-                                    case Choice.XML_MinSizeTag:
+                                    case AnswerDetail.XML_MarkLaterTag: this._markLater = Convert.ToBoolean(reader.Value); break;
+                                    case AnswerDetail.XML_Mark: this.setMark(Convert.ToInt32(reader.Value)); break;
+                                    case AnswerDetail.XML_TimeAllowedTag: this.TimeAllowed = Convert.ToInt32(reader.Value); break;
+                                    case AnswerDetail.XML_MarksPerItemTag: this._marksPerItem = Convert.ToInt32(reader.Value); break;
+                                    case AnswerDetail.XML_BackImgTag: this.background = uint.Parse(reader.Value); break;
+                                    case AnswerDetail.XML_MinSizeTag:
                                         string[] sizes = reader.Value.Split(new char[] { ',' });
                                         if (sizes.Length > 1)
                                             this.MinSize = new System.Drawing.Size(Convert.ToInt32(sizes[0]), Convert.ToInt32(sizes[1]));
                                         break;
-                                    case Choice.XML_CorrectTag:
+                                    case AnswerDetail.XML_CorrectTag:
                                         if (reader.Value.Length > 0)
                                             this.correctAnswers.AddRange(SerializeHelper.getIntListFromDelimitedString(reader.Value));
                                         break;
-                                    case Choice.XML_UserTag:
+                                    case AnswerDetail.XML_UserTag:
                                         if (reader.Value.Length > 0)
                                             this.userSelected.AddRange(SerializeHelper.getIntListFromDelimitedString(reader.Value));
                                         break;
                                     case XML_MaxSelectTag: _maxToSelect = Convert.ToInt32(reader.Value); break;
-                                    case Choice.XML_BackColor: this.BackColor = utils.SerializeHelper.XMLDeserializeColorFromString(reader.Value); break;
-                                    case Choice.XML_ForeColor: this.ForeColor = utils.SerializeHelper.XMLDeserializeColorFromString(reader.Value); break;
+                                    case AnswerDetail.XML_BackColor: this.BackColor = utils.SerializeHelper.XMLDeserializeColorFromString(reader.Value); break;
+                                    case AnswerDetail.XML_ForeColor: this.ForeColor = utils.SerializeHelper.XMLDeserializeColorFromString(reader.Value); break;
                                 }
                             }
                             reader.MoveToElement();
