@@ -11,7 +11,7 @@ using DataBrokerClient.DataProvider;
 using log4net;
 using Microsoft.AspNet.SignalR.Client;
 using Newtonsoft.Json.Linq;
-using Constants = DataBrokerClient.DataProvider.Constants;
+using Constants = DataBrokerClient.Client.Constants;
 
 namespace DataBrokerClient.Client
 {
@@ -386,7 +386,7 @@ namespace DataBrokerClient.Client
         {
             try
             {
-                var currentResults = _dataProvider.GetResults(source);
+                IReportResults currentResults = _dataProvider.GetResults(source);
                 if (source != "school")
                 {
                     currentResults = currentResults.AddColumn("school_id", _schoolID);
@@ -422,6 +422,7 @@ namespace DataBrokerClient.Client
                     {
                         return;
                     }
+                    response.Dispose();
                     page++;
                 }
 

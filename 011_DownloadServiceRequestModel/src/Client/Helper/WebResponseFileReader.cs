@@ -38,7 +38,7 @@ namespace DownloadService.RequestModel.Client.Helper
             if (_responseFileNameAndPath.Equals(string.Empty))
                 return false;
 
-            _responseFileNameAndPath = string.Format(@"{0}\{1}", _fileLocationOnSystem, _responseFileNameAndPath);
+            _responseFileNameAndPath = Path.Combine(_fileLocationOnSystem, _responseFileNameAndPath);
 
             return true;
         }
