@@ -59,13 +59,13 @@ Public Class Service1
                 Dim pipeName As String = Nothing
 
                 Select Case taltetraProcessname
-                    Case "IMPEROCLIENT"
+                    Case "TALTETRACLIENT"
                         ' Per-session clients use the session ID as a pipe-name suffix, e.g.
                         ' session 2 gives TaltetraNPC2.
                         pipeName = "TaltetraNPC" & taltetraProcess.SessionId
-                    Case "IMPEROWINLOGONAPPLICATION"
+                    Case "TALTETRAWINLOGONAPPLICATION"
                         pipeName = "TaltetraNPW" & taltetraProcess.SessionId
-                    Case "IMPEROCLIENTSVC"
+                    Case "TALTETRACLIENTSVC"
                         ' The client service answers on the pipe name without a session suffix.
                         pipeName = "TaltetraNPC"
                     Case Else
