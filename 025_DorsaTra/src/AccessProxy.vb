@@ -181,13 +181,13 @@ Public Class AccessProxy
     End Sub
 
     ''' <summary>
-    ''' Most paths below are built as m_FileLocation followed by a backslash, so the folder should
+    ''' Paths below are combined from m_FileLocation and a name, so the folder should
     ''' be given without a trailing separator.
     ''' </summary>
     Public Sub DALStartup(fileLocation As String)
         m_FileLocation = fileLocation
         'Create the event log.
-        m_eventLog.FileLocation = String.Format("{0}\DataAccessLog.log", m_FileLocation)
+        m_eventLog.FileLocation = Path.Combine(m_FileLocation, "DataAccessLog.log")
 
         'This must go first as other APIs are dependent upon the structure of the DB engine
         'All table structure changes should be done in this method
@@ -261,7 +261,7 @@ Public Class AccessProxy
 
         'Begin backup manager
         m_backupManager = New BackupManager(AddressOf GetFilesForBackup)
-        m_backupManager.BackupFilePath = String.Format("{0}\Backup", m_FileLocation)
+        m_backupManager.BackupFilePath = Path.Combine(m_FileLocation, "Backup")
         m_backupManager.Enabled = m_enableBackups
         AddHandler m_backupManager.BackupCompleted, AddressOf HandleEvent
         AddHandler m_backupManager.BackupStarted, AddressOf HandleEvent
@@ -295,7 +295,7 @@ Public Class AccessProxy
         Caching.CommonDataCache.Enabled = m_useDataCache
         ' With caching off, the cache is only flagged disabled and nothing is rebuilt.
         If m_useDataCache Then
-            Caching.CommonDataCache.RebuildAll(m_FileLocation & "\text\")
+            Caching.CommonDataCache.RebuildAll(Path.Combine(m_FileLocation, "text") & Path.DirectorySeparatorChar)
         End If
     End Sub
 

@@ -126,7 +126,7 @@ Public Class ArchiveManager
         Dim newFileName, newFileNameNoPath As String
         ' The timestamp has one-second resolution, so two archives within the same second
         ' produce the same file name.
-        newFileName = String.Format("{0}\ilog{1}.ilog2", FileLocation, DateTime.Now.ToString("yyyyMMdd-HHmmss"))
+        newFileName = IO.Path.Combine(FileLocation, String.Format("ilog{0}.ilog2", DateTime.Now.ToString("yyyyMMdd-HHmmss")))
 
         'Set a new active data source for a new file and add name to collection file
         newFileNameNoPath = WarehouseLogs.AddNewActiveDatasource(newFileName)

@@ -296,10 +296,10 @@ Public Class BackupManager
 		Dim refreshVideos = RefreshVideoRecordingsIndexProvider
 		Dim logsPath As String = getLogsPath.Invoke()
 
-		' VB strings have no escape sequences, so "\\" appends two backslash characters.
+		' The deletor combines its sub-folders onto these paths itself.
 		Dim deletor As New ExpiredFileDeletor("C:\Program Files (x86)\Taltetra Solutions Ltd\Taltetra Server\") With {
-			.ServerPath = System.AppDomain.CurrentDomain.BaseDirectory + "\\",
-			.LogsPath = logsPath + "\\",
+			.ServerPath = System.AppDomain.CurrentDomain.BaseDirectory,
+			.LogsPath = logsPath,
 			.RetentionPeriod = TimeSpan.FromDays(retention)
 		}
 
@@ -317,8 +317,8 @@ Public Class BackupManager
 	''' runs even with retention disabled.
 	''' </summary>
 	Private Sub PerformExpiryDisabledCallback()
-		PerformDataExpiryCallback(New DataAccessLayer.Models.QueueObjects.DataOperations.Expiry.ExpiryResult() With {
-								  .ResultStatus = DataAccessLayer.Models.QueueObjects.DataOperations.Expiry.ExpiryOpResult.RetentionDisabled
+		PerformDataExpiryCallback.Invoke(New DataAccessLayer.Models.QueueObjects.DataOperations.Expiry.ExpiryResult() With {
+								  .ResultStatus = DataAccessLayer.Models.QueueObjects.DataOperations.Expiry.ExpiryOpResult.ExpiryDisabled
 								  })
 	End Sub
 
@@ -340,9 +340,9 @@ Public Class BackupManager
 		'Computer bad practice alert
 		Try
 			'Create a zip file in the backup souce folder and add each log file
-			perfResult = Await DataAccess.WarehouseLogs.PerformDataBackupAsync(String.Format("{0}\{1}", BackupFilePath, archiveName),
+			perfResult = Await DataAccess.WarehouseLogs.PerformDataBackupAsync(Path.Combine(BackupFilePath, archiveName),
 																			   filePathList)
-			success = (perfResult.ResultStatus = DataAccessLayer.Models.QueueObjects.DataOperations.BackupOpResult.Success)
+			success = (perfResult.ResultStatus = DataAccessLayer.Models.QueueObjects.DataOperations.BackupOpResult.Completed)
 
 			If Not success Then
 				Log.Error("Backup operation failed: " & perfResult.ResultStatus.ToString())

@@ -26,7 +26,7 @@ Public Class GroupsHighLevelAPI
     End Sub
 
 
-    Public Sub AddOrUpdateIfExists(clientGroup As ApplicationDataDLL.ClientLogGroup) Implements IGroupsHighLevelAPI.AddOrUpdateIfExists
+    Public Sub AddOrUpdateIfExists(clientGroup As ClientLogGroup) Implements IGroupsHighLevelAPI.AddOrUpdateIfExists
         Dim repoItem = Mappings.Groups.InternalToRepo(clientGroup)
         ' The cache decides between insert and update; a known GUID reuses its existing row ID
         ' instead of getting a new row.
@@ -46,7 +46,7 @@ Public Class GroupsHighLevelAPI
         End If
     End Sub
 
-    Private Function GroupFromCache(clientGroup As ApplicationDataDLL.ClientLogGroup) As Models.GroupItem
+    Private Function GroupFromCache(clientGroup As ClientLogGroup) As Models.GroupItem
         Dim groupGuid = clientGroup.GroupId
         Dim repoItem As Models.GroupItem = Nothing
         SyncLock _groupCacheLock
@@ -65,7 +65,7 @@ Public Class GroupsHighLevelAPI
         Return repoItem
     End Function
 
-    Public Sub Remove(ByVal rawData As ApplicationDataDLL.ClientLogGroup)
+    Public Sub Remove(ByVal rawData As ClientLogGroup)
 
         Dim repoGroup = Mappings.Groups.InternalToRepo(rawData)
         repo.Remove(repoGroup)
@@ -95,9 +95,9 @@ Public Class GroupsHighLevelAPI
         End If
     End Function
 
-    Public Function GetAllGroups() As List(Of ApplicationDataDLL.ClientLogGroup) Implements IGroupsHighLevelAPI.GetAllGroups
+    Public Function GetAllGroups() As List(Of ClientLogGroup) Implements IGroupsHighLevelAPI.GetAllGroups
         Dim repoGroups As List(Of Models.GroupItem) = repo.GetAllGroups
-        Dim response As New List(Of ApplicationDataDLL.ClientLogGroup)
+        Dim response As New List(Of ClientLogGroup)
         For Each currentGroup In repoGroups
             response.Add(Mappings.Groups.RepoToInternal(currentGroup))
         Next
@@ -105,9 +105,9 @@ Public Class GroupsHighLevelAPI
     End Function
 
 
-    Public Function GetGroupListForGuidAndName(ByVal guidList As List(Of String), ByVal nameList As List(Of String)) As List(Of ApplicationDataDLL.ClientLogGroup) Implements IGroupsHighLevelAPI.GetGroupListForGuidAndName
+    Public Function GetGroupListForGuidAndName(ByVal guidList As List(Of String), ByVal nameList As List(Of String)) As List(Of ClientLogGroup) Implements IGroupsHighLevelAPI.GetGroupListForGuidAndName
         Dim repoGroups As List(Of Models.GroupItem) = repo.GetGroupListForGuidAndName(guidList, nameList)
-        Dim response As New List(Of ApplicationDataDLL.ClientLogGroup)
+        Dim response As New List(Of ClientLogGroup)
         For Each currentGroup In repoGroups
             response.Add(Mappings.Groups.RepoToInternal(currentGroup))
         Next

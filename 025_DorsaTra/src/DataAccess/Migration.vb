@@ -25,29 +25,29 @@ Public Class Migration
     ''' </summary>
     Private ReadOnly Property iLogLocation As String
         Get
-            Return $"{logLocation}\Text\TaltetraLogs.ilog"
+            Return IO.Path.Combine(logLocation, "Text", "TaltetraLogs.ilog")
         End Get
     End Property
     Private ReadOnly Property iLogMigrationLocation As String
         Get
-            Return $"{logLocation}\Text\TaltetraLogsMigrated.ilog2"
+            Return IO.Path.Combine(logLocation, "Text", "TaltetraLogsMigrated.ilog2")
         End Get
     End Property
 
     Private ReadOnly Property FavorateDataStoreLocation As String
         Get
-            Return $"{logLocation}\favData.iLogData"
+            Return IO.Path.Combine(logLocation, "favData.iLogData")
         End Get
     End Property
     Private ReadOnly Property SHARPDataStoreLocation As String
         Get
-            Return $"{logLocation}\sharpData.iLogData"
+            Return IO.Path.Combine(logLocation, "sharpData.iLogData")
         End Get
     End Property
 
     Private ReadOnly Property GroupDataSourceLocation As String
         Get
-            Return $"{logLocation}\groupData.iLogData"
+            Return IO.Path.Combine(logLocation, "groupData.iLogData")
         End Get
     End Property
 
@@ -93,7 +93,7 @@ Public Class Migration
         Dim iLog2MigrationOperation As New Upgrading.UpgradeOperation()
         ' Windows paths ignore case, so "text" here and "Text" in the other paths name the same
         ' folder.
-        Dim sourcePath As String = $"{logLocation}\text\Default.sqlite"
+        Dim sourcePath As String = IO.Path.Combine(logLocation, "text", "Default.sqlite")
         Dim group2op As New iLog2V2(sourcePath, GroupDataSourceLocation, Schema.Groups.GroupsDefinition.GetSchema())
         ' Set before the step is handed to the operation, so it is in place when the upgrade runs.
         group2op.cataLocation = logLocation
@@ -156,9 +156,9 @@ Public Class Migration
     End Sub
 
     Private Sub UpgradeFailed(operation As Upgrading.UpgradeOperation, newStatus As UpgradingOperationStatus, exception As Exception)
-        ' A Failed status with no exception counts as succeeded. Any exception, or any other
+        ' Stopping at VerifyTarget with no exception (the target already exists) counts as succeeded. Any exception, or any other
         ' status arriving here, is reported as failed with the exception attached.
-        If newStatus = UpgradingOperationStatus.Failed And exception Is Nothing Then ' if failed, but passed the statement 
+        If newStatus = UpgradingOperationStatus.VerifyTarget And exception Is Nothing Then ' if failed, but passed the statement 
 
             RaiseEvent UpgradeOperationCompleted(New UpgradeCompleteEvent(operation.OpID, True, newStatus))
         Else

@@ -53,7 +53,7 @@ Public Module WarehouseLogs
 
         ' A location of C:\Data gives C:\Data\text\ with a trailing separator. The same folder is
         ' later used to rebuild the common data cache.
-        m_cataLogLocation = String.Format("{0}\text\", location)
+        m_cataLogLocation = Path.Combine(location, "text") & Path.DirectorySeparatorChar
         If Not Directory.Exists(m_cataLogLocation) Then Directory.CreateDirectory(m_cataLogLocation)
         m_failedOpRetryHandler = New RetryHandler(300000)
 
@@ -294,10 +294,10 @@ Public Module WarehouseLogs
         Using [synclock] = New SemaphoreSlim(0, 1)
             query.QueryCallback =
                     Sub(result As IQueryResult)
-                        ' Results are taken only for the Successful and UnSuccessful states. Any
+                        ' Results are taken only for the Complete and CompleteWithPartialFailure states. Any
                         ' other state returns the empty list created above, so an empty result
                         ' does not prove the query ran.
-                        If (result.OverallResult = QueryResultState.Successful) Or (result.OverallResult = QueryResultState.UnSuccessful) Then
+                        If (result.OverallResult = QueryResultState.Complete) Or (result.OverallResult = QueryResultState.CompleteWithPartialFailure) Then
                             results = result.Results
                         End If
                         [synclock].Release()

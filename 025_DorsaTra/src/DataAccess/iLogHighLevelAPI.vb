@@ -17,7 +17,7 @@ Public Class iLogHighLevelAPI
     ''' </summary>
     Private ReadOnly Property GetLogfileImageLocation As String
         Get
-            Return String.Format("{0}\Images", logFileLocation)
+            Return IO.Path.Combine(logFileLocation, "Images")
         End Get
     End Property
 

@@ -72,7 +72,7 @@ Namespace DataAccess
 
             AddCommonQueryParameters(query, violationQueryOperation, parameters)
             violationQueryOperation.Params = parameters
-            violationQueryOperation.BindingType = GetType(ViolationLog)
+            violationQueryOperation.BindingType = GetType(ViolationSummaryResult)
 
             Return Await ExecuteSelectAsync(violationQueryOperation)
         End Function
@@ -98,7 +98,7 @@ Namespace DataAccess
             ' stored value exactly rather than just the day.
             selectQuery.Conditions.AddParameter("DistinctApplication.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
             selectQuery.Params = parameters
-            selectQuery.BindingType = GetType(ApplicationLog)
+            selectQuery.BindingType = GetType(ApplicationResult)
 
             Return Await ExecuteSelectAsync(selectQuery)
         End Function
@@ -121,7 +121,7 @@ Namespace DataAccess
             selectQuery.Conditions.AddParameter("DistinctWebsite.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
 
             selectQuery.Params = parameters
-            selectQuery.BindingType = GetType(WebsiteLog)
+            selectQuery.BindingType = GetType(WebsiteResult)
 
             Return Await ExecuteSelectAsync(selectQuery)
         End Function
@@ -142,7 +142,7 @@ Namespace DataAccess
             selectQuery.Conditions.AddParameter("DistinctPrint.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
 
             selectQuery.Params = parameters
-            selectQuery.BindingType = GetType(PrintLog)
+            selectQuery.BindingType = GetType(PrintedDocumentResult)
 
             Return Await ExecuteSelectAsync(selectQuery)
         End Function
@@ -163,7 +163,7 @@ Namespace DataAccess
             selectQuery.Conditions.AddParameter("DistinctFile.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
 
             selectQuery.Params = parameters
-            selectQuery.BindingType = GetType(FileAndFolderLog)
+            selectQuery.BindingType = GetType(DeleteFileResult)
 
             Return Await ExecuteSelectAsync(selectQuery)
         End Function
@@ -199,7 +199,7 @@ Namespace DataAccess
             ' Nothing means no group restriction. A list, even an empty one, adds a membership
             ' condition.
             If groupIdList IsNot Nothing Then
-                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.ContainOneOf, "@groupIdList")
+                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.IN, "@groupIdList")
                 parameters.Add("@groupIdList", groupIdList)
             End If
 
@@ -215,7 +215,7 @@ Namespace DataAccess
                                             Optional groupIdList As List(Of Integer) = Nothing)
 
             If groupIdList IsNot Nothing Then
-                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.ContainOneOf, "@groupIdList")
+                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.IN, "@groupIdList")
                 parameters.Add("@groupIdList", groupIdList)
             End If
 
@@ -244,12 +244,12 @@ Namespace DataAccess
                 ' Only the exact text "comp" selects a hostname filter. Any other second part
                 ' filters by user name.
                 If (dateValueSplit(1) = "comp") Then
-                    queryOp.Conditions.AddParameter("Hostname", EqualityOperator.ContainOneOf, "@hostnameList")
+                    queryOp.Conditions.AddParameter("Hostname", EqualityOperator.IN, "@hostnameList")
                     ' The list is split on commas without trimming, so "pc1, pc2" yields " pc2"
                     ' with a leading space.
                     parameters.Add("@hostnameList", dateValueSplit(2).Split(","c).ToList())
                 Else
-                    queryOp.Conditions.AddParameter("Username", EqualityOperator.ContainOneOf, "@usernameList")
+                    queryOp.Conditions.AddParameter("Username", EqualityOperator.IN, "@usernameList")
                     parameters.Add("@usernameList", dateValueSplit(2).Split(","c).ToList())
                 End If
                 parameters.Add("@dateOfLog", dateValueSplit(0))
@@ -263,7 +263,7 @@ Namespace DataAccess
             End If
 
             If groupIdList IsNot Nothing Then
-                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.ContainOneOf, "@groupIdList")
+                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.IN, "@groupIdList")
                 parameters.Add("@groupIdList", groupIdList)
             End If
 
@@ -280,7 +280,7 @@ Namespace DataAccess
                                              ByRef parameters As Dictionary(Of String, Object))
             If query.HasUser() Then
                 If query.HasMultipleUser() Then
-                    queryOp.Conditions.AddParameter("User", EqualityOperator.ContainOneOf)
+                    queryOp.Conditions.AddParameter("User", EqualityOperator.IN)
                     parameters.Add("@User", query.UserList)
                 Else
                     ' A single user is compared with Like, so pattern characters in the value take
@@ -291,14 +291,14 @@ Namespace DataAccess
             End If
             If query.HasComputer() Then
                 If query.HasMultipleComputer() Then
-                    queryOp.Conditions.AddParameter("Hostname", EqualityOperator.ContainOneOf)
+                    queryOp.Conditions.AddParameter("Hostname", EqualityOperator.IN)
                     parameters.Add("@Hostname", query.ComputerList)
                 Else
                     queryOp.Conditions.AddParameter("Hostname", EqualityOperator.Like)
                     parameters.Add("@Hostname", query.Computer)
                 End If
             End If
-            queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", EqualityOperator.GreaterThanOrEqualTo,
+            queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", EqualityOperator.GreaterThanOrEqual,
                                             "dtStart")
             queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", EqualityOperator.LessThan, "dtEnd")
             ' When start and end are the same instant, the end moves forward one day. Otherwise
@@ -315,7 +315,7 @@ Namespace DataAccess
             End If
 
             If query.HasGroupList Then
-                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.ContainOneOf, "@groupIdList")
+                queryOp.Conditions.AddParameter("GroupId", EqualityOperator.IN, "@groupIdList")
                 parameters.Add("@groupIdList", query.GroupListUserHasAccessTo)
             End If
 

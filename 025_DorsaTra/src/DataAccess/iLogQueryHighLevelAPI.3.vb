@@ -32,12 +32,11 @@ Partial Public Class iLogQueryHighLevelAPI
         ' Only Nothing means all groups; an empty list still selects the group-filtered procedure.
         If groups IsNot Nothing Then
             query = New ComplexQueryOperation("sp_GetAllUsersForDateForGroups")
-            ' Anonymous type members take the names of the variables, so renaming queryDate or
-            ' groups changes the parameter names handed to the stored procedure.
-            query.Params = New With {queryDate, groups}
+            ' The member names are the procedure's parameter names (@dateOfLog, @groupid).
+            query.Params = New With {.dateOfLog = queryDate, .groupid = groups}
         Else
             query = New ComplexQueryOperation("sp_GetAllUsersForDate")
-            query.Params = New With {queryDate}
+            query.Params = New With {.dateOfLog = queryDate}
         End If
         query.BindingType = GetType(DTO.QueryResults.DistinctUsername)
         ' The window covers one whole day from midnight, e.g. "2016-03-04" gives a Start of
@@ -62,10 +61,10 @@ Partial Public Class iLogQueryHighLevelAPI
         Dim query As ComplexQueryOperation
         If groups IsNot Nothing Then
             query = New ComplexQueryOperation("sp_GetAllComputersForDateForGroups")
-            query.Params = New With {queryDate, groups}
+            query.Params = New With {.dateOfLog = queryDate, .groupid = groups}
         Else
             query = New ComplexQueryOperation("sp_GetAllComputersForDate")
-            query.Params = New With {queryDate}
+            query.Params = New With {.dateOfLog = queryDate}
         End If
         query.BindingType = GetType(DTO.QueryResults.DistinctComputer)
         query.Start = day
@@ -88,10 +87,10 @@ Partial Public Class iLogQueryHighLevelAPI
         Dim query As ComplexQueryOperation
         If groups IsNot Nothing Then
             query = New ComplexQueryOperation("sp_GetAllComputersForUserAndDateForGroups")
-            query.Params = New With {queryDate, userName, groups}
+            query.Params = New With {.dateOfLog = queryDate, .username = userName, .groupid = groups}
         Else
             query = New ComplexQueryOperation("sp_GetAllComputersForUserAndDate")
-            query.Params = New With {queryDate, userName}
+            query.Params = New With {.dateOfLog = queryDate, .username = userName}
         End If
 
         query.BindingType = GetType(DTO.QueryResults.DistinctComputer)
@@ -112,10 +111,10 @@ Partial Public Class iLogQueryHighLevelAPI
         Dim query As ComplexQueryOperation
         If groups IsNot Nothing Then
             query = New ComplexQueryOperation("sp_GetAllUsersForComputerAndDateForGroups")
-            query.Params = New With {queryDate, computerName, groups}
+            query.Params = New With {.dateOfLog = queryDate, .computer = computerName, .groupid = groups}
         Else
             query = New ComplexQueryOperation("sp_GetAllUsersForComputerAndDate")
-            query.Params = New With {queryDate, computerName}
+            query.Params = New With {.dateOfLog = queryDate, .computer = computerName}
         End If
         query.BindingType = GetType(DTO.QueryResults.DistinctUsername)
         query.Start = day
@@ -139,7 +138,7 @@ Partial Public Class iLogQueryHighLevelAPI
             "GroupToCommonId",
             GetFullCommonIdQueryText("GroupToCommonId"),
             GetFullCommonIdQueryText("ViolationLogs"),
-            JoinType.Inner
+            JoinType.InnerJoin
         )
 
         ' The inner join can repeat a log once for each matching group row, which is why this
@@ -197,7 +196,7 @@ Partial Public Class iLogQueryHighLevelAPI
                  "GroupToCommonId",
                  GetFullCommonIdQueryText("GroupToCommonId"),
                   GetFullCommonIdQueryText("PrintLogs"),
-                 JoinType.Inner
+                 JoinType.InnerJoin
              )
         End If
 

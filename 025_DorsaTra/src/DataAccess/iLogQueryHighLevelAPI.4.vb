@@ -86,7 +86,7 @@ Namespace DataAccess
             Dim parameters = New Dictionary(Of String, Object)
             ' Only rows with Status 1 are returned here. The application, website and violation
             ' summaries have no status filter.
-            query.Conditions.AddParameter("Status", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.Equal)
+            query.Conditions.AddParameter("Status", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.Equals)
             parameters.Add("@Status", 1)
             ' The common filters go into the same dictionary that already holds "@Status", so
             ' adding that key again would throw.

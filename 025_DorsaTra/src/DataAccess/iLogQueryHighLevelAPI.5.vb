@@ -46,7 +46,7 @@ Namespace DataAccess
             DirectCast(warehouseLogsQuery, RawQueryOperation).Params = dictionary
             ' This runs after AddCommonUserQueryParameters has added its conditions, so they are
             ' all joined with AND.
-            warehouseLogsQuery.Conditions.LinkParameters(Conditions.ParameterOperator.AndOperator)
+            warehouseLogsQuery.Conditions.LinkParameters(Conditions.ParameterOperator.And)
             DirectCast(warehouseLogsQuery, RawQueryOperation).BindingType = GetType(PrintSummaryResult)
             Dim value As IEnumerable(Of Object) = Await WarehouseLogs.ExecuteQueryAsync(warehouseLogsQuery)
             Return value
@@ -70,7 +70,7 @@ Namespace DataAccess
             Dim dictionary As New Dictionary(Of String, Object)()
             AddCommonUserQueryParameters(dateOfRecord, computerName, userName, warehouseLogsQuery, dictionary, groupIds)
             DirectCast(warehouseLogsQuery, RawQueryOperation).Params = dictionary
-            warehouseLogsQuery.Conditions.LinkParameters(Conditions.ParameterOperator.AndOperator)
+            warehouseLogsQuery.Conditions.LinkParameters(Conditions.ParameterOperator.And)
             DirectCast(warehouseLogsQuery, RawQueryOperation).BindingType = GetType(UserDeletedLogsResult)
             Dim value As IEnumerable(Of Object) = Await WarehouseLogs.ExecuteQueryAsync(warehouseLogsQuery)
             Return value
@@ -170,7 +170,7 @@ Namespace DataAccess
             AddCommonQueryParameters(query, AuthUserQuery, CommonQueryParameters)
             ' This runs after the URL condition and the common conditions are added, so all of
             ' them are joined with AND.
-            AuthUserQuery.Conditions.LinkParameters(Conditions.ParameterOperator.AndOperator)
+            AuthUserQuery.Conditions.LinkParameters(Conditions.ParameterOperator.And)
             DirectCast(AuthUserQuery, RawQueryOperation).Params = CommonQueryParameters
             DirectCast(AuthUserQuery, RawQueryOperation).BindingType = GetType(WebsiteResult)
             Dim value As IEnumerable(Of Object) = Await ExecuteQueryWithLimit(AuthUserQuery, limit)

@@ -92,17 +92,17 @@ Namespace DataAccess
             query.Grouping.AddGrouping("Hostname")
 
             If groupIds IsNot Nothing Then
-                query.Conditions.AddParameter("GroupId", EqualityOperator.ValueIn, "@groupIdList")
-                ' The values follow the order the conditions were added: the date string first,
-                ' then the group list.
-                query.Params = New ParameterBuilder(Of String, List(Of Integer))(dateOfLog.ToString("yyyy-MM-dd"), groupIds)
+                query.Conditions.AddParameter("GroupId", EqualityOperator.IN, "@groupIdList")
+                ' The values are bound by the names the conditions use: the date string, then the
+                ' group list.
+                query.Params = New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog.ToString("yyyy-MM-dd")}, {"@groupIdList", groupIds}}
             Else
                 ' Without groups only the date parameter is bound, and no join or group condition
                 ' is added.
-                query.Params = New ParameterBuilder(Of String)(dateOfLog.ToString("yyyy-MM-dd"))
+                query.Params = New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog.ToString("yyyy-MM-dd")}}
             End If
 
-            query.Conditions.LinkParameters(ParameterOperator.ANDCondition)
+            query.Conditions.LinkParameters(ParameterOperator.And)
             query.BindingType = GetType(ViolationCounts)
             ' The range runs from the given time to the same time on the next day. With a midnight
             ' date this covers exactly that day.
@@ -142,7 +142,7 @@ Namespace DataAccess
             query.Params = params
             ' This is called after the last condition is added so that all conditions, including
             ' the user and group ones, are joined with AND.
-            query.Conditions.LinkParameters(ParameterOperator.ANDCondition)
+            query.Conditions.LinkParameters(ParameterOperator.And)
 
             query.BindingType = GetType(UserWindowLogResult)
 
@@ -187,7 +187,7 @@ Namespace DataAccess
             AddCommonUserQueryParameters(userName, Nothing, Nothing, query, params, New List(Of Integer) From {groupId})
 
             query.Params = params
-            query.Conditions.LinkParameters(ParameterOperator.ANDCondition)
+            query.Conditions.LinkParameters(ParameterOperator.And)
 
             query.BindingType = GetType(ViolationSummaryResult)
 
@@ -212,7 +212,7 @@ Namespace DataAccess
             AddCommonQueryParameters(query, violationQuery, params)
 
             violationQuery.Params = params
-            violationQuery.Conditions.LinkParameters(ParameterOperator.ANDCondition)
+            violationQuery.Conditions.LinkParameters(ParameterOperator.And)
 
             violationQuery.BindingType = GetType(ViolationSummaryResult)
 

@@ -608,8 +608,8 @@ Partial Public Class iLogReportQueryHighLevelAPI
 
         ' The range is inclusive at both ends. The conditions use the names "dtStart" and "dtEnd",
         ' and the values go in the dictionary under "@dtStart" and "@dtEnd".
-        queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.GreaterThanEqual, "dtStart")
-        queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.LessThanEqual, "dtEnd")
+        queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.GreaterThanOrEqual, "dtStart")
+        queryOp.Conditions.AddParameter(queryOp.Table + ".DateOfRecord", DataAccessLayer.Queries.CommandBuilder.Conditions.EqualityOperator.LessThanOrEqual, "dtEnd")
 
         ' When the start and end dates match, the end is moved one day later so a single-day
         ' request covers that whole day. For example, a start and end of day D become the range D

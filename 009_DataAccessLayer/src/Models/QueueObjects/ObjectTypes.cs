@@ -33,6 +33,11 @@ namespace DataAccessLayer.Models.QueueObjects
 
         PerformDataBackup,
         PerformExpiry,
-        PerformVacuum
+        PerformVacuum,
+        //Operations that add users, groups, patients or staff (the log cache is rebuilt after them)
+        AddNewUserOperation,
+        AddNewGroupOperation,
+        AddNewPatientOperation,
+        AddNewStaffOperation
     }
 }

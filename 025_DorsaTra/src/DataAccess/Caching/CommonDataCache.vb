@@ -204,10 +204,10 @@ Namespace DataAccess.Caching
             ' query callback releases it exactly once.
             Using sync = New SemaphoreSlim(0, 1)
                 queryOp.QueryCallback = Sub(x)
-                                            ' Any result other than Success or Partial leaves objs
+                                            ' Any result other than Complete or CompleteWithPartialFailure leaves objs
                                             ' as the empty list, so a failed query rebuilds that
                                             ' lookup as empty instead of throwing.
-                                            If x.OverallResult = QueryResultState.Success Or x.OverallResult = QueryResultState.Partial Then
+                                            If x.OverallResult = QueryResultState.Complete Or x.OverallResult = QueryResultState.CompleteWithPartialFailure Then
                                                 objs = x.Results
                                             End If
 

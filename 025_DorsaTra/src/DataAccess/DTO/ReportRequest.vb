@@ -45,7 +45,7 @@ Public Class ReportQuery
 		Dim sStringStartTime As String = itemRaw(4)
 		Dim sStringEndDate As String = itemRaw(5)
 		Dim sStringEndTime As String = itemRaw(6)
-		ParseDatetimeFields(sStringStartDate, sStringStartTime, sStringEndDate, sStringEndTime)
+		ParseDatetimeFields(sStringStartDate, sStringEndDate, sStringStartTime, sStringEndTime)
 
 		Me.DatabaseName = itemRaw(0)
 		Me.User = itemRaw(1)

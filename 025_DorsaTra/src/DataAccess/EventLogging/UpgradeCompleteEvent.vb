@@ -11,7 +11,7 @@ Public Class UpgradeCompleteEvent
 
     ''' <summary>
     ''' Succeeded and Status are set separately. UpgradeFailed in Migration raises this with
-    ''' Succeeded True and a Failed status when there is no exception.
+    ''' Succeeded True and a VerifyTarget status when the target already existed.
     ''' </summary>
     Public Sub New(ByVal opID As String, ByVal success As Boolean, ByVal status As UpgradingOperationStatus, Optional failure As Exception = Nothing)
         OperationID = opID

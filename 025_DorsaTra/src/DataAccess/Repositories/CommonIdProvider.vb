@@ -60,7 +60,7 @@ Namespace DataAccess.Repositories
                     ' The insert is handed to queueAction rather than run here, so the row may be
                     ' written after the id is returned.
                     Dim commonParams = Mappings.LoggingParameters.GetParametersForCommonFieldsLog()
-                    Dim op As New DataOperation("CommonFieldsLogs", commonParams, DataAccessLayer.Models.QueueObjects.DataManipulation.InsertionOperator.INSERT)
+                    Dim op As New DataOperation("CommonFieldsLogs", commonParams)
                     queueAction.Invoke(op)
                 End If
                 Return _currentId
@@ -70,7 +70,7 @@ Namespace DataAccess.Repositories
         Private Sub GetInitialCommonId()
             ' Asks every attached source for MAX(CommonId) across the full date range.
             Dim op As New SimpleQueryOperation("GroupToCommonId")
-            op.BindingType = GetType(Int64)
+            op.BindingType = GetType(Int64?)
             op.Fields.AddField("MAX(CommonId)")
             op.Start = Date.MinValue
             op.End = Date.MaxValue

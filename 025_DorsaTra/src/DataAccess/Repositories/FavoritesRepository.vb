@@ -18,7 +18,7 @@ Namespace DataAccess.Repositories
 
             ' Each repository uses its own file, e.g. fileLocation C:\Data gives
             ' C:\Data\favData.iLogData.
-            connectionString = String.Format("Data Source={0}\favData.iLogData;Version=3", fileLocation)
+            connectionString = String.Format("Data Source={0};Version=3", IO.Path.Combine(fileLocation, "favData.iLogData"))
             ' Must run after connectionString is set, because Initialise connects with it to bring
             ' the table up to FavoritesDefinition.
             Initialise()
@@ -51,7 +51,7 @@ Namespace DataAccess.Repositories
         Public Function FindByTypeAndUsername(type As String, Optional username As String = "") As List(Of FavoriteItem)
             Dim findOperation As New SimpleQueryOperation
             ' The grouping keeps the OR together, so the later AND on User restricts both
-            ' favourite types. favg1 and favg2 take the values of fav1 and fav2.
+            ' favourite types. The favg1 and favg2 parameters carry fav1 and fav2.
             findOperation.Conditions.StartParameterGrouping()
             findOperation.Conditions.AddParameter("FavType", EqualityOperator.Equals, "favg1")
             findOperation.Conditions.AddParameter(ParameterOperator.OR)
@@ -71,9 +71,9 @@ Namespace DataAccess.Repositories
             If Not String.IsNullOrEmpty(username) Then
                 findOperation.Conditions.AddParameter(ParameterOperator.AND)
                 findOperation.Conditions.AddParameter("User", EqualityOperator.Equals)
-                findOperation.Params = New With {fav1, fav2, username}
+                findOperation.Params = New With {.favg1 = fav1, .favg2 = fav2, .User = username}
             Else
-                findOperation.Params = New With {fav1, fav2}
+                findOperation.Params = New With {.favg1 = fav1, .favg2 = fav2}
             End If
 
             Return Find(findOperation).ToList

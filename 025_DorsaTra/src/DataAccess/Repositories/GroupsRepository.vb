@@ -18,7 +18,7 @@ Namespace DataAccess.Repositories
 
             ' Each repository uses its own file, e.g. fileLocation C:\Data gives
             ' C:\Data\groupData.iLogData.
-            connectionString = String.Format("Data Source={0}\groupData.iLogData;Version=3", fileLocation)
+            connectionString = String.Format("Data Source={0};Version=3", IO.Path.Combine(fileLocation, "groupData.iLogData"))
             ' Must run after connectionString is set, because Initialise connects with it to bring
             ' the table up to GroupsDefinition.
             Initialise()
@@ -73,9 +73,9 @@ Namespace DataAccess.Repositories
             ' A dictionary is used instead of an anonymous type because the parameter names start
             ' with @, which an anonymous-type member name cannot.
             Dim params = New Dictionary(Of String, Object)
-            findOperation.Conditions.AddParameter("GroupGuid", EqualityOperator.IsOneOf, "@groupGuidList")
+            findOperation.Conditions.AddParameter("GroupGuid", EqualityOperator.IN, "@groupGuidList")
             params.Add("@groupGuidList", guidList)
-            findOperation.Conditions.AddParameter("GroupName", EqualityOperator.IsOneOf, "@groupNameList")
+            findOperation.Conditions.AddParameter("GroupName", EqualityOperator.IN, "@groupNameList")
             params.Add("@groupNameList", nameList)
 
             findOperation.Conditions.LinkParameters(ParameterOperator.OR)

@@ -22,7 +22,7 @@ Namespace DataAccess.Repositories
             MyBase.New("SharpIssues")
             ' fileLocation is a directory and the file name is appended, so "dir" becomes
             ' "dir\sharpData.iLogData".
-            connectionString = String.Format("Data Source={0}\sharpData.iLogData;Version=3", fileLocation)
+            connectionString = String.Format("Data Source={0};Version=3", IO.Path.Combine(fileLocation, "sharpData.iLogData"))
 
             ' The schema has to be resolved first, because the check below queries
             ' SharpUsersToIssues.

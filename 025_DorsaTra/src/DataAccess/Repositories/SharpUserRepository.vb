@@ -15,7 +15,7 @@ Namespace DataAccess.Repositories
 
         Public Sub New(fileLocation As String)
             MyBase.New("SharpUsers")
-            connectionString = String.Format("Data Source={0}\sharpData.iLogData;Version=3", fileLocation)
+            connectionString = String.Format("Data Source={0};Version=3", IO.Path.Combine(fileLocation, "sharpData.iLogData"))
         End Sub
 
         Public Overrides Function Connection() As IDbConnection

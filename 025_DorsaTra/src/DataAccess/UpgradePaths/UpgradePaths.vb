@@ -234,7 +234,7 @@ Namespace DataAccess.UpgradePaths
                 Dim rows = 0
                 ' Stores the owner key passed to the constructor, unchanged, under the CommonID
                 ' meta key.
-                ExecuteNonQuery(conn, $"INSERT INTO WHL_Meta (MetaKey, Value) VALUES (@Meta, @Value)", rows, New With {.Meta = DataAccessLayer.Models.Datasources.MetaDataKey.CommonID, .Value = OwnerHash})
+                ExecuteNonQuery(conn, $"INSERT INTO WHL_Meta (MetaKey, Value) VALUES (@Meta, @Value)", rows, New With {.Meta = DataAccessLayer.Models.Datasources.MetaDataKey.OwningSystem, .Value = OwnerHash})
 
             End Using
 
@@ -540,7 +540,7 @@ Namespace DataAccess.UpgradePaths
 
 
         Private Function GetCataPathLocation() As String
-            Return $"{cataLocation}\text\"
+            Return IO.Path.Combine(cataLocation, "text") & IO.Path.DirectorySeparatorChar
         End Function
 
         Private Class LogResult

@@ -26,6 +26,11 @@ namespace DataAccessLayer.Models.QueueObjects.QueryOperations
 
         public JoiningCollection Joining { get; private set; }
 
+        /// <summary>
+        /// The DISTINCT expression a caller selects first (the same text as its DISTINCT field)
+        /// </summary>
+        public string DistinctParams { get; set; }
+
         public SimpleQueryOperation()
         {
             EnableStatReporting = false;

@@ -45,7 +45,7 @@ namespace DataAccessLayer.Queries.CommandBuilder.Conditions {
         /// <summary>
         /// Links a set of parameters together based on a parameter join operator
         /// </summary>
-        public void LinkParameters( ParameterOperator joinOp ) {
+        public void LinkParameters( ParameterOperator joinOp = ParameterOperator.And ) {
             List<IToken> replacementTokens = new List<IToken>();
             for ( int i = 0; i < Tokens.Count; i++ ) {
                 replacementTokens.Add( Tokens[i] );

@@ -12,7 +12,7 @@ Public Class ExtendedViolation
     ''' through RecordID.
     ''' </summary>
     Public Property ID() As Integer
-    Public Property DatasourceID() As Integer
+    Public Property DatasourceID() As Integer Implements IQueryMapping.DatasourceID
 
     ''' <summary>
     ''' Combined key, e.g. DatasourceID 2 and ID 57 give "2.57".

@@ -26,7 +26,7 @@ Implements IQueryMapping
 	''' <summary>
 	''' Here RecordID sits at position 9, but in ViolationSummaryResult it is position 0.
 	''' </summary>
-	<Order(9)> Public ReadOnly Property RecordID As String Implements IQueryMapping.RecordID
+	<Order(9)> Public ReadOnly Property RecordID As String
 		Get
 			' For example, DatasourceID 3 and ID 42 give "3.42". The value is recomputed on every
 			' read, so it follows later changes to either property.
@@ -42,7 +42,7 @@ Public Class ViolationSummaryResult
 	Implements IQueryMapping
 	Public Property ID As Integer
 	Public Property DatasourceID As Integer Implements IQueryMapping.DatasourceID
-	<Order(0)> Public ReadOnly Property RecordID As String Implements IQueryMapping.RecordID
+	<Order(0)> Public ReadOnly Property RecordID As String
 		Get
 			' Same "DatasourceID.ID" format as ViolationSessionHistory, so the two kinds of row
 			' can be matched by RecordID.

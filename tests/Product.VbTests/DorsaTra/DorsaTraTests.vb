@@ -1,0 +1,247 @@
+Imports System.IO
+Imports System.Reflection
+Imports DorsaTra
+Imports DorsaTra.DataAccess
+Imports DorsaTra.DataAccess.DTO.QueryResults
+Imports DorsaTra.DataAccess.EventLogging
+Imports Definitions
+Imports Xunit
+
+Namespace DorsaTra
+
+    ''' <summary>
+    ''' The warehouse is process-wide (WarehouseLogs is a module), so all DorsaTra tests share one started folder.
+    ''' </summary>
+    Public Class DalFixture
+        Implements IDisposable
+
+        Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Public ReadOnly Proxy As New AccessProxy()
+        Public VideosRefreshed As Integer
+
+        Public Sub New()
+            Directory.CreateDirectory(Folder)
+            Proxy.LogRetentionProvider = Function() 30
+            Proxy.LogPathProvider = Function() Folder
+            Proxy.RefreshVideoRecordingsIndexProvider = Sub() VideosRefreshed += 1
+            Proxy.DALStartup(Folder)
+        End Sub
+
+        ''' <summary>Sends the logs the repository holds (its 30-second timer does this) and waits until the query sees them.</summary>
+        Public Sub Flush(query As Func(Of Task(Of IEnumerable(Of Object))), expected As Integer)
+            Dim repo = GetType(iLogHighLevelAPI).GetField("repo", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Proxy.iLogDataAccess)
+            repo.GetType().GetMethod("ProcessOperations", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(repo, {Nothing, Nothing})
+            Dim until = DateTime.Now.AddSeconds(10)
+            While query().Result.Count() < expected AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(50)
+            End While
+        End Sub
+
+        Public Shared Sub WaitFor(condition As Func(Of Boolean))
+            Dim until = DateTime.Now.AddSeconds(10)
+            While Not condition() AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(50)
+            End While
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            WarehouseLogs.WHLLayer.Shutdown()
+            Directory.Delete(Folder, True)
+        End Sub
+    End Class
+
+    <CollectionDefinition("DorsaTra")>
+    Public Class DorsaTraCollection
+        Implements ICollectionFixture(Of DalFixture)
+    End Class
+
+    <Collection("DorsaTra")>
+    Public Class DorsaTraTests
+        Private ReadOnly f As DalFixture
+
+        Public Sub New(fixture As DalFixture)
+            f = fixture
+        End Sub
+
+        <Fact>
+        Public Sub DALStartup_PreparesAFreshFolder()
+            For Each name In {"favData.iLogData", "groupData.iLogData", "sharpData.iLogData", Path.Combine("text", "Default.sqlite"), "DataAccessLog.log"}
+                Assert.True(File.Exists(Path.Combine(f.Folder, name)), name)
+            Next
+            Assert.NotNull(f.Proxy.iLogQueryAccess)
+            Assert.NotNull(f.Proxy.BackupManager)
+            Assert.Equal(30, f.Proxy.ArchiveManager.DaysInterval)
+            ' Favourites, Confide issues and the iLog2 groups each queue an upgrade of the old stores.
+            Assert.Equal(3, f.Proxy.EventLog.FetchEvents(Of UpgradeStartedEvent)().Count())
+        End Sub
+
+        ''' <summary>Reads client log text (fields split by character 1) as the server does and stores each log under a new common id.</summary>
+        Private Sub AddLogs(user As String, day As String, ParamArray rawLogs As String())
+            For Each log In f.Proxy.iLogDataAccess.CreateLogDTOObject(String.Join(ChrW(2), rawLogs), "", "")
+                log.Username = user
+                log.TodaysDate = day
+                log.CommonLogId = f.Proxy.iLogDataAccess.CreateCommonLogRowId()
+                f.Proxy.iLogDataAccess.AddNewLog(log)
+                f.Proxy.iLogDataAccess.CreateGroupToCommonIdLinkRecords(log.CommonLogId, {New ClientLogGroup("lab", "Lab", ApplicationDataDLL.LogGroupType.UserGroup, 7)}.ToList())
+            Next
+        End Sub
+
+        Private Shared Function Raw(ParamArray fields As String()) As String
+            Return String.Join(ChrW(1), fields)
+        End Function
+
+        <Fact>
+        Public Sub InsertedLogs_AreFoundByTheLogViewerQueries()
+            AddLogs("ann", "2026-03-04",
+                    Raw("LogType=0", "ComputerName=pc1", "DateTimeStamp=10:15:00", "PathNameOfExe=C:\apps\calc.exe"),
+                    Raw("LogType=2", "ComputerName=pc1", "DateTimeStamp=10:16:00", "WebsiteURL=http://example.org/"),
+                    Raw("LogType=-1", "ComputerName=pc1"))
+            AddLogs("bob", "2026-03-05", Raw("LogType=0", "ComputerName=pc2", "DateTimeStamp=09:00:00", "PathNameOfExe=C:\apps\notepad.exe"))
+            Dim q = f.Proxy.iLogQueryAccess
+            Dim appQuery = Function() q.GetFullApplicationLogAsync(New DTO.LogViewerQuery With {.DateStart = #2026-03-04#, .DateEnd = #2026-03-04#, .User = "ann"}, 10)
+            f.Flush(appQuery, 1)
+
+            Assert.Equal({"ann"}, q.GetUsersForDate("2026-03-04", Nothing).Result.Cast(Of DistinctUsername).Select(Function(u) u.Username))
+            Dim apps = appQuery().Result.Cast(Of ApplicationResult).ToList()
+            Assert.Equal("C:\apps\calc.exe", Assert.Single(apps).Path)
+            Assert.Equal("10:15:00", apps(0).Time)
+        End Sub
+        <Fact>
+        Public Sub Reports_CountTopApplicationsAndSerialise()
+            Dim launch = Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:00:00", "PathNameOfExe=word.exe")
+            AddLogs("dan", "2026-04-01", launch, launch, Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:30:00", "PathNameOfExe=paint.exe"))
+            Dim r = f.Proxy.iLogReportAccess
+            ' Parameters: database, user, computer, start date, start time, end date, end time, custom value.
+            Dim request = Function() New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-04-01", "", "", "", ""}), 0, "")
+            f.Flush(Function() r.PerformReport(request()), 2)
+
+            Assert.Equal("Opened" & ChrW(1) & "Path" & ChrW(2) & "2" & ChrW(1) & "word.exe" & ChrW(2) & "1" & ChrW(1) & "paint.exe", r.PerformReportToString(request()).Result)
+            Assert.Empty(r.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-04-02", "", "", "", ""}), 0, "")).Result)
+            Assert.Equal(2, r.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-03-31", "", "2026-04-01", "23:00:00", ""}), 0, "")).Result.Count())
+            Assert.Empty(r.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-03-31", "", "2026-04-01", "07:00:00", ""}), 0, "")).Result)
+        End Sub
+
+        <Fact>
+        Public Sub UpdateData_ChangesTheViolationFoundByItsRecordId()
+            AddLogs("cat", "2026-04-02", Raw("LogType=3", "ComputerName=pc4", "DateTimeStamp=11:00:00", "ViolationReason=game", "ViolationSeverityLevel=2"))
+            Dim q = f.Proxy.iLogQueryAccess
+            Dim query = Function() q.GetDistinctViolationsForDetailsAsync(New DTO.LogViewerQuery With {.DateStart = #2026-04-02#, .DateEnd = #2026-04-02#, .User = "cat"})
+            f.Flush(query, 1)
+            Dim found = CType(Assert.Single(query().Result), ViolationSummaryResult)
+            Assert.Equal("game", found.Reason)
+            Assert.Equal(0, found.VioStatus)
+
+            f.Proxy.iLogUpdateAccess.UpdateData(New UpdateDataRequest With {.ID = {found.RecordID, "no-dot"}.ToList(), .Table = "ViolationLogs", .Parameters = New Dictionary(Of String, Object) From {{"ViolationStatus", 4}}})
+            Dim until = DateTime.Now.AddSeconds(10)
+            While CType(query().Result.Single(), ViolationSummaryResult).VioStatus <> 4 AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Equal(4, CType(query().Result.Single(), ViolationSummaryResult).VioStatus)
+        End Sub
+        <Fact>
+        Public Sub Groups_AndSharp_AreStoredThroughTheirRepositories()
+            Dim groups = f.Proxy.GroupsDataAccess
+            groups.AddOrUpdateIfExists(New ClientLogGroup("g-1", "Year 7", ApplicationDataDLL.LogGroupType.UserGroup))
+            groups.AddOrUpdateIfExists(New ClientLogGroup("g-1", "Year 8", ApplicationDataDLL.LogGroupType.UserGroup))
+            Dim stored = Assert.Single(groups.GetGroupListForGuidAndName({"g-1"}.ToList(), New List(Of String)))
+            Assert.Equal("Year 8", stored.GroupName)
+            Assert.True(stored.RowId > 0)
+            groups.Remove(stored)
+            Assert.Empty(groups.GetGroupListForGuidAndName({"g-1"}.ToList(), {"Year 8"}.ToList()))
+
+            Dim sharp = f.Proxy.SharpDataAccess
+            sharp.AddUser("teacher")
+            Dim issue As New ApplicationDataDLL.clsTaltetraSettings.clsSharpIssue With {.issue = "bullying", .contact = "pupil", .severity = 1, .assignto = "teacher", .UTCDateReported = DateTime.UtcNow}
+            sharp.ReportIssue(TaltetraCommon.clsXMLSerialise.Serialise(issue, Nothing))
+            Dim reported = Assert.Single(sharp.GetIssuesByUsername(sharp.GetUser("teacher")))
+            sharp.SetSeverity(reported.ID & ChrW(1) & "3")
+            Assert.Equal(3, sharp.GetAllIssues().Single().Severity)
+            Assert.Equal("MUST_REPLACE", sharp.CanDeleteUser("teacher"))
+            sharp.DeleteExpiredIssues(DateTime.Now.AddDays(1))
+            Assert.Empty(sharp.GetAllIssues())
+        End Sub
+        <Fact>
+        Public Sub DoBackupNow_ArchivesTheStores_ThenExpiresOldImageFolders()
+            Dim images = Path.Combine(f.Folder, "Images")
+            Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-40).ToString("yyyy-MM-dd")))
+            Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")))
+            f.Proxy.BackupManager.DoBackupNow()
+            DalFixture.WaitFor(Function() f.VideosRefreshed > 0)
+
+            Dim backup = Assert.Single(f.Proxy.EventLog.FetchEvents(Of BackupOperationEvent)())
+            Assert.True(backup.Succeeded)
+            Dim zip = Path.Combine(f.Folder, "Backup", backup.Filename)
+            Using archive = IO.Compression.ZipFile.OpenRead(zip)
+                Dim names = archive.Entries.Select(Function(e) e.Name).ToList()
+                Assert.Equal(4, names.Count)
+                Assert.Contains("favData.iLogData", names)
+                Assert.Contains("groupData.iLogData", names)
+                Assert.Contains("sharpData.iLogData", names)
+            End Using
+            Assert.Equal({DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")}, Directory.GetDirectories(images).Select(Function(d) Path.GetFileName(d)))
+        End Sub
+
+        <Fact>
+        Public Sub MigrateFavoritesData_CopiesTheLegacyFavourites()
+            Dim folder = Path.Combine(f.Folder, "legacy")
+            Directory.CreateDirectory(Path.Combine(folder, "Text"))
+            Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(folder, "Text", "TaltetraLogs.ilog"))
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "CREATE TABLE LOOKUP_USERS (Id INTEGER, Username TEXT); CREATE TABLE LOOKUP_Favourites (Id INTEGER, Fav_Data TEXT);" &
+                        "CREATE TABLE Favourite_Reference (FavType TEXT, FriendlyName TEXT, UserId INTEGER, Browser INTEGER, ExtraData TEXT, FavouriteID INTEGER);" &
+                        "INSERT INTO LOOKUP_USERS VALUES (1, 'gil'); INSERT INTO LOOKUP_Favourites VALUES (5, 'http://maths.example/'), (6, 'calc.exe');" &
+                        "INSERT INTO Favourite_Reference VALUES ('User_URL', 'Maths', 1, 0, '', 5), ('Global_App', 'Calculator', 1, 0, '-x', 6);"
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+            Dim migration As New Migration(folder)
+            Dim completed As UpgradeCompleteEvent = Nothing
+            AddHandler migration.UpgradeOperationCompleted, Sub(e) completed = e
+            migration.MigrateFavoritesData()
+            DalFixture.WaitFor(Function() completed IsNot Nothing)
+
+            Assert.True(completed.Succeeded)
+            Dim favourites As New FavoritesHighLevelAPI(folder)
+            Assert.Equal("http://maths.example/", Assert.Single(favourites.GetAll("user", "gil")).m_FavouriteData)
+            Dim globalApp = Assert.Single(favourites.GetAllGlobal())
+            Assert.Equal({"Calculator", "-x"}, {globalApp.m_FavouriteFriendlyName, globalApp.m_FavouriteExData})
+        End Sub
+        <Fact>
+        Public Sub ArchiveNow_SendsNewLogsToANewDatasource()
+            Dim active = False
+            WarehouseLogs.WHLLayer.SubscribeToDatasourceBecomeActiveEvent(Sub() active = True)
+            f.Proxy.ArchiveManager.ArchiveNow()
+            DalFixture.WaitFor(Function() active)
+            Dim archived = Assert.Single(f.Proxy.EventLog.FetchEvents(Of ArchiveCompletedEvent)())
+            Assert.Equal(f.Folder, Path.GetDirectoryName(archived.FilePath))
+            Assert.True(f.Proxy.ArchiveManager.LastArchiveTime > DateTime.Now.AddMinutes(-1))
+
+            AddLogs("hal", "2026-05-01", Raw("LogType=0", "ComputerName=pc5", "DateTimeStamp=12:00:00", "PathNameOfExe=maps.exe"))
+            Dim q = f.Proxy.iLogQueryAccess
+            Dim query = Function() q.GetFullApplicationLogAsync(New DTO.LogViewerQuery With {.DateStart = #2026-05-01#, .DateEnd = #2026-05-01#, .User = "hal"}, 10)
+            f.Flush(query, 1)
+            Assert.Equal("maps.exe", CType(Assert.Single(query().Result), ApplicationResult).Path)
+            Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & archived.FilePath)
+                c.Open()
+                Using cmd = c.CreateCommand()
+                    cmd.CommandText = "SELECT COUNT(*) FROM ApplicationLogs WHERE User = 'hal'"
+                    Assert.Equal(1L, CLng(cmd.ExecuteScalar()))
+                End Using
+            End Using
+        End Sub
+        <Fact>
+        Public Sub PrintSummary_FiltersTheDayByComputerList()
+            AddLogs("ian", "2026-05-02",
+                    Raw("LogType=4", "ComputerName=pc6", "DateTimeStamp=13:00:00", "DocumentTitle=essay.docx", "PrinterName=Lab", "PrintoutCopies=2", "PrintoutPages=3"),
+                    Raw("LogType=4", "ComputerName=pc7", "DateTimeStamp=13:05:00", "DocumentTitle=notes.txt", "PrinterName=Lab", "PrintoutCopies=1", "PrintoutPages=1"))
+            Dim q = f.Proxy.iLogQueryAccess
+            f.Flush(Function() q.GetPrintSummary("2026-05-02", {7}.ToList()), 2)
+
+            Assert.Equal(2, q.GetPrintSummary("2026-05-02", Nothing).Result.Count())
+            Dim onPc6 = CType(Assert.Single(q.GetPrintSummary("2026-05-02" & ChrW(2) & "comp" & ChrW(2) & "pc6,pc8", {7}.ToList()).Result), PrintSummaryResult)
+            Assert.Equal({"essay.docx", "13:00:00", "2", "3"}, {onPc6.DocumentTitle, onPc6.TimeOfLog, CStr(onPc6.Copies), CStr(onPc6.Pages)})
+            Assert.Empty(q.GetPrintSummary("2026-05-02", {8}.ToList()).Result)
+        End Sub
+    End Class
+End Namespace
