@@ -5,6 +5,10 @@ namespace ConnectionServiceClient
         LogViewerRead,
         LogViewerFullAccess,
         ResourceGraphs,
-        LogOn
+        LogOn,
+        HasMultipleUsers,
+        ManageAllClients,
+        AccessSupportAssist,
+        HasAdvanceReporting
    }
 }

@@ -3,6 +3,7 @@ using System.Collections.Concurrent;
 using log4net.Core;
 using Microsoft.Extensions.Logging;
 using ILog = log4net.ILog;
+using ILogger = Microsoft.Extensions.Logging.ILogger;
 
 namespace ConnectionServiceClient
 {

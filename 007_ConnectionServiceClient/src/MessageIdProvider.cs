@@ -1,4 +1,3 @@
-using SignalR;
 
 namespace ConnectionServiceClient
 {

@@ -70,6 +70,7 @@ namespace ConnectionServiceClient
                 {
                     Start().GetAwaiter().GetResult();
                     IsConnected = true;
+                    Status = new ConnectionStatus(StatusCode.Connected, StatusMessages.Connected);
                 }
             }
 
@@ -83,6 +84,7 @@ namespace ConnectionServiceClient
                 client => client.Stop().GetAwaiter().GetResult(),
                 () => Log.Info("Unable to stop as Multi Tenancy Client is not initialised.")
             );
+            Status = new ConnectionStatus(StatusCode.NotRunning, StatusMessages.NotRunning);
             Log.InfoFormat("Finished Disconnecting from Server Mediator");
         }
 
@@ -125,7 +127,7 @@ namespace ConnectionServiceClient
             }
         }
 
-        public ConnectionStatus Status { get; }
+        public ConnectionStatus Status { get; private set; } = new ConnectionStatus(StatusCode.NotStarted, StatusMessages.NotStarted);
 
         #region IDisposable Support
         public void Dispose() { }

@@ -8,7 +8,6 @@ using System.Threading.Tasks;
 using ConnectionServiceClient.Requests;
 using ConnectionServiceClient.Services;
 using GarneRo.Core.Extensions;
-using Taltetra.Configuration.Models.Core;
 using log4net;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

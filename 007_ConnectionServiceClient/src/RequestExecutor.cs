@@ -5,7 +5,6 @@ using System.Reflection;
 using System.Threading.Tasks;
 using GarneRo.Core;
 using GarneRo.Core.Extensions;
-using Taltetra.Configuration.Models.Core;
 using log4net;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

@@ -1,6 +1,4 @@
 using GarneRo.Core.Extensions;
-using Taltetra.Configuration.Models.Core;
-using Taltetra.Configuration.Models.Core.Services;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;

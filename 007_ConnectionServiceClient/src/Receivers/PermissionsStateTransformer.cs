@@ -4,6 +4,7 @@ using System.Linq;
 using System.Reflection;
 using ApplicationDataDLL;
 using ConnectionServiceClient.Extensions;
+using Definitions;
 using Taltetra.Device.Client.Models;
 using Taltetra.Service.Common.Models;
 using Taltetra.Service.Roles.Models;
