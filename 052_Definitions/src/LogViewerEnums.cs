@@ -52,5 +52,6 @@ namespace Definitions
 
     public enum Browser_Type
     {
+        Default, InternetExplorer, Firefox,
     }
 }

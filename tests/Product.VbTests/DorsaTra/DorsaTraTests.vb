@@ -208,6 +208,25 @@ Namespace DorsaTra
             Assert.Equal({"Calculator", "-x"}, {globalApp.m_FavouriteFriendlyName, globalApp.m_FavouriteExData})
         End Sub
         <Fact>
+        Public Sub Favourites_AddListAndRemove_SignalTheGlobalList()
+            Dim favs = f.Proxy.FavoritesDataAccess
+            Dim signalled As List(Of ApplicationDataDLL.FavouritesData.Favourite_Data) = Nothing
+            AddHandler favs.UpdateClients, Sub(g) signalled = g
+            Dim raw = Function(type As ApplicationDataDLL.FavouritesData.Favourite_Type, browser As Browser_Type) TaltetraCommon.clsXMLSerialise.Serialise(New ApplicationDataDLL.FavouritesData.Favourite_Data With {
+                .m_FavouriteType = type, .m_FavouriteFriendlyName = "Maps", .m_FavouriteData = "http://maps.example/", .m_FavouriteExData = "", .m_BrowserSelection = browser}, Nothing)
+
+            favs.Add(raw(ApplicationDataDLL.FavouritesData.Favourite_Type.Process_Start, Browser_Type.InternetExplorer), "kim")
+            Assert.Equal(Browser_Type.InternetExplorer, Assert.Single(signalled).m_BrowserSelection)
+            favs.Add(raw(ApplicationDataDLL.FavouritesData.Favourite_Type.UFav2, Browser_Type.Firefox), "kim")
+            Assert.Single(signalled)
+            Assert.Equal("http://maps.example/", Assert.Single(favs.GetAll("user", "kim")).m_FavouriteData)
+            Assert.Empty(favs.GetAll("user", "lee"))
+
+            favs.Remove(raw(ApplicationDataDLL.FavouritesData.Favourite_Type.Process_Start, Browser_Type.InternetExplorer), "kim")
+            Assert.Empty(signalled)
+            Assert.Single(favs.GetAll("user"))
+        End Sub
+        <Fact>
         Public Sub ArchiveNow_SendsNewLogsToANewDatasource()
             Dim active = False
             WarehouseLogs.WHLLayer.SubscribeToDatasourceBecomeActiveEvent(Sub() active = True)

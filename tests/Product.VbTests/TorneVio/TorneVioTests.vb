@@ -114,5 +114,20 @@ Namespace TorneVio
                 Assert.False(File.Exists("ServerIPFixed.txt"))
             End Using
         End Sub
+
+        <Fact>
+        Public Sub Connect_SendsTheChosenAddressToTheClientPipe()
+            Using client As New SmallVb.PipeServer("TaltetraNPC", Function(r) "TRUE")
+                Dim form As New Global.TorneVio.Form1
+                form.Show()
+                AnswerDialogs(Sub(d) Press(d, "OK"))
+                CType(Tree(form).Nodes(0).Cells(2).HostedControl, ButtonX).PerformClick()
+                Dim until = DateTime.Now.AddSeconds(10)
+                While client.Requests.Count = 0 AndAlso DateTime.Now < until
+                    Threading.Thread.Sleep(50)
+                End While
+                Assert.Equal({"CHANGESERVERIPFIXED" & ChrW(2) & "10.0.0.1"}, client.Requests)
+            End Using
+        End Sub
     End Class
 End Namespace
