@@ -12,7 +12,7 @@ namespace Clever
         public CleverClient(string token, HttpMessageHandler handler = null)
         {
             var factory = new ImportClientFactory(new ClientConfigSanitiser());
-            _client = factory.Build(token);
+            _client = factory.Build(token, handler);
         }
         
         public async Task<IEnumerable<District>> GetDistricts()

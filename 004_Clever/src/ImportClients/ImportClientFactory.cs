@@ -1,4 +1,5 @@
 using System.IO;
+using System.Net.Http;
 using Clever.ImportConfiguration;
 
 namespace Clever.ImportClients
@@ -13,12 +14,12 @@ namespace Clever.ImportClients
             _sanitiser = sanitiser;
         }
 
-        public ICleverClient Build(string token)
+        public ICleverClient Build(string token, HttpMessageHandler handler = null)
         {
             var config = GetConfig();
             if (token == CsvImport.CsvToken)
                 return new CsvImportClient(config);
-            return new CleverImportClient(token);
+            return new CleverImportClient(token, handler);
         }
 
         private ImportClientConfiguration GetConfig()

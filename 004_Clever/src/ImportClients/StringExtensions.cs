@@ -7,7 +7,7 @@ namespace Clever.ImportClients
     {
         public static string PrependApplicationLocationToPath(this string path)
         {
-            return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path);
+            return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path.Replace('\\', Path.DirectorySeparatorChar));
         }
     }
 }

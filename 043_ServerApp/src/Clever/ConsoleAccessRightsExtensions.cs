@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using ApplicationDataDLL;
+using Definitions;
 
 namespace ServerApp.Clever
 {

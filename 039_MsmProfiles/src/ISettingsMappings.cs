@@ -1,0 +1,6 @@
+namespace MsmProfiles
+{
+    public interface ISettingsMappings
+    {
+    }
+}
