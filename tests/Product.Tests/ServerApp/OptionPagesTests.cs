@@ -229,7 +229,7 @@ namespace Product.Tests.ServerApp
             users.SaveUsers(new[] { new UserData("amy", 0, true), new UserData("bob", 0, true), new UserData("cal", 0, true) });
             var importFile = Path.Combine(_dir, "import.csv");
             var mappingFile = Path.Combine(_dir, "groups.dat");
-            var source = new UserToGroupDataSource(users, () => new[] { new Data.Models.Group { Id = 1 }, new Data.Models.Group { Id = 2 } },
+            var source = new UserToGroupDataSource(users, () => new[] { new global::Data.Models.Group { Id = 1 }, new global::Data.Models.Group { Id = 2 } },
                 modLockFile.ReadOrWriteEncryptedTextFile, mappingFile, importFile);
             source.SaveGroups(new[] { new UserToGroup(0, "amy", 1), new UserToGroup(1, "bob", 2), new UserToGroup(2, "cal", 2) });
             File.WriteAllLines(importFile, new[] { "amy,2,99", "bob", "zed,1" });
