@@ -181,7 +181,7 @@ Partial Public Class FrmLogViewerMain
 
 #Region "Todays Violations Summary and button click events"
 
-  Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSearch.Click
+  Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSearch.Click, ButtonItem2.Click
     Try
       ' Passing Me as owner keeps the search window above this form. Any error opening it is
       ' swallowed.
@@ -631,6 +631,8 @@ finish:
     'Set the language manager variable which is passed to the settings controls to the invoke label so that BeginInvoke
     'is called to set the language ensuring that the UI thread is used - ie avoiding 'cross threaded operation' errors
     InvokeLabel = Me.Label1
+    ' The label is hidden, and Mono tells InvokeRequired from the control's own window handle, so it gets one here.
+    Dim invokeLabelHandle As IntPtr = InvokeLabel.Handle
     ' Runs only after InvokeLabel is set, as the comment above requires.
     myLanguageResources.SystemSetLanguage(strLanguage, False)
 

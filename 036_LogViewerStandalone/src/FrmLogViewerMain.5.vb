@@ -108,13 +108,13 @@ Partial Public Class FrmLogViewerMain
         Try
 
 
-            ' Level 0 is a date node and level 3 a logon time node (date;pc;user;logon). Levels 1
+            ' Level 0 is a date node and level 3 a logon time node (date;user;pc;logon). Levels 1
             ' and 2 only get the message.
             If tvDates.SelectedNode.Level = 0 Then
                 'tvDates > violations
                 ExportTodaysViolations()
             ElseIf tvDates.SelectedNode.Level = 3 Then
-                'tvDates > pc > user > logon 
+                'tvDates > user > pc > logon 
                 ExportUserLogs()
             Else
                 MessageBoxEx.Show(Me, myLanguageResources.GetPhrase("In order to export a users session log you need to select a logon time", Nothing) & vbCrLf & vbCrLf & myLanguageResources.GetPhrase("To choose a logon time you must expand a user, then the computer they were using and choose a logon time", Nothing), "Taltetra - " & myLanguageResources.GetPhrase("Export User Logs", Nothing), MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, True)
@@ -212,8 +212,8 @@ Partial Public Class FrmLogViewerMain
         sLines.Add("*******************************************")
 
         Dim dateOfLog As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(0)
-        Dim pc As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(1)
-        Dim user As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(2)
+        Dim pc As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(2)
+        Dim user As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(1)
         ' The fourth segment is the logon time, written under a second "Date of log" label.
         Dim dateOfUserLog As String = tvDates.SelectedNode.FullPath.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)(3)
 
@@ -381,7 +381,7 @@ Partial Public Class FrmLogViewerMain
 
         Try
             '1 read the file from image folder
-            Dim byteDataImage As Byte() = System.IO.File.ReadAllBytes(LogFilesLocation & "\Images\" & p_Data)
+            Dim byteDataImage As Byte() = System.IO.File.ReadAllBytes(Path.Combine(LogFilesLocation, "Images", p_Data))
             '2 convert it to base64 string
             Dim base64SImage As String = System.Convert.ToBase64String(byteDataImage)
             If byteDataImage IsNot Nothing Then
@@ -413,11 +413,6 @@ Partial Public Class FrmLogViewerMain
         DoReport
     End Enum
     Private Delegate Sub UpdateLogDateUIDelegate(ByVal lstLogDates As List(Of String))
-    Private Delegate Sub ShowDateSummaryOfViolationsAndPrintoutsUIDelegate(ByVal p_Date As String, ByVal violations As List(Of Entry_Violation), ByVal printouts As List(Of Entry_PrintedDocument))
-    Private Delegate Sub ShowAllUsersForDateUIDelegate(ByVal listUsers As List(Of String), ByVal p_ParentNode As Node)
-    Private Delegate Sub ShowAllComputersForUserAndDateUIDelegate(ByVal listPC As List(Of String), ByVal p_ParentNode As Node)
-    Private Delegate Sub ShowAllLogonTimesForComputerUserAndDateUIDelegate(ByVal listLogonTime As List(Of String), ByVal p_ParentNode As Node)
-    Private Delegate Sub ShowUserSummaryAndLogsUIDelegate(ByVal p_Node As Node)
 
     Private Sub tvWindows_Click(sender As Object, e As EventArgs) Handles tvWindows.Click
 
@@ -487,6 +482,11 @@ Partial Public Class FrmLogViewerMain
             ' Cell 1 of a website row holds the address, matching the "Time Viewed,Address" export
             ' header.
             viewSite.StartInfo.FileName = GetWebsiteUri(e.Node.Cells(1).Text).AbsoluteUri
+            ' Mono's shell execute does not hand a web address to the desktop; its opener is started with it.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                viewSite.StartInfo.Arguments = viewSite.StartInfo.FileName
+                viewSite.StartInfo.FileName = "xdg-open"
+            End If
             viewSite.Start()
             viewSite.Dispose()
         Catch ex As Exception

@@ -110,6 +110,10 @@ Public Class FrmLogViewerPrintOptions
         Me.Button_cancel.Text = modMain.myLanguageResources.GetPhrase("Cancel", Nothing)
     End Sub
 
+    Private Sub FrmLogViewerPrintOptions_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+
+    End Sub
+
     Private Sub CheckBox_windowCaptions_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox_windowCaptions.CheckedChanged
 
     End Sub

@@ -368,6 +368,10 @@ Public Class frmLogViewerSearchForm
 
     End Sub
 
+    Private Sub frmLogViewerSearchForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+
+    End Sub
+
     Private Sub ComboBox_searchIn_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox_searchIn.SelectedIndexChanged
 
     End Sub

@@ -464,6 +464,14 @@ Partial Public Class FrmLogViewerMain
             If nodeToSelect.Text <> "" Then
                 tvDates.Focus()
                 DatesNodeClick(nodeToSelect)
+                ' The session's entries reach the tabs through the worker, so they are waited for before
+                ' the item is looked up in them.
+                Dim startTick As Integer = Environment.TickCount
+                While m_WorkerThread IsNot Nothing
+                    Application.DoEvents()
+                    Thread.Sleep(200)
+                    If Environment.TickCount > startTick + 30000 Then Exit While
+                End While
                 HighlightLogItem(searchOption, strEntryTime, strCaption)
                 tvDates.SelectedNode = nodeToSelect
                 Me.Show()
@@ -519,12 +527,47 @@ Partial Public Class FrmLogViewerMain
 
 
     Private Sub CancelReport()
+        LogViewerClient.CancelReport(0)
+    End Sub
+
+    ''' <summary>
+    ''' Ends the current operation: the worker is let go (not aborted) and the wait form hidden.
+    ''' </summary>
+    Public Sub HideWaitForm()
+        If InvokeLabel.InvokeRequired Then
+            InvokeLabel.BeginInvoke(New HideWaitFormDelegate(AddressOf HideWaitForm))
+            Return
+        End If
+        m_WorkerThread = Nothing
+        m_GettingUsersForDate = False
+        m_WaitingForReport = False
+        frmLogViewerPleasewait.Hide()
+    End Sub
+
+    ''' <summary>
+    ''' The report form closed: a report still running is cancelled.
+    ''' </summary>
+    Public Sub CloseReportForm()
+        If m_WaitingForReport Then
+            WorkerThread = Nothing
+            HideWaitForm()
+        End If
     End Sub
 
 #End Region
 
     Public Sub New()
         InitializeComponent()
+    End Sub
+
+    Private Sub FrmLogViewerMain_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        ' Stops the worker (cancelling a running report) and closes the search, report and wait forms.
+        WorkerThread = Nothing
+        For Each openForm As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            If TypeOf openForm Is frmLogViewerSearchForm OrElse TypeOf openForm Is FrmLogViewerReportForm OrElse TypeOf openForm Is frmLogViewerPleasewait Then
+                openForm.Close()
+            End If
+        Next
     End Sub
 
     Private Sub FrmLogViewerMain_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize

@@ -36,6 +36,10 @@ Public Class frmLogViewerPleasewait
     End Sub
 
 
+    Private Sub frmLogViewerPleasewait_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+
+    End Sub
+
     Private Sub frmLogViewerPleasewait_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If Me.ForComputerUsageForm = True Then
             btnCancel.Visible = False

@@ -98,6 +98,10 @@ Module modMain
         strReturn = LogViewerNeedsData("GetPrintoutsForDate" & Chr(1) & strValue)
     End Sub
 
+    Private Sub m_LogViewerClient_EventCancelReport(iReportID As Integer) Handles LogViewerClient.EventCancelReport
+        LogViewerServer.CancelReport(iReportID)
+    End Sub
+
     Private Sub m_LogViewerClient_EventThrowError(ex As Exception) Handles LogViewerClient.EventThrowError
     End Sub
 

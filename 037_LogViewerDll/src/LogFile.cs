@@ -290,13 +290,23 @@ namespace LogViewerDll
             USERS = 32,
             COMPUTERSESSIONS = 64,
             LONGESTAPP = 128,
-            LONGESTWINCAP = 256
+            LONGESTWINCAP = 256,
+            VIOLATIONS = 512,
+            // The names the log viewer's search, highlight and report forms use
+            Caption = WINDOWSCAPTIONS, WindowCaptions = WINDOWSCAPTIONS, WindowCount = WINDOWSCAPTIONS,
+            Application = APPLICATIONS, ApplicationsRun = APPLICATIONS, MostUsedSoftware = APPLICATIONS,
+            Website = URLS, Websites = URLS, MostVisitedWebsites = URLS,
+            Printed = PRINTEDDOCS, PrintedDocuments = PRINTEDDOCS, DeletedFile = DELETEDFILES,
+            User = USERS, UserLogons = USERS, PC = COMPUTERSESSIONS, PCLogons = COMPUTERSESSIONS,
+            ActiveWindows = LONGESTWINCAP
         };
         public enum SearchType
         {
             NONE,
             CONTAINS,
-            MATCH
+            MATCH,
+            StartsWith,
+            ExactIncludingCase = MATCH
         };
         public enum ViolationType
         {

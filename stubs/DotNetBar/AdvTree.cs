@@ -372,6 +372,7 @@ namespace DevComponents.AdvTree
         static bool IsNamed(System.Xml.XmlElement e, string name) => string.Equals(e.LocalName, name, StringComparison.OrdinalIgnoreCase);
         public void BeginUpdate() { _updating++; }
         public void EndUpdate() { if (_updating > 0) _updating--; Relayout(); }
+        public void EndUpdate(bool performLayout) => EndUpdate();
 
         public Node SelectedNode
         {
@@ -467,7 +468,7 @@ namespace DevComponents.AdvTree
             _scroll.Maximum = Math.Max(0, y);
             _scroll.LargeChange = Math.Max(1, view);
             _scroll.SmallChange = Font.Height + 6;
-            if (!_scroll.Visible) _scroll.Value = 0;
+            _scroll.Value = _scroll.Visible ? Math.Min(_scroll.Value, Math.Max(0, y - view)) : 0;
             int offset = HeaderHeight - _scroll.Value;
             for (int r = 0; r < _rows.Count; r++)
             {

@@ -99,6 +99,7 @@ namespace DevComponents.DotNetBar.Controls
     {
         public ElementStyle BackgroundStyle { get; } = new ElementStyle();
         public bool TextVisible { get; set; }
+        public new eDotNetBarStyle Style { get; set; }
     }
 
     public class ReflectionImage : PictureBox

@@ -58,6 +58,7 @@ namespace DevComponents.DotNetBar
         {
             Tabs = new TabsCollection(this);
             Controls.Add(Strip);
+            SetStyle(ControlStyles.SupportsTransparentBackColor, true);
         }
 
         public TabsCollection Tabs { get; }
@@ -78,15 +79,24 @@ namespace DevComponents.DotNetBar
             {
                 if (_selected == value) return;
                 _selected = value;
-                foreach (var t in Tabs)
-                {
-                    t.Header.Checked = t == value;
-                    if (t.AttachedControl != null) t.AttachedControl.Visible = t == value;
-                }
-                value?.AttachedControl?.BringToFront();
+                ShowSelected();
                 SelectedTabChanged?.Invoke(this, EventArgs.Empty);
             }
         }
+
+        // Only the selected tab's panel is shown; the designer attaches the panels after adding the tabs, so this
+        // runs again when the control is created.
+        void ShowSelected()
+        {
+            foreach (var t in Tabs)
+            {
+                t.Header.Checked = t == _selected;
+                if (t.AttachedControl != null) t.AttachedControl.Visible = t == _selected;
+            }
+            _selected?.AttachedControl?.BringToFront();
+        }
+
+        protected override void OnCreateControl() { base.OnCreateControl(); ShowSelected(); }
 
         public int SelectedTabIndex
         {
