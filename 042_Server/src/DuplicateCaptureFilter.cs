@@ -1,4 +1,5 @@
 using ApplicationDataDLL;
+using Definitions;
 using DorsaTra.DataAccess.DTO;
 using msm.Services;
 

@@ -204,7 +204,7 @@ namespace Web
         {
             return JObject.FromObject(new
             {
-                query = httpRequest.GetQueryNameValuePairs().ToDictionary(pair => pair.Key, pair => pair.Value),
+                data = httpRequest.GetQueryNameValuePairs().ToDictionary(pair => pair.Key, pair => pair.Value),
                 headers = ExtractGetHeaders(httpRequest)
             });
         }

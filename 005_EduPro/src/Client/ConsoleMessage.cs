@@ -13,7 +13,7 @@ namespace Client
 
         public static string CommandHeader(string command, string targetClientId = "")
         {
-            return command + "" + targetClientId + "\u0002";
+            return command + "\u0001" + targetClientId + "\u0002";
         }
     }
 }

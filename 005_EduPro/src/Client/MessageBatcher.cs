@@ -28,8 +28,8 @@ namespace Client
         private string BuildMessage(ICollection<string> messages)
         {
             var messageContent = string.Join(string.Empty, messages.Select(BuildSubMessage));
-            // NOTE: The '' characters below are format tokens
-            return $"{BatchCommand}{messages.Count}{messageContent}";
+            // NOTE: The '\u0001' and '\u0002' characters below are format tokens
+            return $"{BatchCommand}\u0001\u0001{messages.Count}\u0002{messageContent}";
         }
 
         private string BuildSubMessage(string messageType)

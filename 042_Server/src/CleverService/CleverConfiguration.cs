@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using ApplicationDataDLL.clsGroupsAccess;
+using static ApplicationDataDLL.clsGroupsAccess;
 using ApplicationDataDLL;
 using ServerApp.Clever.Controllers;
 

@@ -2,12 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using ApplicationDataDLL;
-using ApplicationDataDLL.AppData.Clever;
-using ApplicationDataDLL.Clever.Clever;
+using Definitions;
 using Clever;
 using GarneRo.Core.Extensions;
 using log4net;
-using Server.Extensions;
 using static ApplicationDataDLL.clsGroup;
 
 namespace Server.CleverService

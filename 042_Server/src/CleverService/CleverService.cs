@@ -10,7 +10,6 @@ using System.Threading.Tasks;
 using System.Timers;
 using System.Web;
 using ApplicationDataDLL;
-using ApplicationDataDLL.AppData.Clever;
 using log4net;
 using Newtonsoft.Json;
 using ServerApp;

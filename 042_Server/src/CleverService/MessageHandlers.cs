@@ -4,10 +4,10 @@ using System.Reflection;
 
 namespace Server.CleverService
 {
-    public class MessageHandlers
+    public static class MessageHandlers
     {
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
-        public static string ExceptionSafeHandler(string data, Func<string, string> handler)
+        public static string ExceptionSafeHandler(this string data, Func<string, string> handler)
         {
             try
             {

@@ -23,7 +23,7 @@ namespace Server.CleverService
                 BasicConsole = settings.BasicConsoleOnly,
             };
 
-        public static SisAccessRightsSettings AccessRights(clsAccessRight2 accessRights,
+        public static SisAccessRightsSettings AccessRights(this clsAccessRight2 accessRights,
             clsGroupsAccess.clsExtendedGroupAccessRights extendedGroupAccessRights) => new SisAccessRightsSettings
             {
                 BasicConsoleOnly = accessRights.BasicConsole,

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Reflection;
 using Clever;
-using ConsoleDataModel.CleverModel;
 using log4net;
 using ServerApp.Clever.Controllers;
 

@@ -2,7 +2,6 @@ using ApplicationDataDLL;
 using ConnectionServiceClient;
 using log4net;
 using Server.Services;
-using Server.Services.Webhooks;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -6,7 +6,6 @@ using ApplicationDataDLL;
 using ConnectionServiceClient;
 using log4net;
 using Server.Services;
-using Definitions = ApplicationDataDLL.Definitions;
 
 namespace Server.Controllers
 {

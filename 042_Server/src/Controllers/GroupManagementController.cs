@@ -1,5 +1,6 @@
 using SharedDataModels;
 using ConnectionServiceClient;
+using ApiResponse = ConnectionServiceClient.ApiResponse;
 using Server.Services.GroupServices;
 using Server.Services;
 using System.Collections.Generic;

@@ -232,12 +232,12 @@ namespace Server.Controllers
 
 			switch (section.Filter.Source)
 			{
-				case PoliciesRetrievalSchemeFilterSource.AssignedPolicies:
+				case PoliciesRetrievalSchemeFilterSource.GroupPolicy:
 					filteredGroupPolicies = groupPolicies.Filter(section.Filter).ToList();
 					filteredPolicies = PoliciesForGroupPolicies(filteredGroupPolicies).ToList();
 					break;
 
-				case PoliciesRetrievalSchemeFilterSource.AllPolicies:
+				case PoliciesRetrievalSchemeFilterSource.Policy:
 					var policiesUserHasAccessTo = PoliciesForGroupPolicies(groupPolicies);
 					filteredPolicies = FilterPolicies(policiesUserHasAccessTo, section.Filter).ToList();
 					filteredGroupPolicies = groupPolicies.MatchingGroupPolicies(filteredPolicies).ToList();

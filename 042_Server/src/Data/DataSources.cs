@@ -13,6 +13,7 @@ namespace Server.Data
 {
     using global::Data.Models;
     using global::Data.PseudoModels;
+    using Capture = global::Data.PseudoModels.Capture;
 
     public class DataSources
     {

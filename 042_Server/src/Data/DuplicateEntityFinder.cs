@@ -5,6 +5,7 @@ namespace Server.Data
     using System.Collections.Generic;
     using System.Linq;
     using global::Data.PseudoModels;
+    using Capture = global::Data.PseudoModels.Capture;
 
     public class DuplicateEntityFinder
     {

@@ -1,4 +1,3 @@
-using Data.Core.Stores;
 
 namespace Server.Data
 {

@@ -2,6 +2,7 @@ using System;
 using Data;
 using Data.Models;
 using Data.PseudoModels;
+using Capture = Data.PseudoModels.Capture;
 
 namespace Server.Data
 {

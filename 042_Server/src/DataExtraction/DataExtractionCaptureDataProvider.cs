@@ -23,8 +23,8 @@ namespace Server.DataExtraction
                 return ReportResults.EmptyResults;
 
             return new ReportResults("captures",
-                columnHeading: new[]{"id","host","user", "type", "screenshot_location","recording_location", "severity", "notes", "status", "term", "policy", "definition", "common_id", "time"},
-                results: _source().Select(capture => new ResultRow(new object[]{ capture.CommonId, capture.Host, capture.User, (int)capture.Type, capture.ScreenshotLocation, capture.RecordingLocation, (int)capture.Severity, capture.Notes, (int)capture.Status, capture.Term, capture.Policy, capture.Definition, capture.CommonId, capture.Time.ToString("yyyy-MM-ddTHH:mm:ssZ") })));
+                columns: new[]{"id","host","user", "type", "screenshot_location","recording_location", "severity", "notes", "status", "term", "policy", "definition", "common_id", "time"},
+                rows: _source().Select(capture => new ResultRow(new object[]{ capture.CommonId, capture.Host, capture.User, (int)capture.Type, capture.ScreenshotLocation, capture.RecordingLocation, (int)capture.Severity, capture.Notes, (int)capture.Status, capture.Term, capture.Policy, capture.Definition, capture.CommonId, capture.Time.ToString("yyyy-MM-ddTHH:mm:ssZ") })));
         }
 
     }

@@ -22,8 +22,8 @@ namespace Server.DataExtraction
                 return ReportResults.EmptyResults;
 
             return new ReportResults("delete_logs",
-                columnHeading: new[] { "id", "host", "user", "path", "common_id", "time" },
-                results: _source().Select(deleteLog => new ResultRow(new object[] { deleteLog.CommonId, deleteLog.Host, deleteLog.User, deleteLog.Path, deleteLog.CommonId, deleteLog.Time.ToString("yyyy-MM-ddTHH:mm:ssZ") })));
+                columns: new[] { "id", "host", "user", "path", "common_id", "time" },
+                rows: _source().Select(deleteLog => new ResultRow(new object[] { deleteLog.CommonId, deleteLog.Host, deleteLog.User, deleteLog.Path, deleteLog.CommonId, deleteLog.Time.ToString("yyyy-MM-ddTHH:mm:ssZ") })));
         }
     }
 }

@@ -2,11 +2,12 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
 using ApplicationDataDLL;
+using Definitions;
 using ApplicationDataDLL.EdPro.Console;
 using log4net;
 using Newtonsoft.Json.Linq;
 using Server.Controllers;
-using IClient = DataAccessLayer.IClient;
+using IClient = Server.IClient;
 
 namespace Server.Services
 {

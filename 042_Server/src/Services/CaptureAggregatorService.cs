@@ -20,7 +20,7 @@ namespace Server.Services
         public CaptureAggregatorService(
             IDatabaseAggregator databases,
             IAccessRightsService access,
-            Data.Core.Services.IGroupService groups,
+            global::Data.Core.Services.IGroupService groups,
             ITimeProvider time,
             IServerDetailsService details)
         {
@@ -33,7 +33,7 @@ namespace Server.Services
 
         private IDatabaseAggregator Databases { get; }
         private IAccessRightsService Access { get; }
-        private Data.Core.Services.IGroupService Groups { get; }
+        private global::Data.Core.Services.IGroupService Groups { get; }
         private ITimeProvider Time { get; }
 
         private IServerDetailsService Details { get; }

@@ -2,7 +2,7 @@ using Server.Controllers;
 using System.Collections.Generic;
 using System.Linq;
 using ApplicationDataDLL;
-using IClient = DataAccessLayer.IClient;
+using IClient = Server.IClient;
 
 namespace Server.Services
 {

@@ -1,7 +1,7 @@
 using ApplicationDataDLL;
 using System.Linq;
 using Server.Controllers;
-using IClient = DataAccessLayer.IClient;
+using IClient = Server.IClient;
 
 namespace Server.Services
 {

@@ -13,7 +13,7 @@ namespace Server.Services
         ApiResponse CheckFeatureAccessForActiveClients(FeatureName featureName, RequestContext context,
             ClientDetails[] clients, GroupType builtInGroupType);
 
-        ApiResponse IsFeatureAllowed(string user, FeatureName feature, GroupType builtInGroupType);
+        ApiResponse IsFeatureAllowed(string user, FeatureName feature, GroupType builtInGroupType = GroupType.BuiltInUserGroup);
 
         bool IsAccessRightAllowed(string accessingUser, Func<clsAccessRight2, bool> accessRightsAssertion);
         bool CanAccessGroups(string accessingUser, params string[] groupNames);

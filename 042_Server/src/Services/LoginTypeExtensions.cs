@@ -7,16 +7,16 @@ namespace Server.Services
     {
         public static string ToMessageString(this LoginType? loginType)
         {
-            return !loginType.HasValue ? LoginType.WINDOWS.ToMessageString() : loginType.Value.ToMessageString();
+            return !loginType.HasValue ? LoginType.Windows.ToMessageString() : loginType.Value.ToMessageString();
         }
 
         public static string ToMessageString(this LoginType loginType)
         {
             switch (loginType)
             {
-                case LoginType.WINDOWS:
+                case LoginType.Windows:
                     return "WINDOWS";
-                case LoginType.NOVELL:
+                case LoginType.Novell:
                     return "NOVELL";
                 case LoginType.CC3:
                     return "CC3";

@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
 using ApplicationDataDLL;
-using ApplicationDataDLL.Rights;
 using Data;
 using Data.Core.Services;
 using Data.Models;

@@ -6,7 +6,8 @@ namespace SharedDataModels.ConditionalMonitoring
 	public enum FallbackAction
 	{
 		DoNotMonitor,
-		Monitor
+		Monitor,
+		Enable = Monitor
 	}
 
 	public class IpRange

@@ -9,7 +9,7 @@ using WindowsApi.Structs;
 
 namespace Client.CloudBroadcast
 {
-    public class CloudBroadcastView : Form,  ICloudBroadcastView
+    public class CloudBroadcastView : Form,  ICloudBroadcastView, IDisposable
     {
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
 

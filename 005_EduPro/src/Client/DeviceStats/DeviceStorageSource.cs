@@ -16,7 +16,7 @@ namespace Client.DeviceStats
 
         public DriveStats GetStats()
         {
-            var osDrive = Path.GetPathRoot(Environment.SystemDirectory);
+            var osDrive = Path.GetPathRoot(string.IsNullOrEmpty(Environment.SystemDirectory) ? "/" : Environment.SystemDirectory);
             var drive = _driveInfoFactory.GetDrives().FirstOrDefault(d => d.RootDirectory.Name == osDrive && d.IsReady);
             if (drive != null)
             {

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using log4net;
 using Newtonsoft.Json.Linq;
 using GarneRo.Core.Extensions;
+using DataAccessLayer.Extensions;
 using EduPro.Client.RemoteControl;
 
 namespace Client.RemoteControl

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
 using ApplicationDataDLL;
+using Definitions;
 using GarneRo.Core;
 using log4net;
 using SharedDataModels;

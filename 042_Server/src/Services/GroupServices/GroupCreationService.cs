@@ -2,6 +2,7 @@ using ApplicationDataDLL;
 using log4net;
 using Server.ModelConverters;
 using ConnectionServiceClient;
+using ApiResponse = ConnectionServiceClient.ApiResponse;
 using SharedDataModels;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,5 +1,6 @@
 using ApplicationDataDLL;
 using ConnectionServiceClient;
+using Group = SharedDataModels.Group;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -7,7 +7,6 @@ using GarneRo.Core.Extensions;
 using GarneRo.Core.Stats;
 using log4net;
 using Newtonsoft.Json.Linq;
-using Server.Interfaces;
 
 namespace Server.Services.Stats
 {
@@ -50,6 +49,14 @@ namespace Server.Services.Stats
                     Id = driveInfo.Key,
                     Data = JObject.FromObject(driveInfo.Value)
                 }).ToList();
+            }
+        }
+
+        public void ReportDeviceStats(IClient client, IDeviceStat deviceStat)
+        {
+            if (deviceStat is DriveStats driveStats)
+            {
+                AddOrUpdateDriveStats(client.ID, driveStats.Capacity, driveStats.FreeSpace);
             }
         }
 

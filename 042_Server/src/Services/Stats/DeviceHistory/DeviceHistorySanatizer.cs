@@ -43,7 +43,7 @@ namespace Server.Services.Stats.DeviceHistory
                     {
                         Username = deviceHistoryLog.Username,
                         Start = deviceHistoryLog.Date.ToUtc(_timeZoneInfo),
-                        End = logoffTime.ToUtc(_timeZoneInfo)
+                        End = logoffTime?.ToUtc(_timeZoneInfo)
                     };
                 });
         }

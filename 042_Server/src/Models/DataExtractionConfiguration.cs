@@ -1,0 +1,7 @@
+namespace Server.Models
+{
+    public class DataExtractionConfiguration
+    {
+        public string Endpoint { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace Server.Models
+{
+    public interface IClientLicensing
+    {
+        int LicensedWorkstationCount();
+    }
+}

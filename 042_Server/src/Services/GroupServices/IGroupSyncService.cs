@@ -1,0 +1,16 @@
+using System;
+using ApplicationDataDLL;
+using Server.ModelConverters;
+using ConnectionServiceClient;
+using ApiResponse = ConnectionServiceClient.ApiResponse;
+using SharedDataModels;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Server.Services.GroupServices
+{
+    public interface IGroupSyncService
+    {
+        ApiResponse SyncGroups(GroupSyncRequest request, string requestingUser);
+    }
+}

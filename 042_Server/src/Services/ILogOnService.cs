@@ -1,0 +1,10 @@
+using Server.Controllers;
+using SharedDataModels.RemoteLogon;
+
+namespace Server.Services
+{
+    public interface ILogOnService
+    {
+        void LogOn(ClientDetails client, LogonParameters args);
+    }
+}

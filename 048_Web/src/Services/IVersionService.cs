@@ -1,0 +1,7 @@
+namespace Web.Services
+{
+    public interface IVersionService
+    {
+        string GetVersion();
+    }
+}

@@ -1,0 +1,196 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Security.Cryptography;
+using System.Text;
+using ApplicationDataDLL;
+using ConnectionServiceClient;
+using ConnectionServiceClient.Services;
+using DorsaTra;
+using ExamData;
+using GarneRo.Core;
+using log4net;
+using Server;
+using Server.Controllers;
+using Server.Data;
+using Server.Services;
+using ServerExam;
+
+namespace CyviVik
+{
+    /// <summary>
+    /// The server: its application data, its clients, the dispatch of their messages, the controllers that the
+    /// connection service and the web endpoint reach, and the background work that runs while it is started.
+    /// </summary>
+    public class TaltetraServer
+    {
+        private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
+        private const int LogsMaximumLifetimeInDays = 90;
+        private const int EventChunkSize = 30000;
+
+        private readonly string _securityKey = Convert.ToBase64String(Guid.NewGuid().ToByteArray().Concat(Guid.NewGuid().ToByteArray()).ToArray());
+        private AccessProxy _accessProxy;
+        private ILessonExpirer _lessonExpirer;
+        private ServerShell _examShell;
+        private Configuration _connectionConfiguration;
+        private CloudConnectorWatchdog _connectionWatchdog;
+
+        public clsApplicationData ApplicationData { get; private set; }
+
+        public Clients Clients { get; } = new Clients();
+
+        public ServerMessageHandler MessageHandler { get; private set; }
+
+        public void StartNow(string serviceName, IWebApi webApi)
+        {
+            Log.InfoFormat("{0}: starting the server", serviceName);
+            ApplicationData = new clsApplicationData();
+            var settings = ApplicationData.TaltetraSettings;
+            var groups = ApplicationData.Groups;
+            if (!string.IsNullOrEmpty(settings.LogFileLocation))
+            {
+                _accessProxy = new AccessProxy();
+                _accessProxy.DALStartup(settings.LogFileLocation);
+            }
+
+            MessageHandler = new ServerMessageHandler(Clients);
+            var clientsInGroups = new ClientsInGroupsProvider(Clients, groups);
+            var accessRights = new AccessRightsService(settings.ConsoleAccessRights, groups, settings, clientsInGroups);
+            var userSearch = new ConsoleUserSearch(settings.ConsoleAccessRights, settings);
+            var requestContextBuilder = new RequestContextBuilder(userSearch);
+            var auditLogger = new CloudActionLoggerService(MessageHandler);
+            var lessonsService = new LessonsService(groups, settings);
+            _lessonExpirer = new LessonExpirer(ApplicationData.Policies, MessageHandler, lessonsService, new PolicyToGroupFinder(groups), groups, auditLogger, Clients, settings);
+            var controllers = new List<object>
+            {
+                new GroupDataController(groups, settings, clientsInGroups, accessRights),
+                new LessonsController(_lessonExpirer, groups, accessRights, auditLogger, lessonsService)
+            };
+            webApi?.WrapConnectionServiceApiControllersWithWebApis(controllers, requestContextBuilder, accessRights);
+
+            MessageHandler.Register(new ApplicationDataMessageHandler(ApplicationData));
+            MessageHandler.Register(new InformationService(ActiveClientKeys, SendMessageToAllClients, SendMessageToClient, GetDataSources));
+            _examShell = new ServerShell();
+            foreach (var command in ExamCommandNames())
+                MessageHandler.RegisterClientMessageHandler(command, ClientAuthLevel.Console, p => p.ReturnData = _examShell.ExamCommand(string.IsNullOrEmpty(p.TheData) ? command : command + "@" + p.TheData));
+
+            StartConnectionServiceClient(settings, userSearch, requestContextBuilder, controllers);
+            _lessonExpirer.StartThread();
+        }
+
+        public void StopNow()
+        {
+            Log.Info("Stopping the server");
+            _lessonExpirer?.StopThread();
+            DisconnectFromConnectionService();
+            _connectionWatchdog?.TimerCallback(null);
+            if (_examShell != null)
+            {
+                _examShell.ForceSave();
+                ((IDisposable)_examShell).Dispose();
+            }
+        }
+
+        public void ToggleConnectionServiceClient()
+        {
+            if (string.IsNullOrEmpty(_connectionConfiguration?.LicenseKey))
+            {
+                Log.Warn("No licence key: the server does not connect to the connection service");
+                return;
+            }
+            _connectionWatchdog.ConnectIfRequired();
+        }
+
+        public void DisconnectFromConnectionService()
+        {
+            _connectionWatchdog?.DisconnectIfRequired();
+        }
+
+        private void StartConnectionServiceClient(clsTaltetraSettings settings, IConsoleUserSearch userSearch, RequestContextBuilder requestContextBuilder, List<object> controllers)
+        {
+            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
+            _connectionConfiguration = File.Exists(configFile) ? JsonConfiguration.Parse<Configuration>(File.ReadAllText(configFile), "connection_service") : new Configuration();
+            _connectionConfiguration.LicenseKey = ApplicationData.Licence.ActivationCode;
+            _connectionConfiguration.Version = ApplicationData.ApplicationVersionForDisplay;
+
+            var rights = settings.ConsoleAccessRights;
+            var tokens = new UserAccessTokenService(() => _connectionConfiguration.LicenseKey, () => _securityKey, Encrypt, Decrypt, new GarneRo.Core.TimeProvider(),
+                (user, permission) => CanUseLogViewer(rights, user, permission), userSearch);
+            var gateKeeper = new ConsoleGateKeeper(() => rights.EveryonHasFullAccess, user => rights.GetAccessRightForEntity(user) != null);
+            var bindings = new RequestBindings(tokens, gateKeeper, new BoundRoutesService(), requestContextBuilder, _connectionConfiguration);
+            controllers.ForEach(c => bindings.ImportRoutes(c));
+            var factory = new CloudConnectorFactory(_connectionConfiguration, bindings, () => _connectionConfiguration.LicenseKey,
+                new ServerEventMessageBuilder(new Compressor(), new ConnectionServiceClient.JsonSerializer(), EventChunkSize, new MessageIdProvider()),
+                () => ApplicationData.Licence.ValidLicence);
+            _connectionWatchdog = new CloudConnectorWatchdog(bindings, factory, connector => { });
+        }
+
+        private static bool CanUseLogViewer(clsConsoleAccessRights rights, string user, FeaturePermission permission)
+        {
+            var right = rights.GetAccessRightForEntity(user);
+            return (permission == FeaturePermission.LogViewerRead || permission == FeaturePermission.LogViewerFullAccess) && right != null && right.CanUseLogViewer != 0;
+        }
+
+        private IEnumerable<ClientKey> ActiveClientKeys()
+        {
+            return Clients.ClientList.Where(c => c.Status == StatusType.Online).Select(c => new ClientKey(c.ID, c.SessionID));
+        }
+
+        private void SendMessageToAllClients(string command, Func<OperatingSystemType, bool> isWanted)
+        {
+            foreach (var client in Clients.ClientList.Where(c => isWanted(c.OperatingSystem)))
+                client.SendMessageToClient(command, "");
+        }
+
+        private void SendMessageToClient(int clientId, string command, string data)
+        {
+            Clients.GetClientById(clientId)?.SendMessageToClient(command, data);
+        }
+
+        private DataSources GetDataSources()
+        {
+            var logFileLocation = ApplicationData.TaltetraSettings.LogFileLocation;
+            if (string.IsNullOrEmpty(logFileLocation))
+                return null;
+            return DataSourcesBuilder.Build(logFileLocation, TimeSpan.FromDays(LogsMaximumLifetimeInDays), new TransformFactory(), new NullLastIdService(),
+                new StreamableDataSourceConfig(), new FileSourceStatusService(), () => true);
+        }
+
+        private static IEnumerable<string> ExamCommandNames()
+        {
+            return typeof(ExamCommands).GetFields(BindingFlags.Public | BindingFlags.Static)
+                .Where(f => f.IsLiteral && f.Name.StartsWith("CMD_")).Select(f => (string)f.GetValue(null));
+        }
+
+        private static string Encrypt(string data, string key)
+        {
+            using (var aes = CreateAes(key))
+            using (var encryptor = aes.CreateEncryptor())
+            {
+                var plain = Encoding.UTF8.GetBytes(data);
+                return Convert.ToBase64String(aes.IV.Concat(encryptor.TransformFinalBlock(plain, 0, plain.Length)).ToArray());
+            }
+        }
+
+        private static string Decrypt(string data, string key)
+        {
+            var bytes = Convert.FromBase64String(data);
+            using (var aes = CreateAes(key))
+            {
+                aes.IV = bytes.Take(16).ToArray();
+                using (var decryptor = aes.CreateDecryptor())
+                    return Encoding.UTF8.GetString(decryptor.TransformFinalBlock(bytes, 16, bytes.Length - 16));
+            }
+        }
+
+        private static Aes CreateAes(string key)
+        {
+            var aes = Aes.Create();
+            using (var sha = SHA256.Create())
+                aes.Key = sha.ComputeHash(Encoding.UTF8.GetBytes(key));
+            return aes;
+        }
+    }
+}

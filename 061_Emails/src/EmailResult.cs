@@ -1,0 +1,7 @@
+namespace Emails
+{
+    public class EmailResult
+    {
+        public string ErrorMessage { get; set; } = "";
+    }
+}

@@ -1,0 +1,6 @@
+namespace Emails
+{
+    public class OAuthProviderFactory
+    {
+    }
+}

@@ -1,0 +1,70 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using ApplicationDataDLL;
+using Data;
+using Data.Core.Services;
+using Data.Dapper;
+using Definitions;
+using Newtonsoft.Json.Linq;
+using Product.Tests.Data;
+using Server.Controllers;
+using Server.Services;
+using Xunit;
+
+namespace Product.Tests.Server
+{
+    public class CaptureStatsTests : IDisposable
+    {
+        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ShardFolder _shards = new ShardFolder();
+
+        public void Dispose()
+        {
+            _shards.Dispose();
+            _f.Dispose();
+        }
+
+        [Fact]
+        public void UsersWithCaptures_AreTheUsersCapturedInTheGroupsTheConsoleUserCanSee()
+        {
+            // The shard's Groups table holds ENTIRENETWORK (id 1); captures of user1 and user3 are logged to it, user2's to group 7.
+            _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
+            var db = new Database(new Session(_shards.Create("s.sqlite")), 1, DateTime.Now);
+            var controller = new UserController(new UserAggregatorService(_f.Access, new DatabaseAggregator(new List<IDatabase> { db }), new GroupService(db)));
+
+            var users = ((JArray)_f.Call(controller, "Get:users-with-captures", "teacher")["data"]).Select(u => (string)u).OrderBy(u => u);
+            var none = (JArray)_f.Call(controller, "Get:users-with-captures", "pupil")["data"];
+
+            Assert.Equal(new[] { "user1", "user3" }, users);
+            Assert.Empty(none);
+        }
+
+        private class Details : IServerDetailsService
+        {
+            public string LicenseKey() => "LIC-1";
+        }
+
+        private class Clock : GarneRo.Core.ITimeProvider
+        {
+            public DateTime UtcNow => DateTime.UtcNow;
+            public DateTime Now => DateTime.Now;
+        }
+
+        [Fact]
+        public void CaptureCountsByUser_CoverTheEntireNetworkForAUserWhoSeesIt()
+        {
+            _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
+            var db = new Database(new Session(_shards.Create("s.sqlite")), 1, DateTime.Now);
+            var service = new CaptureAggregatorService(new DatabaseAggregator(new List<IDatabase> { db }), _f.Access, new GroupService(db), new Clock(), new Details());
+            var controller = new global::Server.Controllers.Stats.CaptureStatsController(service);
+
+            var counts = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "teacher", new { grouping = "User", filters = new { } })["data"];
+            var none = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "pupil", new { grouping = "User", filters = new { } })["data"];
+
+            Assert.Equal(new[] { "user1", "user2", "user3" }, counts.Properties().Select(p => p.Name).OrderBy(n => n));
+            Assert.All(counts.Properties(), p => Assert.Equal(1, (int)p.Value));
+            Assert.Empty(none.Properties());
+        }
+    }
+}

@@ -1,0 +1,107 @@
+using System;
+using System.Linq;
+using ApplicationDataDLL;
+using Newtonsoft.Json.Linq;
+using Server;
+using Server.ClientRequests;
+using Server.Controllers;
+using Server.Services;
+using Xunit;
+
+namespace Product.Tests.Server
+{
+    public class ClientControllerTests : IDisposable
+    {
+        private readonly ServerFixture _f = new ServerFixture();
+        private readonly TestMessageHandler _handler = new TestMessageHandler();
+
+        public void Dispose() => _f.Dispose();
+
+        // The client answers each request of the server's client channel as its request pump does.
+        private void AnswerRequests(Func<string, JObject> answer)
+        {
+            _f.Amy.OnSend = (name, message) =>
+            {
+                var request = name.Split('\u0001')[1];
+                var reply = answer(request);
+                if (reply == null) return;
+                reply["msgId"] = JObject.Parse(message)["msgId"];
+                _handler.Handlers["ClientResponse"](new MessageParams(id => null) { ThisCommandArgs = new[] { "ClientResponse", request }, TheData = reply.ToString() });
+            };
+        }
+
+        private PeerConnectionController PeerConnection() =>
+            new PeerConnectionController(_f.Clients, new ClientChannel(_handler), _f.Access);
+
+        [Fact]
+        public void PeerConnectionOffer_EnablesWebRtcOnTheClient_AndReturnsItsOffer()
+        {
+            _f.Amy.Status = StatusType.Connected;
+            var controller = PeerConnection();
+            AnswerRequests(request => request == "GetPeerConnectionOffer" ? new JObject { ["sdp"] = "offer-sdp" } : new JObject());
+
+            var reply = _f.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new[] { "stun:127.0.0.1" } });
+
+            Assert.True((bool)reply["success"], reply.ToString());
+            Assert.Equal("offer-sdp", (string)reply["data"]["sdp"]);
+            Assert.Equal(new[] { "ClientRequest\u0001EnableWebRtc", "ClientRequest\u0001GetPeerConnectionOffer" }, _f.Amy.Sent.Select(s => s.Split('|')[0]));
+            Assert.Contains("stun:127.0.0.1", _f.Amy.Sent[1]);
+        }
+
+        [Fact]
+        public void PeerConnectionOffer_ToADisconnectedClientOrByAStranger_IsNotSent()
+        {
+            var controller = PeerConnection();
+            _f.Amy.Status = StatusType.Online;
+            Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
+            _f.Amy.Status = StatusType.Connected;
+            Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "pupil", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
+            Assert.Empty(_f.Amy.Sent);
+        }
+
+        [Fact]
+        public void LogOn_SendsTheLogonToEachClientAsAnEcho()
+        {
+            var controller = new LogOnController(new LogOnService(_handler), _f.Access);
+
+            var reply = _f.Call(controller, "Post:manage/logon", "teacher",
+                new { clients = new[] { new { id = 1 } }, logonParameters = new { username = "amy", password = "pw", domain = "SCHOOL" } });
+
+            Assert.True((bool)reply["success"], reply.ToString());
+            var message = Assert.Single(_handler.Console);
+            Assert.Equal(new[] { "ECHO", "", "1", "LOGON", "manage/logon" }, message.ThisCommandArgs);
+            Assert.Contains("amy", message.TheData);
+            Assert.Contains("WINDOWS", message.TheData);
+            Assert.EndsWith("false", message.TheData);
+        }
+
+        [Fact]
+        public void LogOn_ToAClientTheUserCannotSee_IsRefused()
+        {
+            var reply = _f.Call(new LogOnController(new LogOnService(_handler), _f.Access), "Post:manage/logon", "pupil",
+                new { clients = new[] { new { id = 1 } }, logonParameters = new { username = "amy", password = "pw" } });
+
+            Assert.False((bool)reply["success"]);
+            Assert.Empty(_handler.Console);
+        }
+
+        [Fact]
+        public void ThumbnailStart_AsksTheClientToSendItsDesktop_UnlessItsUserIsSensitive()
+        {
+            _f.Rights.GetAccessRightForEntity("teacher").BypassRemoteControlSecurity = true;
+            var controller = new ThumbnailController(_f.Clients, new ClientChannel(_handler), null, _f.Access, _f.Data);
+            AnswerRequests(request => new JObject());
+
+            var reply = _f.Call(controller, "Post:thumbnail/start", "teacher", new { clientId = 1, connectionId = "c7" });
+
+            Assert.True((bool)reply["success"], reply.ToString());
+            var sent = Assert.Single(_f.Amy.Sent).Split('|');
+            Assert.Equal("ClientRequest\u0001StartDesktopSend", sent[0]);
+            Assert.Equal("c7", (string)JObject.Parse(sent[1])["ConnectionId"]);
+
+            _f.Data.TaltetraSettings.SensitiveUsers = new System.Collections.Generic.List<string> { "amy" };
+            Assert.False((bool)_f.Call(controller, "Post:thumbnail/stop", "teacher", new { clientId = 1, connectionId = "c7" })["success"]);
+            Assert.Single(_f.Amy.Sent);
+        }
+    }
+}

@@ -1,0 +1,132 @@
+using System;
+using System.Linq;
+using ApplicationDataDLL;
+using ConnectionServiceClient;
+using Newtonsoft.Json.Linq;
+using Server;
+using Server.Controllers;
+using Server.Controllers.Stats;
+using Server.Models;
+using Server.Services;
+using Xunit;
+
+namespace Product.Tests.Server
+{
+    public class ControllerTests : IDisposable
+    {
+        private readonly ServerFixture _f = new ServerFixture();
+        private readonly TestMessageHandler _handler = new TestMessageHandler();
+
+        public void Dispose() => _f.Dispose();
+
+        private LessonsService Lessons() => new LessonsService(_f.Data.Groups, _f.Data.TaltetraSettings);
+
+        private ManageController Manage() =>
+            new ManageController(_handler, new TimeCalculator(), _f.Data.TaltetraSettings, _f.Access,
+                new SendMessageService(_handler, _f.Clients, new RichTextConverter()), new CloudActionLoggerService(_handler),
+                _f.Data.Groups, null, _f.Clients, Lessons());
+
+        [Fact]
+        public void ManageLockscreen_ByATeacher_AddsTheClientsUserToTheScreensLockedGroup()
+        {
+            var reply = _f.Call(Manage(), "Post:manage/lockscreen", "teacher", new { clients = new[] { new { id = 1 } }, timeoutMins = 5, reason = "focus" });
+
+            Assert.True((bool)reply["success"], reply.ToString());
+            var message = Assert.Single(_handler.Console);
+            Assert.Equal(new[] { "ADDGROUPMEMBERS", "-1", "-1", "webapi:teacher" }, message.ThisCommandArgs);
+            Assert.StartsWith("Screens Locked\u0001", message.TheData);
+            Assert.Contains("<MemberName>amy</MemberName>", message.TheData);
+        }
+
+        [Fact]
+        public void ManageLockscreen_ByAUserWithoutAccess_IsRefusedAndSendsNothing()
+        {
+            var reply = _f.Call(Manage(), "Post:manage/lockscreen", "pupil", new { clients = new[] { new { id = 1 } }, timeoutMins = 5, reason = "focus" });
+
+            Assert.False((bool)reply["success"]);
+            Assert.Empty(_handler.Console);
+        }
+
+        [Fact]
+        public void ManageLockscreen_OfAClientOutsideTheUsersGroups_IsRefused()
+        {
+            _f.Clients.All.Add(new TestClient { ID = 2, UserName = "zed", ComputerName = "PC2" });
+
+            var reply = _f.Call(Manage(), "Post:manage/lockscreen", "teacher", new { clients = new[] { new { id = 2 } }, timeoutMins = 5, reason = "x" });
+
+            Assert.False((bool)reply["success"]);
+            Assert.Equal("ed-pro.errors.access-rights.no-access-to-clients", (string)reply["translationId"]);
+        }
+
+        [Fact]
+        public void LessonsStart_SetsTheGroupsLessonOnce_AndTheExpirerEndsIt()
+        {
+            var lessons = Lessons();
+            var ended = new System.Collections.Generic.List<string>();
+            lessons.LessonEnded = ids => ended.AddRange(ids);
+            var expirer = new LessonExpirer(_f.Data.Policies, _handler, lessons, new PolicyToGroupFinder(_f.Data.Groups), _f.Data.Groups,
+                new CloudActionLoggerService(_handler), _f.Clients, _f.Data.TaltetraSettings);
+            var controller = new LessonsController(expirer, _f.Data.Groups, _f.Access, new CloudActionLoggerService(_handler), lessons);
+            var expiry = new DateTime(2030, 1, 1, 10, 0, 0, DateTimeKind.Utc);
+
+            Assert.True((bool)_f.Call(controller, "Post:lessons/start", "teacher", new { groupGuid = ServerFixture.GroupGuid, expiryTime = expiry })["success"]);
+            Assert.False((bool)_f.Call(controller, "Post:lessons/start", "teacher", new { groupGuid = ServerFixture.GroupGuid, expiryTime = expiry })["success"]);
+            Assert.Equal(expiry, _f.Data.Groups.GroupFromGuid(ServerFixture.GroupGuid).Lesson.LessonExpiry);
+
+            expirer.ExpiryCheck(expiry.AddMinutes(-1));
+            Assert.NotNull(_f.Data.Groups.GroupFromGuid(ServerFixture.GroupGuid).Lesson);
+            expirer.ExpiryCheck(expiry);
+            Assert.Null(_f.Data.Groups.GroupFromGuid(ServerFixture.GroupGuid).Lesson);
+            Assert.Equal(new[] { ServerFixture.GroupGuid }, ended);
+        }
+
+        [Fact]
+        public void LessonsStart_ForAGroupTheUserCannotAccess_IsRefused()
+        {
+            var lessons = Lessons();
+            var controller = new LessonsController(null, _f.Data.Groups, _f.Access, new CloudActionLoggerService(_handler), lessons);
+
+            var reply = _f.Call(controller, "Post:lessons/start", "pupil", new { groupGuid = ServerFixture.GroupGuid, expiryTime = DateTime.UtcNow.AddHours(1) });
+
+            Assert.False((bool)reply["success"]);
+            Assert.Null(_f.Data.Groups.GroupFromGuid(ServerFixture.GroupGuid).Lesson);
+        }
+
+        [Fact]
+        public void LicenseStats_WithoutALicence_ReportNoLicensesButTheConnectedClients()
+        {
+            var controller = new LicenseStatsController(_f.Data, _f.Clients, new Licensing());
+
+            var data = _f.Call(controller, "Get:stats/active-clients", "teacher")["data"];
+
+            Assert.Equal(0, (int)data["maxLicenses"]);
+            Assert.Equal(1, (int)data["connected"]);
+        }
+
+        private class Licensing : IClientLicensing
+        {
+            public int LicensedWorkstationCount() => 0;
+        }
+
+        [Fact]
+        public void ClientStats_CountTheClientsPerOperatingSystem()
+        {
+            _f.Clients.All.Add(new TestClient { ID = 2, UserName = "bo", OperatingSystem = OperatingSystemType.Chrome });
+
+            var data = _f.Call(new ClientStatsController(_f.Clients), "Get:stats/clients-os", "teacher")["data"];
+
+            Assert.Equal(1, (int)data["Windows"]);
+            Assert.Equal(1, (int)data["Chrome"]);
+            Assert.Equal(0, (int)data["macOS"]);
+        }
+
+        [Fact]
+        public void ServerDetails_NameTheVersionAndEstablishment()
+        {
+            var reply = _f.Call(new ServerDetailsController(_f.Data), "Get:details", "teacher");
+
+            Assert.True((bool)reply["success"], reply.ToString());
+            Assert.Equal(_f.Data.ApplicationVersionForDisplay, (string)reply["data"]["version"]);
+        }
+    }
+}

@@ -1,0 +1,220 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Text;
+using System.Threading;
+using ApplicationDataDLL;
+using ConnectionService;
+using CyviVik;
+using Definitions;
+using Newtonsoft.Json.Linq;
+using Product.Tests.CloudClients;
+using Server;
+using Web;
+using Xunit;
+
+namespace Product.Tests.ServerCore
+{
+    [CollectionDefinition("ServerCore", DisableParallelization = true)]
+    public class ServerCoreCollection
+    {
+    }
+
+    // The server as AlroRia --i-am-debugging starts it: the web endpoint on localhost:61060, then the server core.
+    // The server, its exam store and the port are one per process: these tests run alone.
+    [Collection("ServerCore")]
+    public class ServerCoreTests : IDisposable
+    {
+        private static readonly string BaseDirectory = AppDomain.CurrentDomain.BaseDirectory;
+        private static readonly string DataFolder = Path.Combine(BaseDirectory, "Data");
+        private readonly string[] _files = { "SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml" };
+        private readonly ConnectionServiceServer _connectionService = new ConnectionServiceServer();
+        private readonly WebEndpoint _endpoint = new WebEndpoint();
+        private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
+        private readonly HttpClient _http = new HttpClient { BaseAddress = new Uri("http://localhost:61060/") };
+        private bool _stopped;
+
+        public ServerCoreTests()
+        {
+            MonoTrustStore.Trust(_connectionService.Certificate);
+            var settings = new clsTaltetraSettings { ConsolePassword = "pw" };
+            settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "head", CanUseLogViewer = 1, CanUseAllowList = true, CanUseBlockList = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
+            settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "teacher" });
+            settings.Save(Path.Combine(DataFolder, clsTaltetraSettings.SettingsFileName));
+            var groups = new clsGroups(Path.Combine(DataFolder, clsGroups.GroupsFileName));
+            groups.Add(new clsGroup { GroupNameAndType = { GroupGUID = "g-1", GroupName = "Year 7" } });
+            groups.SaveChanges();
+            File.WriteAllText(Path.Combine(DataFolder, clsApplicationData.ManagedPoliciesFileName),
+                "<ManagedPolicies><ManagedPolicy><UUID>6f1c2a9e-1111-4222-8333-944455556666</UUID><Name>Exam mode</Name><Version>3</Version>" +
+                "<Time>2026-01-02T03:04:05</Time><Salt>0a0b0c0d0e0f1011</Salt><Items /><FormatVersion>2</FormatVersion></ManagedPolicy></ManagedPolicies>");
+            // the server's licence record without an expiry date: it names the server but licenses nothing
+            File.WriteAllText(Path.Combine(DataFolder, clsLicence2.LicenceFileName), "<Licence><EstablishmentName>School</EstablishmentName><ActivationCode>SCHOOL-1</ActivationCode></Licence>");
+            File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject { ["connection_service"] = new JObject { ["ServiceUrl"] = _connectionService.Url } }.ToString());
+            _endpoint.Run();
+            _server.StartNow("AlroRia", _endpoint);
+        }
+
+        public void Dispose()
+        {
+            Stop();
+            MonoTrustStore.Untrust(_connectionService.Certificate);
+            _connectionService.Dispose();
+            foreach (var file in _files)
+                File.Delete(Path.Combine(DataFolder, file));
+            File.Delete(Path.Combine(BaseDirectory, "config.json"));
+        }
+
+        private void Stop()
+        {
+            if (_stopped) return;
+            _stopped = true;
+            _server.StopNow();
+            _endpoint.Dispose();
+        }
+
+        private static void WaitFor(Func<bool> condition)
+        {
+            var until = DateTime.UtcNow.AddSeconds(20);
+            while (!condition())
+            {
+                Assert.True(DateTime.UtcNow < until, "timed out");
+                Thread.Sleep(50);
+            }
+        }
+
+        private HttpResponseMessage Send(HttpMethod method, string path, string user = "head", string password = "pw", string body = null)
+        {
+            var request = new HttpRequestMessage(method, path);
+            if (user != null)
+            {
+                request.Headers.Authorization = new AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + password)));
+                request.Headers.Add("user", user);
+            }
+            if (body != null)
+                request.Content = new StringContent(body, Encoding.UTF8, "application/json");
+            return _http.SendAsync(request).Result;
+        }
+
+        private JObject Json(HttpResponseMessage response) => JObject.Parse(response.Content.ReadAsStringAsync().Result);
+
+        [Fact]
+        public void ManagedPoliciesOfTheServerAreListed()
+        {
+            var answer = Json(Send(HttpMethod.Get, "managedpolicies"));
+
+            Assert.Equal(1, (int)answer["data"]["total"]);
+            Assert.Equal(new JObject { ["name"] = "Exam mode", ["version"] = 3, ["formatVersion"] = 2, ["guid"] = "6f1c2a9e-1111-4222-8333-944455556666" }.ToString(),
+                answer["data"]["managedpolicies"][0].ToString());
+        }
+
+        [Theory]
+        [InlineData(null, null)]
+        [InlineData("head", "wrong")]
+        [InlineData("teacher", "pw")]
+        public void WithoutThePasswordOrLogViewerRightsTheAnswerIsTheJson401(string user, string password)
+        {
+            var response = Send(HttpMethod.Get, "managedpolicies", user, password);
+
+            Assert.Equal(HttpStatusCode.Unauthorized, response.StatusCode);
+            Assert.Equal("Basic", response.Headers.WwwAuthenticate.Single().Scheme);
+            Assert.Equal(new JObject { ["success"] = false, ["message"] = "Unauthorized" }.ToString(), Json(response).ToString());
+        }
+
+        [Fact]
+        public void ConnectionServiceApiRoutesReachTheServersControllers()
+        {
+            var routes = Json(Send(HttpMethod.Get, "connection-service-api/routes"))["data"]["routes"];
+            Assert.Contains(routes, r => (string)r["route"] == "Get:AvailableGroups" && (string)r["url"] == "http://localhost:61060/connection-service-api/route/AvailableGroups");
+
+            var groups = Json(Send(HttpMethod.Get, "connection-service-api/route/AvailableGroups?initialGuid=&count=5"))["data"]["response"];
+            Assert.Equal("Year 7", (string)groups["data"].Single()["name"]);
+
+            var started = Json(Send(HttpMethod.Post, "connection-service-api/route/lessons/start", body: "{\"headers\":{\"user\":\"head\"},\"data\":{\"groupGuid\":\"g-1\",\"expiryTime\":\"2099-01-01T10:00:00\"}}"))["data"]["response"];
+            Assert.True((bool)started["success"]);
+            Assert.Equal(new DateTime(2099, 1, 1, 10, 0, 0), _server.ApplicationData.Groups.GroupFromGuid("g-1").Lesson.LessonExpiry);
+
+            var unknown = Json(Send(HttpMethod.Get, "connection-service-api/route/no-such-route"));
+            Assert.Equal("Route not recognised: no-such-route", (string)unknown["message"]);
+
+            Send(HttpMethod.Post, "connection-service-api/user/unauthorizedcreate", body: "{\"request\":{\"users\":[\"newteacher\"],\"groupIDs\":[\"g-1\"]}}");
+            Assert.Equal("Year 7", _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.GetAccessRightForEntity("newteacher").GroupsConsoleCanAccess.Single().GroupName);
+        }
+
+        private class Client : IClient
+        {
+            private readonly Action<Client, string, string> _receive;
+            public Client(int id, Action<Client, string, string> receive) { ID = id; _receive = receive; }
+            public int ID { get; }
+            public string ComputerName => "PC" + ID;
+            public string UserName => "user" + ID;
+            public string UserFullName => "";
+            public int SessionID => 1;
+            public StatusType Status => StatusType.Online;
+            public ClientType TypeOfClient => ClientType.Student;
+            public OperatingSystemType OperatingSystem => OperatingSystemType.Windows;
+            public string ClientVersionAsString => "1.0";
+            public DateTime LastCommunicatedAtUtc => DateTime.UtcNow;
+            public void SendMessageToClient(string messageName, string message) => _receive(this, messageName, message);
+        }
+
+        [Fact]
+        public void ConsoleAndExamMessagesAreAnsweredThroughTheServersDispatch()
+        {
+            var answers = new List<Tuple<string, string>>();
+            Action<Client, string, string> receive = (c, name, data) =>
+            {
+                if (name == "INFO_GET")
+                    _server.MessageHandler.HandleReceivedData("INFO_GET_RESPONSE\x02{\"os\":\"Windows 1" + c.ID + "\"}", c.ID);
+                else if (c.ID == 1)
+                    lock (answers) answers.Add(Tuple.Create(name, data));
+            };
+            Client console = new Client(1, receive), workstation = new Client(2, receive);
+            _server.Clients.Add(console);
+            _server.Clients.Add(workstation);
+            try
+            {
+                _server.MessageHandler.HandleReceivedData("GET_GROUPS_HASH\x01-1\x02", console.ID);
+                _server.MessageHandler.HandleReceivedData("INFO_GET\x02", console.ID);
+                _server.MessageHandler.HandleReceivedData("GetMassStore\x02", console.ID);
+                WaitFor(() => { lock (answers) return answers.Count == 3; });
+            }
+            finally
+            {
+                _server.Clients.Remove(console);
+                _server.Clients.Remove(workstation);
+            }
+            Assert.Equal(Tuple.Create("GET_GROUPS_HASH", _server.ApplicationData.Groups.GroupsMD5Hash), answers[0]);
+            var information = JObject.Parse(answers.Single(a => a.Item1 == "INFO_GET_RESPONSE").Item2)["clientInformation"];
+            Assert.Equal("Windows 12", (string)information.Single(i => (int)i["clientId"] == 2)["os"]);
+            Assert.StartsWith("GetMassStore\x01", answers.Single(a => a.Item1 == "GetMassStore").Item2);
+        }
+
+        [Fact]
+        public void TheConnectionServiceClientConnectsAndDisconnectsOnRequest()
+        {
+            Assert.True((bool)Json(Send(HttpMethod.Get, "connect-to-connection-service"))["success"]);
+            WaitFor(() => _connectionService.Connections.Values.Any(c => c.Stream != null));
+            Assert.Equal("SCHOOL-1", _connectionService.Connections.Values.Single().LicenseKey);
+            Assert.False(_server.ApplicationData.Licence.ValidLicence);
+
+            Assert.True((bool)Json(Send(HttpMethod.Get, "disconnect-from-connection-service"))["success"]);
+            WaitFor(() => _connectionService.Connections.Values.All(c => c.Stream == null));
+        }
+
+        [Fact]
+        public void StopNowEndsTheConnectionAndTheEndpoint()
+        {
+            Send(HttpMethod.Get, "connect-to-connection-service");
+            WaitFor(() => _connectionService.Connections.Values.Any(c => c.Stream != null));
+
+            Stop();
+
+            WaitFor(() => _connectionService.Connections.Values.All(c => c.Stream == null));
+            Assert.ThrowsAny<Exception>(() => Send(HttpMethod.Get, "managedpolicies"));
+        }
+    }
+}
