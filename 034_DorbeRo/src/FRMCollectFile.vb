@@ -56,7 +56,7 @@ Partial Public Class frmCollectFile
             m_FileSvr.NumClientsDone = 0
             m_FileSvr.NumClientsTotal = 0
 
-            m_FileSvr.Direction = FileTransferDll.FileDirection.FileDirectionToConsole
+            m_FileSvr.Direction = FileTransferDll.FileDirection.RECV
             m_FileSvr.Port = GetSparePort(30020)
             m_FileSvr.FileName = ""
             Dim downloadspath As String = ""
@@ -64,8 +64,8 @@ Partial Public Class frmCollectFile
                 downloadspath = TextBoxX1.Text
 
                 'set the file path
-                If downloadspath.Substring(downloadspath.Length - 1, 1) <> "\" Then
-                    m_FileSvr.RecvFolder = downloadspath & "\"
+                If downloadspath.Substring(downloadspath.Length - 1, 1) <> IO.Path.DirectorySeparatorChar Then
+                    m_FileSvr.RecvFolder = downloadspath & IO.Path.DirectorySeparatorChar
                 Else
                     m_FileSvr.RecvFolder = downloadspath
                 End If
@@ -73,8 +73,8 @@ Partial Public Class frmCollectFile
                 downloadspath = TextBoxX2.Text
 
                 'set the file path
-                If downloadspath.Substring(downloadspath.Length - 1, 1) <> "\" Then
-                    m_FileSvr.RecvFolder = downloadspath & "\"
+                If downloadspath.Substring(downloadspath.Length - 1, 1) <> IO.Path.DirectorySeparatorChar Then
+                    m_FileSvr.RecvFolder = downloadspath & IO.Path.DirectorySeparatorChar
                 Else
                     m_FileSvr.RecvFolder = downloadspath
                 End If
@@ -159,7 +159,7 @@ Partial Public Class frmCollectFile
             If m_DownloadsLocation.Substring(m_DownloadsLocation.Length - 1, 1) = "\" Then
                 m_DownloadsLocation = m_DownloadsLocation.Substring(0, m_DownloadsLocation.Length - 1)
             End If
-            m_DownloadsLocation += "\TaltetraDownloads\" & Now.ToString("yyyy-MM-dd")
+            m_DownloadsLocation = IO.Path.Combine(m_DownloadsLocation, "TaltetraDownloads", Now.ToString("yyyy-MM-dd"))
             m_DownloadsLocationOther = (Environment.GetEnvironmentVariable("HOMEDRIVE") & Environment.GetEnvironmentVariable("HOMEPATH") & "\TaltetraDownloads\" & Now.ToString("yyyy-MM-dd")).Replace("\\", "\")
             TextBoxX1.Text = m_DownloadsLocation
             TextBoxX2.Text = m_DownloadsLocationOther
@@ -332,6 +332,18 @@ Partial Public Class frmCollectFile
 
     Private Sub FolderBrowserDialog1_HelpRequest(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FolderBrowserDialog1.HelpRequest
 
+    End Sub
+
+    Private Sub FRMCollectFile_FormClosing(sender As Object, e As FormClosingEventArgs)
+        'stop receiving files when the form goes
+        If m_FileSvr IsNot Nothing Then
+            m_FileSvr.TheFileCompleteDelegate = Nothing
+            m_FileSvr.Stop()
+        End If
+    End Sub
+
+    Private Sub frmCollectFile_FormClosed(sender As Object, e As FormClosedEventArgs)
+        RemoveHandler LocalizationKeys.LocalizeString, AddressOf LanguageResources.LocalizeMessageBoxString
     End Sub
 
     Private Sub ButtonX1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonX1.Click

@@ -53,6 +53,22 @@ Public Class FRMRemoteBroadcast
         End If
     End Sub
 
+    ' Windows keeps a window at least as big as its frame; Mono does not, and a client area of zero
+    ' or less fails to paint there, so Load's zero size stays just above the frame.
+    Protected Overrides Sub SetBoundsCore(x As Integer, y As Integer, width As Integer, height As Integer, specified As BoundsSpecified)
+        MyBase.SetBoundsCore(x, y, Math.Max(width, Me.Width - Me.ClientSize.Width + 1), Math.Max(height, Me.Height - Me.ClientSize.Height + 1), specified)
+    End Sub
+
+    Private Sub FRMRemoteBroadcast_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
+        ' Ends the connection and shows the cursor hidden in Shown again.
+        Try
+            RC.Break()
+            tmr.Stop()
+            Cursor.Show()
+        Catch ex As Exception
+        End Try
+    End Sub
+
     Private Sub FRMRemoteBroadcast_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Created here, so it exists only after Load has run.
         connectionTimer = New Timers.Timer

@@ -97,6 +97,10 @@ Public Class FRMSendFile
       
     End Sub
 
+    Private Sub FRMSendFile_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+        RemoveHandler DevComponents.DotNetBar.LocalizationKeys.LocalizeString, AddressOf LanguageResources.LocalizeMessageBoxString
+    End Sub
+
     Private Sub FRMSendFile_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try

@@ -47,6 +47,9 @@ Public Class clsNamedPipes
     End Sub
 
     Public Const BUFFER_SIZE As Integer = 65536
+    ' Mono on Unix has no message mode: there pipes carry bytes, a request is what one read
+    ' returns and a reply ends where the server closes its end.
+    Private Shared ReadOnly PipeMode As PipeTransmissionMode = If(Environment.OSVersion.Platform = PlatformID.Unix, PipeTransmissionMode.Byte, PipeTransmissionMode.Message)
     Private ReadOnly sendMessageLock As New Object
     Private m_WindowsVersion As Integer = Environment.OSVersion.Version.Major
     Private m_pipeName As String
@@ -144,7 +147,7 @@ Public Class clsNamedPipes
                 Log.Debug("Opening a listener")
                 ' Adding 1 back gives the pipe's instance limit. This equals the number of
                 ' listener threads, so every listener can hold an instance of the same name.
-                Dim pipeServer = New NamedPipeServerStream(m_pipeName, PipeDirection.InOut, m_PipeInstancesToCreate + 1, PipeTransmissionMode.Message, PipeOptions.None)
+                Dim pipeServer = New NamedPipeServerStream(m_pipeName, PipeDirection.InOut, m_PipeInstancesToCreate + 1, PipeMode, PipeOptions.None)
                 ' Wait for a connection
                 pipeServer.WaitForConnection()
                 Log.Debug("Got a connection")
@@ -154,9 +157,9 @@ Public Class clsNamedPipes
                     Log.Debug("Stopping - closing pipe")
                     pipeServer.Close()
                 Else
-                    ' Only a result of 1 rejects the peer. If the PID lookup fails, 0 is passed on
-                    ' for verification.
-                    Dim lRetValue As Integer = TaltetraCommon.clsVerifyPeer.VerifyNamedPipePeer(CInt(getNamedPipeClientProcID(pipeServer)))
+                    ' Only a result of 1 rejects the peer. The pipe's handle is verified; its
+                    ' client's PID is looked up only for the log.
+                    Dim lRetValue As Integer = TaltetraCommon.clsVerifyPeer.VerifyNamedPipePeer(pipeServer.SafePipeHandle.DangerousGetHandle.ToInt32)
                     If lRetValue = 1 Then
                         Log.Info("Attempt to connect by unauthorised peer PID: " & getNamedPipeClientProcID(pipeServer).ToString & " result: " & lRetValue)
                         pipeServer.Close()
@@ -419,7 +422,7 @@ Public Class clsNamedPipes
                 ' In message mode a long message arrives in chunks. For example, a 100,000-byte
                 ' message is read as 65,536 and then 34,464 bytes, and the chunks are appended in
                 ' order.
-                While client.stream.IsMessageComplete = False
+                While PipeMode = PipeTransmissionMode.Message AndAlso client.stream.IsMessageComplete = False
                     bRead = client.stream.Read(data, 0, BUFFER_SIZE)
                     bReadTotal = lPipedata.Length
                     System.Array.Resize(lPipedata, bReadTotal + bRead)
@@ -521,7 +524,7 @@ Public Class clsNamedPipes
             ' earlier reply.
             m_SendMessageToServerHandleReply = ""
             Log.Debug("Creating pipe named: " & lPipeName)
-            Dim pipeClient As New NamedPipeClientStream(".", lPipeName, PipeAccessRights.ReadWrite, PipeOptions.None, System.Security.Principal.TokenImpersonationLevel.None, HandleInheritability.None)
+            Dim pipeClient As NamedPipeClientStream = If(PipeMode = PipeTransmissionMode.Byte, New NamedPipeClientStream(".", lPipeName, PipeDirection.InOut, PipeOptions.None, System.Security.Principal.TokenImpersonationLevel.None, HandleInheritability.None), New NamedPipeClientStream(".", lPipeName, PipeAccessRights.ReadWrite, PipeOptions.None, System.Security.Principal.TokenImpersonationLevel.None, HandleInheritability.None))
             Log.Debug("Created pipe, connecting now.")
             ' This throws if no server instance accepts within 10 s. The exception ends up in the
             ' handler below.
@@ -533,13 +536,19 @@ Public Class clsNamedPipes
             End If
 
             ' Message read mode can only be set once the client is connected.
-            pipeClient.ReadMode = PipeTransmissionMode.Message
+            If PipeMode = PipeTransmissionMode.Message Then pipeClient.ReadMode = PipeTransmissionMode.Message
             Dim data() As Byte = Encoding.UTF8.GetBytes(lMessage)
             pipeClient.Write(data, 0, data.Length)
             'writing first bit of data to the pipe causes it to raise an event on the server code and so get things running
 
             Dim dataResponse(BUFFER_SIZE) As Byte
             Dim dataFull(-1) As Byte
+            If PipeMode = PipeTransmissionMode.Byte Then
+                Using lReply As New MemoryStream
+                    pipeClient.CopyTo(lReply)
+                    dataFull = lReply.ToArray
+                End Using
+            Else
             Dim bRead As Integer = pipeClient.Read(dataResponse, 0, 0)
             While pipeClient.IsMessageComplete = False
                 bRead = pipeClient.Read(dataResponse, 0, BUFFER_SIZE)
@@ -548,6 +557,7 @@ Public Class clsNamedPipes
                 System.Array.Resize(dataFull, lsize + bRead)
                 dataResponse.CopyTo(dataFull, lsize)
             End While
+            End If
             If dataFull.Length > 0 Then
                 m_SendMessageToServerHandleReply = Encoding.UTF8.GetString(dataFull)
             End If

@@ -47,6 +47,26 @@ Public Class frmAUP
 
     End Sub
 
+    Private Sub tmrTopMost_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
+        Me.TopMost = True
+    End Sub
+
+    Private Sub frmAUP_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs)
+        tmrTopMost.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' Tells the client the utilities are done, or closes them, as the broadcast screen does.
+    ''' </summary>
+    Private Sub frmAUP_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
+        If thisParent Is Nothing Then Exit Sub
+        If thisParent.CheckIfCanKillUtils("AUP") Then
+            myNamedPipe.SendMessageToPipeServer("IMPERONPC" & TaltetraCommon.clsCreateProcess.GetSessionIdOfApplication, "UTILSDONE", False)
+        Else
+            thisParent.KillParent("AUP")
+        End If
+    End Sub
+
     Private Sub btnNo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNo.Click
         m_Accepted = False
         ' Unlike Yes, there is no Try here, so an exception leaves the form open.

@@ -2,7 +2,7 @@ Imports GarneRo.Core
 Imports TaltetraCommon
 Imports DevComponents.DotNetBar
 
-Public Class frmBrowseADGroups
+Partial Public Class frmBrowseADGroups
 	Private m_Multiselect As Boolean = False
 	Private m_LoadingForm As Boolean = True
 	Private m_OnlyShowGroups As Boolean = True

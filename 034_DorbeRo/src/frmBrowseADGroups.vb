@@ -7,7 +7,7 @@ Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports System.Linq.Expressions
 
-Public Class frmBrowseADGroups
+Partial Public Class frmBrowseADGroups
 
 
 #Region " Windows Form Designer generated code "

@@ -135,17 +135,21 @@ Public Class clsUtils
             lGZipInputStream = New System.IO.Compression.GZipStream(lInputMemoryStream, System.IO.Compression.CompressionMode.Decompress)
             Dim lReadCnt As Integer = -1
             Dim lBuffer(0) As Byte
+            Dim lRead(4095) As Byte
             Do While lReadCnt <> 0
-                lReadCnt = lGZipInputStream.Read(pBytes, 0, pBytes.Length)
+                lReadCnt = lGZipInputStream.Read(lRead, 0, lRead.Length)
                 If lReadCnt > 0 Then
                     ReDim Preserve lBuffer(UBound(lBuffer) + lReadCnt)
-                    Array.ConstrainedCopy(pBytes, 0, lBuffer, UBound(lBuffer) - lReadCnt, lReadCnt)
+                    Array.ConstrainedCopy(lRead, 0, lBuffer, UBound(lBuffer) - lReadCnt, lReadCnt)
                 End If
             Loop
+            ' lBuffer keeps one spare byte at its end.
+            ReDim Preserve lBuffer(UBound(lBuffer) - 1)
 
-            Return pBytes
+            Return lBuffer
         Catch ex As Exception
             'An exeption has been thrown during decompress - return previous value.
+            DecompressBytes = pBytes
         Finally
             Try
                 If lGZipInputStream IsNot Nothing Then
@@ -159,8 +163,6 @@ Public Class clsUtils
                 End If
             Catch ex As Exception
             End Try
-
-            DecompressBytes = pBytes
         End Try
     End Function
 

@@ -208,18 +208,18 @@ namespace ClientExam
                                 curQ.UpdateQuestionInStoreUIThreadSafe(Event_selectorRefreshQuestion);
                                 exam.UpdateExamInStoreUIThreadSafe(event_SelectorRefreshExamTree);
                                 ValidateResult vr = curQ.Validate();
-                                if (vr != ValidateResult.Valid)
+                                if (vr != ValidateResult.Good)
                                 {
                                     string sMSgBX = "";
                                     switch (vr)
                                     {
-                                        case ValidateResult.notEnoughAnswers:
+                                        case ValidateResult.MissingAnAnswer:
                                             sMSgBX = ClientShell.getLanguagePhrase("There are not enough answers for the question type.");
                                             break;
-                                        case ValidateResult.hasNoCorrect:
+                                        case ValidateResult.MissingCorrectAnswer:
                                             sMSgBX = ClientShell.getLanguagePhrase("There are no Correct Answers Defined and MarkLater is Not checked,");
                                             break;
-                                        case ValidateResult.noQText:
+                                        case ValidateResult.MissingQuestionText:
                                             sMSgBX = ClientShell.getLanguagePhrase("There is no Question Text");
                                             break;
                                     } 
@@ -893,18 +893,18 @@ namespace ClientExam
 
             bool bExit = false;
             ValidateResult vr = curQ.Validate();
-            if (vr != ValidateResult.Valid)
+            if (vr != ValidateResult.Good)
             {
                 string sMSgBX = "";
                 switch (vr)
                 {
-                    case ValidateResult.notEnoughAnswers:
+                    case ValidateResult.MissingAnAnswer:
                         sMSgBX = ClientShell.getLanguagePhrase("There are not enough answers for the question type.");
                         break;
-                    case ValidateResult.hasNoCorrect:
+                    case ValidateResult.MissingCorrectAnswer:
                         sMSgBX = ClientShell.getLanguagePhrase("There are no Correct Answers Defined and MarkLater is Not checked,");
                         break;
-                    case ValidateResult.noQText:
+                    case ValidateResult.MissingQuestionText:
                         sMSgBX = ClientShell.getLanguagePhrase("There is no Question Text");
                         break;
                 }

@@ -7,7 +7,6 @@ using DevComponents.DotNetBar;
 using ClientExam.Properties;
 using clientstores;
 using examdata.client.examProperties;
-using examlib.utils;
 using examlib.UserControls;
 using utils;
 

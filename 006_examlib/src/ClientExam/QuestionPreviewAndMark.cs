@@ -6,7 +6,7 @@ using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
 using examdata;
 using examdata.client;
-using ExamLib;
+using examProperties = examdata.client.examProperties;
 using System.Xml.Serialization;
 using DevComponents.AdvTree;
 

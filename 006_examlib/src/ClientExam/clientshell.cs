@@ -15,8 +15,6 @@ namespace ClientExam
     using examdata;
     using examdata.client;
     using examdata.client.examProperties;
-    using examdata.client.ExamPropObjects;
-    using formObjects;
     using stores;
     using utils;
     using WindowsApi;
@@ -25,6 +23,7 @@ namespace ClientExam
     using System.Xml.Serialization;
     using ExamDll;
     using Question = examdata.client.examProperties.Question;
+    using examProperties = examdata.client.examProperties;
 
     //! This is the Object used by the student client and the teacher client.
     /*! It handles all the infomation passed back and forth between the
@@ -1155,7 +1154,7 @@ namespace ClientExam
             }
             Directory.CreateDirectory(StaticValues.StandAloneMassStoreDir);
             examStore.SaveNow(StaticValues.StandAloneMassStoreDir + StaticValues.MassStoreFileName);
-            examStore.getFileStore().SaveNow(StaticValues.StandAloneMassStoreDir + StaticValues.FileStoreName 
+            ((ClientFileStore)examStore.getFileStore()).SaveNow(StaticValues.StandAloneMassStoreDir + StaticValues.FileStoreName 
                 + ExamConstVariables.taltetraExamFileStoreExt);
             return StaticValues.StandAloneMassStoreDir;
         }
@@ -1203,7 +1202,7 @@ namespace ClientExam
 
         public event EventHandler ImpersonateDialog;
        
-        public object Impersonate(object obj)
+        public object Impersonate(params object[] obj)
         {
             if (ImpersonateDialog != null)
             {

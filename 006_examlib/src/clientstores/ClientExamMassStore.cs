@@ -771,7 +771,7 @@ namespace clientstores
                             ai.readInFile(rbmp.filepath + rbmp.filename);
                             ai.FileName = rbmp.filename;
                             ai.size = new Size(rbmp.imgWidth, rbmp.imgHeight);
-                            ai.AttachType = examdata.client.examProperties.AttachmentType.PICTURE;
+                            ai.AttachType = examdata.client.examProperties.AttachmentType.IMAGE;
                             attachmentList.Add(exams.getFileStore().addFile(ai).GetID());
                         }
                         bAsString = false;
@@ -791,7 +791,7 @@ namespace clientstores
                 EQuestionType qType = q.QuestionType;
                 switch (qType)
                 {
-                    case EQuestionType.WRITTEN:
+                    case EQuestionType.TYPE_WRITTEN:
                         Essay essay = new Essay(null);
                         newQ.answerDetail = essay;
                         essay.UserText = q.TheWrittenAnswer;
@@ -803,8 +803,8 @@ namespace clientstores
                             }
                         }
                         break;
-                    case EQuestionType.MANYCHOICE:
-                    case EQuestionType.SINGLECHOICE:
+                    case EQuestionType.TYPE_MULTIPLECHOICE_MANY:
+                    case EQuestionType.TYPE_MULTIPLECHOICE_1:
                         MultiChoice multiChoice = new MultiChoice(null);
                         newQ.answerDetail = multiChoice;
                         int count = 0;
@@ -813,7 +813,7 @@ namespace clientstores
                             multiChoice.addAnswer(new Item(null, ans.TheAnswer), count, ans.IsCorrect);
                             count++;
                         }
-                        if (qType == EQuestionType.SINGLECHOICE)
+                        if (qType == EQuestionType.TYPE_MULTIPLECHOICE_1)
                         {
                             multiChoice.MaxToSelect = 1;
                         }

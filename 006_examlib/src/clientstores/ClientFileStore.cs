@@ -400,7 +400,7 @@ using System.Drawing;
                 foreach (uint i in IDS)
                 {
                     AttachmentItem a = this.getFileByID(i);
-                    if (a.AttachType == AttachmentType.VideoOrImage)
+                    if (a.AttachType == AttachmentType.ANY)
                     {
                         if (a.rawFile != null)
                         {

@@ -55,7 +55,7 @@ namespace examlib
 
 			chkAllowedBack.Checked = _exam.IsAllowedToGoBack;
 			chkIsMarkLater.Checked = _exam.IsMarkLater;
-			chkRandomOrder.Checked = (_exam.QuestionOrder == ExamDetail.Order.random);
+			chkRandomOrder.Checked = (_exam.QuestionOrder == ExamDetail.Order.Random);
 			setupTimingButtons(exam.TimeAllowed);
 
 
@@ -92,7 +92,7 @@ namespace examlib
 		}
 		void chkRandomOrder_CheckedChanged(object sender, EventArgs e)
 		{
-			_exam.QuestionOrder = chkRandomOrder.Checked ? ExamDetail.Order.random : ExamDetail.Order.author;
+			_exam.QuestionOrder = chkRandomOrder.Checked ? ExamDetail.Order.Random : ExamDetail.Order.Straight;
 			_exam.updateMeInStore();
 		}
 

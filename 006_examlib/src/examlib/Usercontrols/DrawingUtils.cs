@@ -155,7 +155,7 @@ namespace examlib.Usercontrols
                     {
                         if (btn.Size.Width < im.Size.Width ||
                             btn.Size.Height < im.Size.Height)
-                            btn.BackgroundImage = im.scaleImageDownWtAspectRatio(btn.Size);
+                            btn.BackgroundImage = LanviRo.clsUtils.scaleImageDownWtAspectRatio(im, btn.Size);
                     }
                 }
                 btn.Invalidate();
@@ -188,7 +188,7 @@ namespace examlib.Usercontrols
             Bitmap tmpImage = new Bitmap(pic.Width, pic.Height);
             using (Graphics g = Graphics.FromImage(tmpImage))
             {
-                g.DrawImageUnscaled(im.scaleImageDownWtAspectRatio(pic.Size), 0, 0);
+                g.DrawImageUnscaled(LanviRo.clsUtils.scaleImageDownWtAspectRatio(im, pic.Size), 0, 0);
                 g.DrawString(text, ft, Brushes.DarkBlue, new Rectangle(0, 0, pic.Width, pic.Height));
             }
             pic.Image = tmpImage;

@@ -50,7 +50,7 @@ namespace examlib.UserControls
 
     public class EditAttachSelectDialog : Office2007Form
     {
-        private AttachmentType _DialogType = AttachmentType.allFiles;
+        private AttachmentType _DialogType = AttachmentType.ANY;
 
         private IExamMassStore massStore;
 
@@ -501,13 +501,13 @@ namespace examlib.UserControls
 
                 {
 
-                    case AttachmentType.image:
+                    case AttachmentType.IMAGE:
 
                         fileFilter = imageFilter;
 
                         break;
 
-                    case AttachmentType.allFiles:
+                    case AttachmentType.ANY:
 
                         fileFilter = "All Files(*.*)|*.*";
 
@@ -1340,7 +1340,7 @@ namespace examlib.UserControls
 
 
 
-                if (attitem.AttachType != AttachmentType.image)
+                if (attitem.AttachType != AttachmentType.IMAGE)
 
                 {
 
@@ -1422,17 +1422,17 @@ namespace examlib.UserControls
 
                     case "tiff":
 
-                        return AttachmentType.image;
+                        return AttachmentType.IMAGE;
 
                     default:
 
-                        return AttachmentType.file;
+                        return AttachmentType.FILE;
 
                 }
 
             }
 
-            return AttachmentType.file;
+            return AttachmentType.FILE;
 
         }
 

@@ -4,9 +4,6 @@ using System.Drawing;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
 using TaltetraCommon.Consts;
-using TaltetraFT.Common;
-using TaltetraWin32.Api;
-using utilities;
 using ClientExam;
 using examdata.client.examProperties;
 

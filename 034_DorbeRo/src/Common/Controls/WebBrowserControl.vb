@@ -39,6 +39,18 @@ Public Class WebBrowserControl
     ''' ignoreScreenshot is only ever set to True here, never reset to False, so the caller must
     ''' pass it in as False.
     ''' </summary>
+    ' Mono's WebBrowser has no ActiveX document behind it and throws here; the screenshot then
+    ' holds the background only.
+    Public Shadows ReadOnly Property ActiveXInstance As Object
+        Get
+            Try
+                Return MyBase.ActiveXInstance
+            Catch ex As NotSupportedException
+                Return Nothing
+            End Try
+        End Get
+    End Property
+
     Public Shared Function GenerateScreenshot(ByRef url As String, ByRef ignoreScreenshot As Boolean) As System.Drawing.Bitmap
         Return Instance.GenerateScreenshot_pri(url, ignoreScreenshot)
     End Function

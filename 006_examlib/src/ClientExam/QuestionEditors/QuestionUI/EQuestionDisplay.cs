@@ -9,7 +9,6 @@ using ClientExam.Properties;
 using examlib.UserControls;
 using examdata.client.examProperties;
 using DevComponents.DotNetBar;
-using examdata.client.py;
 
 namespace ClientExam.QuestionEditors.QuestionUI
 {

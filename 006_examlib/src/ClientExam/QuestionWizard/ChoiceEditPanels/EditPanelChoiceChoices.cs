@@ -10,7 +10,6 @@ using examdata.client.examProperties;
 using examdata.client.examProperties.answers;
 using examlib;
 using examlib.UserControls;
-using examlib.UserControls.LangEssayControls;
 using examlib.UserControls.MultiChoiceUI;
 using examlib.Usercontrols;
 
@@ -234,7 +233,7 @@ namespace ClientExam.QuestionWizard.ChoiceEditPanels
             {
                 ButtonX btn = sender as ButtonX;
 
-                EditAttachSelectDialog selDialog = new EditAttachSelectDialog(this, _answer.massStore, AttachmentType.Picture);
+                EditAttachSelectDialog selDialog = new EditAttachSelectDialog(this, _answer.massStore, AttachmentType.IMAGE);
                 IntPtr handle = selDialog.Handle; // pre init it to increase speed of opening.
                 if (selDialog.ShowDialog(this) == DialogResult.OK)
                 {

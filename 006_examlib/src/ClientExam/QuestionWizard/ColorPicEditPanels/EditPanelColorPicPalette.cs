@@ -8,7 +8,6 @@ using examdata.client.examProperties.answers;
 using examlib.UserControls.ColorPicUI;
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
-using examlib.UserControls.LangEssayControls;
 using DevComponents.DotNetBar.ColorPickers;
 using examlib.UserControls.PaintControls;
 using System.ComponentModel;

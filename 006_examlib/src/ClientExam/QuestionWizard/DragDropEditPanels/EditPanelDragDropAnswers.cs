@@ -7,8 +7,6 @@ using System.Drawing;
 using System.Threading;
 using System.Windows.Forms;
 using ClientExam.QuestionEditors.DragDropUI;
-using ClientExam.QuestionWizard.ArrangeEditPanels;
-using ClientExam.QuestionWizard.ClosedEditPanels;
 using DevComponents.DotNetBar;
 using examdata;
 using examdata.client.examProperties;
@@ -333,7 +331,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
                     il = ( ( Object[] )btn.Tag )[0] as ItemLocation;
                     if ( il != null )
                     {
-                        EditAttachSelectDialog dlg = new EditAttachSelectDialog( this, _answer.massStore, AttachmentType.JpgBitmapImage );
+                        EditAttachSelectDialog dlg = new EditAttachSelectDialog( this, _answer.massStore, AttachmentType.IMAGE );
                         IntPtr v = dlg.Handle;
 
                         if ( dlg.ShowDialog( this ) == DialogResult.OK && il.ImageID != dlg.FileID )

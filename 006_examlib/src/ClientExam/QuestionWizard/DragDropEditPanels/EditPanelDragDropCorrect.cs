@@ -3,7 +3,6 @@
 using System;
 using System.Windows.Forms;
 using ClientExam.QuestionEditors.DragDropUI;
-using ClientExam.QuestionWizard.ClosedEditPanels;
 using examdata.client.examProperties.answers;
 
 #endregion

@@ -6,7 +6,6 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
 using ClientExam.QuestionEditors.DragDropUI;
-using ClientExam.QuestionWizard.ClosedEditPanels;
 using DevComponents.DotNetBar;
 using examdata;
 using examdata.client.examProperties;

@@ -5,7 +5,6 @@ using examlib;
 using examdata;
 using TaltetraUtils;
 using examdata.client.examProperties.answers;
-using examlib.helper;
 
 namespace ClientExam.QuestionWizard.HotSpotEditPanels
 {
@@ -52,9 +51,9 @@ namespace ClientExam.QuestionWizard.HotSpotEditPanels
 			cmbDrawMode.Items.Add(ClientShell.getLanguagePhrase("Hotspot Outline only Drawn"));
 			cmbDrawMode.Items.Add(ClientShell.getLanguagePhrase("Hotspot Invisible"));
 			switch (_answer.hotSpotMode) {
-				case HotspotDrawMode.FULL: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Drawn Filled in"); break;
-				case HotspotDrawMode.OUTLINE: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Outline only Drawn"); break;
-				case HotspotDrawMode.INVISIBLE: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Invisible"); break;
+				case HotspotDrawMode.Filled: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Drawn Filled in"); break;
+				case HotspotDrawMode.OutLine: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Outline only Drawn"); break;
+				case HotspotDrawMode.None: cmbDrawMode.SelectedItem = ClientShell.getLanguagePhrase("Hotspot Invisible"); break;
 			}
 			cmbDrawMode.SelectedValueChanged += new EventHandler(cmbDrawMode_SelectedValueChanged);
 			btnMaxChoices.Click += new EventHandler(btnMaxChoices_Click);
@@ -83,15 +82,15 @@ namespace ClientExam.QuestionWizard.HotSpotEditPanels
             string strItem = ((DevComponents.DotNetBar.Controls.ComboBoxEx)sender).Text;
             if (strItem == ClientShell.getLanguagePhrase("Hotspot Drawn Filled in"))
             {
-                _answer.hotSpotMode = HotspotDrawMode.FULL;
+                _answer.hotSpotMode = HotspotDrawMode.Filled;
             }
             else if (strItem == ClientShell.getLanguagePhrase("Hotspot Outline only Drawn"))
             {
-                _answer.hotSpotMode = HotspotDrawMode.OUTLINE;
+                _answer.hotSpotMode = HotspotDrawMode.OutLine;
             }
             else if (strItem == ClientShell.getLanguagePhrase("Hotspot Invisible"))
             {
-                _answer.hotSpotMode = HotspotDrawMode.INVISIBLE;
+                _answer.hotSpotMode = HotspotDrawMode.None;
             }
             saveAndReDisplayAnswer();
         }

@@ -215,7 +215,7 @@ namespace ClientExam.QuestionWizard.MatchEditPanels
             this.lblChoices = new System.Windows.Forms.Label();
             this.btnMaxChoices = new DevComponents.DotNetBar.ButtonX();
             this.numMaxChoices = new System.Windows.Forms.NumericUpDown();
-            this.editPanelGenericMark1 = new ClientExam.QuestionWizard.MatchEditPanels.EditPanelGenericMark();
+            this.editPanelGenericMark1 = new ClientExam.QuestionWizard.EditPanelGenericMark();
             ((System.ComponentModel.ISupportInitialize)(this.numMaxChoices)).BeginInit();
             this.SuspendLayout();
             // 

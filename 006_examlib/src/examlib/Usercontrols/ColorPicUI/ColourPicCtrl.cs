@@ -34,7 +34,7 @@ namespace examlib.UserControls.ColorPicUI {
 
         private Pen ResetPen=null;
 
-        private PaletteConfig.DrawType Mode=PaletteConfig.DrawType.penMode;
+        private PaletteConfig.DrawType Mode=PaletteConfig.DrawType.Pen;
 
         protected examdata.client.examProperties.answers.ColourPic _answer=null;
 
@@ -85,9 +85,9 @@ namespace examlib.UserControls.ColorPicUI {
         protected void palette1_DrawModeChange(Object sender, DrawModeChangeEventArgs e) {
             Mode=e.Mode;
             switch(Mode) {
-            case PaletteConfig.DrawType.penMode   : CursorBitmap=ClientExam.Properties.Resources.PenMouse; break;
-            case PaletteConfig.DrawType.eraseMode : CursorBitmap=ClientExam.Properties.Resources.eraserMouse; break;
-            case PaletteConfig.DrawType.fillMode  : CursorBitmap=ClientExam.Properties.Resources.fillMouse; break;
+            case PaletteConfig.DrawType.Pen   : CursorBitmap=ClientExam.Properties.Resources.PenMouse; break;
+            case PaletteConfig.DrawType.Eraser : CursorBitmap=ClientExam.Properties.Resources.eraserMouse; break;
+            case PaletteConfig.DrawType.Fill  : CursorBitmap=ClientExam.Properties.Resources.fillMouse; break;
             }
             if(CursorBitmap != null) {
                 CursorBitmap.MakeTransparent(Color.White);
@@ -323,13 +323,13 @@ namespace examlib.UserControls.ColorPicUI {
 
             // drawing normal means draw and the other means erase
             PaletteConfig.DrawType UseMode=Mode;
-            if(rightButton && UseMode == PaletteConfig.DrawType.penMode) { UseMode=PaletteConfig.DrawType.eraseMode; }
+            if(rightButton && UseMode == PaletteConfig.DrawType.Pen) { UseMode=PaletteConfig.DrawType.Eraser; }
 
             switch(UseMode) {
-            case PaletteConfig.DrawType.eraseMode:
-            case PaletteConfig.DrawType.penMode  : {
+            case PaletteConfig.DrawType.Eraser:
+            case PaletteConfig.DrawType.Pen  : {
                 Pen DrawingPen;
-                if(UseMode == PaletteConfig.DrawType.eraseMode) { DrawingPen=ErasePen; }
+                if(UseMode == PaletteConfig.DrawType.Eraser) { DrawingPen=ErasePen; }
                 else { DrawingPen=CurrentPen; }
                 using(var gfx = Graphics.FromImage(pictureBox1.Image)) {
                     gfx.DrawLine(DrawingPen, iOldX, iOldY, X, Y);
@@ -340,7 +340,7 @@ namespace examlib.UserControls.ColorPicUI {
                 break;
             }
 
-            case PaletteConfig.DrawType.fillMode: {
+            case PaletteConfig.DrawType.Fill: {
                 // floodfill
                 if(rightButton) { FloodFill((Bitmap) pictureBox1.Image, X, Y, ErasePen.Color); }
                 else { FloodFill((Bitmap) pictureBox1.Image, X, Y, CurrentPen.Color); }

@@ -9,9 +9,6 @@ using examdata.client.examProperties;
 using examdata.client.examProperties.answers;
 using System.Drawing.Drawing2D;
 using Rectangle = System.Drawing.Rectangle;
-using ExamWizardExceptions;
-using UIFramework;
-using CommonObjects;
 
 namespace examlib.UserControls.ColorPicUI
 {

@@ -8,7 +8,6 @@ using examdata.client.examProperties.answers;
 using examdata.client.examProperties;
 using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
-using examlib.Viewers;
 using DevComponents.DotNetBar.Rendering;
 using ClientExam.QuestionWizard;
 using ClientExam.QuestionWizard.DropDownEditPanels;

@@ -237,7 +237,7 @@ namespace examlib.UserControls.HotSpotUI
                         // Go paint it, or not below...
                         switch (_answer.hotSpotMode)
                         {
-                            case HotspotDrawMode.Outline:
+                            case HotspotDrawMode.OutLine:
                                 {
                                     using (Pen selectPen = new Pen(Theme.DragDropUserCol))
                                     {
@@ -245,7 +245,7 @@ namespace examlib.UserControls.HotSpotUI
                                     }
                                     break;
                                 }
-                            case HotspotDrawMode.Fill:
+                            case HotspotDrawMode.Filled:
                                 {
                                     using (System.Drawing.Brush fillBrush = new SolidBrush(Theme.DragDropUserCol))
                                     {
@@ -256,7 +256,7 @@ namespace examlib.UserControls.HotSpotUI
                         }
 
                         // Handling the display of correct answers after "candidate has marked all answers".
-                        if (Enabled && _answer.hotSpotMode == HotspotDrawMode.NoVisual)
+                        if (Enabled && _answer.hotSpotMode == HotspotDrawMode.None)
                         {
                             continue; // the only place of this scenario, accept skiping the rest
                         }
@@ -279,7 +279,7 @@ namespace examlib.UserControls.HotSpotUI
                 }
 
                 // handle X corrects mark drawing
-                if (_answer.hotSpotMode == HotspotDrawMode.NoVisual && _answer.hasSelectedPoints())
+                if (_answer.hotSpotMode == HotspotDrawMode.None && _answer.hasSelectedPoints())
                 {
                     for (int i = 0; i < _answer.getSelectedPointCount(); i++)
                     {
@@ -335,7 +335,7 @@ namespace examlib.UserControls.HotSpotUI
             mousePos = new PointF(mousePos.X / (float)displayScale, mousePos.Y / (float)displayScale);
 
             // check if we have to use the new draw on clicked spot, if yes - go with this
-            if (_answer.hotSpotMode == HotspotDrawMode.NoVisual)
+            if (_answer.hotSpotMode == HotspotDrawMode.None)
             {
                 Point p = Point.Round(mousePos);
                 if (e.Button == MouseButtons.Left)
@@ -414,7 +414,7 @@ namespace examlib.UserControls.HotSpotUI
                                 {
                                     if (_answer.UserAnswersContains(ansNo))
                                     {
-                                        if (_answer.hotSpotMode != HotspotDrawMode.NoVisual)
+                                        if (_answer.hotSpotMode != HotspotDrawMode.None)
                                         {
                                             _answer.removeUserAnswer(ansNo);
                                         }
@@ -471,7 +471,7 @@ namespace examlib.UserControls.HotSpotUI
 
         private void InitializeComponent()
         {
-            this.backPanel = new ClientExam.MyPanel();
+            this.backPanel = new examlib.UserControls.HotSpotUI.MyPanel();
             this.SuspendLayout();
 
             // 

@@ -83,13 +83,13 @@ namespace examlib.UserControls.HotSpotUI
                 }
                 switch (_answer.hotSpotMode)
                 {
-                    case HotspotDrawMode.PenSelect:
+                    case HotspotDrawMode.OutLine:
                         using (Pen drawPen = new Pen(itemarea.DrawColor))
                         {
                             e.Graphics.DrawPolygon(drawPen, itemarea.selectArea);
                         }
                         break;
-                    case HotspotDrawMode.FillSelect:
+                    case HotspotDrawMode.Filled:
                         using (Brush fill = new SolidBrush(itemarea.DrawColor))
                         {
                             e.Graphics.FillPolygon(fill, itemarea.selectArea);

@@ -6,11 +6,9 @@ using System.Threading;
 
 using ClientExam;
 using examdata.client.examProperties.answers;
-using examdata.Enumerables;
 using examdata;
 using examdata.client.examProperties;
 using examlib.Usercontrols;
-using exambll;
 using System.Collections.Generic;
 
 namespace examlib.UserControls.MultiChoiceUI

@@ -92,7 +92,7 @@ namespace examlib.UserControls.QuestionUI
             {
                 DataGridViewRow gridRow = new DataGridViewRow();
                 String fileType = "File";
-                if (file.AttachType == AttachmentType.Image) fileType = "Image";
+                if (file.AttachType == AttachmentType.IMAGE) fileType = "Image";
                 gridRow.CreateCells(dataGridView, file.FileName, ClientShell.getLanguagePhrase(fileType));
                 string tt = ClientShell.getLanguagePhrase("Double Click to Open or Save");
                 if (inEdit) tt += ClientShell.getLanguagePhrase("Right Click to delete");

@@ -1,0 +1,169 @@
+Imports System.IO
+Imports DevComponents.AdvTree
+Imports Xunit
+
+Namespace DorbeRo
+
+    ''' <summary>
+    ''' The screens in this process, as Sub Main opens them (modMain is the program's Friend module,
+    ''' so its language and parent are set through reflection).
+    ''' </summary>
+    <Collection("DorbeRoPipes")>
+    Public Class DorbeRoFormTests
+
+        Private Shared Sub SetMain(name As String, value As Object)
+            GetType(Global.DorbeRo.clsNamedPipes).Assembly.GetType("DorbeRo.modMain").GetField(name).SetValue(Nothing, value)
+        End Sub
+
+        Public Sub New()
+            SetMain("LanguageResources", New LanguageResources.clsLanguageResources("english"))
+        End Sub
+
+        Private Shared Function Find(Of T As Control)(form As Control, name As String) As T
+            Return CType(form.Controls.Find(name, True)(0), T)
+        End Function
+
+        ''' <summary>Picks a file in a FileFolderBrowser as a user does: Computer, the root drive, then each folder.</summary>
+        Private Shared Sub PickFile(browser As Control, filePath As String)
+            Dim tree As AdvTree = CType(browser.Controls(0), AdvTree)
+            Dim node As Node = tree.Nodes(2).Nodes.Cast(Of Node)().First(Function(n) CStr(n.Tag) = "/")
+            For Each part As String In filePath.Split("/"c).Where(Function(s) s <> "")
+                node.Expand()
+                node = node.Nodes.Cast(Of Node)().First(Function(n) n.Text = part)
+            Next
+            tree.SelectedNode = node
+        End Sub
+
+        Private Shared Function NewFile(text As String) As String
+            Dim file As String = Path.Combine(NewTempDir(), "essay.txt")
+            IO.File.WriteAllText(file, text)
+            Return file
+        End Function
+
+        Private Shared Function ZipEntries(zipPath As String) As List(Of String)
+            Using zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(zipPath)
+                Return zip.Entries.Select(Function(e) e.FileName).ToList()
+            End Using
+        End Function
+
+        <Fact>
+        Public Sub AupAnswerGoesToTheClientAndTheLockScreenLocksUntilUnlocked()
+            Using client As New PipeServer("IMPERONPC" & Session, Function(r) "True")
+                Dim parent As New Global.DorbeRo.frmUtilsParent
+                SetMain("thisParent", parent)
+                Try
+                    parent.DoAction("SHOWAUP", "{\rtf1\ansi Use the school computers for school work only.}")
+                    Dim aup As Form = parent.m_aup.m_form
+                    Assert.True(aup.Visible)
+                    Application.DoEvents()
+                    Find(Of Button)(aup, "btnYes").PerformClick()
+                    Assert.True(WaitFor(Function() client.Has("SHOWAUP" & Chr(2) & "True"), 10000))
+                    Assert.True(aup.IsDisposed OrElse Not aup.Visible)
+
+                    parent.DoAction("LOCK", "This computer has been locked by your teacher")
+                    Dim lock As Global.DorbeRo.frmLock = parent.m_lock
+                    Application.DoEvents()
+                    Assert.Equal("This computer has been locked by your teacher", lock.ReasonLocked)
+                    ' A user cannot close it.
+                    lock.Close()
+                    Assert.True(lock.Visible)
+                    parent.DoAction("UNLOCK", "")
+                    Assert.True(lock.IsDisposed OrElse Not lock.Visible)
+                    Assert.True(WaitFor(Function() client.Has("UTILSDONE"), 10000))
+                Finally
+                    parent.allowAppToClose = True
+                    parent.Dispose()
+                    SetMain("thisParent", Nothing)
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CollectFileConsoleReceivesTheHandInIntoTheDownloadFolder()
+            Using client As New PipeServer("IMPERONPC" & Session, Function(r) If(r = "GETTICKEDUSERS", "alice", "True"))
+                Dim form As New Global.DorbeRo.frmCollectFile
+                form.Show()
+                Try
+                    Dim folder As String = NewTempDir()
+                    Find(Of Control)(form, "TextBoxX1").Text = folder
+                    Find(Of Button)(form, "BTNCollect").PerformClick()
+                    Dim ask As String = client.First("COLLECTFILE" & Chr(2) & "ASK" & Chr(1))
+                    Assert.NotNull(ask)
+                    ' The workstation of alice hands in her zip.
+                    Dim zipPath As String = Path.Combine(NewTempDir(), "alice-1.zip")
+                    Using zip As New Ionic.Zip.ZipFile()
+                        zip.AddFile(NewFile("my essay"), ".")
+                        zip.Save(zipPath)
+                    End Using
+                    Dim workstation As New FileTransferClient.Client With {.RemoteIP = "127.0.0.1", .RemotePort = CInt(ask.Split(Chr(1))(1)), .FileName = zipPath, .FileNameForServer = "alice-1.zip"}
+                    workstation.Connect()
+                    workstation.Send()
+                    Assert.True(WaitFor(Function() Directory.GetFiles(folder, "essay.txt", SearchOption.AllDirectories).Length = 1, 15000))
+                    Dim received As String = Directory.GetFiles(folder, "essay.txt", SearchOption.AllDirectories)(0)
+                    Assert.StartsWith("alice-", Path.GetFileName(Path.GetDirectoryName(received)))
+                    Assert.Equal("my essay", File.ReadAllText(received))
+                    workstation.Cleanup()
+                Finally
+                    form.Close()
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub SendFileConsoleZipsUploadsAndAsksTheServerToDeliver()
+            Dim recv As String = NewTempDir() & Path.DirectorySeparatorChar
+            Dim server As New FileTransferServer.Server With {.Direction = FileTransferDll.FileDirection.RECV, .RecvFolder = recv, .Port = DorbeRoTests.FreePort()}
+            server.Listen("TaltetraFileTransfer")
+            Using client As New PipeServer("IMPERONPC" & Session, Function(r) If(r.StartsWith("UPLOADFILEFORTRANSFER"), "127.0.0.1:" & server.Port & ",remote1", "True"))
+                Dim form As New Global.DorbeRo.FRMSendFile
+                form.Show()
+                Try
+                    Application.DoEvents()
+                    Dim file As String = NewFile("worksheet")
+                    PickFile(Find(Of Control)(form, "FileFolderBrowser1"), file)
+                    Find(Of Button)(form, "btnSend").PerformClick()
+                    Assert.True(WaitFor(Function() client.First("SENDFILE" & Chr(2)) IsNot Nothing, 20000))
+                    Dim command As String() = client.First("SENDFILE" & Chr(2)).Substring(9).Split(Chr(1))
+                    ' Temp archive, save path, run flag, user, password, parameters, file to run, remote name, True, files.
+                    Assert.Equal({".\", "False", "", "", "", "", "remote1", "True", file}, command.Skip(1).ToArray())
+                    Dim uploaded As String = Path.Combine(recv, Path.GetFileName(command(0)))
+                    Assert.Equal({"essay.txt"}, ZipEntries(uploaded).ToArray())
+                Finally
+                    form.Close()
+                    server.Stop()
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CollectFileWorkstationHandsInThePickedFile()
+            Dim recv As String = NewTempDir() & Path.DirectorySeparatorChar
+            Dim console As New FileTransferServer.Server With {.Direction = FileTransferDll.FileDirection.RECV, .RecvFolder = recv, .Port = DorbeRoTests.FreePort()}
+            console.Listen("TaltetraFileTransfer")
+            Dim file As String = NewFile("handed in")
+            ' The user picks the file in the chooser and presses Select.
+            Dim user As New Timer With {.Interval = 300}
+            AddHandler user.Tick,
+                Sub()
+                    Dim chooser As Form = Application.OpenForms.OfType(Of Global.DorbeRo.FRMSendFile)().FirstOrDefault()
+                    If chooser Is Nothing OrElse Not chooser.Visible Then Return
+                    user.Stop()
+                    PickFile(Find(Of Control)(chooser, "FileFolderBrowser1"), file)
+                    Find(Of Button)(chooser, "btnChooserSelect").PerformClick()
+                End Sub
+            user.Start()
+            Try
+                Dim runner As New Global.DorbeRo.clsFileRunner
+                runner.SendFileToConsole({"COLLECTFILE_WORKSTATION", "english", "127.0.0.1", console.Port.ToString(), "Hand in your essay"})
+                Dim handedIn As String() = Directory.GetFiles(recv, Environment.UserName & "-*" & Global.DorbeRo.clsFileRunner.zipFileExtention)
+                Assert.Single(handedIn)
+                Assert.Equal({"essay.txt"}, ZipEntries(handedIn(0)).ToArray())
+            Finally
+                user.Dispose()
+                console.Stop()
+            End Try
+        End Sub
+
+    End Class
+
+End Namespace
