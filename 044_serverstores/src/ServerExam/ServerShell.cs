@@ -160,7 +160,7 @@ namespace ServerExam
                 case "SendToStatusClient":
                     if (args.Length > 0)
                     {
-                        return string.Format("{0}{1}{2}","SendToStatusClient", '@', args);
+                        return string.Format("{0}{1}{2}","SendToStatusClient", '@', string.Join("@", args));
                     }
                     break;
                 case "AddGradeScheme":

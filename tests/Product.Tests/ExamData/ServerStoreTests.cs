@@ -166,6 +166,7 @@ namespace Product.Tests.ExamData
                 Assert.Equal("True", Run(shell, "RemoveFile@0"));
                 Assert.Equal("", Run(shell, "GetFileKeys"));
                 Assert.Null(shell.ExamCommand("NoSuchCommand@1"));
+                Assert.Equal("SendToStatusClient@pc1@7", Run(shell, "SendToStatusClient@pc1@7"));
             }
             finally
             {
