@@ -2,21 +2,33 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Reflection;
 using System.Security.Cryptography;
 using System.Text;
 using ApplicationDataDLL;
 using ConnectionServiceClient;
 using ConnectionServiceClient.Services;
+using Definitions;
 using DorsaTra;
 using ExamData;
 using GarneRo.Core;
+using GarneRo.Core.Stats;
 using log4net;
+using Newtonsoft.Json.Linq;
 using Server;
+using Server.CleverService;
+using Server.ClientRequests;
 using Server.Controllers;
+using Server.Controllers.Stats;
 using Server.Data;
+using Server.ModelConverters;
+using Server.ServerEventing;
 using Server.Services;
+using Server.Services.GroupServices;
+using Server.Services.Stats;
 using ServerExam;
+using TaltetraCommon;
 
 namespace CyviVik
 {
@@ -34,6 +46,7 @@ namespace CyviVik
         private AccessProxy _accessProxy;
         private ILessonExpirer _lessonExpirer;
         private ServerShell _examShell;
+        private ServerEventDispatcher _eventDispatcher;
         private Configuration _connectionConfiguration;
         private CloudConnectorWatchdog _connectionWatchdog;
 
@@ -63,20 +76,72 @@ namespace CyviVik
             var auditLogger = new CloudActionLoggerService(MessageHandler);
             var lessonsService = new LessonsService(groups, settings);
             _lessonExpirer = new LessonExpirer(ApplicationData.Policies, MessageHandler, lessonsService, new PolicyToGroupFinder(groups), groups, auditLogger, Clients, settings);
+            _eventDispatcher = new ServerEventDispatcher(ApplicationData.Licence.ActivationCode);
+            Action<IEnumerable<string>> lessonStarted = null, lessonEnded = null;
+            LessonEvents.RegisterLessonStarted(_eventDispatcher, ref lessonStarted);
+            LessonEvents.RegisterLessonEnded(_eventDispatcher, ref lessonEnded);
+            lessonsService.LessonStarted = lessonStarted;
+            lessonsService.LessonEnded = lessonEnded;
+            var policies = ApplicationData.Policies;
+            var clientChannel = new ClientChannel(MessageHandler);
+            var groupPolicyService = new GroupPolicyService(new AppliedGroupPolicyCalculator(groups, policies), clientsInGroups);
+            var sisImportService = new SisImportService();
+            var injector = new GroupsInjector(AddGroups, rights => rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight), RemoveGroups,
+                (name, members, who) => ChangeGroupMembers(name, g => g.GroupMembers.RemoveAll(m => members.Any(r => r.MemberName == m.MemberName && r.MemberFilterType == m.MemberFilterType))),
+                (name, members, who) => ChangeGroupMembers(name, g => g.GroupMembers.AddRange(members)), "server");
+            var sisConfiguration = new CleverConfigurationPersister(modLockFile.ReadOrWriteEncryptedTextFile, CleverService.EncryptedFilename, sisImportService);
+            var groupAccessService = new GroupAccessService(injector, userSearch, sisConfiguration, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList);
+            var groupNamingService = new GroupNamingService(groups);
+            var groupsBuilder = new ClsGroupsBuilder(ApplicationData);
+            var groupCreationService = new GroupCreationService(groups, groupsBuilder, injector, groupAccessService, groupNamingService);
+            var groupDeletionService = new GroupDeletionService(groups, injector);
+            var googleClassroom = new GoogleClassroomController(settings);
+            var clientStats = new ClientStatsMessageHandler(MessageHandler);
+            var deviceStorage = new DeviceStorageService();
+            clientStats.RegisterConsumer(typeof(DriveStats), deviceStorage);
+            var inventoryStore = new InventoryStore(Path.Combine(string.IsNullOrEmpty(settings.LogFileLocation) ? ApplicationData.DataFolder : settings.LogFileLocation, "Inventory"), Clients);
+            var deviceStats = new DeviceStatsAggregator(new IDeviceStatsProvider[] { deviceStorage, new InventoryStatsProvider(inventoryStore) });
             var controllers = new List<object>
             {
                 new GroupDataController(groups, settings, clientsInGroups, accessRights),
-                new LessonsController(_lessonExpirer, groups, accessRights, auditLogger, lessonsService)
+                new LessonsController(_lessonExpirer, groups, accessRights, auditLogger, lessonsService),
+                new AllowedWebsitesController(groups, policies, accessRights, auditLogger, MessageHandler, _lessonExpirer, lessonsService),
+                new ClientController(Clients, groups, clientsInGroups, accessRights),
+                googleClassroom,
+                new GroupActionController(accessRights, settings, new ActionPolicyItemService(MessageHandler, accessRights, groups, policies)),
+                new GroupManagementController(accessRights, groupCreationService,
+                    new GroupSyncService(groups, groupsBuilder, groupCreationService, groupAccessService, groupNamingService, groupDeletionService), groupDeletionService, googleClassroom),
+                new GroupPoliciesController(groups, policies, accessRights, new FilterOutManagedPoliciesThatAreEnabledOnEntireNetwork(
+                    () => groups.FirstOrDefault(g => g.GroupNameAndType.GroupType == GroupType.EntireNetwork)?.GroupPolicies ?? new List<clsGroupPolicy>())),
+                new LegacyClientController(Clients, clientChannel, groupPolicyService, accessRights),
+                new LogOnController(new LogOnService(MessageHandler), accessRights),
+                new ManageController(MessageHandler, new TimeCalculator(), settings, accessRights, new SendMessageService(MessageHandler, Clients, new RichTextConverter()),
+                    auditLogger, groups, new ADAccess(), Clients, lessonsService),
+                new PeerConnectionController(Clients, clientChannel, accessRights),
+                new PoliciesController(new PoliciesService(ApplicationData)),
+                new SensitiveUsersController(settings, ApplicationData.SaveSettings),
+                new ServerDetailsController(ApplicationData),
+                new ServerEventsController(_eventDispatcher, accessRights),
+                new ThumbnailController(Clients, clientChannel, groupPolicyService, accessRights, ApplicationData),
+                new ClientStatsController(Clients),
+                new DeviceController(accessRights, deviceStats),
+                new GroupStatsController(groups),
+                new LicenseStatsController(ApplicationData, Clients, new ClientLicensing(() => ApplicationData.Licence, Clients))
             };
-            webApi?.WrapConnectionServiceApiControllersWithWebApis(controllers, requestContextBuilder, accessRights);
 
             MessageHandler.Register(new ApplicationDataMessageHandler(ApplicationData));
             MessageHandler.Register(new InformationService(ActiveClientKeys, SendMessageToAllClients, SendMessageToClient, GetDataSources));
+            MessageHandler.Register(sisImportService);
+            MessageHandler.Register(new CleverMessageRouter(new CleverService(new CleverClientProvider(), sisConfiguration, injector,
+                new RemoteDistrictAppTokenProvider(LicenceServerUri(), WebRequest.Create, () => ApplicationData.Licence.ActivationCode),
+                () => groups.CopyOfGroupList, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList, sisImportService)));
+            clientStats.RegisterWithMessageHandler();
             _examShell = new ServerShell();
             foreach (var command in ExamCommandNames())
                 MessageHandler.RegisterClientMessageHandler(command, ClientAuthLevel.Console, p => p.ReturnData = _examShell.ExamCommand(string.IsNullOrEmpty(p.TheData) ? command : command + "@" + p.TheData));
 
             StartConnectionServiceClient(settings, userSearch, requestContextBuilder, controllers);
+            webApi?.WrapConnectionServiceApiControllersWithWebApis(controllers, requestContextBuilder, accessRights);
             _lessonExpirer.StartThread();
         }
 
@@ -119,12 +184,52 @@ namespace CyviVik
             var tokens = new UserAccessTokenService(() => _connectionConfiguration.LicenseKey, () => _securityKey, Encrypt, Decrypt, new GarneRo.Core.TimeProvider(),
                 (user, permission) => CanUseLogViewer(rights, user, permission), userSearch);
             var gateKeeper = new ConsoleGateKeeper(() => rights.EveryonHasFullAccess, user => rights.GetAccessRightForEntity(user) != null);
-            var bindings = new RequestBindings(tokens, gateKeeper, new BoundRoutesService(), requestContextBuilder, _connectionConfiguration);
+            var boundRoutes = new BoundRoutesService();
+            var bindings = new RequestBindings(tokens, gateKeeper, boundRoutes, requestContextBuilder, _connectionConfiguration);
+            controllers.Add(new BoundRoutesController(boundRoutes));
+            controllers.Add(new UserAccessController(tokens, gateKeeper));
             controllers.ForEach(c => bindings.ImportRoutes(c));
             var factory = new CloudConnectorFactory(_connectionConfiguration, bindings, () => _connectionConfiguration.LicenseKey,
                 new ServerEventMessageBuilder(new Compressor(), new ConnectionServiceClient.JsonSerializer(), EventChunkSize, new MessageIdProvider()),
                 () => ApplicationData.Licence.ValidLicence);
-            _connectionWatchdog = new CloudConnectorWatchdog(bindings, factory, connector => { });
+            _connectionWatchdog = new CloudConnectorWatchdog(bindings, factory, _eventDispatcher.UseEventChannel);
+        }
+
+        private void AddGroups(IEnumerable<clsGroup> added, string data, string who)
+        {
+            var groups = ApplicationData.Groups;
+            foreach (var group in added)
+            {
+                var existing = groups.GroupFromGuid(group.GroupNameAndType.GroupGUID);
+                if (existing != null)
+                    groups.Remove(existing);
+                groups.Add(group);
+            }
+            groups.SaveChanges();
+        }
+
+        private void RemoveGroups(IEnumerable<string> groupGuids, string who)
+        {
+            var groups = ApplicationData.Groups;
+            foreach (var group in groupGuids.Select(groups.GroupFromGuid).Where(g => g != null).ToList())
+                groups.Remove(group);
+            groups.SaveChanges();
+        }
+
+        private void ChangeGroupMembers(string groupName, Action<clsGroup> change)
+        {
+            var groups = ApplicationData.Groups;
+            var group = groups.GroupFromGuid(groups.GroupGuidFromName(groupName));
+            if (group == null)
+                return;
+            change(group);
+            groups.SaveChanges();
+        }
+
+        private string LicenceServerUri()
+        {
+            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
+            return (File.Exists(configFile) ? (string)JObject.Parse(File.ReadAllText(configFile))["licence_server"]?["Url"] : null) ?? "http://127.0.0.1";
         }
 
         private static bool CanUseLogViewer(clsConsoleAccessRights rights, string user, FeaturePermission permission)

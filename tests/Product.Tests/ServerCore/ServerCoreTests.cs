@@ -32,6 +32,7 @@ namespace Product.Tests.ServerCore
         private static readonly string BaseDirectory = AppDomain.CurrentDomain.BaseDirectory;
         private static readonly string DataFolder = Path.Combine(BaseDirectory, "Data");
         private readonly string[] _files = { "SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml" };
+        private readonly Dictionary<string, byte[]> _shipped;
         private readonly ConnectionServiceServer _connectionService = new ConnectionServiceServer();
         private readonly WebEndpoint _endpoint = new WebEndpoint();
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
@@ -40,6 +41,8 @@ namespace Product.Tests.ServerCore
 
         public ServerCoreTests()
         {
+            // the program's Data folder ships Groups.xml and ManagedPolicies.xml: they are put back afterwards
+            _shipped = _files.Select(f => Path.Combine(DataFolder, f)).Where(File.Exists).ToDictionary(f => f, File.ReadAllBytes);
             MonoTrustStore.Trust(_connectionService.Certificate);
             var settings = new clsTaltetraSettings { ConsolePassword = "pw" };
             settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "head", CanUseLogViewer = 1, CanUseAllowList = true, CanUseBlockList = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
@@ -53,7 +56,11 @@ namespace Product.Tests.ServerCore
                 "<Time>2026-01-02T03:04:05</Time><Salt>0a0b0c0d0e0f1011</Salt><Items /><FormatVersion>2</FormatVersion></ManagedPolicy></ManagedPolicies>");
             // the server's licence record without an expiry date: it names the server but licenses nothing
             File.WriteAllText(Path.Combine(DataFolder, clsLicence2.LicenceFileName), "<Licence><EstablishmentName>School</EstablishmentName><ActivationCode>SCHOOL-1</ActivationCode></Licence>");
-            File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject { ["connection_service"] = new JObject { ["ServiceUrl"] = _connectionService.Url } }.ToString());
+            File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject
+            {
+                ["connection_service"] = new JObject { ["ServiceUrl"] = _connectionService.Url },
+                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ClosedPort() }
+            }.ToString());
             _endpoint.Run();
             _server.StartNow("AlroRia", _endpoint);
         }
@@ -63,8 +70,8 @@ namespace Product.Tests.ServerCore
             Stop();
             MonoTrustStore.Untrust(_connectionService.Certificate);
             _connectionService.Dispose();
-            foreach (var file in _files)
-                File.Delete(Path.Combine(DataFolder, file));
+            foreach (var file in _files.Select(f => Path.Combine(DataFolder, f)))
+                if (_shipped.TryGetValue(file, out var content)) File.WriteAllBytes(file, content); else File.Delete(file);
             File.Delete(Path.Combine(BaseDirectory, "config.json"));
         }
 
@@ -74,6 +81,15 @@ namespace Product.Tests.ServerCore
             _stopped = true;
             _server.StopNow();
             _endpoint.Dispose();
+        }
+
+        private static int ClosedPort()
+        {
+            var listener = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
         }
 
         private static void WaitFor(Func<bool> condition)
@@ -191,6 +207,32 @@ namespace Product.Tests.ServerCore
             var information = JObject.Parse(answers.Single(a => a.Item1 == "INFO_GET_RESPONSE").Item2)["clientInformation"];
             Assert.Equal("Windows 12", (string)information.Single(i => (int)i["clientId"] == 2)["os"]);
             Assert.StartsWith("GetMassStore\x01", answers.Single(a => a.Item1 == "GetMassStore").Item2);
+        }
+
+        [Fact]
+        public void CleverMessagesAreAnsweredThroughTheDispatchAndNeedTheLicenceServersToken()
+        {
+            var answers = new List<Tuple<string, string>>();
+            var console = new Client(1, (c, name, data) => { lock (answers) answers.Add(Tuple.Create(name, data)); });
+            _server.Clients.Add(console);
+            try
+            {
+                _server.MessageHandler.HandleReceivedData("CLEVER_GET_INFO\u0002district-1", console.ID);
+            }
+            finally
+            {
+                _server.Clients.Remove(console);
+            }
+            Assert.Equal("CLEVER_GET_INFO", answers.Single().Item1);
+            Assert.Equal("Unable to retrieve district app token", (string)JObject.Parse(answers.Single().Item2)["ErrorMessage"]);
+        }
+
+        [Fact]
+        public void TheRoutesOfTheOtherControllersAreReached()
+        {
+            Assert.Equal("School", (string)Json(Send(HttpMethod.Get, "connection-service-api/route/details"))["data"]["response"]["data"]["establishmentname"]);
+            var subscribed = Json(Send(HttpMethod.Post, "connection-service-api/route/serverevents/lesson-started", body: "{\"headers\":{\"user\":\"teacher\"},\"data\":{\"filterId\":\"f-1\",\"groupGuid\":\"g-1\"}}"));
+            Assert.Equal("Unauthorized access", (string)subscribed["data"]["response"]["description"]);
         }
 
         [Fact]
