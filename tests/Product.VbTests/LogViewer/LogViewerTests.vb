@@ -25,6 +25,9 @@ Namespace LogViewer
         Private ReadOnly m_Yesterday As String = Date.Today.AddDays(-1).ToString("yyyy-MM-dd")
         Private ReadOnly m_OldArgs As String() = Environment.GetCommandLineArgs()
         Private m_Main As FrmLogViewerMain
+        Private m_Answerer As System.Windows.Forms.Timer
+        Private ReadOnly m_Answers As New Queue(Of Action(Of Form))
+        Private ReadOnly m_Unexpected As New List(Of String)
 
         <DllImport("__Internal")>
         Private Shared Function mono_runtime_set_main_args(argc As Integer, argv As String()) As Integer
@@ -56,8 +59,10 @@ Namespace LogViewer
         Public Sub Dispose() Implements IDisposable.Dispose
             If m_Main IsNot Nothing AndAlso Not m_Main.IsDisposed Then m_Main.Close()
             Pump(20)
+            m_Answerer?.Dispose()
             mono_runtime_set_main_args(m_OldArgs.Length, m_OldArgs)
             Directory.Delete(m_Dir, True)
+            Assert.Empty(m_Unexpected)
         End Sub
 
         Private Sub WriteLog(logDate As String, user As String, ParamArray lines()() As String)
@@ -105,26 +110,37 @@ Namespace LogViewer
             Pump(5)
         End Sub
 
-        ''' <summary>Answers the modal dialogs that open next on this thread, one action each, in order.</summary>
-        Private Shared Function AnswerDialogs(ParamArray actions() As Action(Of Form)) As System.Windows.Forms.Timer
-            Dim queue As New Queue(Of Action(Of Form))(actions)
-            Dim answered As Form = Nothing
-            Dim timer As New System.Windows.Forms.Timer With {.Interval = 30}
-            AddHandler timer.Tick,
+        ''' <summary>
+        ''' Answers the modal dialogs that open next on this thread, one action each, in order. A dialog nothing was
+        ''' queued for is noted and every open dialog closed, so the test fails instead of hanging.
+        ''' </summary>
+        Private Sub AnswerDialogs(ParamArray actions() As Action(Of Form))
+            For Each a As Action(Of Form) In actions
+                m_Answers.Enqueue(a)
+            Next
+            If m_Answerer IsNot Nothing Then Return
+            Dim answered As New List(Of Form)
+            m_Answerer = New System.Windows.Forms.Timer With {.Interval = 30}
+            AddHandler m_Answerer.Tick,
                 Sub()
-                    If answered IsNot Nothing AndAlso Not answered.IsDisposed AndAlso answered.Visible Then Return
-                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                        If f.Modal AndAlso f.Visible AndAlso f IsNot answered AndAlso Not f.InvokeRequired Then
-                            answered = f
-                            If queue.Count = 1 Then timer.Stop()
-                            queue.Dequeue()(f)
-                            Return
-                        End If
-                    Next
+                    answered.RemoveAll(Function(d) d.IsDisposed OrElse Not d.Visible)
+                    Dim dialogs As Form() = Application.OpenForms.Cast(Of Form)().Where(Function(d) d.Modal AndAlso d.Visible AndAlso Not d.InvokeRequired).ToArray()
+                    Dim f As Form = dialogs.FirstOrDefault(Function(d) Not answered.Contains(d))
+                    If f Is Nothing Then Return
+                    answered.Add(f)
+                    If m_Answers.Count > 0 Then
+                        ' Run after this tick returns: Mono fires no tick while its timer's last one is running.
+                        Dim answer As Action(Of Form) = m_Answers.Dequeue()
+                        f.BeginInvoke(Sub() answer(f))
+                    Else
+                        m_Unexpected.Add(f.Text & ": " & CStr(f.GetType().GetField("msgbox_text", Flags)?.GetValue(f)))
+                        For Each d As Form In dialogs.Reverse()
+                            d.Close()
+                        Next
+                    End If
                 End Sub
-            timer.Start()
-            Return timer
-        End Function
+            m_Answerer.Start()
+        End Sub
 
         Private Shared Function Find(Of T As Control)(parent As Control) As IEnumerable(Of T)
             Dim all As New List(Of T)
@@ -147,6 +163,15 @@ Namespace LogViewer
                        Press(d, "Save")
                    End Sub
         End Function
+
+        ''' <summary>
+        ''' Answers the owner's save dialog with a file name. The dialog starts in the test folder: Mono's otherwise
+        ''' opens in the folder last used by any program (~/.mono/mwf_config), perhaps one since deleted, and refuses.
+        ''' </summary>
+        Private Sub AnswerSaveAs(owner As Form, fileName As String, ParamArray more() As Action(Of Form))
+            Member(Of SaveFileDialog)(owner, "SaveFileDialog1").InitialDirectory = m_Dir
+            AnswerDialogs({SaveAs(fileName)}.Concat(more).ToArray())
+        End Sub
 
         Private Function OpenMain() As FrmLogViewerMain
             m_Main = CType(DefaultForm("FrmLogViewerMain"), FrmLogViewerMain)
@@ -231,13 +256,12 @@ Namespace LogViewer
             Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
             Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
             ' A message box here would mean the browser could not be started.
-            Dim guard As System.Windows.Forms.Timer = AnswerDialogs(Sub(d) d.Close())
+            AnswerDialogs()
             Try
                 CallPrivate(m_Main, "tvWebsites_NodeDoubleClick", websites, New TreeNodeMouseEventArgs(websites.Nodes(1), MouseButtons.Left, 2, 0, 0, 0))
                 WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllText(opened).Length > 0)
                 Assert.Equal("http://www.example.org/", File.ReadAllText(opened).Trim())
             Finally
-                guard.Stop()
                 Environment.SetEnvironmentVariable("PATH", oldPath)
             End Try
         End Sub
@@ -266,7 +290,7 @@ Namespace LogViewer
                          results.Nodes.Cast(Of Node)().Select(Function(n) n.Text & " " & n.Cells(1).Text & " " & n.Cells(4).Text & " " & n.Cells(5).Text).OrderBy(Function(s) s).ToArray())
 
             Dim csv As String = Path.Combine(m_Dir, "search.csv")
-            AnswerDialogs(SaveAs(csv), Sub(d) Press(d, "OK"))
+            AnswerSaveAs(search, csv, Sub(d) Press(d, "OK"))
             CType(search.Controls.Find("btnExport", True)(0), Button).PerformClick()
             Assert.Equal(5, File.ReadAllLines(csv).Length)
             Assert.Contains(m_Today & ",bob,PC02,09:00:00,09:15:00,www.example.com", File.ReadAllLines(csv))
@@ -302,7 +326,7 @@ Namespace LogViewer
             Assert.Equal(Color.Green.ToArgb(), pie.GetPixel(40, 40).ToArgb())
 
             Dim csv As String = Path.Combine(m_Dir, "report.csv")
-            AnswerDialogs(SaveAs(csv), Sub(d) Press(d, "OK"))
+            AnswerSaveAs(report, csv, Sub(d) Press(d, "OK"))
             CType(report.Controls.Find("btnExport", True)(0), Button).PerformClick()
             Assert.Equal({"Count,Resource", "3,www.example.com", "1,www.example.org"}, File.ReadAllLines(csv))
         End Sub
@@ -350,7 +374,7 @@ Namespace LogViewer
             AnswerDialogs(Sub(d) Press(d, "Cancel"))
             Member(Of ButtonX)(m_Main, "btnPrint").PerformClick()
             Dim csv As String = Path.Combine(m_Dir, "day.csv")
-            AnswerDialogs(SaveAs(csv), Sub(d) Press(d, "OK"))
+            AnswerSaveAs(m_Main, csv, Sub(d) Press(d, "OK"))
             Member(Of ButtonX)(m_Main, "btnExport").PerformClick()
             Dim day As String() = File.ReadAllLines(csv)
             Assert.Contains("Date of log :    " & m_Today, day)
@@ -372,7 +396,7 @@ Namespace LogViewer
             Assert.Equal(1, RenderPages(Member(Of PrintDocument)(m_Main, "PrintDocument_entries")))
 
             csv = Path.Combine(m_Dir, "session.csv")
-            AnswerDialogs(SaveAs(csv), Sub(d) Press(d, "OK"))
+            AnswerSaveAs(m_Main, csv, Sub(d) Press(d, "OK"))
             Member(Of ButtonX)(m_Main, "btnExport").PerformClick()
             Dim session As String() = File.ReadAllLines(csv)
             Assert.Contains("Username :       alice", session)
@@ -392,7 +416,7 @@ Namespace LogViewer
             Assert.Equal(New Size(64, 40), viewer.TheImage.Size)
 
             Dim bmp As String = Path.Combine(m_Dir, "saved.bmp")
-            AnswerDialogs(SaveAs(bmp))
+            AnswerSaveAs(viewer, bmp)
             Member(Of ButtonItem)(viewer, "ButtonItem2").RaiseClick()
             Using saved As New Bitmap(bmp)
                 Assert.Equal(Color.Red.ToArgb(), saved.GetPixel(10, 10).ToArgb())
