@@ -363,6 +363,11 @@ Public Class FRMSendFile
                 .FileName = m_tempFileName
                 ' The server is given only the file name, not the local path.
                 .FileNameForServer = Path.GetFileName(m_tempFileName)
+
+                ' Chr(2) separates the command name from its arguments, and Chr(1) separates the
+                ' arguments. This string is sent to the server by FileComplete once the upload
+                ' finishes.
+                m_sendFileCommand = "SENDFILE" & Chr(2) & m_tempFileName & Chr(1) & paramsList & Chr(1) & remoteFilename & Chr(1) & True & Chr(1) & Join(zipFiles.ToArray, ", ")
                 .Connect()
 
                 ' The upload starts only when the connection succeeded. Otherwise FileComplete
@@ -370,11 +375,6 @@ Public Class FRMSendFile
                 If m_FileSender.IsConnected Then
                     .Send()
                 End If
-
-                ' Chr(2) separates the command name from its arguments, and Chr(1) separates the
-                ' arguments. This string is sent to the server by FileComplete once the upload
-                ' finishes.
-                m_sendFileCommand = "SENDFILE" & Chr(2) & m_tempFileName & Chr(1) & paramsList & Chr(1) & remoteFilename & Chr(1) & True & Chr(1) & Join(zipFiles.ToArray, ", ")
             End With
         End If
     End Sub

@@ -23,6 +23,11 @@ Namespace DorbeRo
             Return CType(form.Controls.Find(name, True)(0), T)
         End Function
 
+        ''' <summary>True once the form's Shown has filled its FileFolderBrowser (Desktop, My Documents, Computer).</summary>
+        Private Shared Function BrowserReady(form As Form) As Boolean
+            Return CType(Find(Of Control)(form, "FileFolderBrowser1").Controls(0), AdvTree).Nodes.Count = 3
+        End Function
+
         ''' <summary>Picks a file in a FileFolderBrowser as a user does: Computer, the root drive, then each folder.</summary>
         Private Shared Sub PickFile(browser As Control, filePath As String)
             Dim tree As AdvTree = CType(browser.Controls(0), AdvTree)
@@ -114,11 +119,12 @@ Namespace DorbeRo
             Dim recv As String = NewTempDir() & Path.DirectorySeparatorChar
             Dim server As New FileTransferServer.Server With {.Direction = FileTransferDll.FileDirection.RECV, .RecvFolder = recv, .Port = DorbeRoTests.FreePort()}
             server.Listen("TaltetraFileTransfer")
+            Assert.True(WaitFor(Function() server.Listening, 5000))
             Using client As New PipeServer("IMPERONPC" & Session, Function(r) If(r.StartsWith("UPLOADFILEFORTRANSFER"), "127.0.0.1:" & server.Port & ",remote1", "True"))
                 Dim form As New Global.DorbeRo.FRMSendFile
                 form.Show()
                 Try
-                    Application.DoEvents()
+                    Assert.True(WaitFor(Function() BrowserReady(form), 10000))
                     Dim file As String = NewFile("worksheet")
                     PickFile(Find(Of Control)(form, "FileFolderBrowser1"), file)
                     Find(Of Button)(form, "btnSend").PerformClick()
@@ -126,6 +132,7 @@ Namespace DorbeRo
                     Dim command As String() = client.First("SENDFILE" & Chr(2)).Substring(9).Split(Chr(1))
                     ' Temp archive, save path, run flag, user, password, parameters, file to run, remote name, True, files.
                     Assert.Equal({".\", "False", "", "", "", "", "remote1", "True", file}, command.Skip(1).ToArray())
+                    Assert.True(WaitFor(Function() server.NumClientsDone = 1, 10000))
                     Dim uploaded As String = Path.Combine(recv, Path.GetFileName(command(0)))
                     Assert.Equal({"essay.txt"}, ZipEntries(uploaded).ToArray())
                 Finally
@@ -140,13 +147,14 @@ Namespace DorbeRo
             Dim recv As String = NewTempDir() & Path.DirectorySeparatorChar
             Dim console As New FileTransferServer.Server With {.Direction = FileTransferDll.FileDirection.RECV, .RecvFolder = recv, .Port = DorbeRoTests.FreePort()}
             console.Listen("TaltetraFileTransfer")
+            Assert.True(WaitFor(Function() console.Listening, 5000))
             Dim file As String = NewFile("handed in")
             ' The user picks the file in the chooser and presses Select.
             Dim user As New Timer With {.Interval = 300}
             AddHandler user.Tick,
                 Sub()
                     Dim chooser As Form = Application.OpenForms.OfType(Of Global.DorbeRo.FRMSendFile)().FirstOrDefault()
-                    If chooser Is Nothing OrElse Not chooser.Visible Then Return
+                    If chooser Is Nothing OrElse Not chooser.Visible OrElse Not BrowserReady(chooser) Then Return
                     user.Stop()
                     PickFile(Find(Of Control)(chooser, "FileFolderBrowser1"), file)
                     Find(Of Button)(chooser, "btnChooserSelect").PerformClick()
@@ -155,6 +163,7 @@ Namespace DorbeRo
             Try
                 Dim runner As New Global.DorbeRo.clsFileRunner
                 runner.SendFileToConsole({"COLLECTFILE_WORKSTATION", "english", "127.0.0.1", console.Port.ToString(), "Hand in your essay"})
+                Assert.True(WaitFor(Function() console.NumClientsDone = 1, 10000))
                 Dim handedIn As String() = Directory.GetFiles(recv, Environment.UserName & "-*" & Global.DorbeRo.clsFileRunner.zipFileExtention)
                 Assert.Single(handedIn)
                 Assert.Equal({"essay.txt"}, ZipEntries(handedIn(0)).ToArray())
