@@ -48,19 +48,26 @@ namespace Product.Tests.Client
 
         private void Serve()
         {
+            // the next instance is made before the answered one goes, so the pipe keeps listening in between
+            var server = NewInstance();
             while (!_stop)
             {
-                using (var server = new NamedPipeServerStream(PipeConsoleChannel.PipePrefix + Id, PipeDirection.InOut, 1))
-                {
-                    server.WaitForConnection();
-                    if (_stop) return;
-                    var buffer = new byte[1 << 16];
-                    var message = Encoding.UTF8.GetString(buffer, 0, server.Read(buffer, 0, buffer.Length));
-                    lock (_received) _received.Add(message);
-                    var reply = Encoding.UTF8.GetBytes(_reply(message));
-                    server.Write(reply, 0, reply.Length);
-                }
+                server.WaitForConnection();
+                var next = NewInstance();
+                if (_stop) return;
+                var buffer = new byte[1 << 16];
+                var message = Encoding.UTF8.GetString(buffer, 0, server.Read(buffer, 0, buffer.Length));
+                lock (_received) _received.Add(message);
+                var reply = Encoding.UTF8.GetBytes(_reply(message));
+                server.Write(reply, 0, reply.Length);
+                server.Dispose();
+                server = next;
             }
+        }
+
+        private NamedPipeServerStream NewInstance()
+        {
+            return new NamedPipeServerStream(PipeConsoleChannel.PipePrefix + Id, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances);
         }
 
         public void Dispose()
@@ -721,6 +728,7 @@ namespace Product.Tests.Client
 
                 block.Enable(true);
                 Assert.True(blocked.WaitForExit(10000));
+                SpinWait.SpinUntil(() => { lock (asked) return asked.Count == 2; }, 10000);
                 block.Enable(false);
 
                 Assert.False(allowed.HasExited);
