@@ -18,15 +18,12 @@ using System.Web;
 using DataBroker;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using StandInCertificates;
 
 namespace ConnectionService
 {
-    public class HubConnection
+    public class HubConnection : SignalRConnection
     {
-        public string ConnectionId, LicenseKey, Version, Token;
-        public TlsRequest Stream;
-        public int Cursor;
+        public string LicenseKey, Version, Token;
     }
 
     public class Reply
@@ -35,15 +32,12 @@ namespace ConnectionService
         public JObject Body;
     }
 
-    public class ConnectionServiceServer : IDisposable
+    public class ConnectionServiceServer : SignalRHubServer<HubConnection>
     {
-        private readonly TlsHttpServer _server;
         private readonly ConcurrentDictionary<string, ConcurrentDictionary<int, byte[]>> _chunks = new ConcurrentDictionary<string, ConcurrentDictionary<int, byte[]>>();
 
-        public System.Security.Cryptography.X509Certificates.X509Certificate2 Certificate { get; } = SelfSignedCertificate.Create("127.0.0.1");
-        public string Url => $"https://127.0.0.1:{_server.Port}/";
+        public string Url => $"https://127.0.0.1:{Port}/";
         public bool AnswerHeartbeats { get; set; } = true;
-        public ConcurrentDictionary<string, HubConnection> Connections { get; } = new ConcurrentDictionary<string, HubConnection>();
         public ConcurrentQueue<string> Heartbeats { get; } = new ConcurrentQueue<string>();
         public ConcurrentQueue<JObject> ServerEvents { get; } = new ConcurrentQueue<JObject>();
         public ConcurrentQueue<Reply> Replies { get; } = new ConcurrentQueue<Reply>();
@@ -52,9 +46,8 @@ namespace ConnectionService
         public ConcurrentQueue<JObject> DeviceServerEvents { get; } = new ConcurrentQueue<JObject>();
         public ConcurrentQueue<string> DeviceTokens { get; } = new ConcurrentQueue<string>();
 
-        public ConnectionServiceServer(int port = 0)
+        public ConnectionServiceServer(int port = 0) : base(port)
         {
-            _server = new TlsHttpServer(Certificate, port, Handle);
         }
 
         /// <summary>Sends a request for a route, with its id and parameters, to every hub connection.</summary>
@@ -70,27 +63,7 @@ namespace ConnectionService
         public void Queue(string deviceId, JObject message) =>
             DeviceQueues.GetOrAdd(deviceId, _ => new ConcurrentQueue<JObject>()).Enqueue(message);
 
-        private void Push(HubConnection connection, JObject message, bool initialize = false)
-        {
-            lock (connection)
-            {
-                var envelope = new JObject { ["C"] = "d-" + (++connection.Cursor), ["M"] = message == null ? new JArray() : new JArray(message) };
-                if (initialize) envelope["S"] = 1;
-                try { connection.Stream.WriteChunk("data: " + envelope.ToString(Formatting.None) + "\n\n"); }
-                catch (Exception) { Drop(connection.ConnectionId); }
-            }
-        }
-
-        private void Drop(string connectionId)
-        {
-            if (Connections.TryGetValue(connectionId, out var connection) && connection.Stream != null)
-            {
-                try { connection.Stream.Stream.Dispose(); } catch (Exception) { }
-                connection.Stream = null;
-            }
-        }
-
-        private Task Handle(TlsRequest request)
+        protected override Task Handle(TlsRequest request)
         {
             var parts = request.Path.Trim('/').Split('/');
             if (parts.Length > 1 && parts[0] == "signalr")
@@ -134,58 +107,14 @@ namespace ConnectionService
             }
         }
 
-        private void HandleSignalR(TlsRequest request, string action)
+        protected override HubConnection Negotiate(string connectionId, TlsRequest request)
         {
-            var token = request.Query["connectionToken"] ?? "";
-            switch (action)
-            {
-                case "negotiate":
-                    var id = Guid.NewGuid().ToString();
-                    request.Headers.TryGetValue("token", out var connectionToken);
-                    Connections[id] = new HubConnection { ConnectionId = id, LicenseKey = request.Query["licensekey"], Version = request.Query["version"], Token = connectionToken };
-                    request.Answer(200, "application/json", new JObject
-                    {
-                        ["Url"] = request.Path.Substring(0, request.Path.LastIndexOf('/')),
-                        ["ConnectionToken"] = id, ["ConnectionId"] = id,
-                        ["KeepAliveTimeout"] = null, ["DisconnectTimeout"] = 30.0, ["ConnectionTimeout"] = 110.0,
-                        ["TryWebSockets"] = false, ["ProtocolVersion"] = request.Query["clientProtocol"],
-                        ["TransportConnectTimeout"] = 5.0, ["LongPollDelay"] = 0.0
-                    }.ToString());
-                    break;
-                case "connect":
-                case "reconnect":
-                    if (request.Query["transport"] != "serverSentEvents" || !Connections.TryGetValue(token, out var connection))
-                    {
-                        request.Answer(400, "text/plain", "Only server-sent events of a negotiated connection are served");
-                        break;
-                    }
-                    connection.Stream = request;
-                    request.BeginStream("text/event-stream");
-                    lock (connection) request.WriteChunk("data: initialized\n\n");
-                    Push(connection, null, initialize: action == "connect");
-                    break;
-                case "start":
-                    request.Answer(200, "application/json", "{\"Response\":\"started\"}");
-                    break;
-                case "ping":
-                    request.Answer(200, "application/json", "{\"Response\":\"pong\"}");
-                    break;
-                case "abort":
-                    Drop(token);
-                    request.Answer(200, "application/json", "");
-                    break;
-                case "send":
-                    var invocation = JObject.Parse(HttpUtility.ParseQueryString(request.BodyText)["data"]);
-                    request.Answer(200, "application/json", Invoke(token, invocation).ToString(Formatting.None));
-                    break;
-                default:
-                    request.Answer(404, "text/plain", "Not found");
-                    break;
-            }
+            request.Headers.TryGetValue("token", out var connectionToken);
+            return new HubConnection { ConnectionId = connectionId, LicenseKey = request.Query["licensekey"], Version = request.Query["version"], Token = connectionToken };
         }
 
         /// <summary>The hub's server methods, called by the server.</summary>
-        private JObject Invoke(string connectionId, JObject invocation)
+        protected override JObject Invoke(string connectionId, JObject invocation)
         {
             var args = (JArray)invocation["A"];
             var answer = new JObject { ["I"] = invocation["I"] };
@@ -231,12 +160,6 @@ namespace ConnectionService
                 zip.CopyTo(plain);
                 return plain.ToArray();
             }
-        }
-
-        public void Dispose()
-        {
-            _server.Dispose();
-            foreach (var id in Connections.Keys.ToList()) Drop(id);
         }
     }
 }

@@ -11,10 +11,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
-using System.Web;
-using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using StandInCertificates;
 
 namespace DataBroker
 {
@@ -27,21 +24,9 @@ namespace DataBroker
         public string Text { get { lock (Pages) return string.Concat(Pages.Values); } }
     }
 
-    public class DataBrokerServer : IDisposable
+    public class DataBrokerServer : SignalRHubServer<SignalRConnection>
     {
-        private class HubClient
-        {
-            public string ConnectionId;
-            public string ServerId;
-            public TlsRequest Stream;
-            public int Cursor;
-        }
-
-        private readonly TlsHttpServer _server;
-        private readonly ConcurrentDictionary<string, HubClient> _clients = new ConcurrentDictionary<string, HubClient>();
-
         public string Address => "127.0.0.1";
-        public int Port => _server.Port;
         public bool AnswerHeartbeats { get; set; } = true;
         public int Heartbeats;
         public int Joins;
@@ -51,43 +36,27 @@ namespace DataBroker
         public ConcurrentDictionary<string, JObject> Versions { get; } = new ConcurrentDictionary<string, JObject>();
         public ConcurrentDictionary<string, string> ClientStatus { get; } = new ConcurrentDictionary<string, string>();
         public ConcurrentDictionary<string, string> ClientCertificates { get; } = new ConcurrentDictionary<string, string>();
-        public System.Security.Cryptography.X509Certificates.X509Certificate2 Certificate { get; } = SelfSignedCertificate.Create("127.0.0.1");
 
-        public DataBrokerServer(int port = 0)
+        public DataBrokerServer(int port = 0) : base(port)
         {
-            _server = new TlsHttpServer(Certificate, port, Handle);
         }
 
         /// <summary>Calls a client method on every hub connection that joined the group of <paramref name="serverId"/>.</summary>
         public int Call(string serverId, string method, params object[] args)
         {
-            var targets = _clients.Values.Where(c => Groups.TryGetValue(c.ConnectionId, out var group) && group == serverId).ToList();
+            var targets = Connections.Values.Where(c => Groups.TryGetValue(c.ConnectionId, out var group) && group == serverId).ToList();
             foreach (var client in targets)
                 Push(client, new JObject { ["H"] = "InsightHub", ["M"] = method, ["A"] = JArray.FromObject(args) });
             return targets.Count;
         }
 
-        private void Push(HubClient client, JObject message, bool initialize = false)
+        protected override void Drop(string connectionId)
         {
-            lock (client)
-            {
-                var envelope = new JObject { ["C"] = "d-" + (++client.Cursor), ["M"] = message == null ? new JArray() : new JArray(message) };
-                if (initialize) envelope["S"] = 1;
-                try { client.Stream.WriteChunk("data: " + envelope.ToString(Formatting.None) + "\n\n"); }
-                catch (Exception) { Drop(client.ConnectionId); }
-            }
+            base.Drop(connectionId);
+            Groups.TryRemove(connectionId, out _);
         }
 
-        private void Drop(string connectionId)
-        {
-            if (_clients.TryRemove(connectionId, out var client))
-            {
-                Groups.TryRemove(connectionId, out _);
-                try { client.Stream.Stream.Dispose(); } catch (Exception) { }
-            }
-        }
-
-        private Task Handle(TlsRequest request)
+        protected override Task Handle(TlsRequest request)
         {
             if (request.ClientCertificate != null)
                 ClientCertificates[request.ClientCertificate.GetCertHashString()] = request.ClientCertificate.Subject;
@@ -125,57 +94,7 @@ namespace DataBroker
             request.Answer(200, "application/json", "");
         }
 
-        private void HandleSignalR(TlsRequest request, string action)
-        {
-            var token = request.Query["connectionToken"] ?? "";
-            switch (action)
-            {
-                case "negotiate":
-                    var id = Guid.NewGuid().ToString();
-                    request.Answer(200, "application/json", new JObject
-                    {
-                        ["Url"] = request.Path.Substring(0, request.Path.LastIndexOf('/')),
-                        ["ConnectionToken"] = id, ["ConnectionId"] = id,
-                        ["KeepAliveTimeout"] = null, ["DisconnectTimeout"] = 30.0, ["ConnectionTimeout"] = 110.0,
-                        ["TryWebSockets"] = false, ["ProtocolVersion"] = request.Query["clientProtocol"],
-                        ["TransportConnectTimeout"] = 5.0, ["LongPollDelay"] = 0.0
-                    }.ToString());
-                    break;
-                case "connect":
-                case "reconnect":
-                    if (request.Query["transport"] != "serverSentEvents")
-                    {
-                        request.Answer(400, "text/plain", "Only server-sent events are served");
-                        break;
-                    }
-                    var client = new HubClient { ConnectionId = token, ServerId = request.Query["serverid"], Stream = request };
-                    _clients[token] = client;
-                    request.BeginStream("text/event-stream");
-                    lock (client) request.WriteChunk("data: initialized\n\n");
-                    Push(client, null, initialize: action == "connect");
-                    break;
-                case "start":
-                    request.Answer(200, "application/json", "{\"Response\":\"started\"}");
-                    break;
-                case "ping":
-                    request.Answer(200, "application/json", "{\"Response\":\"pong\"}");
-                    break;
-                case "abort":
-                    Drop(token);
-                    request.Answer(200, "application/json", "");
-                    break;
-                case "send":
-                    var invocation = JObject.Parse(HttpUtility.ParseQueryString(request.BodyText)["data"]);
-                    request.Answer(200, "application/json", Invoke(token, invocation).ToString(Formatting.None));
-                    break;
-                default:
-                    request.Answer(404, "text/plain", "Not found");
-                    break;
-            }
-        }
-
-        /// <summary>The hub's server methods, called by a client.</summary>
-        private JObject Invoke(string connectionId, JObject invocation)
+        protected override JObject Invoke(string connectionId, JObject invocation)
         {
             var args = (JArray)invocation["A"];
             var answer = new JObject { ["I"] = invocation["I"] };
@@ -188,7 +107,7 @@ namespace DataBroker
                     break;
                 case "heartbeat":
                     Interlocked.Increment(ref Heartbeats);
-                    if (AnswerHeartbeats && _clients.TryGetValue(connectionId, out var client))
+                    if (AnswerHeartbeats && Connections.TryGetValue(connectionId, out var client))
                         Task.Run(() => Push(client, new JObject { ["H"] = "InsightHub", ["M"] = "HeartbeatResponse", ["A"] = new JArray(args[0]) }));
                     break;
                 case "version":
@@ -200,12 +119,6 @@ namespace DataBroker
                     break;
             }
             return answer;
-        }
-
-        public void Dispose()
-        {
-            _server.Dispose();
-            foreach (var id in _clients.Keys.ToList()) Drop(id);
         }
     }
 }
