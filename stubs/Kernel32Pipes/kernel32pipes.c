@@ -4,11 +4,13 @@
    the abstract namespace "win32-pipe:<NAMED_PIPE_SCOPE>:NAME" (NAMED_PIPE_SCOPE from the environment, empty by
    default), so message boundaries stay as in message-mode pipes; a message longer than the reader's buffer comes
    back in parts with ERROR_MORE_DATA. Also here: the few other calls the pipe code makes (security descriptor from
-   SDDL, performance counter, tick count, OpenProcess), MiniDumpWriteDump of dbghelp.dll (writes the process's
+   SDDL, performance counter, tick count, OpenProcess, the console's session id), user32's FindWindowEx (over the X
+   display), GetDiskFreeSpaceEx, MiniDumpWriteDump of dbghelp.dll (writes the process's
    /proc status and memory map) and VerifyPeer of the product's VerifyPeer.dll (trusts a peer process of the same
    user). Errors are reported like the real calls: a failure result and the Win32 error in errno, which Mono hands
    to Marshal.GetLastWin32Error. Handles are small integers. */
 #define _GNU_SOURCE
+#include <dlfcn.h>
 #include <errno.h>
 #include <pthread.h>
 #include <stddef.h>
@@ -19,11 +21,13 @@
 #include <signal.h>
 #include <sys/socket.h>
 #include <sys/stat.h>
+#include <sys/statvfs.h>
 #include <sys/un.h>
 #include <time.h>
 #include <unistd.h>
 
 #define ERROR_FILE_NOT_FOUND 2
+#define ERROR_PATH_NOT_FOUND 3
 #define ERROR_ACCESS_DENIED 5
 #define ERROR_INVALID_HANDLE 6
 #define ERROR_INVALID_PARAMETER 87
@@ -375,6 +379,9 @@ uint64_t GetTickCount64(void)
     return (uint64_t)ts.tv_sec * 1000ULL + (uint64_t)ts.tv_nsec / 1000000ULL;
 }
 
+/* Mono puts every process in session 0 (Process.SessionId), the session of this machine's console too. */
+uint32_t WTSGetActiveConsoleSessionId(void) { return 0; }
+
 intptr_t OpenProcess(uint32_t dwDesiredAccess, int bInheritHandle, uint32_t dwProcessId)
 {
     (void)dwDesiredAccess; (void)bInheritHandle;
@@ -411,4 +418,99 @@ int MiniDumpWriteDump(intptr_t hProcess, uint32_t ProcessId, intptr_t hFile, uin
     fclose(out);
     if (!ok) { errno = ERROR_ACCESS_DENIED; return 0; }
     return 1;
+}
+
+/* GetDiskFreeSpaceEx (DorsaTra's DriveSpace, which passes the first two characters of a path as the "drive"): the
+   figures of the file system that holds the nearest existing folder on the path; NULL or "" is the current folder */
+int GetDiskFreeSpaceEx(const char *lpDirectoryName, uint64_t *lpFreeBytesAvailable, uint64_t *lpTotalNumberOfBytes,
+                       uint64_t *lpTotalNumberOfFreeBytes)
+{
+    char path[4096];
+    snprintf(path, sizeof path, "%s", lpDirectoryName && lpDirectoryName[0] ? lpDirectoryName : ".");
+    struct statvfs fs;
+    while (statvfs(path, &fs) != 0) {
+        char *slash = strrchr(path, '/');
+        if (errno != ENOENT || !slash) { errno = ERROR_PATH_NOT_FOUND; return 0; }
+        slash[slash == path] = 0;
+    }
+    if (lpFreeBytesAvailable) *lpFreeBytesAvailable = (uint64_t)fs.f_bavail * fs.f_frsize;
+    if (lpTotalNumberOfBytes) *lpTotalNumberOfBytes = (uint64_t)fs.f_blocks * fs.f_frsize;
+    if (lpTotalNumberOfFreeBytes) *lpTotalNumberOfFreeBytes = (uint64_t)fs.f_bfree * fs.f_frsize;
+    return 1;
+}
+
+/* user32.dll's FindWindowEx over the X display of $DISPLAY (libX11 is opened at the first call): the next child of
+   hwndParent (the root window when 0) after hwndChildAfter (from the first when 0) whose class (WM_CLASS) and title
+   (WM_NAME) are those given, NULL matching any; 0 when there is none or no display. Window handles are X window ids. */
+typedef struct { char *res_name; char *res_class; } x_class_hint;
+static pthread_mutex_t x_lock = PTHREAD_MUTEX_INITIALIZER;
+static void *x_display;
+static unsigned long (*x_root_window)(void *);
+static int (*x_query_tree)(void *, unsigned long, unsigned long *, unsigned long *, unsigned long **, unsigned int *);
+static int (*x_get_class_hint)(void *, unsigned long, x_class_hint *);
+static int (*x_fetch_name)(void *, unsigned long, char **);
+static int (*x_free)(void *);
+static void *(*x_set_error_handler)(void *);
+static int (*x_sync)(void *, int);
+
+/* A window that goes while it is looked at gives an X error; Xlib's default handler would end the process. */
+static int x_ignore_error(void *display, void *event) { (void)display; (void)event; return 0; }
+
+static int x_open(void)
+{
+    if (x_display) return 1;
+    void *x11 = dlopen("libX11.so.6", RTLD_NOW);
+    if (!x11) return 0;
+    void *(*open_display)(const char *) = (void *(*)(const char *))dlsym(x11, "XOpenDisplay");
+    x_root_window = (unsigned long (*)(void *))dlsym(x11, "XDefaultRootWindow");
+    x_query_tree = (int (*)(void *, unsigned long, unsigned long *, unsigned long *, unsigned long **, unsigned int *))dlsym(x11, "XQueryTree");
+    x_get_class_hint = (int (*)(void *, unsigned long, x_class_hint *))dlsym(x11, "XGetClassHint");
+    x_fetch_name = (int (*)(void *, unsigned long, char **))dlsym(x11, "XFetchName");
+    x_free = (int (*)(void *))dlsym(x11, "XFree");
+    x_set_error_handler = (void *(*)(void *))dlsym(x11, "XSetErrorHandler");
+    x_sync = (int (*)(void *, int))dlsym(x11, "XSync");
+    if (open_display && x_root_window && x_query_tree && x_get_class_hint && x_fetch_name && x_free && x_set_error_handler && x_sync)
+        x_display = open_display(NULL);
+    return x_display != NULL;
+}
+
+static int x_matches(unsigned long w, const char *cls, const char *title)
+{
+    int ok = 1;
+    if (cls) {
+        x_class_hint hint = { NULL, NULL };
+        ok = x_get_class_hint(x_display, w, &hint) && hint.res_class && strcmp(hint.res_class, cls) == 0;
+        if (hint.res_name) x_free(hint.res_name);
+        if (hint.res_class) x_free(hint.res_class);
+    }
+    if (ok && title) {
+        char *name = NULL;
+        ok = x_fetch_name(x_display, w, &name) && name && strcmp(name, title) == 0;
+        if (name) x_free(name);
+    }
+    return ok;
+}
+
+intptr_t FindWindowEx(intptr_t hwndParent, intptr_t hwndChildAfter, const char *lpszClass, const char *lpszWindow)
+{
+    intptr_t found = 0;
+    pthread_mutex_lock(&x_lock);
+    unsigned long root, parent, *children = NULL;
+    unsigned int n = 0, i = 0;
+    void *handler = x_open() ? x_set_error_handler((void *)x_ignore_error) : NULL;
+    if (x_display && x_query_tree(x_display, hwndParent ? (unsigned long)hwndParent : x_root_window(x_display), &root, &parent, &children, &n)) {
+        if (hwndChildAfter) {
+            while (i < n && children[i] != (unsigned long)hwndChildAfter) i++;
+            i++;
+        }
+        for (; i < n && !found; i++)
+            if (x_matches(children[i], lpszClass, lpszWindow)) found = (intptr_t)children[i];
+    }
+    if (children) x_free(children);
+    if (x_display) {
+        x_sync(x_display, 0);
+        x_set_error_handler(handler);
+    }
+    pthread_mutex_unlock(&x_lock);
+    return found;
 }

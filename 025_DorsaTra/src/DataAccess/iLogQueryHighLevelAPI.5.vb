@@ -42,7 +42,7 @@ Namespace DataAccess
             warehouseLogsQuery.Outputs.AddField("Pages")
             warehouseLogsQuery.Outputs.AddField("Copies")
             Dim dictionary As New Dictionary(Of String, Object)()
-            AddCommonUserQueryParameters(dateOfRecord, computerName, userName, warehouseLogsQuery, dictionary, groupIds)
+            AddCommonUserQueryParameters(dateOfRecord, userName, computerName, warehouseLogsQuery, dictionary, groupIds)
             DirectCast(warehouseLogsQuery, RawQueryOperation).Params = dictionary
             ' This runs after AddCommonUserQueryParameters has added its conditions, so they are
             ' all joined with AND.
@@ -68,7 +68,7 @@ Namespace DataAccess
             warehouseLogsQuery.Outputs.AddField("TimeOfLog")
             warehouseLogsQuery.Outputs.AddField("Path")
             Dim dictionary As New Dictionary(Of String, Object)()
-            AddCommonUserQueryParameters(dateOfRecord, computerName, userName, warehouseLogsQuery, dictionary, groupIds)
+            AddCommonUserQueryParameters(dateOfRecord, userName, computerName, warehouseLogsQuery, dictionary, groupIds)
             DirectCast(warehouseLogsQuery, RawQueryOperation).Params = dictionary
             warehouseLogsQuery.Conditions.LinkParameters(Conditions.ParameterOperator.And)
             DirectCast(warehouseLogsQuery, RawQueryOperation).BindingType = GetType(UserDeletedLogsResult)
@@ -89,10 +89,10 @@ Namespace DataAccess
             ' Nothing, so it still goes to the ForGroups procedure.
             If groupIds IsNot Nothing Then
                 query = New ComplexQueryOperation("ds_sp_GetAllDataForUserAndDateForGroups")
-                query.Params = New With {.DateOfRecord = dateOfRecord, .UserName = user, .ComputerName = computer, .GroupIds = groupIds}
+                query.Params = New With {.dateOfLog = dateOfRecord, .user = user, .computer = computer, .groupid = groupIds}
             Else
                 query = New ComplexQueryOperation("ds_sp_GetAllDataForUserAndDate")
-                query.Params = New With {.DateOfRecord = dateOfRecord, .UserName = user, .ComputerName = computer}
+                query.Params = New With {.dateOfLog = dateOfRecord, .user = user, .computer = computer}
             End If
 
             query.BindingType = GetType(UserDataAllLogResult)
@@ -114,7 +114,7 @@ Namespace DataAccess
 
             ' The limit is passed through without the default applied for violation history.
             Dim value As IEnumerable(Of Object) = Await WarehouseLogs.ExecuteStoredProcedureAsync(New ComplexQueryOperation("ds_sp_GetAllDataForGroupAndDate") With {
-                .Params = New With {.DateOfRecord = dateOfRecord, .GroupIds = list, .Limit = limit},
+                .Params = New With {.dateOfLog = dateOfRecord, .groupid = list, .Limit = limit},
                 .BindingType = GetType(UserDataAllLogResult),
                 .Start = date1,
                 .End = date1.AddDays(1.0)
@@ -133,10 +133,10 @@ Namespace DataAccess
                 query = New ComplexQueryOperation("sp_GetViolationSessionHistoryForUserForGroups")
                 ' Unlike GetAllDataForUserAndDate, the names here are passed unchanged, so an
                 ' empty string reaches the procedure as it is.
-                query.Params = New With {.DateOfRecord = dateOfRecord, .UserName = userName, .ComputerName = computerName, .Limit = limit, .GroupIds = groupIds}
+                query.Params = New With {.dateOfLog = dateOfRecord, .user = userName, .computer = computerName, .Limit = limit, .groupid = groupIds}
             Else
                 query = New ComplexQueryOperation("sp_GetViolationSessionHistoryForUser")
-                query.Params = New With {.DateOfRecord = dateOfRecord, .UserName = userName, .ComputerName = computerName, .Limit = limit}
+                query.Params = New With {.dateOfLog = dateOfRecord, .user = userName, .computer = computerName, .Limit = limit}
             End If
 
             query.BindingType = GetType(ViolationSessionHistory)

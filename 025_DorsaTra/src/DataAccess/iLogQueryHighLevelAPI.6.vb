@@ -184,7 +184,7 @@ Namespace DataAccess
             Dim params As New Dictionary(Of String, Object)
 
             'add user parameters
-            AddCommonUserQueryParameters(userName, Nothing, Nothing, query, params, New List(Of Integer) From {groupId})
+            AddCommonUserQueryParameters(dateOfLog, userName, Nothing, query, params, New List(Of Integer) From {groupId})
 
             query.Params = params
             query.Conditions.LinkParameters(ParameterOperator.And)

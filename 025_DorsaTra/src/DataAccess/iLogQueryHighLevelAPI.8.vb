@@ -99,13 +99,13 @@ Partial Public Class iLogQueryHighLevelAPI
         If Not groups Is Nothing Then
             b = New ComplexQueryOperation("sp_GetAllDatesForUserForGroups")
             b.Params = New With {
-                    .UserId = userId,
-                    .Groups = groups
+                    .users = userId,
+                    .groupid = groups
                 }
         Else
             b = New ComplexQueryOperation("sp_GetAllDatesForUser")
             b.Params = New With {
-                .UserId = userId
+                .users = userId
             }
         End If
         b.BindingType = GetType(DistinctDateResult)
@@ -124,13 +124,13 @@ Partial Public Class iLogQueryHighLevelAPI
         If Not groups Is Nothing Then
             b = New ComplexQueryOperation("sp_GetAllDatesForComputersForGroups")
             b.Params = New With {
-                    .UserId = userId,
-                    .Groups = groups
+                    .hostnames = userId,
+                    .groupid = groups
                 }
         Else
             b = New ComplexQueryOperation("sp_GetAllDatesForComputers")
             b.Params = New With {
-                .UserId = userId
+                .hostnames = userId
             }
         End If
 
@@ -143,11 +143,11 @@ Partial Public Class iLogQueryHighLevelAPI
     End Function
 
     Public Async Function GetAllDatesForSpecific(ids As Integer(), type As LogTree.ItemType) As Task(Of IEnumerable(Of Object))
-        ' The ids are sent as Items, and the range from MinValue to MaxValue puts no date bound on
+        ' The ids are sent as @groups, and the range from MinValue to MaxValue puts no date bound on
         ' the result.
         Dim results = Await WarehouseLogs.ExecuteStoredProcedureAsync(New ComplexQueryOperation("sp_GetAllDatesForGroups") With {
             .Params = New With {
-                .Items = ids
+                .groups = ids
             },
             .BindingType = GetType(DistinctGroupDate),
             .Start = DateTime.MinValue,

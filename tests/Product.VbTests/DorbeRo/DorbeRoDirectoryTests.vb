@@ -119,6 +119,36 @@ Namespace DorbeRo
             End Using
         End Sub
 
+        <Fact>
+        Public Sub TestGetAdGroupsShowsTheGroupsAndTheTimeTaken()
+            Using ldap As New DorbeRoSlapd()
+                ' The program from a folder of its own whose config names the directory (Mono's setting
+                ' for the current domain): this machine's slapd.
+                Dim dir As String = NewTempDir()
+                For Each f As String In Directory.GetFiles(BinDir).Where(Function(n) Not n.EndsWith("DorbeRo.exe") AndAlso Not n.EndsWith("DorbeRo.exe.config"))
+                    Process.Start("/bin/ln", "-s """ & f & """ """ & dir & """").WaitForExit()
+                Next
+                File.Copy(Path.Combine(BinDir, "DorbeRo.exe"), Path.Combine(dir, "DorbeRo.exe"))
+                File.WriteAllText(Path.Combine(dir, "DorbeRo.exe.config"), File.ReadAllText(Path.Combine(BinDir, "DorbeRo.exe.config")).Replace("<configuration>",
+                    "<configuration><configSections><sectionGroup name=""mainsoft.directoryservices""><section name=""settings"" type=""System.Configuration.NameValueSectionHandler, System"" /></sectionGroup></configSections>" &
+                    "<mainsoft.directoryservices><settings><add key=""servername"" value=""127.0.0.1"" /><add key=""port"" value=""" & ldap.Port & """ /></settings></mainsoft.directoryservices>"))
+                Dim info As New ProcessStartInfo("mono", """" & Path.Combine(dir, "DorbeRo.exe") & """ " & Encode("TEST_GET_AD_GROUPS")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                info.EnvironmentVariables("XDG_DATA_HOME") = NewTempDir()
+                Dim p As Process = Process.Start(info)
+                Dim output = p.StandardOutput.ReadToEndAsync()
+                Try
+                    ' The user closes the message box that shows the result.
+                    Assert.True(WaitFor(Function() X11.CloseWindow("DorbeRo"), 30000))
+                    Assert.True(Ended(p, 10000))
+                    Dim lines As String() = output.Result.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    Assert.Matches("^Get AD Groups took \d+ms$", lines(0))
+                    Assert.Equal({"Running in session: " & Session, "Computer:Lab PCs", "User:Teachers"}, lines.Skip(1).Where(Function(l) Not l.StartsWith("Local:")).ToArray())
+                Finally
+                    If Not p.HasExited Then p.Kill()
+                End Try
+            End Using
+        End Sub
+
     End Class
 
 End Namespace

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.IO.Pipes
+Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Threading
 
@@ -130,5 +131,70 @@ Namespace DorbeRo
         End Sub
 
     End Class
+
+    ''' <summary>Windows of other programs on this X display: closing one as its close box does, or opening one of a class.</summary>
+    Friend Module X11
+        <DllImport("libX11.so.6")> Private Function XOpenDisplay(name As IntPtr) As IntPtr
+        End Function
+        <DllImport("libX11.so.6")> Private Function XCloseDisplay(display As IntPtr) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XDefaultRootWindow(display As IntPtr) As IntPtr
+        End Function
+        <DllImport("libX11.so.6")> Private Function XQueryTree(display As IntPtr, w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef count As Integer) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XFetchName(display As IntPtr, w As IntPtr, ByRef name As IntPtr) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XInternAtom(display As IntPtr, name As String, onlyIfExists As Boolean) As IntPtr
+        End Function
+        <DllImport("libX11.so.6")> Private Function XSendEvent(display As IntPtr, w As IntPtr, propagate As Boolean, mask As IntPtr, ev As Long()) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XFree(data As IntPtr) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XCreateSimpleWindow(display As IntPtr, parent As IntPtr, x As Integer, y As Integer, width As UInteger, height As UInteger, border As UInteger, borderColor As ULong, background As ULong) As IntPtr
+        End Function
+        <DllImport("libX11.so.6")> Private Function XSetClassHint(display As IntPtr, w As IntPtr, hint As IntPtr()) As Integer
+        End Function
+        <DllImport("libX11.so.6")> Private Function XFlush(display As IntPtr) As Integer
+        End Function
+
+        ''' <summary>
+        ''' Opens a connection with one top-level window of the class (WM_CLASS) given, as a program of that class does;
+        ''' closing the connection (XCloseDisplay) takes the window away.
+        ''' </summary>
+        Friend Function OpenWindowOfClass(className As String) As IntPtr
+            Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+            Dim w As IntPtr = XCreateSimpleWindow(display, XDefaultRootWindow(display), 0, 0, 100, 100, 0, 0, 0)
+            XSetClassHint(display, w, {Marshal.StringToHGlobalAnsi(className.ToLower()), Marshal.StringToHGlobalAnsi(className)})
+            XFlush(display)
+            Return display
+        End Function
+
+        Friend Sub CloseConnection(display As IntPtr)
+            XCloseDisplay(display)
+        End Sub
+
+        ''' <summary>Sends WM_DELETE_WINDOW to the top-level windows titled title; False when there is none.</summary>
+        Friend Function CloseWindow(title As String) As Boolean
+            Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
+            Dim root, parent, children As IntPtr, count As Integer, found As Boolean
+            XQueryTree(display, XDefaultRootWindow(display), root, parent, children, count)
+            For i As Integer = 0 To count - 1
+                Dim w As IntPtr = Marshal.ReadIntPtr(children, i * IntPtr.Size), name As IntPtr
+                If XFetchName(display, w, name) = 0 Then Continue For
+                If Marshal.PtrToStringAnsi(name) = title Then
+                    ' XClientMessageEvent: type ClientMessage (33), window, message_type, format 32, data(0).
+                    Dim ev(23) As Long
+                    ev(0) = 33 : ev(4) = w.ToInt64() : ev(5) = XInternAtom(display, "WM_PROTOCOLS", False).ToInt64() : ev(6) = 32
+                    ev(7) = XInternAtom(display, "WM_DELETE_WINDOW", False).ToInt64()
+                    XSendEvent(display, w, False, IntPtr.Zero, ev)
+                    found = True
+                End If
+                XFree(name)
+            Next
+            If children <> IntPtr.Zero Then XFree(children)
+            XCloseDisplay(display)
+            Return found
+        End Function
+    End Module
 
 End Namespace

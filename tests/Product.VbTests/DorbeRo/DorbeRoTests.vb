@@ -96,6 +96,22 @@ Namespace DorbeRo
         End Sub
 
         <Fact>
+        Public Sub RefreshBrowsersLooksThroughTheInternetExplorerWindowsWithoutFailing()
+            ' A window of Internet Explorer's frame class, with none of the document windows inside it that get refreshed.
+            Dim ie As IntPtr = X11.OpenWindowOfClass("IEFrame")
+            Try
+                Dim info As New ProcessStartInfo("mono", """" & Path.Combine(BinDir, "DorbeRo.exe") & """ " & Encode("REFRESHBROWSERS")) With {.UseShellExecute = False, .WorkingDirectory = NewTempDir()}
+                info.EnvironmentVariables("XDG_DATA_HOME") = NewTempDir()
+                Dim p As Process = Process.Start(info)
+                Assert.True(Ended(p, 20000))
+                ' A failure would be logged to c:\DorbeRoError.txt, a file of that name in the working folder here.
+                Assert.Empty(Directory.GetFiles(info.WorkingDirectory))
+            Finally
+                X11.CloseConnection(ie)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub ScreenshotUrlRepliesWithThePagesImage()
             Dim page As String = Path.Combine(NewTempDir(), "page.html")
             File.WriteAllText(page, "<html><body>Homework</body></html>")

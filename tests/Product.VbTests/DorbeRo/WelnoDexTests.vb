@@ -32,11 +32,28 @@ Namespace DorbeRo
             ' Outside a Terminal Services session the client is this machine, of no known type.
             Assert.Equal(Environment.MachineName, Global.WelnoDex.clsUtils.GetTSClientHostname)
             Assert.Equal(-1, Global.WelnoDex.clsUtils.GetTSClientType)
+            ' ... and its session is the console's, the one Mono gives every process.
+            Assert.Equal(Session, Global.WelnoDex.clsUtils.GetTSClientSessionID)
 
             Dim bootSeconds As Double = Double.Parse(File.ReadAllText("/proc/uptime").Split(" "c)(0), Globalization.CultureInfo.InvariantCulture)
             ' modMain is the library's Friend module.
             Dim upTime As Object = GetType(Global.WelnoDex.clsUtils).Assembly.GetType("WelnoDex.modMain").GetMethod("SystemUpTime").Invoke(Nothing, Nothing)
             Assert.InRange(CDbl(upTime), bootSeconds - 5, bootSeconds + 5)
+        End Sub
+
+        <Fact>
+        Public Sub GetFileVersionReadsTheProductVersionOfAnInstallerPackage()
+            Dim dir As String = NewTempDir()
+            Dim package As Func(Of String, String, String) =
+                Function(name, properties)
+                    Dim msi As String = Path.Combine(dir, name)
+                    Dim build As Process = Process.Start(New ProcessStartInfo("msibuild", """" & msi & """ -q ""CREATE TABLE `Property` (`Property` CHAR(72) NOT NULL, `Value` LONGCHAR NOT NULL PRIMARY KEY `Property`)"" " & properties) With {.UseShellExecute = False})
+                    build.WaitForExit()
+                    Return msi
+                End Function
+            Assert.Equal("314", Global.WelnoDex.clsUtils.GetFileVersion(package("setup.MSI", "-q ""INSERT INTO `Property` (`Property`, `Value`) VALUES ('ProductVersion', '3.1.4')""")))
+            ' A package without a ProductVersion has version 0.
+            Assert.Equal("0", Global.WelnoDex.clsUtils.GetFileVersion(package("empty.msi", "")))
         End Sub
 
         <Fact>

@@ -107,6 +107,40 @@ Namespace DorsaTra
             Assert.Equal("10:15:00", apps(0).Time)
         End Sub
         <Fact>
+        Public Sub InsertedActivity_IsListedByDateComputerPrinterAndUserDay()
+            ' The group queries match the day the group link was stored, which is the day a log arrives.
+            Dim day = DateTime.Now.ToString("yyyy-MM-dd")
+            AddLogs("kay", day,
+                    Raw("LogType=1", "ComputerName=pc10", "DateTimeStamp=14:00:00", "OpenedClosed=OPEN", "WindowCaption=Homework - Word"),
+                    Raw("LogType=2", "ComputerName=pc10", "DateTimeStamp=14:01:00", "WebsiteURL=http://news.example/"),
+                    Raw("LogType=4", "ComputerName=pc10", "DateTimeStamp=14:02:00", "DocumentTitle=map.pdf", "PrinterName=Library", "PrintoutCopies=1", "PrintoutPages=1"),
+                    Raw("LogType=5", "ComputerName=pc10", "DateTimeStamp=14:03:00", "DeletedFileName=C:\temp\old.txt"))
+            f.Proxy.iLogDataAccess.AddNewSecurityLog(New DTO.SecurityLog(String.Join(ChrW(1), {"1", "kay", "pc10", "logon"})))
+            Dim q = f.Proxy.iLogQueryAccess
+            Dim logonOf = Function() q.GetDistinctUserLogUsersAsync().Result.Cast(Of SecurityLogResult).SingleOrDefault(Function(r) r.Username = "kay")
+            ' The group links are stored apart from the logs: wait until the group's day lists them, and for the logon.
+            Dim groupDay = Function() q.GetAllDataForGroupAndDate(7, day, 100).ContinueWith(Function(t) t.Result.Where(Function(r) CType(r, UserDataAllLogResult).Username = "kay"))
+            f.Flush(groupDay, 4)
+            DalFixture.WaitFor(Function() logonOf() IsNot Nothing)
+
+            Dim userDay = Function() q.GetAllDataForUserAndDate(day, "pc10", "kay", Nothing)
+
+            Assert.Equal({"Delete C:\temp\old.txt", "Print map.pdf", "Website http://news.example/", "Window Homework - Word"},
+                         userDay().Result.Cast(Of UserDataAllLogResult).Select(Function(r) r.Type & " " & r.Details).OrderBy(Function(t) t))
+            Assert.Equal({day}, q.GetAllDatesForUser({"kay"}, {7}.ToList()).Result.Cast(Of DistinctDateResult).Select(Function(d) d.DateOfLog))
+            Assert.Equal({day}, q.GetAllDates({"pc10"}, Nothing).Result.Cast(Of DistinctDateResult).Select(Function(d) d.DateOfLog))
+            Assert.Contains(Date.Parse(day), q.GetAllDatesForSpecific({7}, LogTree.ItemType.Group).Result.Cast(Of DistinctGroupDate).Select(Function(d) d.DateOfRecord))
+            Assert.Equal("pc10", CType(Assert.Single(q.GetComputersForUser("kay", day, {7}.ToList()).Result), DistinctComputer).Computer)
+            Assert.Contains("Library", iLogQueryHighLevelAPI.DistinctPrinters().Result)
+            Dim deleted = CType(Assert.Single(q.GetUserDeletedLogs(day, "pc10", "kay", {7}.ToList()).Result), UserDeletedLogsResult)
+            Assert.Equal({"14:03:00", "C:\temp\old.txt"}, {deleted.TimeOfLog, deleted.Path})
+            Assert.Equal(4, groupDay().Result.Count())
+            Dim site = CType(Assert.Single(q.GetWebsiteLogs(New DTO.LogViewerQuery With {.DateStart = Date.Parse(day), .DateEnd = Date.Parse(day), .User = "kay"}, 10).Result), WebsiteResult)
+            Assert.Equal("http://news.example/", site.URL)
+            Dim logon = logonOf()
+            Assert.Equal({day, "pc10", "1", "logon"}, {logon.DateOfLog, logon.ComputerName, CStr(logon.Action), logon.ExtraInfo})
+        End Sub
+        <Fact>
         Public Sub Reports_CountTopApplicationsAndSerialise()
             Dim launch = Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:00:00", "PathNameOfExe=word.exe")
             AddLogs("dan", "2026-04-01", launch, launch, Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:30:00", "PathNameOfExe=paint.exe"))
@@ -121,6 +155,19 @@ Namespace DorsaTra
             Assert.Empty(r.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-03-31", "", "2026-04-01", "07:00:00", ""}), 0, "")).Result)
         End Sub
 
+        <Fact>
+        Public Sub ViolationCountBySeverity_CountsAndListsTheViolations()
+            Dim violation = Function(time As String, reason As String, severity As Integer) Raw("LogType=3", "ComputerName=pc11", "DateTimeStamp=" & time, "ViolationReason=" & reason, "ViolationSeverityLevel=" & severity)
+            AddLogs("ola", "2026-07-01", violation("09:00:00", "game", 2), violation("09:05:00", "game", 2), violation("09:10:00", "chat", 1))
+            Dim r = f.Proxy.iLogReportAccess
+            Dim request = Function(custom As String, extended As Boolean) New DTO.ReportRequest(LogViewerReportType.ViolationCountBySeverity, String.Join(ChrW(1), {"", "ola", "", "2026-07-01", "", "", "", custom}), 0, "", extended)
+            f.Flush(Function() r.PerformReport(request("", True)), 3)
+
+            Assert.Equal({"2 Severe", "1 Moderate"}, r.PerformReport(request("", False)).Result.Cast(Of TopViolationsSeverity).Select(Function(v) v.Total & " " & v.Severity.ToString()))
+            Assert.Equal({"09:00:00", "09:05:00"}, r.PerformReport(request("Severe", True)).Result.Cast(Of ExtendedViolation).Select(Function(v) v.TimeOfLog).OrderBy(Function(t) t))
+            Assert.Equal({"chat", "game", "game"}, f.Proxy.iLogQueryAccess.GetDistinctViolationsForDetailsAsync("2026-07-01", "ola", 7).Result.Cast(Of ViolationSummaryResult).Select(Function(v) v.Reason).OrderBy(Function(t) t))
+            Assert.Equal(2, f.Proxy.iLogQueryAccess.GetViolationSessionHistoryForUser("2026-07-01", "pc11", "ola", Nothing, 2).Result.Count())
+        End Sub
         <Fact>
         Public Sub UpdateData_ChangesTheViolationFoundByItsRecordId()
             AddLogs("cat", "2026-04-02", Raw("LogType=3", "ComputerName=pc4", "DateTimeStamp=11:00:00", "ViolationReason=game", "ViolationSeverityLevel=2"))
@@ -165,8 +212,9 @@ Namespace DorsaTra
             Dim images = Path.Combine(f.Folder, "Images")
             Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-40).ToString("yyyy-MM-dd")))
             Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")))
+            Dim refreshed = f.VideosRefreshed
             f.Proxy.BackupManager.DoBackupNow()
-            DalFixture.WaitFor(Function() f.VideosRefreshed > 0)
+            DalFixture.WaitFor(Function() f.VideosRefreshed > refreshed)
 
             Dim backup = Assert.Single(f.Proxy.EventLog.FetchEvents(Of BackupOperationEvent)())
             Assert.True(backup.Succeeded)
@@ -181,6 +229,29 @@ Namespace DorsaTra
             Assert.Equal({DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")}, Directory.GetDirectories(images).Select(Function(d) Path.GetFileName(d)))
         End Sub
 
+        <Fact>
+        Public Sub PerformExpiry_DropsLogsPastRetention_ThenVacuums()
+            AddLogs("pat", DateTime.Now.AddDays(-45).ToString("yyyy-MM-dd"), Raw("LogType=0", "ComputerName=pc12", "DateTimeStamp=10:00:00", "PathNameOfExe=old.exe"))
+            AddLogs("pat", DateTime.Now.ToString("yyyy-MM-dd"), Raw("LogType=0", "ComputerName=pc12", "DateTimeStamp=00:00:01", "PathNameOfExe=new.exe"))
+            Dim patLogs = Function() CType(f.Proxy.iLogReportAccess.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "pat", "", DateTime.Now.AddDays(-60).ToString("yyyy-MM-dd"), "", DateTime.Now.ToString("yyyy-MM-dd"), "23:59:59", ""}), 0, "")), Task(Of IEnumerable(Of Object)))
+            f.Flush(patLogs, 2)
+            Dim backup = f.Proxy.BackupManager
+            Dim vacuumed As DataAccessLayer.Models.QueueObjects.DataOperations.Vacuum.VacuumResult = Nothing
+            Dim original = backup.VacuumCompleteCallback
+            backup.VacuumCompleteCallback = Sub(result)
+                                                original(result)
+                                                vacuumed = result
+                                            End Sub
+            Try
+                backup.PerformExpiry()
+                DalFixture.WaitFor(Function() vacuumed IsNot Nothing)
+            Finally
+                backup.VacuumCompleteCallback = original
+            End Try
+
+            Assert.NotEmpty(vacuumed.Results)
+            Assert.Equal({"new.exe"}, patLogs().Result.Cast(Of TopApplications).Select(Function(a) a.Path))
+        End Sub
         <Fact>
         Public Sub MigrateFavoritesData_CopiesTheLegacyFavourites()
             Dim folder = Path.Combine(f.Folder, "legacy")

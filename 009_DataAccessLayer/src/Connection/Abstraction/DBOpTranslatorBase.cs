@@ -105,17 +105,18 @@ namespace DataAccessLayer.Connection.Abstraction
         }
 
         /// <summary>
-        /// Creates every table (with its primary key) and index of the schema
+        /// Creates every table (with its primary key) and index of the schema that the connection does not hold yet
         /// </summary>
         public bool CreateSchema(Schema schema)
         {
             TargetSchema = schema;
             var result = true;
-            foreach (var table in schema.Tables.Values)
+            foreach (var table in schema.Tables.Values.Where(t => !Schema.ContainsTable(t.Name)).ToList())
             {
                 result &= CreateTable(table, schema.GetPrimaryKeyForTable(table.Name));
             }
-            foreach (var index in schema.GetAllIndexes())
+            var existing = Schema.GetAllIndexes().Select(i => i.Name).ToList();
+            foreach (var index in schema.GetAllIndexes().Where(i => !existing.Contains(i.Name)).ToList())
             {
                 result &= CreateIndex(index);
             }

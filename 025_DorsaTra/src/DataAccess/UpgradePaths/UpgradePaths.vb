@@ -608,7 +608,7 @@ Namespace DataAccess.UpgradePaths
                         TransferData(Of SharpUserItem)(PreviousConnection, NewConnection, trans, sqlFetchUser, sqlInsertUser)
 
                         Dim sqlInsertIssue = "INSERT INTO SharpIssues (ID, Issue, CreatedDate, ContactDetails, Category, SubCategory, Severity, Status, IsRead, Notes) VALUES (@ID, @Issue, @CreatedDate, @ContactDetails, @Category, @SubCategory, @Severity, @Status, @IsRead, @Notes) "
-                        Dim sqlFetchIssue = "SELECT IssueID as 'ID', IssueContent as 'Issue', contactDetails as 'ContactDetails', catagory as 'Category', subcat as 'SubCategory', createdDate as 'UTCDateReported', severity as 'Severity', status as 'Status', beenRead as 'IsRead', notes as 'Notes' FROM SHARP_Issues"
+                        Dim sqlFetchIssue = "SELECT IssueID as 'ID', IssueContent as 'Issue', contactDetails as 'ContactDetails', catagory as 'Category', subcat as 'SubCategory', createdDate as 'CreatedDate', severity as 'Severity', status as 'Status', beenRead as 'IsRead', notes as 'Notes' FROM SHARP_Issues"
 
                         ' The anonymous type takes its member names from the properties, and these
                         ' must match the @ parameter names in sqlInsertIssue.
