@@ -38,7 +38,7 @@ namespace ApplicationDataDLL
         public List<string> SensitiveUsers { get; set; } = new List<string>();
         public bool ShowBuiltInComputerGroups { get; set; } = true;
         public bool ShowBuiltInUserGroups { get; set; } = true;
-        public clsEmailSettings EmailSettings { get; set; } = new clsEmailSettings();
+        public clsEmailSettings EmailsServerSettings { get; set; } = new clsEmailSettings();
 
         /// <summary>The cloud connection's settings.</summary>
         [Serializable]

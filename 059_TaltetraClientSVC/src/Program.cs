@@ -37,7 +37,7 @@ namespace TaltetraClientSVC
             var batchThread = new MessageBatchThread(batchProcessor);
             batchThread.Start();
 
-            var server = new ServerLink(settings["ServerAddress"] ?? "127.0.0.1", int.TryParse(settings["ServerPort"], out var port) ? port : 0);
+            var server = new ServerLink(settings["ServerAddress"] ?? "127.0.0.1", int.TryParse(settings["ServerPort"], out var port) ? port : 0, settings["PreSharedKey"] ?? "");
             var requestPump = new ClientRequestAdapter();
             requestPump.WireUpSendMessage(message => server.Send(message) ? "" : null);
             server.MessageReceived += message => Dispatch(requestPump, message);

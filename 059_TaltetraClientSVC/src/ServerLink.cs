@@ -1,7 +1,9 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Net.Sockets;
 using System.Reflection;
+using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using log4net;
@@ -10,22 +12,26 @@ namespace TaltetraClientSVC
 {
     /// <summary>
     /// The agent's TCP connection to the server: every message is a 4-byte little-endian length and UTF-8 text
-    /// (the framing the websocket proxy uses towards the same server). Reconnects until stopped.
+    /// (the framing the websocket proxy uses towards the same server). On connecting it proves the pre-shared key
+    /// (AUTHENTICATE_L2 with its salt, the answer to CHALLENGE_L2) and sends ANNOUNCE. Reconnects until stopped.
     /// </summary>
     public class ServerLink
     {
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         private readonly string _host;
         private readonly int _port;
+        private readonly string _preSharedKey;
+        private readonly string _salt = Hex(Guid.NewGuid().ToByteArray().Concat(Guid.NewGuid().ToByteArray()).ToArray());
         private readonly object _sendLock = new object();
         private volatile bool _stopped;
         private TcpClient _client;
         private Thread _thread;
 
-        public ServerLink(string host, int port)
+        public ServerLink(string host, int port, string preSharedKey = "")
         {
             _host = host;
             _port = port;
+            _preSharedKey = preSharedKey;
         }
 
         public event Action<string> MessageReceived;
@@ -71,11 +77,21 @@ namespace TaltetraClientSVC
                     _client = new TcpClient(_host, _port);
                     Log.InfoFormat("Connected to server {0}:{1}", _host, _port);
                     var stream = _client.GetStream();
+                    Send("AUTHENTICATE_L2\u0002" + _salt);
                     while (!_stopped)
                     {
                         var length = BitConverter.ToInt32(ReadExactly(stream, 4), 0);
                         if (length < 0) throw new InvalidDataException("Invalid message size " + length);
-                        MessageReceived?.Invoke(Encoding.UTF8.GetString(ReadExactly(stream, length)));
+                        var message = Encoding.UTF8.GetString(ReadExactly(stream, length));
+                        if (message.StartsWith("-1|CHALLENGE_L2\u0002"))
+                            Send("RESPONSE_L2\u0002" + ChallengeResponse(_preSharedKey, _salt, message.Substring("-1|CHALLENGE_L2\u0002".Length)));
+                        else if (message == "-1|SERVER_AUTH_L2\u0002OK")
+                        {
+                            Send("CLIENT_AUTH_L2\u0002OK");
+                            Send("ANNOUNCE\u0002" + string.Join("\u0003", Environment.MachineName, Environment.UserName, "", "", Assembly.GetExecutingAssembly().GetName().Version));
+                        }
+                        else
+                            MessageReceived?.Invoke(message);
                     }
                 }
                 catch (Exception ex)
@@ -86,6 +102,23 @@ namespace TaltetraClientSVC
                 if (!_stopped) Thread.Sleep(TimeSpan.FromSeconds(10));
             }
         }
+
+        /// <summary>SHA-512 a thousand and one times over the nonce, the pre-shared data, "753f" and the salt.</summary>
+        private static string ChallengeResponse(string preSharedKey, string salt, string nonce)
+        {
+            using (var sha = SHA512.Create())
+            {
+                var key = Encoding.ASCII.GetBytes(salt);
+                var nonceBytes = Encoding.ASCII.GetBytes(nonce);
+                var nonceHash = sha.ComputeHash(key.Concat(nonceBytes).ToArray());
+                var preShared = Encoding.ASCII.GetBytes(Hex(sha.ComputeHash(Encoding.UTF8.GetBytes(preSharedKey).Concat(nonceHash).ToArray())));
+                var hash = nonceBytes.Concat(preShared).Concat(Encoding.ASCII.GetBytes("753f")).Concat(key).ToArray();
+                for (var i = 0; i <= 1000; i++) hash = sha.ComputeHash(hash);
+                return Hex(hash);
+            }
+        }
+
+        private static string Hex(byte[] bytes) => BitConverter.ToString(bytes).Replace("-", "").ToLowerInvariant();
 
         private static byte[] ReadExactly(Stream stream, int count)
         {

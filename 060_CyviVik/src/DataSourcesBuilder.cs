@@ -19,6 +19,12 @@ namespace CyviVik
             return new DataSources(new MasterListDatabaseProvider(databaseBuilder), maxAge, new ServiceFactory(), transformFactory, lastIdService, streamableDataSourceConfig, fileSourceStatusService, isProvidingCapturesOnly);
         }
 
+        /// <summary>The log databases that the master list names, read again each time they are enumerated.</summary>
+        public static IEnumerable<IDatabase> Databases(IDatabaseBuilder builder)
+        {
+            return new[] { builder }.SelectMany(b => new MasterListDatabaseProvider(b).Databases());
+        }
+
         private class MasterListDatabaseProvider : Server.Data.IDatabaseProvider
         {
             private readonly IDatabaseBuilder _builder;

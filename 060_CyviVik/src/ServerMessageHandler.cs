@@ -66,6 +66,22 @@ namespace CyviVik
                 Log.WarnFormat("No handler for message {0}", command);
         }
 
+        /// <summary>Runs a console command "COMMAND\x02data" (as a settings profile names it) and gives its answer.</summary>
+        public string ExecuteConsoleCommand(string command)
+        {
+            var dataStart = command.IndexOf(DataTag);
+            var messageParams = new MessageParams(_clients.GetClientById)
+            {
+                DataForServer = command,
+                ClientSocketID = -1,
+                TheData = command.Substring(dataStart + 1),
+                ThisCommandArgs = new[] { command.Substring(0, dataStart) },
+                ReturnData = ""
+            };
+            ExecuteConsoleMessage(messageParams);
+            return messageParams.ReturnData;
+        }
+
         public void HandleReceivedData(string pDataForServer, int pClientSocketId = -1, int pConfirmationID = -1)
         {
             var dataStart = pDataForServer.IndexOf(DataTag);

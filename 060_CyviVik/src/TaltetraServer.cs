@@ -15,6 +15,7 @@ using ExamData;
 using GarneRo.Core;
 using GarneRo.Core.Stats;
 using log4net;
+using MsmProfiles;
 using Newtonsoft.Json.Linq;
 using Server;
 using Server.CleverService;
@@ -22,11 +23,15 @@ using Server.ClientRequests;
 using Server.Controllers;
 using Server.Controllers.Stats;
 using Server.Data;
+using Server.DataExtraction;
 using Server.ModelConverters;
+using Server.Reporting;
+using Server.Reporting.ResultsProviders;
 using Server.ServerEventing;
 using Server.Services;
 using Server.Services.GroupServices;
 using Server.Services.Stats;
+using Server.Services.Stats.DeviceHistory;
 using ServerExam;
 using TaltetraCommon;
 
@@ -49,12 +54,16 @@ namespace CyviVik
         private ServerEventDispatcher _eventDispatcher;
         private Configuration _connectionConfiguration;
         private CloudConnectorWatchdog _connectionWatchdog;
+        private Server.Email.EmailAlerts _emailAlerts;
+        private InsightReporting _reporting;
 
         public clsApplicationData ApplicationData { get; private set; }
 
         public Clients Clients { get; } = new Clients();
 
         public ServerMessageHandler MessageHandler { get; private set; }
+
+        public ClientListener ClientListener { get; private set; }
 
         public void StartNow(string serviceName, IWebApi webApi)
         {
@@ -101,6 +110,27 @@ namespace CyviVik
             clientStats.RegisterConsumer(typeof(DriveStats), deviceStorage);
             var inventoryStore = new InventoryStore(Path.Combine(string.IsNullOrEmpty(settings.LogFileLocation) ? ApplicationData.DataFolder : settings.LogFileLocation, "Inventory"), Clients);
             var deviceStats = new DeviceStatsAggregator(new IDeviceStatsProvider[] { deviceStorage, new InventoryStatsProvider(inventoryStore) });
+            var logFolder = string.IsNullOrEmpty(settings.LogFileLocation) ? ApplicationData.DataFolder : settings.LogFileLocation;
+            var logDatabases = new DatabaseBuilder(new ConnectionStrings(logFolder));
+            var captureDatabases = new global::Data.DatabaseAggregator(DataSourcesBuilder.Databases(logDatabases));
+            var logGroups = new global::Data.Core.Services.GroupService(logDatabases.GetGroupsDatabase());
+            var time = new GarneRo.Core.TimeProvider();
+            var deviceHistory = new DeviceHistoryProvider(new DeviceHistoryStore(Path.Combine(logFolder, "ComputerLoggingV2"), Clients, File.Exists, File.ReadAllLines),
+                new DeviceHistorySanatizer(TimeZoneInfo.Local), TimeZoneInfo.Local);
+            var settingsRetriever = new TaltetraSettingsRetriever(() => ApplicationData.TaltetraSettings);
+            var lockedSettings = new HashSet<string>();
+            var profileApplicator = new ProfileApplicator(new ISettingsHandler[] { new NamedPipeHandler(MessageHandler.ExecuteConsoleCommand, settingsRetriever) },
+                new SettingsProtector(lockedSettings.UnionWith, () => lockedSettings.ToList()));
+            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
+            var extractionSources = GetDataSources();
+            var dataExtraction = new DataExtractionService(
+                new DataExtractionApiService(ApplicationData.Licence.ActivationCode, new Server.DataExtraction.HttpClientWrapper(), File.Exists(configFile)
+                    ? JsonConfiguration.Parse<Server.Models.DataExtractionConfiguration>(File.ReadAllText(configFile), "data_extraction") : new Server.Models.DataExtractionConfiguration()),
+                new ReportingDataProvider(new ResultsProviderFactory(new Dictionary<string, IResultsProvider>
+                {
+                    ["captures"] = new DataExtractionCaptureDataProvider(extractionSources == null ? null : (Func<IEnumerable<global::Data.PseudoModels.Capture>>)extractionSources.GetCaptures),
+                    ["delete_logs"] = new DataExtractionDeleteLogsDataProvider(extractionSources == null ? null : (Func<IEnumerable<global::Data.Models.DeleteLog>>)extractionSources.GetDeleteLogs)
+                }), null));
             var controllers = new List<object>
             {
                 new GroupDataController(groups, settings, clientsInGroups, accessRights),
@@ -126,10 +156,24 @@ namespace CyviVik
                 new ClientStatsController(Clients),
                 new DeviceController(accessRights, deviceStats),
                 new GroupStatsController(groups),
-                new LicenseStatsController(ApplicationData, Clients, new ClientLicensing(() => ApplicationData.Licence, Clients))
+                new LicenseStatsController(ApplicationData, Clients, new ClientLicensing(() => ApplicationData.Licence, Clients)),
+                new CaptureStatsController(new CaptureAggregatorService(captureDatabases, accessRights, logGroups, time, new ServerDetailsService(ApplicationData.Licence.ActivationCode))),
+                new UserController(new UserAggregatorService(accessRights, captureDatabases, logGroups)),
+                new DeviceStatsController(deviceStorage, accessRights, deviceStats, time, Clients,
+                    new ClientsWithLogonTrailProvider(accessRights, new CachingDeviceLastInUseProvider(new DeviceLastInUseProvider(deviceHistory, time), time))),
+                new DeviceHistoryController(accessRights, deviceHistory),
+                new DataExtractionController(dataExtraction),
+                new ServerSettingsController(settingsRetriever, (profile, scheme) =>
+                {
+                    var result = profileApplicator.ApplyProfile(profile, scheme);
+                    return result.Success ? ConnectionServiceClient.ApiResponse.Successful(null, result.Description) : ConnectionServiceClient.ApiResponse.Failure(result.Description);
+                }),
+                new BlockedWebsitesController(groups, policies, accessRights, auditLogger, MessageHandler, _lessonExpirer, lessonsService)
             };
 
             MessageHandler.Register(new ApplicationDataMessageHandler(ApplicationData));
+            MessageHandler.Register(new ConsoleSettingsMessageHandler(ApplicationData));
+            MessageHandler.Register(new ConsoleCommandsMessageHandler(ApplicationData, MessageHandler, Clients, () => _reporting));
             MessageHandler.Register(new InformationService(ActiveClientKeys, SendMessageToAllClients, SendMessageToClient, GetDataSources));
             MessageHandler.Register(sisImportService);
             MessageHandler.Register(new CleverMessageRouter(new CleverService(new CleverClientProvider(), sisConfiguration, injector,
@@ -143,12 +187,20 @@ namespace CyviVik
             StartConnectionServiceClient(settings, userSearch, requestContextBuilder, controllers);
             webApi?.WrapConnectionServiceApiControllersWithWebApis(controllers, requestContextBuilder, accessRights);
             _lessonExpirer.StartThread();
+            _emailAlerts = new Server.Email.EmailAlerts(AppDomain.CurrentDomain.BaseDirectory, settings.EmailsServerSettings);
+            _reporting = new InsightReporting(ApplicationData.DataFolder, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json"), () => ApplicationData.Licence, GetDataSources());
+            _reporting.Start();
+            ClientListener = new ClientListener(MessageHandler, Clients);
+            ClientListener.Start();
         }
 
         public void StopNow()
         {
             Log.Info("Stopping the server");
+            ClientListener?.Stop();
             _lessonExpirer?.StopThread();
+            _reporting?.Dispose();
+            _emailAlerts?.Dispose();
             DisconnectFromConnectionService();
             _connectionWatchdog?.TimerCallback(null);
             if (_examShell != null)

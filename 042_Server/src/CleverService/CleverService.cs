@@ -27,7 +27,7 @@ namespace Server.CleverService
     {
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         private static readonly string DataDirectory = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data");
-        private static readonly string HistoryPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), @"Taltetra\GarneRo\Server");
+        private static readonly string HistoryPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Taltetra", "GarneRo", "Server");
 
         public static string EncryptedFilename => Path.Combine(DataDirectory, "cleverconfiguration.dat");
 

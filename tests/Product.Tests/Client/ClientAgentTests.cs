@@ -374,6 +374,7 @@ namespace Product.Tests.Client
                 {
                     var stream = agent.GetStream();
                     stream.ReadTimeout = 10000;
+                    Assert.StartsWith("AUTHENTICATE_L2\u0002", Encoding.UTF8.GetString(ReadExactly(stream, BitConverter.ToInt32(ReadExactly(stream, 4), 0))));
                     var request = Encoding.UTF8.GetBytes("-1|ClientRequest\u0001Echo\u0002{\"msgId\":\"7\",\"text\":\"h\u00e9\"}");
                     stream.Write(BitConverter.GetBytes(request.Length).Concat(request).ToArray(), 0, request.Length + 4);
                     var reply = Encoding.UTF8.GetString(ReadExactly(stream, BitConverter.ToInt32(ReadExactly(stream, 4), 0)));

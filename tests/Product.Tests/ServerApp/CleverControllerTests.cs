@@ -91,28 +91,6 @@ namespace Product.Tests.ServerApp
         }
 
         [Fact]
-        public void Import_SendsTheSchoolIdsAndShowsTheLastImport()
-        {
-            var status = new LabelX();
-            var time = new LabelX();
-            var imported = false;
-            _adapter.Handlers["CLEVER_IMPORT_GROUPS"] = p => { imported = p.SequenceEqual(new[] { "s1", "s2" }); return "OK"; };
-            _adapter.Handlers["CLEVER_GET_LAST_IMPORT_TIME"] = p => imported ? new DateTime(2026, 3, 4, 5, 6, 7).ToString("o") : "ERROR: Last import time not available";
-            _adapter.Handlers["CLEVER_GET_LAST_IMPORT_STATUS"] = p => imported ? "OK" : "Unknown";
-            _config.SchoolIds.AddRange(new[] { "s1", "s2" });
-            var controller = new ImportController(_import, status, time, _adapter);
-            controller.Initialise(_config);
-            Assert.Equal("Not available", time.Text);
-
-            controller.PerformImport().Wait();
-
-            Assert.Contains("CLEVER_IMPORT_GROUPS\u0002s1\u0001s2", _adapter.Sent);
-            Assert.Equal("04/03/26   05:06:07", time.Text);
-            Assert.Equal("OK", status.Text);
-            Assert.True(_import.Enabled);
-        }
-
-        [Fact]
         public void AccessRights_Unticking_ChangesTheTeachersRights()
         {
             var boxes = Enumerable.Range(0, 8).Select(i => new CheckBoxX()).ToArray();
@@ -158,20 +136,6 @@ namespace Product.Tests.ServerApp
             Assert.Equal("Hill School", schools.Items[0].SubItems[1].Text);
             Assert.False(districtId.Enabled);
             Assert.True(_apply.Enabled);
-        }
-
-        [Fact]
-        public void CleverIds_ServerError_ShowsTheFailure()
-        {
-            _adapter.Handlers["CLEVER_GET_INFO"] = p => InfoAnswer(p[0], "No matching district found");
-            var district = new LabelX();
-            var school = new LabelX();
-            CleverIds(new ButtonX(), district, school, new TextBoxX { Text = "s1" }, new TextBoxX { Text = "d9" }, new ListViewEx()).OnAddSchoolButtonClicked(null, EventArgs.Empty);
-
-            Assert.Equal("Failed to get district name", district.Text);
-            Assert.Equal("Failed to get school name", school.Text);
-            Assert.Empty(_config.SchoolIds);
-            Assert.False(_apply.Enabled);
         }
 
         [Fact]

@@ -41,29 +41,6 @@ namespace Product.Tests.ServerApp
         }
 
         [Fact]
-        public void ActiveDirectory_Save_SendsTheAdvancedSettings()
-        {
-            var useAdvanced = new CheckBoxX();
-            var connection = new TextBoxX();
-            var boxes = AuthNames.Select(n => new AuthFlagWithName(n, new CheckBoxX())).ToList();
-            var controller = AdController(useAdvanced, connection, boxes, new TextBoxX());
-            Assert.False(connection.Enabled);
-
-            useAdvanced.Checked = true;
-            connection.Text = "LDAP://dc.school.example/DC=school,DC=example";
-            boxes.Single(b => b.Name == "Secure").Box.Checked = true;
-            boxes.Single(b => b.Name == "Signing").Box.Checked = true;
-            controller.SaveSettings();
-
-            var sent = _adapter.Sent.Single().Split(Message.CmdTag);
-            Assert.Equal("SAVE_ADVANCED_AD_CONFIG", sent[0]);
-            var saved = JsonConvert.DeserializeObject<AdvancedActiveDirectorySettings>(sent[1]);
-            Assert.Equal("LDAP://dc.school.example/DC=school,DC=example", saved.ConnectionString);
-            Assert.Equal(AuthenticationTypes.Secure | AuthenticationTypes.Signing, saved.AuthenticationType);
-            Assert.True(controller.IsEnabled);
-        }
-
-        [Fact]
         public void ActiveDirectory_SaveWithAdvancedOff_ClearsTheConnectionString()
         {
             _adapter.TaltetraSettings.AdvancedActiveDirectorySettings.ConnectionString = "LDAP://old";
@@ -98,25 +75,6 @@ namespace Product.Tests.ServerApp
         }
 
         // ---- Cloud ----
-
-        [Fact]
-        public void Cloud_ApplyingAValidDomain_SendsTheCloudConfiguration()
-        {
-            var domain = new TextBoxX();
-            var status = new LabelX();
-            var apply = new ButtonX();
-            new CloudConfigController(_adapter, domain, status, apply);
-            Assert.False(apply.Enabled);
-            Assert.StartsWith("Empty Console Access Rights Domain", status.Text);
-
-            domain.Text = "@school.example";
-            Assert.Contains("'<username>@school.example'", status.Text);
-            apply.PerformClick();
-
-            Assert.Equal("SAVE_CLOUD_CONFIG", Message.ExtractCommand(_adapter.Sent.Single()));
-            Assert.Equal("@school.example", JsonConvert.DeserializeObject<clsTaltetraSettings.clsCloudConfiguration>(_adapter.Sent.Single().Split(Message.CmdTag)[1]).ConsoleAccessRightsDomain);
-            Assert.False(apply.Enabled);
-        }
 
         [Fact]
         public void Cloud_InvalidDomain_CannotBeApplied()

@@ -59,7 +59,8 @@ namespace Product.Tests.ServerCore
             File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject
             {
                 ["connection_service"] = new JObject { ["ServiceUrl"] = _connectionService.Url },
-                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ClosedPort() }
+                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ClosedPort() },
+                ["client_listener"] = new JObject { ["Port"] = 0 }
             }.ToString());
             _endpoint.Run();
             _server.StartNow("AlroRia", _endpoint);
