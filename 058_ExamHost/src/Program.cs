@@ -24,8 +24,7 @@ namespace ExamHost
             if (args.Length > 1 && args[0] == "take")
             {
                 // student: the exam with this id is deployed and opens in the exam window
-                string examId = args[1];
-                ThreadPool.QueueUserWorkItem(o => shell.CommandToClient(shell.ExamCommandForClient("DeployExam@" + examId)));
+                Take(shell, args[1]);
                 Application.Run(host);
                 return 0;
             }
@@ -47,7 +46,10 @@ namespace ExamHost
             shell.LanguagePhrase += s => s;
             shell.MessageToSend += (sender, e) =>
             {
-                string answer = server.ExamCommand(e.Message);
+                Listening(shell.m_FileSvr); // a file the message offers
+                string answer = shell.ExamCommandForClient(e.Message);
+                if (answer != null && answer.StartsWith("SendToStatusClient\x01"))
+                    answer = answer.Substring(answer.IndexOf('\x01') + 1); // a student's state reaches the console as it was sent
                 if (answer != null && !answer.Contains("\x01SendExam@"))
                     shell.CommandResponse(ref answer);
                 return bool.TrueString;
@@ -56,10 +58,24 @@ namespace ExamHost
             return shell;
         }
 
+        /// <summary>Over the network the other side gets a message long after its file server listens; in process, wait for it.</summary>
+        private static void Listening(FileTransferServer.Server fileServer)
+        {
+            for (int i = 0; fileServer != null && !fileServer.Listening && i < 250; i++) Thread.Sleep(20);
+        }
+
+        /// <summary>Student: the exam is deployed to this client, which opens it in the exam window.</summary>
+        public static void Take(ClientShell shell, string examId)
+        {
+            ThreadPool.QueueUserWorkItem(o => shell.CommandToClient(shell.ExamCommandForClient("DeployExam@" + examId)));
+        }
+
         /// <summary>The server's answer to a message, as the client it is meant for receives it.</summary>
         public static string ExamCommandForClient(this ClientShell shell, string message)
         {
-            return server.ExamCommand(message);
+            string answer = server.ExamCommand(message);
+            Listening(server.m_FileSvr); // a file the answer offers
+            return answer;
         }
 
         private static void Impersonate(ClientShell shell, object[] request)

@@ -17,6 +17,7 @@ using examlib.UserControls;
 using examlib.UserControls.MultiChoiceUI;
 using ClientExam.QuestionWizard.ChoiceEditPanels;
 using ServerExam;
+using ClientExam.GeneralUseControls;
 using Xunit;
 
 namespace Product.Tests.ExamUI
@@ -26,8 +27,7 @@ namespace Product.Tests.ExamUI
     {
         public readonly Form Host;
         public readonly ClientShell Shell;
-        public readonly List<string> Sent = new List<string>();
-        readonly string root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "xunit_examui_" + Guid.NewGuid().ToString("N"))).FullName;
+        public readonly string root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "xunit_examui_" + Guid.NewGuid().ToString("N"))).FullName;
 
         public ExamShellFixture()
         {
@@ -39,7 +39,6 @@ namespace Product.Tests.ExamUI
             Host = new Form { ShowInTaskbar = false };
             _ = Host.Handle;
             Shell = ExamHost.Program.Connect(server, Host);
-            Shell.MessageToSend += (s, e) => { lock (Sent) Sent.Add(e.Message); return bool.TrueString; };
         }
 
         // Store commands wait for the answer that comes back through the UI thread: run them on a worker and pump here.
@@ -230,23 +229,31 @@ namespace Product.Tests.ExamUI
         }
 
         [Fact]
-        public void TakingAnExam_AnswersReportedAndMarkedInFeedback()
+        public void TakeMode_SendExamOpensTheWindow_StopExamSendsTheMarkedAnswerBack()
         {
             var (store, exam, q) = NewExam("Take");
-            var deployed = f.Run(() => ClientExamMassStore.getClientExamMassStore(f.Shell, true));
-            lock (f.Sent) f.Sent.Clear();
-            var taker = new WindowExamTaker(deployed.getExam(exam.GetID()), f.Shell);
-            taker.Show();
+            ExamHost.Program.Take(f.Shell, exam.GetID().ToString());
+            WindowExamTaker taker = null;
+            ExamShellFixture.Pump(() => (taker = Application.OpenForms.OfType<WindowExamTaker>().FirstOrDefault()) != null);
+            Assert.Equal("Taltetra - Take", taker.Text);
             Find<CheckBox>(taker, c => 1.Equals(c.Tag)).Checked = true;
-            Find<ButtonX>(taker, b => b.Name == "btnFinish").PerformClick();
-            string status = null;
-            ExamShellFixture.Pump(() => (status = f.Sent.ToArray().FirstOrDefault(m => m.StartsWith("SendToStatusClient@") && m.Contains("@True@"))) != null);
-            Assert.True(taker.IsDisposed || !taker.Visible);
 
             var fb = new FeedbackCtrl(f.Shell, new List<string> { f.Shell.strUserName }, new LabelX());
             fb.setDeployedExam(f.Run(() => ClientExamMassStore.getClientExamMassStore(f.Shell, true)), exam.GetID());
-            fb.UpdateMessage(status.Split('@').Skip(1).ToArray());
-            Assert.Equal(2, fb.GetMark(f.Shell.strUserName));
+            f.Shell.feedbackctl = fb;
+            try
+            {
+                f.Shell.CommandToClient("ExamHost\x01StopExam");
+                ExamShellFixture.Pump(() => fb.GetMark(f.Shell.strUserName) >= 0);
+                Assert.Equal(2, fb.GetMark(f.Shell.strUserName));
+                Assert.True(taker.IsDisposed || !taker.Visible);
+            }
+            finally
+            {
+                f.Shell.feedbackctl = null;
+                // the student's client ends here: the shell would otherwise bring its closed window to the front for the teacher's later calls
+                typeof(ClientShell).GetField("takerClient", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(f.Shell, null);
+            }
         }
 
         [Fact]
@@ -270,6 +277,106 @@ namespace Product.Tests.ExamUI
                 Assert.Equal(2, fb.GetMark("ipad"));
             }
             finally { f.Shell.feedbackctl = null; }
+        }
+
+        // Answers the modal dialogs that open next on this thread in turn. A dialog nothing was queued for, or one still
+        // open 10 s after its answer, is noted and every dialog closed, so the test fails instead of hanging.
+        static Timer AnswerDialogs(List<string> unexpected, params Action<Form>[] answers)
+        {
+            var queue = new Queue<Action<Form>>(answers);
+            var answered = new Dictionary<Form, DateTime>();
+            var timer = new Timer { Interval = 30 };
+            timer.Tick += (s, e) =>
+            {
+                var dialogs = Application.OpenForms.Cast<Form>().Where(d => d.Modal && d.Visible).ToArray();
+                var dlg = dialogs.FirstOrDefault(d => !answered.ContainsKey(d));
+                var stuck = dialogs.FirstOrDefault(d => answered.TryGetValue(d, out var t) && DateTime.Now - t > TimeSpan.FromSeconds(10));
+                if (dlg != null && queue.Count > 0) { answered[dlg] = DateTime.Now; var a = queue.Dequeue(); dlg.BeginInvoke(new Action(() => a(dlg))); }
+                else if ((dlg ?? stuck) != null) { unexpected.Add((dlg ?? stuck).Text); foreach (var d in dialogs.AsEnumerable().Reverse()) d.Close(); }
+            };
+            timer.Start();
+            return timer;
+        }
+
+        // answers Mono's open dialog: the file name goes in its one editable combo box
+        static Action<Form> FileName(string path) => d =>
+        {
+            All(d).OfType<ComboBox>().First(c => c.GetType() == typeof(ComboBox) && c.DropDownStyle != ComboBoxStyle.DropDownList).Text = path;
+            Press(d, "Open");
+        };
+
+        static void Press(Form dlg, string text) => All(dlg).OfType<Button>().First(b => b.Text.Replace("&", "") == text).PerformClick();
+
+        [Fact]
+        public void StandAlone_OpenedExamFileListed_ChangesSavedToTheFile()
+        {
+            var (store, exam, q) = NewExam("Local");
+            string file = Path.Combine(Directory.CreateDirectory(Path.Combine(f.root, "local")).FullName, "exams.xml");
+            File.WriteAllText(file, new ServerShell().ExamCommand("GetMassStore").Split('\x01')[1]);
+            Func<ClientExamMassStore> saved = () => ClientExamMassStore.PopulateFromXMLStr(null, File.ReadAllText(file), true);
+            Assert.Equal("Local", saved().getExam(exam.GetID()).Name);
+
+            var unexpected = new List<string>();
+            using (var wnd = new ExamWizardWindow(f.Host, f.Shell, true))
+            using (AnswerDialogs(unexpected, FileName(file), d => Press(d, "Yes")))
+            {
+                wnd.Show();
+                Find<ButtonX>(wnd, b => b.Name == "btnEditExam").PerformClick();
+                Find<ButtonX>(wnd, b => b.Name == "btnOpenFile").PerformClick();
+                var exams = Find<ListBox>(wnd, l => l.Name == "lstExams" && l.Items.Count > 0);
+                exams.SelectedIndex = exams.Items.Cast<object>().ToList().FindIndex(o => o.ToString() == "Local");
+                Find<ButtonX>(wnd, b => b.Name == "btnDeleteExam").PerformClick();
+                ExamShellFixture.Pump(() => { try { return saved().getExam(exam.GetID()) == null; } catch (Exception e) when (e is IOException || e is System.Xml.XmlException) { return false; } }); // written on a worker
+                Assert.Null(saved().getQuestion(q.GetID()));
+                Assert.Empty(unexpected);
+            }
+            Assert.NotNull(ServerExamMassStore().getExam(exam.GetID()));
+        }
+
+        [Fact]
+        public void Attachments_ImportUploadsOver027_DuplicateReused_FileControlListsIt()
+        {
+            var (store, exam, q) = NewExam("Attach");
+            string name = "pic" + Guid.NewGuid().ToString("N") + ".png";
+            string png = Path.Combine(Directory.CreateDirectory(Path.Combine(f.root, "pics")).FullName, name);
+            using (var bmp = new Bitmap(40, 30)) { using (var g = Graphics.FromImage(bmp)) g.Clear(Color.Red); bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png); }
+            var open = FileName(png);
+            Func<AttachmentItem> onServer = () => { var fs = ServerExamMassStore().getFileStore(); return fs.GetKeys().Select(fs.getFileByID).FirstOrDefault(a => a.FileName == name); };
+
+            var unexpected = new List<string>();
+            uint id;
+            bool reused = false;
+            using (var dlg = new EditAttachSelectDialog(f.Host, store, AttachmentType.IMAGE))
+            using (AnswerDialogs(unexpected, open, open, d => { reused = d is ImageChoiceDialogBox; Find<ButtonX>(d, b => b.Name == "btn1").PerformClick(); }))
+            {
+                dlg.Show();
+                var import = Find<ButtonX>(dlg, b => b.Name == "btnImport");
+                import.PerformClick();
+                ExamShellFixture.Pump(() => onServer() != null && import.Enabled);
+                id = onServer().GetID();
+                Assert.Equal(File.ReadAllBytes(png), onServer().rawFile);
+
+                Find<ListView>(dlg).SelectedItems.Clear();
+                import.PerformClick();
+                ExamShellFixture.Pump(() => reused && dlg.FileID == id);
+                Assert.Single(ServerExamMassStore().getFileStore().GetKeys(), k => ServerExamMassStore().getFileStore().getFileByID(k).FileName == name);
+                Assert.Empty(unexpected);
+            }
+
+            q.questionDetail.addAttachment(id);
+            f.Run(() => store.updateQuestion(q.GetID(), q));
+            var fresh = f.Run(() => ClientExamMassStore.getClientExamMassStore(f.Shell, true));
+            using (var form = new Form())
+            {
+                var files = new examlib.UserControls.QuestionUI.FileControl();
+                form.Controls.Add(files);
+                form.Show();
+                files.setFiles(fresh.getQuestion(q.GetID()));
+                var grid = Find<DataGridViewX>(files);
+                ExamShellFixture.Pump(() => grid.Rows.Count == 1);
+                Assert.Equal(name, grid.Rows[0].Cells[0].Value);
+                Assert.Equal(File.ReadAllBytes(png), ((AttachmentItem)grid.Rows[0].Tag).rawFile);
+            }
         }
 
         static serverstores.ServerExamMassStore ServerExamMassStore() => serverstores.ServerExamMassStore.getServerExamMassStore();
