@@ -319,6 +319,12 @@ Namespace DorsaTra
                     Assert.Equal(1L, CLng(cmd.ExecuteScalar()))
                 End Using
             End Using
+            ' The archived Default store and the new one are both vacuumed.
+            Dim vacuumed As DataAccessLayer.Models.QueueObjects.DataOperations.Vacuum.VacuumResult = Nothing
+            WarehouseLogs.PerformVacuum(Sub(result) vacuumed = result)
+            DalFixture.WaitFor(Function() vacuumed IsNot Nothing)
+            Assert.All(vacuumed.Results, Sub(v) Assert.True(v.ResultStatus = DataAccessLayer.Models.QueueObjects.DataOperations.Vacuum.VacuumOpResult.Completed, v.DatabaseName & ": " & v.Failure?.ToString()))
+            Assert.Single(vacuumed.Results, Function(v) v.DatabaseName = "Default")
         End Sub
         <Fact>
         Public Sub PrintSummary_FiltersTheDayByComputerList()

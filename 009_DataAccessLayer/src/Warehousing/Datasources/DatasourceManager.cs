@@ -45,12 +45,15 @@ namespace DataAccessLayer.Warehousing.Datasources
 
         private Object dataManagerLock = new Object();
 
+        // Managers opened on the same catalogue at once (the warehouse and an upgrade step) would each create a Default datasource.
+        private static readonly Object setupLock = new Object();
+
         public DatasourceManager(string path, string filename)
         {
             this.UpdateLive = true;
             this.CatalogueFilename = filename;
             this.CatalogueFilepath = path;
-            Setup();
+            lock (setupLock) Setup();
         }
 
         public DatasourceManager(string filename)
@@ -58,7 +61,7 @@ namespace DataAccessLayer.Warehousing.Datasources
             this.UpdateLive = true;
             this.CatalogueFilename = filename;
             this.CatalogueFilepath = String.Empty;
-            Setup();
+            lock (setupLock) Setup();
         }
 
         public DatasourceManager()
@@ -66,7 +69,7 @@ namespace DataAccessLayer.Warehousing.Datasources
             this.UpdateLive = true;
             this.CatalogueFilename = "cata.logs";
             this.CatalogueFilepath = String.Empty;
-            Setup();
+            lock (setupLock) Setup();
         }
 
         private Models.Schema.Schema GetDefaultSchema()
