@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.IO.Pipes
+Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Threading
@@ -46,6 +47,48 @@ Namespace DorbeRo
             If p.WaitForExit(timeoutMs) Then Return True
             p.Kill()
             Return False
+        End Function
+
+        ''' <summary>Calls a method of the program's Friend module modMain.</summary>
+        Friend Function CallMain(name As String, args As Object()) As Object
+            Return GetType(Global.DorbeRo.clsNamedPipes).Assembly.GetType("DorbeRo.modMain").GetMethod(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, args)
+        End Function
+
+        Friend Function AllControls(Of T As Control)(parent As Control) As List(Of T)
+            Dim found As New List(Of T)
+            For Each c As Control In parent.Controls
+                If TypeOf c Is T Then found.Add(CType(c, T))
+                found.AddRange(AllControls(Of T)(c))
+            Next
+            Return found
+        End Function
+
+        ''' <summary>Clicks the button of the dialog that reads text.</summary>
+        Friend Sub Press(dialog As Form, text As String)
+            AllControls(Of Button)(dialog).First(Function(b) b.Text = text).PerformClick()
+        End Sub
+
+        ''' <summary>
+        ''' Answers the modal forms of this thread that open next, one answer each, in order; once
+        ''' all are used, closes one more (a dialog that should not have come). Disposing stops it.
+        ''' </summary>
+        Friend Function AnswerDialogs(ParamArray answers As Action(Of Form)()) As IDisposable
+            Dim queue As New Queue(Of Action(Of Form))(answers)
+            Dim answered As New List(Of Form)
+            Dim timer As New Global.System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                        If f.Modal AndAlso f.Visible AndAlso Not f.InvokeRequired AndAlso Not answered.Contains(f) Then
+                            answered.Add(f)
+                            If queue.Count = 0 Then timer.Stop()
+                            f.BeginInvoke(If(queue.Count > 0, queue.Dequeue(), Sub(d As Form) d.Close()), f)
+                            Return
+                        End If
+                    Next
+                End Sub
+            timer.Start()
+            Return timer
         End Function
 
         ''' <summary>Waits (pumping the forms of this thread) until done() holds or timeoutMs pass.</summary>
