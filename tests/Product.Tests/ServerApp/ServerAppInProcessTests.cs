@@ -14,6 +14,7 @@ using DevComponents.DotNetBar;
 using DevComponents.DotNetBar.Controls;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using Product.Tests.ServerCore;
 using Server;
 using ServerApp;
 using ServerApp.Clever;
@@ -73,28 +74,22 @@ namespace Product.Tests.ServerApp
             public DateTime LastCommunicatedAtUtc => DateTime.UtcNow;
         }
 
-        static readonly string BaseDirectory = AppDomain.CurrentDomain.BaseDirectory, DataFolder = Path.Combine(BaseDirectory, "Data");
+        static readonly string BaseDirectory = ServerCoreFiles.BaseDirectory, DataFolder = ServerCoreFiles.DataFolder;
         static readonly string History = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Taltetra", "GarneRo", "Server", "cleverimporthistory.txt");
-        readonly string[] _files = new[] { "SettingsV2.xml", "Groups.xml", "Licence.xml", "cleverconfiguration.dat", "importconfiguration.json", "CSVImport/students.csv", "CSVImport/teachers.csv" }
-            .Select(f => Path.Combine(DataFolder, f)).Concat(new[] { Path.Combine(BaseDirectory, "config.json"), History }).ToArray();
-        readonly Dictionary<string, byte[]> _kept;
+        readonly ServerCoreFiles _files = new ServerCoreFiles("SettingsV2.xml", "Groups.xml", "Licence.xml", "cleverconfiguration.dat", "importconfiguration.json", "CSVImport/students.csv", "CSVImport/teachers.csv", History);
         readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
         readonly InProcessAdapter _console;
         readonly ButtonX _apply = new ButtonX(), _import = new ButtonX();
 
         public ServerAppInProcessTests()
         {
-            _kept = _files.Where(File.Exists).ToDictionary(f => f, File.ReadAllBytes);
-            _files.ToList().ForEach(File.Delete);
+            _files.DeleteAll();
             Directory.CreateDirectory(Path.GetDirectoryName(History)); // the server's folder for the import history, as installed
-            var closed = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-            closed.Start();
-            File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject
+            File.WriteAllText(ServerCoreFiles.ConfigFile, new JObject
             {
-                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ((IPEndPoint)closed.LocalEndpoint).Port },
+                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ServerCoreFiles.ClosedPort() },
                 ["client_listener"] = new JObject { ["Port"] = 0 }
             }.ToString());
-            closed.Stop();
             _server.StartNow("ServerApp", null);
             _console = new InProcessAdapter(_server.MessageHandler);
             _server.Clients.Add(_console);
@@ -104,8 +99,7 @@ namespace Product.Tests.ServerApp
         {
             _server.Clients.Remove(_console);
             _server.StopNow();
-            foreach (var file in _files)
-                if (_kept.TryGetValue(file, out var content)) File.WriteAllBytes(file, content); else File.Delete(file);
+            _files.Dispose();
         }
 
         // ---- the host's part of the Clever/SIS page: it loads the page's configuration from the server and applies it back ----

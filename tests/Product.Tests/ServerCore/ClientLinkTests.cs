@@ -18,19 +18,19 @@ namespace Product.Tests.ServerCore
     [Collection("ServerCore")]
     public class ClientLinkTests : IDisposable
     {
-        private static readonly string ConfigFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
+        private readonly ServerCoreFiles _files = new ServerCoreFiles();
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
 
         public ClientLinkTests()
         {
-            File.WriteAllText(ConfigFile, new JObject { ["client_listener"] = new JObject { ["Address"] = "127.0.0.1", ["Port"] = 0, ["PreSharedKey"] = "shared" } }.ToString());
+            File.WriteAllText(ServerCoreFiles.ConfigFile, new JObject { ["client_listener"] = new JObject { ["Address"] = "127.0.0.1", ["Port"] = 0, ["PreSharedKey"] = "shared" } }.ToString());
             _server.StartNow("AlroRia", null);
         }
 
         public void Dispose()
         {
             _server.StopNow();
-            File.Delete(ConfigFile);
+            _files.Dispose();
         }
 
         private static void WaitFor(Func<bool> condition)

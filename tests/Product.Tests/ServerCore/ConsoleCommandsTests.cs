@@ -47,10 +47,8 @@ namespace Product.Tests.ServerCore
             public void SendMessageToClient(string messageName, string message) => Received.Enqueue(Tuple.Create(messageName, message));
         }
 
-        private static readonly string BaseDirectory = AppDomain.CurrentDomain.BaseDirectory, DataFolder = Path.Combine(BaseDirectory, "Data");
-        private readonly string[] _files = new[] { "SettingsV2.xml", "Groups.xml", "Policies.xml", "Licence.xml", InsightReporting.CertificateInfoFileName }
-            .Select(f => Path.Combine(DataFolder, f)).Concat(new[] { Path.Combine(BaseDirectory, "config.json") }).ToArray();
-        private readonly Dictionary<string, byte[]> _kept;
+        private static readonly string DataFolder = ServerCoreFiles.DataFolder;
+        private readonly ServerCoreFiles _files = new ServerCoreFiles("SettingsV2.xml", "Groups.xml", "Policies.xml", "Licence.xml", InsightReporting.CertificateInfoFileName);
         private readonly string _temp = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "consolecmds-" + Guid.NewGuid().ToString("N"))).FullName;
         private readonly WebEndpoint _endpoint = new WebEndpoint();
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
@@ -59,8 +57,7 @@ namespace Product.Tests.ServerCore
 
         public ConsoleCommandsTests()
         {
-            _kept = _files.Where(File.Exists).ToDictionary(f => f, File.ReadAllBytes);
-            _files.ToList().ForEach(File.Delete);
+            _files.DeleteAll();
             Directory.CreateDirectory(DataFolder);
             var settings = new clsTaltetraSettings { ConsolePassword = "pw" };
             settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "head", CanUseLogViewer = 1, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
@@ -70,14 +67,11 @@ namespace Product.Tests.ServerCore
                 GroupMembers = { new clsGroup.clsGroupMember { MemberName = "amy", MemberFilterType = FilterType.ftUSER } } });
             groups.Add(new clsGroup { GroupNameAndType = { GroupGUID = "g-2", GroupName = "Detention", GroupType = GroupType.UserGroup } });
             groups.SaveChanges();
-            var closed = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-            closed.Start();
-            File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject
+            File.WriteAllText(ServerCoreFiles.ConfigFile, new JObject
             {
-                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ((IPEndPoint)closed.LocalEndpoint).Port },
+                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ServerCoreFiles.ClosedPort() },
                 ["client_listener"] = new JObject { ["Port"] = 0 }
             }.ToString());
-            closed.Stop();
             _endpoint.Run();
             _server.StartNow("AlroRia", _endpoint);
             _console = new InProcessConsole(_server.MessageHandler);
@@ -89,8 +83,7 @@ namespace Product.Tests.ServerCore
             _server.Clients.Remove(_console);
             _server.StopNow();
             _endpoint.Dispose();
-            foreach (var file in _files)
-                if (_kept.TryGetValue(file, out var content)) File.WriteAllBytes(file, content); else File.Delete(file);
+            _files.Dispose();
             Directory.Delete(_temp, true);
         }
 

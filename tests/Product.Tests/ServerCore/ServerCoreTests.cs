@@ -29,10 +29,9 @@ namespace Product.Tests.ServerCore
     [Collection("ServerCore")]
     public class ServerCoreTests : IDisposable
     {
-        private static readonly string BaseDirectory = AppDomain.CurrentDomain.BaseDirectory;
-        private static readonly string DataFolder = Path.Combine(BaseDirectory, "Data");
-        private readonly string[] _files = { "SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml" };
-        private readonly Dictionary<string, byte[]> _shipped;
+        private static readonly string BaseDirectory = ServerCoreFiles.BaseDirectory, DataFolder = ServerCoreFiles.DataFolder;
+        // the program's Data folder ships Groups.xml and ManagedPolicies.xml: they are put back afterwards
+        private readonly ServerCoreFiles _files = new ServerCoreFiles("SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml");
         private readonly ConnectionServiceServer _connectionService = new ConnectionServiceServer();
         private readonly WebEndpoint _endpoint = new WebEndpoint();
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
@@ -41,8 +40,6 @@ namespace Product.Tests.ServerCore
 
         public ServerCoreTests()
         {
-            // the program's Data folder ships Groups.xml and ManagedPolicies.xml: they are put back afterwards
-            _shipped = _files.Select(f => Path.Combine(DataFolder, f)).Where(File.Exists).ToDictionary(f => f, File.ReadAllBytes);
             MonoTrustStore.Trust(_connectionService.Certificate);
             var settings = new clsTaltetraSettings { ConsolePassword = "pw" };
             settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "head", CanUseLogViewer = 1, CanUseAllowList = true, CanUseBlockList = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
@@ -59,7 +56,7 @@ namespace Product.Tests.ServerCore
             File.WriteAllText(Path.Combine(BaseDirectory, "config.json"), new JObject
             {
                 ["connection_service"] = new JObject { ["ServiceUrl"] = _connectionService.Url },
-                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ClosedPort() },
+                ["licence_server"] = new JObject { ["Url"] = "http://127.0.0.1:" + ServerCoreFiles.ClosedPort() },
                 ["client_listener"] = new JObject { ["Port"] = 0 }
             }.ToString());
             _endpoint.Run();
@@ -71,9 +68,7 @@ namespace Product.Tests.ServerCore
             Stop();
             MonoTrustStore.Untrust(_connectionService.Certificate);
             _connectionService.Dispose();
-            foreach (var file in _files.Select(f => Path.Combine(DataFolder, f)))
-                if (_shipped.TryGetValue(file, out var content)) File.WriteAllBytes(file, content); else File.Delete(file);
-            File.Delete(Path.Combine(BaseDirectory, "config.json"));
+            _files.Dispose();
         }
 
         private void Stop()
@@ -82,15 +77,6 @@ namespace Product.Tests.ServerCore
             _stopped = true;
             _server.StopNow();
             _endpoint.Dispose();
-        }
-
-        private static int ClosedPort()
-        {
-            var listener = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
         }
 
         private static void WaitFor(Func<bool> condition)
