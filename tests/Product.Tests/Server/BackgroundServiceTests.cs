@@ -27,7 +27,7 @@ namespace Product.Tests.Server
         public void Dispose() => _f.Dispose();
 
         // A minimal SMTP server on 127.0.0.1 that records each message's envelope and data.
-        private sealed class SmtpListener : IDisposable
+        internal sealed class SmtpListener : IDisposable
         {
             private readonly TcpListener _listener = new TcpListener(IPAddress.Loopback, 0);
             public readonly List<string> Messages = new List<string>();

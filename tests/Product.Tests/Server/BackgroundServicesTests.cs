@@ -149,51 +149,11 @@ namespace Product.Tests.Server
             }
         }
 
-        // A minimal SMTP server on 127.0.0.1 that records each message's data.
-        private sealed class SmtpListener : IDisposable
-        {
-            private readonly TcpListener _listener = new TcpListener(IPAddress.Loopback, 0);
-            public readonly List<string> Messages = new List<string>();
-            public int Port => ((IPEndPoint)_listener.LocalEndpoint).Port;
-
-            public SmtpListener()
-            {
-                _listener.Start();
-                Task.Run(() =>
-                {
-                    try
-                    {
-                        while (true)
-                            using (var client = _listener.AcceptTcpClient())
-                            using (var reader = new StreamReader(client.GetStream()))
-                            using (var writer = new StreamWriter(client.GetStream()) { AutoFlush = true, NewLine = "\r\n" })
-                            {
-                                writer.WriteLine("220 localhost");
-                                string line;
-                                while ((line = reader.ReadLine()) != null && !line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase))
-                                {
-                                    if (!line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase)) { writer.WriteLine("250 ok"); continue; }
-                                    writer.WriteLine("354 go on");
-                                    var data = new List<string>();
-                                    while ((line = reader.ReadLine()) != ".") data.Add(line);
-                                    lock (Messages) Messages.Add(string.Join("\n", data));
-                                    writer.WriteLine("250 queued");
-                                }
-                                writer.WriteLine("221 bye");
-                            }
-                    }
-                    catch (Exception) { }
-                });
-            }
-
-            public void Dispose() => _listener.Stop();
-        }
-
         [Fact]
         public void EmailAlerts_SendTheQueueOnTheirOwn_AfterThePeriodSetBesideTheProgram()
         {
             File.WriteAllText(Path.Combine(_folder, "emailpostingperiodsecs.txt"), "1");
-            using (var smtp = new SmtpListener())
+            using (var smtp = new BackgroundServiceTests.SmtpListener())
             using (var alerts = new EmailAlerts(_folder, new clsEmailSettings { ServerAddress = "127.0.0.1", Port = smtp.Port, MailFrom = "server@school.example" }))
             {
                 alerts.AddEmailAlertToQueue("head@school.example", "Capture alert", "a violation");

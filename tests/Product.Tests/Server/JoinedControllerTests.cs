@@ -34,16 +34,9 @@ namespace Product.Tests.Server
 
         public void Dispose() => _f.Dispose();
 
-        private class NoExpiry : ILessonExpirer
-        {
-            public void StartThread() { }
-            public void StopThread() { }
-            public void TestExpiryNow() { }
-        }
-
         private BlockedWebsitesController BlockedWebsites() =>
             new BlockedWebsitesController(_f.Data.Groups, _f.Data.Policies, _f.Access, new CloudActionLoggerService(_handler), _handler,
-                new NoExpiry(), new LessonsService(_f.Data.Groups, _f.Data.TaltetraSettings));
+                new ServerFixture.NoExpiry(), new LessonsService(_f.Data.Groups, _f.Data.TaltetraSettings));
 
         [Fact]
         public void BlockedWebsites_AddedItemIsBlockedListedAndSentToTheClients_ButNotByAUserWithoutTheBlockListRight()

@@ -65,6 +65,14 @@ namespace Product.Tests.Server
     // and a pupil with none, and the access rights service as the server joins them.
     public class ServerFixture : IDisposable
     {
+        /// <summary>A lesson expirer that never runs, for the controllers that take one.</summary>
+        public class NoExpiry : ILessonExpirer
+        {
+            public void StartThread() { }
+            public void StopThread() { }
+            public void TestExpiryNow() { }
+        }
+
         public const string GroupGuid = "G1";
         public readonly string Folder = Path.Combine(Path.GetTempPath(), "server-" + Guid.NewGuid().ToString("N"));
         public readonly clsApplicationData Data;
