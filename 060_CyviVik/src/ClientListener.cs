@@ -31,12 +31,11 @@ namespace CyviVik
         private readonly TcpListener _listener;
         private int _lastId;
 
-        public ClientListener(ServerMessageHandler messageHandler, Clients clients)
+        /// <param name="settings">config.json's "client_listener" section, or null for the defaults</param>
+        public ClientListener(ServerMessageHandler messageHandler, Clients clients, JToken settings)
         {
             _messageHandler = messageHandler;
             _clients = clients;
-            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
-            var settings = File.Exists(configFile) ? JObject.Parse(File.ReadAllText(configFile))["client_listener"] : null;
             _preSharedKey = (string)settings?["PreSharedKey"] ?? "";
             _listener = new TcpListener(IPAddress.Parse((string)settings?["Address"] ?? "127.0.0.1"), (int?)settings?["Port"] ?? 5555);
         }

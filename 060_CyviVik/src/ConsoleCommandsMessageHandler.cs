@@ -81,7 +81,6 @@ namespace CyviVik
                     policy.ActionsList.RemoveAll(i => i.ActionType == item.ActionType);
             }
 
-            policies.ChangesNeedSaving = true;
             policies.SaveChanges();
             _messageHandler.NotifyAllClients(command, data);
             return "";
@@ -127,7 +126,6 @@ namespace CyviVik
             if (group == null)
                 return "";
             change(group, clsXMLSerialise.DeSerialise<List<clsGroup.clsGroupMember>>(data.Substring(separator + 1)));
-            groups.ChangesNeedSaving = true;
             groups.SaveChanges();
             _messageHandler.NotifyAllClients(command, data);
             return "";

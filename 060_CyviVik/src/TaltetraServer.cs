@@ -46,6 +46,7 @@ namespace CyviVik
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         private const int LogsMaximumLifetimeInDays = 90;
         private const int EventChunkSize = 30000;
+        private static readonly string ConfigFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
 
         private readonly string _securityKey = Convert.ToBase64String(Guid.NewGuid().ToByteArray().Concat(Guid.NewGuid().ToByteArray()).ToArray());
         private AccessProxy _accessProxy;
@@ -56,6 +57,7 @@ namespace CyviVik
         private CloudConnectorWatchdog _connectionWatchdog;
         private Server.Email.EmailAlerts _emailAlerts;
         private InsightReporting _reporting;
+        private string _config;
 
         public clsApplicationData ApplicationData { get; private set; }
 
@@ -68,6 +70,7 @@ namespace CyviVik
         public void StartNow(string serviceName, IWebApi webApi)
         {
             Log.InfoFormat("{0}: starting the server", serviceName);
+            _config = File.Exists(ConfigFile) ? File.ReadAllText(ConfigFile) : null;
             ApplicationData = new clsApplicationData();
             var settings = ApplicationData.TaltetraSettings;
             var groups = ApplicationData.Groups;
@@ -121,11 +124,10 @@ namespace CyviVik
             var lockedSettings = new HashSet<string>();
             var profileApplicator = new ProfileApplicator(new ISettingsHandler[] { new NamedPipeHandler(MessageHandler.ExecuteConsoleCommand, settingsRetriever) },
                 new SettingsProtector(lockedSettings.UnionWith, () => lockedSettings.ToList()));
-            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
             var extractionSources = GetDataSources();
             var dataExtraction = new DataExtractionService(
-                new DataExtractionApiService(ApplicationData.Licence.ActivationCode, new Server.DataExtraction.HttpClientWrapper(), File.Exists(configFile)
-                    ? JsonConfiguration.Parse<Server.Models.DataExtractionConfiguration>(File.ReadAllText(configFile), "data_extraction") : new Server.Models.DataExtractionConfiguration()),
+                new DataExtractionApiService(ApplicationData.Licence.ActivationCode, new Server.DataExtraction.HttpClientWrapper(), _config != null
+                    ? JsonConfiguration.Parse<Server.Models.DataExtractionConfiguration>(_config, "data_extraction") : new Server.Models.DataExtractionConfiguration()),
                 new ReportingDataProvider(new ResultsProviderFactory(new Dictionary<string, IResultsProvider>
                 {
                     ["captures"] = new DataExtractionCaptureDataProvider(extractionSources == null ? null : (Func<IEnumerable<global::Data.PseudoModels.Capture>>)extractionSources.GetCaptures),
@@ -188,9 +190,9 @@ namespace CyviVik
             webApi?.WrapConnectionServiceApiControllersWithWebApis(controllers, requestContextBuilder, accessRights);
             _lessonExpirer.StartThread();
             _emailAlerts = new Server.Email.EmailAlerts(AppDomain.CurrentDomain.BaseDirectory, settings.EmailsServerSettings);
-            _reporting = new InsightReporting(ApplicationData.DataFolder, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json"), () => ApplicationData.Licence, GetDataSources());
+            _reporting = new InsightReporting(ApplicationData.DataFolder, ConfigFile, () => ApplicationData.Licence, GetDataSources());
             _reporting.Start();
-            ClientListener = new ClientListener(MessageHandler, Clients);
+            ClientListener = new ClientListener(MessageHandler, Clients, _config != null ? JObject.Parse(_config)["client_listener"] : null);
             ClientListener.Start();
         }
 
@@ -227,8 +229,7 @@ namespace CyviVik
 
         private void StartConnectionServiceClient(clsTaltetraSettings settings, IConsoleUserSearch userSearch, RequestContextBuilder requestContextBuilder, List<object> controllers)
         {
-            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
-            _connectionConfiguration = File.Exists(configFile) ? JsonConfiguration.Parse<Configuration>(File.ReadAllText(configFile), "connection_service") : new Configuration();
+            _connectionConfiguration = _config != null ? JsonConfiguration.Parse<Configuration>(_config, "connection_service") : new Configuration();
             _connectionConfiguration.LicenseKey = ApplicationData.Licence.ActivationCode;
             _connectionConfiguration.Version = ApplicationData.ApplicationVersionForDisplay;
 
@@ -280,8 +281,7 @@ namespace CyviVik
 
         private string LicenceServerUri()
         {
-            var configFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json");
-            return (File.Exists(configFile) ? (string)JObject.Parse(File.ReadAllText(configFile))["licence_server"]?["Url"] : null) ?? "http://127.0.0.1";
+            return (_config != null ? (string)JObject.Parse(_config)["licence_server"]?["Url"] : null) ?? "http://127.0.0.1";
         }
 
         private static bool CanUseLogViewer(clsConsoleAccessRights rights, string user, FeaturePermission permission)
