@@ -55,12 +55,7 @@ Namespace DorbeRo
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Try
-                m_Slapd.Kill()
-                m_Slapd.WaitForExit()
-            Catch ex As Exception
-            End Try
-            Directory.Delete(m_Dir, True)
+            StopDaemon(m_Slapd, m_Dir)
         End Sub
 
     End Class

@@ -49,6 +49,16 @@ Namespace DorbeRo
             Return False
         End Function
 
+        ''' <summary>Stops a daemon started for the tests and deletes its folder.</summary>
+        Friend Sub StopDaemon(daemon As Process, dir As String)
+            Try
+                daemon.Kill()
+                daemon.WaitForExit()
+            Catch ex As Exception
+            End Try
+            Directory.Delete(dir, True)
+        End Sub
+
         ''' <summary>Calls a method of the program's Friend module modMain.</summary>
         Friend Function CallMain(name As String, args As Object()) As Object
             Return GetType(Global.DorbeRo.clsNamedPipes).Assembly.GetType("DorbeRo.modMain").GetMethod(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, args)
@@ -216,8 +226,11 @@ Namespace DorbeRo
             XCloseDisplay(display)
         End Sub
 
-        ''' <summary>Sends WM_DELETE_WINDOW to the top-level windows titled title; False when there is none.</summary>
-        Friend Function CloseWindow(title As String) As Boolean
+        <DllImport("libX11.so.6")> Private Function XKeysymToKeycode(display As IntPtr, keysym As IntPtr) As Byte
+        End Function
+
+        ''' <summary>Sends each top-level window titled title the event that fill writes; False when there is none.</summary>
+        Private Function SendToWindows(title As String, fill As Action(Of IntPtr, IntPtr, Long())) As Boolean
             Dim display As IntPtr = XOpenDisplay(IntPtr.Zero)
             Dim root, parent, children As IntPtr, count As Integer, found As Boolean
             XQueryTree(display, XDefaultRootWindow(display), root, parent, children, count)
@@ -225,10 +238,8 @@ Namespace DorbeRo
                 Dim w As IntPtr = Marshal.ReadIntPtr(children, i * IntPtr.Size), name As IntPtr
                 If XFetchName(display, w, name) = 0 Then Continue For
                 If Marshal.PtrToStringAnsi(name) = title Then
-                    ' XClientMessageEvent: type ClientMessage (33), window, message_type, format 32, data(0).
                     Dim ev(23) As Long
-                    ev(0) = 33 : ev(4) = w.ToInt64() : ev(5) = XInternAtom(display, "WM_PROTOCOLS", False).ToInt64() : ev(6) = 32
-                    ev(7) = XInternAtom(display, "WM_DELETE_WINDOW", False).ToInt64()
+                    fill(display, w, ev)
                     XSendEvent(display, w, False, IntPtr.Zero, ev)
                     found = True
                 End If
@@ -237,6 +248,24 @@ Namespace DorbeRo
             If children <> IntPtr.Zero Then XFree(children)
             XCloseDisplay(display)
             Return found
+        End Function
+
+        ''' <summary>Sends WM_DELETE_WINDOW to the top-level windows titled title; False when there is none.</summary>
+        Friend Function CloseWindow(title As String) As Boolean
+            ' XClientMessageEvent: type ClientMessage (33), window, message_type, format 32, data(0).
+            Return SendToWindows(title, Sub(display, w, ev)
+                                            ev(0) = 33 : ev(4) = w.ToInt64() : ev(5) = XInternAtom(display, "WM_PROTOCOLS", False).ToInt64() : ev(6) = 32
+                                            ev(7) = XInternAtom(display, "WM_DELETE_WINDOW", False).ToInt64()
+                                        End Sub)
+        End Function
+
+        ''' <summary>Presses Enter (the accept button) in the top-level windows titled title; False when there is none.</summary>
+        Friend Function PressEnter(title As String) As Boolean
+            ' XKeyEvent: type KeyPress (2), window, root, same screen, and the keycode of XK_Return above state.
+            Return SendToWindows(title, Sub(display, w, ev)
+                                            ev(0) = 2 : ev(4) = w.ToInt64() : ev(5) = XDefaultRootWindow(display).ToInt64() : ev(11) = 1
+                                            ev(10) = CLng(XKeysymToKeycode(display, New IntPtr(&HFF0D))) << 32
+                                        End Sub)
         End Function
     End Module
 
