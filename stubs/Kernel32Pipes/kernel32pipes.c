@@ -4,13 +4,11 @@
    the abstract namespace "win32-pipe:<NAMED_PIPE_SCOPE>:NAME" (NAMED_PIPE_SCOPE from the environment, empty by
    default), so message boundaries stay as in message-mode pipes; a message longer than the reader's buffer comes
    back in parts with ERROR_MORE_DATA. Also here: the few other calls the pipe code makes (security descriptor from
-   SDDL, performance counter, tick count, OpenProcess, the console's session id), user32's FindWindowEx (over the X
-   display), GetDiskFreeSpaceEx, MiniDumpWriteDump of dbghelp.dll (writes the process's
+   SDDL, performance counter, tick count, OpenProcess, the console's session id), GetDiskFreeSpaceEx, MiniDumpWriteDump of dbghelp.dll (writes the process's
    /proc status and memory map) and VerifyPeer of the product's VerifyPeer.dll (trusts a peer process of the same
    user). Errors are reported like the real calls: a failure result and the Win32 error in errno, which Mono hands
    to Marshal.GetLastWin32Error. Handles are small integers. */
 #define _GNU_SOURCE
-#include <dlfcn.h>
 #include <errno.h>
 #include <pthread.h>
 #include <stddef.h>
@@ -437,80 +435,4 @@ int GetDiskFreeSpaceEx(const char *lpDirectoryName, uint64_t *lpFreeBytesAvailab
     if (lpTotalNumberOfBytes) *lpTotalNumberOfBytes = (uint64_t)fs.f_blocks * fs.f_frsize;
     if (lpTotalNumberOfFreeBytes) *lpTotalNumberOfFreeBytes = (uint64_t)fs.f_bfree * fs.f_frsize;
     return 1;
-}
-
-/* user32.dll's FindWindowEx over the X display of $DISPLAY (libX11 is opened at the first call): the next child of
-   hwndParent (the root window when 0) after hwndChildAfter (from the first when 0) whose class (WM_CLASS) and title
-   (WM_NAME) are those given, NULL matching any; 0 when there is none or no display. Window handles are X window ids. */
-typedef struct { char *res_name; char *res_class; } x_class_hint;
-static pthread_mutex_t x_lock = PTHREAD_MUTEX_INITIALIZER;
-static void *x_display;
-static unsigned long (*x_root_window)(void *);
-static int (*x_query_tree)(void *, unsigned long, unsigned long *, unsigned long *, unsigned long **, unsigned int *);
-static int (*x_get_class_hint)(void *, unsigned long, x_class_hint *);
-static int (*x_fetch_name)(void *, unsigned long, char **);
-static int (*x_free)(void *);
-static void *(*x_set_error_handler)(void *);
-static int (*x_sync)(void *, int);
-
-/* A window that goes while it is looked at gives an X error; Xlib's default handler would end the process. */
-static int x_ignore_error(void *display, void *event) { (void)display; (void)event; return 0; }
-
-static int x_open(void)
-{
-    if (x_display) return 1;
-    void *x11 = dlopen("libX11.so.6", RTLD_NOW);
-    if (!x11) return 0;
-    void *(*open_display)(const char *) = (void *(*)(const char *))dlsym(x11, "XOpenDisplay");
-    x_root_window = (unsigned long (*)(void *))dlsym(x11, "XDefaultRootWindow");
-    x_query_tree = (int (*)(void *, unsigned long, unsigned long *, unsigned long *, unsigned long **, unsigned int *))dlsym(x11, "XQueryTree");
-    x_get_class_hint = (int (*)(void *, unsigned long, x_class_hint *))dlsym(x11, "XGetClassHint");
-    x_fetch_name = (int (*)(void *, unsigned long, char **))dlsym(x11, "XFetchName");
-    x_free = (int (*)(void *))dlsym(x11, "XFree");
-    x_set_error_handler = (void *(*)(void *))dlsym(x11, "XSetErrorHandler");
-    x_sync = (int (*)(void *, int))dlsym(x11, "XSync");
-    if (open_display && x_root_window && x_query_tree && x_get_class_hint && x_fetch_name && x_free && x_set_error_handler && x_sync)
-        x_display = open_display(NULL);
-    return x_display != NULL;
-}
-
-static int x_matches(unsigned long w, const char *cls, const char *title)
-{
-    int ok = 1;
-    if (cls) {
-        x_class_hint hint = { NULL, NULL };
-        ok = x_get_class_hint(x_display, w, &hint) && hint.res_class && strcmp(hint.res_class, cls) == 0;
-        if (hint.res_name) x_free(hint.res_name);
-        if (hint.res_class) x_free(hint.res_class);
-    }
-    if (ok && title) {
-        char *name = NULL;
-        ok = x_fetch_name(x_display, w, &name) && name && strcmp(name, title) == 0;
-        if (name) x_free(name);
-    }
-    return ok;
-}
-
-intptr_t FindWindowEx(intptr_t hwndParent, intptr_t hwndChildAfter, const char *lpszClass, const char *lpszWindow)
-{
-    intptr_t found = 0;
-    pthread_mutex_lock(&x_lock);
-    unsigned long root, parent, *children = NULL;
-    unsigned int n = 0, i = 0;
-    void *handler = x_open() ? x_set_error_handler((void *)x_ignore_error) : NULL;
-    if (x_display && x_query_tree(x_display, hwndParent ? (unsigned long)hwndParent : x_root_window(x_display), &root, &parent, &children, &n)) {
-        if (hwndChildAfter) {
-            while (i < n && children[i] != (unsigned long)hwndChildAfter) i++;
-            i++;
-        }
-        for (; i < n && !found; i++)
-            if (x_matches(children[i], lpszClass, lpszWindow)) found = (intptr_t)children[i];
-    }
-    if (children) x_free(children);
-    if (x_display) {
-        x_sync(x_display, 0);
-        x_set_error_handler(handler);
-    }
-    pthread_mutex_unlock(&x_lock);
-    return found;
 }

@@ -1,4 +1,5 @@
-/* Stands in for Windows' user32.dll (window styles, parents, placement and titles, the low-level keyboard hook) and
+/* Stands in for Windows' user32.dll (window styles, parents, placement and titles, finding windows, the low-level
+   keyboard hook) and
    for kernel32's GetModuleHandle, under Mono on X11. Built as libuser32.dll.so, the name Mono probes beside the
    assembly for "user32.dll"; TaltetraCommon.dll.config sends kernel32's GetModuleHandle here.
    A window handle is a Mono WinForms handle (an X window); the top-level X window that carries it is the one with
@@ -188,6 +189,37 @@ static int title(intptr_t hwnd, uint16_t *out, int max)
 int GetWindowTextLength(intptr_t hwnd) { return title(hwnd, NULL, 0); }
 
 int GetWindowText(intptr_t hwnd, uint16_t *text, int max) { return title(hwnd, text, max); }
+
+/* the next child of parent (the root window when 0) after child_after (from the first when 0) whose class (WM_CLASS)
+   and title (WM_NAME) are those given, NULL matching any; 0 when there is none */
+intptr_t FindWindowEx(intptr_t parent, intptr_t child_after, const char *class_name, const char *window_name)
+{
+    int (*previous)(Display *, XErrorEvent *);
+    Display *d = begin(&previous);
+    if (!d) return 0;
+    Window root, up, *children = NULL;
+    unsigned int n = 0, i = 0;
+    intptr_t found = 0;
+    if (XQueryTree(d, parent ? (Window)parent : DefaultRootWindow(d), &root, &up, &children, &n)) {
+        if (child_after) {
+            while (i < n && children[i] != (Window)child_after) i++;
+            i++;
+        }
+        for (; i < n && !found; i++) {
+            XClassHint hint = { NULL, NULL };
+            char *name = NULL;
+            int ok = !class_name || (XGetClassHint(d, children[i], &hint) && hint.res_class && strcmp(hint.res_class, class_name) == 0);
+            if (ok && window_name) ok = XFetchName(d, children[i], &name) && name && strcmp(name, window_name) == 0;
+            if (hint.res_name) XFree(hint.res_name);
+            if (hint.res_class) XFree(hint.res_class);
+            if (name) XFree(name);
+            if (ok) found = (intptr_t)children[i];
+        }
+    }
+    if (children) XFree(children);
+    end(d, previous);
+    return found;
+}
 
 /* Mono's windows take no window messages from outside (WM_SETREDRAW and the like): 0, as Mono's own libMonoSupportW
    answers where no stand-in is found */
