@@ -54,8 +54,7 @@ namespace CyviVik
                 { "GETGROUPSLIST", d => clsXMLSerialise.Serialise(_appData.Groups.CopyOfGroupList, null) },
                 { "GetPolicyList", d => string.Join(ParamTag.ToString(), _appData.Policies.CopyOfPolicyList.Select(p => p.PolicyName)) },
                 { "ADDGROUPMEMBERS", d => ChangeGroupMembers("ADDGROUPMEMBERS", d, (g, m) => g.GroupMembers.AddRange(m)) },
-                { "REMOVEGROUPMEMBERS", d => ChangeGroupMembers("REMOVEGROUPMEMBERS", d,
-                    (g, m) => g.GroupMembers.RemoveAll(e => m.Any(r => r.MemberName == e.MemberName && r.MemberFilterType == e.MemberFilterType))) }
+                { "REMOVEGROUPMEMBERS", d => ChangeGroupMembers("REMOVEGROUPMEMBERS", d, RemoveMembers) }
             };
 
         // "<group Action List>\x02item XML": the item of that action type is added to or removed from the group's action list
@@ -121,14 +120,26 @@ namespace CyviVik
         private string ChangeGroupMembers(string command, string data, Action<clsGroup, List<clsGroup.clsGroupMember>> change)
         {
             var separator = data.IndexOf(ParamTag);
-            var groups = _appData.Groups;
-            var group = groups.GroupFromGuid(groups.GroupGuidFromName(data.Substring(0, separator)));
-            if (group == null)
-                return "";
-            change(group, clsXMLSerialise.DeSerialise<List<clsGroup.clsGroupMember>>(data.Substring(separator + 1)));
-            groups.SaveChanges();
-            _messageHandler.NotifyAllClients(command, data);
+            if (ChangeGroup(_appData.Groups, data.Substring(0, separator), g => change(g, clsXMLSerialise.DeSerialise<List<clsGroup.clsGroupMember>>(data.Substring(separator + 1)))))
+                _messageHandler.NotifyAllClients(command, data);
             return "";
+        }
+
+        /// <summary>Changes the group of that name and saves the groups; false when there is no such group.</summary>
+        internal static bool ChangeGroup(clsGroups groups, string groupName, Action<clsGroup> change)
+        {
+            var group = groups.GroupFromGuid(groups.GroupGuidFromName(groupName));
+            if (group == null)
+                return false;
+            change(group);
+            groups.SaveChanges();
+            return true;
+        }
+
+        /// <summary>Removes the group's members that one of members matches by name and filter type.</summary>
+        internal static void RemoveMembers(clsGroup group, IEnumerable<clsGroup.clsGroupMember> members)
+        {
+            group.GroupMembers.RemoveAll(e => members.Any(r => r.MemberName == e.MemberName && r.MemberFilterType == e.MemberFilterType));
         }
     }
 }

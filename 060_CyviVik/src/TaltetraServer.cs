@@ -99,8 +99,8 @@ namespace CyviVik
             var groupPolicyService = new GroupPolicyService(new AppliedGroupPolicyCalculator(groups, policies), clientsInGroups);
             var sisImportService = new SisImportService();
             var injector = new GroupsInjector(AddGroups, rights => rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight), RemoveGroups,
-                (name, members, who) => ChangeGroupMembers(name, g => g.GroupMembers.RemoveAll(m => members.Any(r => r.MemberName == m.MemberName && r.MemberFilterType == m.MemberFilterType))),
-                (name, members, who) => ChangeGroupMembers(name, g => g.GroupMembers.AddRange(members)), "server");
+                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => ConsoleCommandsMessageHandler.RemoveMembers(g, members)),
+                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => g.GroupMembers.AddRange(members)), "server");
             var sisConfiguration = new CleverConfigurationPersister(modLockFile.ReadOrWriteEncryptedTextFile, CleverService.EncryptedFilename, sisImportService);
             var groupAccessService = new GroupAccessService(injector, userSearch, sisConfiguration, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList);
             var groupNamingService = new GroupNamingService(groups);
@@ -111,9 +111,9 @@ namespace CyviVik
             var clientStats = new ClientStatsMessageHandler(MessageHandler);
             var deviceStorage = new DeviceStorageService();
             clientStats.RegisterConsumer(typeof(DriveStats), deviceStorage);
-            var inventoryStore = new InventoryStore(Path.Combine(string.IsNullOrEmpty(settings.LogFileLocation) ? ApplicationData.DataFolder : settings.LogFileLocation, "Inventory"), Clients);
-            var deviceStats = new DeviceStatsAggregator(new IDeviceStatsProvider[] { deviceStorage, new InventoryStatsProvider(inventoryStore) });
             var logFolder = string.IsNullOrEmpty(settings.LogFileLocation) ? ApplicationData.DataFolder : settings.LogFileLocation;
+            var inventoryStore = new InventoryStore(Path.Combine(logFolder, "Inventory"), Clients);
+            var deviceStats = new DeviceStatsAggregator(new IDeviceStatsProvider[] { deviceStorage, new InventoryStatsProvider(inventoryStore) });
             var logDatabases = new DatabaseBuilder(new ConnectionStrings(logFolder));
             var captureDatabases = new global::Data.DatabaseAggregator(DataSourcesBuilder.Databases(logDatabases));
             var logGroups = new global::Data.Core.Services.GroupService(logDatabases.GetGroupsDatabase());
@@ -266,16 +266,6 @@ namespace CyviVik
             var groups = ApplicationData.Groups;
             foreach (var group in groupGuids.Select(groups.GroupFromGuid).Where(g => g != null).ToList())
                 groups.Remove(group);
-            groups.SaveChanges();
-        }
-
-        private void ChangeGroupMembers(string groupName, Action<clsGroup> change)
-        {
-            var groups = ApplicationData.Groups;
-            var group = groups.GroupFromGuid(groups.GroupGuidFromName(groupName));
-            if (group == null)
-                return;
-            change(group);
             groups.SaveChanges();
         }
 
