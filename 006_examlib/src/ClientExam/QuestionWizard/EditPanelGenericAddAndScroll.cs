@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using DevComponents.DotNetBar;
+using ClientExam.Properties;
 using examdata.client.examProperties;
 using examlib.UserControls;
 
@@ -49,6 +50,16 @@ namespace ClientExam.QuestionWizard
         protected virtual List<Control> generateControls()
         {
             return new List<Control>();
+        }
+
+        /// <summary>Row i of the scrolling area: a text box with an item's text and the item's remove button, both tagged with tag.</summary>
+        protected Control[] ItemRow(int i, string text, object tag, EventHandler textChanged, EventHandler remove)
+        {
+            var txt = new TextBox { Location = new Point(8 + scrollPnl.AutoScrollPosition.X, 3 + i * 30 + scrollPnl.AutoScrollPosition.Y), Size = new Size(200, 24), Text = text, Tag = tag, Name = "txt" + i };
+            txt.TextChanged += textChanged;
+            var rem = new ButtonX { ColorTable = eButtonColor.Flat, Size = new Size(24, 24), Location = new Point(txt.Right + 3, txt.Top), Image = Resources.DeleteImage, Tag = tag, Name = "rem" + i };
+            rem.Click += remove;
+            return new Control[] { txt, rem };
         }
 
         protected void InitControls()

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
-using DevComponents.DotNetBar;
-using ClientExam.Properties;
 using ClientExam.QuestionEditors.DragDropUI;
 using examdata;
 using examdata.client.examProperties.answers;
@@ -67,12 +65,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
             for (int i = 0; i < _answer.Storyboard.Count; i++)
             {
                 ItemLocation item = _answer.Storyboard[i];
-                var txt = new TextBox { Location = new Point(8 + scrollPnl.AutoScrollPosition.X, 3 + i * 30 + scrollPnl.AutoScrollPosition.Y), Size = new Size(200, 24), Text = item.Text, Tag = item, Name = "txt" + i };
-                txt.TextChanged += (s, e) => { ((ItemLocation)txt.Tag).Text = txt.Text; saveAndReDisplayAnswer(); };
-                var rem = new ButtonX { ColorTable = eButtonColor.Flat, Size = new Size(24, 24), Location = new Point(txt.Right + 3, txt.Top), Image = Resources.DeleteImage, Tag = item, Name = "rem" + i };
-                rem.Click += (s, e) => removeStoryItem((ItemLocation)rem.Tag);
-                list.Add(txt);
-                list.Add(rem);
+                list.AddRange(ItemRow(i, item.Text, item, (s, e) => { item.Text = ((TextBox)s).Text; saveAndReDisplayAnswer(); }, (s, e) => removeStoryItem(item)));
             }
             return list;
         }

@@ -1,9 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.Drawing;
 using System.Windows.Forms;
-using DevComponents.DotNetBar;
-using ClientExam.Properties;
 using ClientExam.QuestionEditors.OrderRankUI;
 using examdata.client.examProperties.answers;
 
@@ -55,12 +52,7 @@ namespace ClientExam.QuestionWizard.OrderRankEditPanels
             var list = new List<Control>();
             for (int i = 0; i < _answer.AnswerCount; i++)
             {
-                var txt = new TextBox { Location = new Point(8 + scrollPnl.AutoScrollPosition.X, 3 + i * 30 + scrollPnl.AutoScrollPosition.Y), Size = new Size(200, 24), Text = _answer.getAnswer(i).Text, Tag = i, Name = "txt" + i };
-                txt.TextChanged += txt_TextChanged;
-                var rem = new ButtonX { ColorTable = eButtonColor.Flat, Size = new Size(24, 24), Location = new Point(txt.Right + 3, txt.Top), Image = Resources.DeleteImage, Tag = i, Name = "rem" + i };
-                rem.Click += btnRemove_Click;
-                list.Add(txt);
-                list.Add(rem);
+                list.AddRange(ItemRow(i, _answer.getAnswer(i).Text, i, txt_TextChanged, btnRemove_Click));
             }
             return list;
         }
