@@ -10,7 +10,7 @@ Namespace Global.TaltetraControlLibrary
     ''' node loads its children when it is expanded.
     ''' </summary>
     Public Class AdBrowser
-        Inherits UserControl
+        Inherits LazyTreeBrowser
 
         ''' <summary>
         ''' Texts shown in place of the tree while it loads or when it cannot be loaded.
@@ -21,7 +21,6 @@ Namespace Global.TaltetraControlLibrary
             Public CouldNotConnect As String = "Could not connect to Active Directory"
         End Class
 
-        Private WithEvents m_Tree As New AdvTree
         Private m_Message As New Label
         Private m_Authentication As AuthenticationTypes = AuthenticationTypes.Secure
         Private m_ShowContainers As Boolean = False
@@ -34,20 +33,9 @@ Namespace Global.TaltetraControlLibrary
         Public Property Password As String = ""
         Public Property ShowOUs As Boolean = False
 
-        Public Property MultiSelect As Boolean
-            Get
-                Return m_Tree.MultiSelect
-            End Get
-            Set(ByVal value As Boolean)
-                m_Tree.MultiSelect = value
-            End Set
-        End Property
-
         Public Sub New()
-            m_Tree.Dock = DockStyle.Fill
             m_Message.Dock = DockStyle.Top
             m_Message.Visible = False
-            Controls.Add(m_Tree)
             Controls.Add(m_Message)
         End Sub
 
@@ -96,11 +84,7 @@ Namespace Global.TaltetraControlLibrary
         End Sub
 
         Public Function GetSelectedEntries() As List(Of clsAdEntry)
-            Dim lEntries As New List(Of clsAdEntry)
-            For Each lNode As Node In m_Tree.SelectedNodes
-                If lNode.Tag IsNot Nothing Then lEntries.Add(New clsAdEntry With {.LDAPpathname = CStr(lNode.Tag)})
-            Next
-            Return lEntries
+            Return SelectedPaths().Select(Function(p) New clsAdEntry With {.LDAPpathname = p}).ToList()
         End Function
 
         Private Sub ShowMessage(ByVal pText As String)
@@ -126,7 +110,7 @@ Namespace Global.TaltetraControlLibrary
         ''' Groups always; organisational units and containers only when containers are shown, or
         ''' as the way down to groups below them.
         ''' </summary>
-        Private Sub LoadChildren(ByVal pNode As Node)
+        Protected Overrides Sub LoadChildren(ByVal pNode As Node)
             If pNode.Nodes.Count > 0 Then Exit Sub
             Using lEntry As DirectoryEntry = OpenEntry(CStr(pNode.Tag))
                 For Each lChild As DirectoryEntry In lEntry.Children
@@ -141,13 +125,6 @@ Namespace Global.TaltetraControlLibrary
                     End Select
                 Next
             End Using
-        End Sub
-
-        Private Sub m_Tree_AfterExpand(ByVal sender As Object, ByVal e As AdvTreeNodeEventArgs) Handles m_Tree.AfterExpand
-            Try
-                LoadChildren(e.Node)
-            Catch ex As Exception
-            End Try
         End Sub
     End Class
 End Namespace

@@ -9,21 +9,11 @@ Namespace Global.TaltetraControlLibrary
     ''' pass the file filters) when it is expanded.
     ''' </summary>
     Public Class FileFolderBrowser
-        Inherits UserControl
+        Inherits LazyTreeBrowser
 
-        Private WithEvents m_Tree As New AdvTree
         Private m_FileFilters As New List(Of String)
 
         Public Property IncludeFiles As Boolean = False
-
-        Public Property Multiselect As Boolean
-            Get
-                Return m_Tree.MultiSelect
-            End Get
-            Set(ByVal value As Boolean)
-                m_Tree.MultiSelect = value
-            End Set
-        End Property
 
         Public Property MultiselectRule As eMultiSelectRule
             Get
@@ -34,11 +24,6 @@ Namespace Global.TaltetraControlLibrary
             End Set
         End Property
 
-        Public Sub New()
-            m_Tree.Dock = DockStyle.Fill
-            Controls.Add(m_Tree)
-        End Sub
-
         ''' <summary>
         ''' Only files whose extension (e.g. ".pkg") was added are listed; none added lists all.
         ''' </summary>
@@ -48,11 +33,7 @@ Namespace Global.TaltetraControlLibrary
 
         Public ReadOnly Property SelectedFilesOrFolders As List(Of String)
             Get
-                Dim lPaths As New List(Of String)
-                For Each lNode As Node In m_Tree.SelectedNodes
-                    If lNode.Tag IsNot Nothing Then lPaths.Add(CStr(lNode.Tag))
-                Next
-                Return lPaths
+                Return SelectedPaths()
             End Get
         End Property
 
@@ -84,7 +65,7 @@ Namespace Global.TaltetraControlLibrary
             Return lNode
         End Function
 
-        Private Sub LoadChildren(ByVal pNode As Node)
+        Protected Overrides Sub LoadChildren(ByVal pNode As Node)
             If pNode.Nodes.Count > 0 OrElse pNode.Tag Is Nothing Then Exit Sub
             Dim lPath As String = CStr(pNode.Tag)
             For Each lDir As String In Directory.GetDirectories(lPath).OrderBy(Function(d) d)
@@ -99,13 +80,6 @@ Namespace Global.TaltetraControlLibrary
                     End If
                 Next
             End If
-        End Sub
-
-        Private Sub m_Tree_AfterExpand(ByVal sender As Object, ByVal e As AdvTreeNodeEventArgs) Handles m_Tree.AfterExpand
-            Try
-                LoadChildren(e.Node)
-            Catch ex As Exception
-            End Try
         End Sub
     End Class
 End Namespace
