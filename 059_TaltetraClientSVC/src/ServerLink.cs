@@ -1,12 +1,10 @@
 using System;
-using System.IO;
 using System.Linq;
 using System.Net.Sockets;
 using System.Reflection;
-using System.Security.Cryptography;
-using System.Text;
 using System.Threading;
 using log4net;
+using TaltetraCommon;
 
 namespace TaltetraClientSVC
 {
@@ -21,7 +19,7 @@ namespace TaltetraClientSVC
         private readonly string _host;
         private readonly int _port;
         private readonly string _preSharedKey;
-        private readonly string _salt = Hex(Guid.NewGuid().ToByteArray().Concat(Guid.NewGuid().ToByteArray()).ToArray());
+        private readonly string _salt = clsServerProtocol.Hex(Guid.NewGuid().ToByteArray().Concat(Guid.NewGuid().ToByteArray()).ToArray());
         private readonly object _sendLock = new object();
         private volatile bool _stopped;
         private TcpClient _client;
@@ -52,10 +50,7 @@ namespace TaltetraClientSVC
         {
             var stream = _client?.Connected == true ? _client.GetStream() : null;
             if (stream == null) return false;
-            var text = Encoding.UTF8.GetBytes(message);
-            var frame = new byte[4 + text.Length];
-            BitConverter.GetBytes(text.Length).CopyTo(frame, 0);
-            text.CopyTo(frame, 4);
+            var frame = clsServerProtocol.Frame(message);
             try
             {
                 lock (_sendLock) stream.Write(frame, 0, frame.Length);
@@ -80,11 +75,9 @@ namespace TaltetraClientSVC
                     Send("AUTHENTICATE_L2\u0002" + _salt);
                     while (!_stopped)
                     {
-                        var length = BitConverter.ToInt32(ReadExactly(stream, 4), 0);
-                        if (length < 0) throw new InvalidDataException("Invalid message size " + length);
-                        var message = Encoding.UTF8.GetString(ReadExactly(stream, length));
+                        var message = clsServerProtocol.ReadFrame(stream);
                         if (message.StartsWith("-1|CHALLENGE_L2\u0002"))
-                            Send("RESPONSE_L2\u0002" + ChallengeResponse(_preSharedKey, _salt, message.Substring("-1|CHALLENGE_L2\u0002".Length)));
+                            Send("RESPONSE_L2\u0002" + clsServerProtocol.ChallengeResponse(_preSharedKey, _salt, message.Substring("-1|CHALLENGE_L2\u0002".Length)));
                         else if (message == "-1|SERVER_AUTH_L2\u0002OK")
                         {
                             Send("CLIENT_AUTH_L2\u0002OK");
@@ -101,35 +94,6 @@ namespace TaltetraClientSVC
                 _client?.Close();
                 if (!_stopped) Thread.Sleep(TimeSpan.FromSeconds(10));
             }
-        }
-
-        /// <summary>SHA-512 a thousand and one times over the nonce, the pre-shared data, "753f" and the salt.</summary>
-        private static string ChallengeResponse(string preSharedKey, string salt, string nonce)
-        {
-            using (var sha = SHA512.Create())
-            {
-                var key = Encoding.ASCII.GetBytes(salt);
-                var nonceBytes = Encoding.ASCII.GetBytes(nonce);
-                var nonceHash = sha.ComputeHash(key.Concat(nonceBytes).ToArray());
-                var preShared = Encoding.ASCII.GetBytes(Hex(sha.ComputeHash(Encoding.UTF8.GetBytes(preSharedKey).Concat(nonceHash).ToArray())));
-                var hash = nonceBytes.Concat(preShared).Concat(Encoding.ASCII.GetBytes("753f")).Concat(key).ToArray();
-                for (var i = 0; i <= 1000; i++) hash = sha.ComputeHash(hash);
-                return Hex(hash);
-            }
-        }
-
-        private static string Hex(byte[] bytes) => BitConverter.ToString(bytes).Replace("-", "").ToLowerInvariant();
-
-        private static byte[] ReadExactly(Stream stream, int count)
-        {
-            var buffer = new byte[count];
-            for (var read = 0; read < count;)
-            {
-                var n = stream.Read(buffer, read, count - read);
-                if (n == 0) throw new EndOfStreamException("Server closed the connection");
-                read += n;
-            }
-            return buffer;
         }
     }
 }

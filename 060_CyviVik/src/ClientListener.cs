@@ -6,12 +6,12 @@ using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Security.Cryptography;
-using System.Text;
 using System.Threading;
 using ApplicationDataDLL;
 using log4net;
 using Newtonsoft.Json.Linq;
 using Server;
+using TaltetraCommon;
 
 namespace CyviVik
 {
@@ -84,9 +84,9 @@ namespace CyviVik
                 var random = new byte[64];
                 using (var generator = RandomNumberGenerator.Create())
                     generator.GetBytes(random);
-                var nonce = Hex(random);
+                var nonce = clsServerProtocol.Hex(random);
                 connection.SendMessageToClient("CHALLENGE_L2", nonce);
-                if (connection.Read() != "RESPONSE_L2\u0002" + ChallengeResponse(_preSharedKey, salt, nonce))
+                if (connection.Read() != "RESPONSE_L2\u0002" + clsServerProtocol.ChallengeResponse(_preSharedKey, salt, nonce))
                 {
                     Log.WarnFormat("Client {0} refused: wrong answer to the challenge", connection.ID);
                     return;
@@ -143,27 +143,6 @@ namespace CyviVik
             }
         }
 
-        /// <summary>The answer to CHALLENGE_L2: SHA-512 a thousand and one times over the nonce, the pre-shared data, "753f" and the client's salt.</summary>
-        private static string ChallengeResponse(string preSharedKey, string salt, string nonce)
-        {
-            using (var sha = SHA512.Create())
-            {
-                var key = Encoding.ASCII.GetBytes(salt);
-                var nonceBytes = Encoding.ASCII.GetBytes(nonce);
-                var nonceHash = sha.ComputeHash(key.Concat(nonceBytes).ToArray());
-                var preShared = Encoding.ASCII.GetBytes(Hex(sha.ComputeHash(Encoding.UTF8.GetBytes(preSharedKey).Concat(nonceHash).ToArray())));
-                var hash = nonceBytes.Concat(preShared).Concat(Encoding.ASCII.GetBytes("753f")).Concat(key).ToArray();
-                for (var i = 0; i <= 1000; i++)
-                    hash = sha.ComputeHash(hash);
-                return Hex(hash);
-            }
-        }
-
-        private static string Hex(byte[] bytes)
-        {
-            return BitConverter.ToString(bytes).Replace("-", "").ToLowerInvariant();
-        }
-
         /// <summary>One connected client: its socket, and the details its ANNOUNCE gave.</summary>
         private class ClientConnection : IClient
         {
@@ -191,8 +170,7 @@ namespace CyviVik
 
             public void SendMessageToClient(string messageName, string message)
             {
-                var text = Encoding.UTF8.GetBytes("-1|" + messageName + "\u0002" + message);
-                var frame = BitConverter.GetBytes(text.Length).Concat(text).ToArray();
+                var frame = clsServerProtocol.Frame("-1|" + messageName + "\u0002" + message);
                 try
                 {
                     lock (_sendLock)
@@ -206,10 +184,7 @@ namespace CyviVik
 
             public string Read()
             {
-                var length = BitConverter.ToInt32(ReadExactly(4), 0);
-                if (length < 0)
-                    throw new IOException("Invalid message size " + length);
-                var text = Encoding.UTF8.GetString(ReadExactly(length));
+                var text = clsServerProtocol.ReadFrame(_stream);
                 LastCommunicatedAtUtc = DateTime.UtcNow;
                 return text;
             }
@@ -217,19 +192,6 @@ namespace CyviVik
             public void Close()
             {
                 _client.Close();
-            }
-
-            private byte[] ReadExactly(int count)
-            {
-                var buffer = new byte[count];
-                for (var read = 0; read < count;)
-                {
-                    var n = _stream.Read(buffer, read, count - read);
-                    if (n == 0)
-                        throw new IOException("Connection closed");
-                    read += n;
-                }
-                return buffer;
             }
         }
     }
