@@ -69,35 +69,32 @@ namespace CyviVik
         /// <summary>Runs a console command "COMMAND\x02data" (as a settings profile names it) and gives its answer.</summary>
         public string ExecuteConsoleCommand(string command)
         {
-            var dataStart = command.IndexOf(DataTag);
-            var messageParams = new MessageParams(_clients.GetClientById)
-            {
-                DataForServer = command,
-                ClientSocketID = -1,
-                TheData = command.Substring(dataStart + 1),
-                ThisCommandArgs = new[] { command.Substring(0, dataStart) },
-                ReturnData = ""
-            };
+            var messageParams = Parse(command, -1, -1);
             ExecuteConsoleMessage(messageParams);
             return messageParams.ReturnData;
         }
 
         public void HandleReceivedData(string pDataForServer, int pClientSocketId = -1, int pConfirmationID = -1)
         {
-            var dataStart = pDataForServer.IndexOf(DataTag);
-            var header = dataStart < 0 ? pDataForServer : pDataForServer.Substring(0, dataStart);
-            var messageParams = new MessageParams(_clients.GetClientById)
-            {
-                DataForServer = pDataForServer,
-                ClientSocketID = pClientSocketId,
-                ConfirmationID = pConfirmationID,
-                TheData = dataStart < 0 ? "" : pDataForServer.Substring(dataStart + 1),
-                ThisCommandArgs = header.Split(ArgTag),
-                ReturnData = ""
-            };
+            var messageParams = Parse(pDataForServer, pClientSocketId, pConfirmationID);
             ExecuteConsoleMessage(messageParams);
             if (!string.IsNullOrEmpty(messageParams.ReturnData))
                 messageParams.Client?.SendMessageToClient(messageParams.ThisCommandArgs[0], messageParams.ReturnData);
+        }
+
+        private MessageParams Parse(string message, int clientSocketId, int confirmationId)
+        {
+            var dataStart = message.IndexOf(DataTag);
+            var header = dataStart < 0 ? message : message.Substring(0, dataStart);
+            return new MessageParams(_clients.GetClientById)
+            {
+                DataForServer = message,
+                ClientSocketID = clientSocketId,
+                ConfirmationID = confirmationId,
+                TheData = dataStart < 0 ? "" : message.Substring(dataStart + 1),
+                ThisCommandArgs = header.Split(ArgTag),
+                ReturnData = ""
+            };
         }
 
         public void NotifyAllClients(string command, string data)
