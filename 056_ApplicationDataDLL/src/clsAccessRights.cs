@@ -15,7 +15,7 @@ namespace ApplicationDataDLL
     public class clsAccessRight2
     {
         [NonSerialized]
-        private clsApplicationData _applicationData;
+        internal clsApplicationData _applicationData;
 
         public string EntityName = "";
         public EntityType EntityType = EntityType.User;

@@ -30,6 +30,7 @@ namespace ApplicationDataDLL
         {
             DataFolder = dataFolder;
             TaltetraSettings = clsTaltetraSettings.Load(SettingsFile);
+            TaltetraSettings.ConsoleAccessRights.ForEach(r => r._applicationData = this);
             Policies = new clsPolicies(Path.Combine(dataFolder, clsPolicies.PoliciesFileName));
             Groups = new clsGroups(Path.Combine(dataFolder, clsGroups.GroupsFileName), this);
             Licence = new clsLicence2(Path.Combine(dataFolder, clsLicence2.LicenceFileName));

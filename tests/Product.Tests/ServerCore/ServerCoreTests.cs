@@ -44,6 +44,7 @@ namespace Product.Tests.ServerCore
             var settings = new clsTaltetraSettings { ConsolePassword = "pw" };
             settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "head", CanUseLogViewer = 1, CanUseAllowList = true, CanUseBlockList = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
             settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "teacher" });
+            settings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "deputy", CanUseLogViewer = 1, FullAccess = true });
             settings.Save(Path.Combine(DataFolder, clsTaltetraSettings.SettingsFileName));
             var groups = new clsGroups(Path.Combine(DataFolder, clsGroups.GroupsFileName));
             groups.Add(new clsGroup { GroupNameAndType = { GroupGUID = "g-1", GroupName = "Year 7" } });
@@ -135,6 +136,8 @@ namespace Product.Tests.ServerCore
 
             var groups = Json(Send(HttpMethod.Get, "connection-service-api/route/AvailableGroups?initialGuid=&count=5"))["data"]["response"];
             Assert.Equal("Year 7", (string)groups["data"].Single()["name"]);
+            var deputysGroups = Json(Send(HttpMethod.Get, "connection-service-api/route/AvailableGroups?initialGuid=&count=5", "deputy"))["data"]["response"];
+            Assert.Contains("Year 7", deputysGroups["data"].Select(g => (string)g["name"]));
 
             var started = Json(Send(HttpMethod.Post, "connection-service-api/route/lessons/start", body: "{\"headers\":{\"user\":\"head\"},\"data\":{\"groupGuid\":\"g-1\",\"expiryTime\":\"2099-01-01T10:00:00\"}}"))["data"]["response"];
             Assert.True((bool)started["success"]);
