@@ -130,7 +130,7 @@ namespace ConnectionServiceClient
         public ConnectionStatus Status { get; private set; } = new ConnectionStatus(StatusCode.NotStarted, StatusMessages.NotStarted);
 
         #region IDisposable Support
-        public void Dispose() { }
+        public void Dispose() => Disconnect();
         #endregion
     }
 }

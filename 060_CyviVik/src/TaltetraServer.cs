@@ -242,7 +242,10 @@ namespace CyviVik
             controllers.Add(new BoundRoutesController(boundRoutes));
             controllers.Add(new UserAccessController(tokens, gateKeeper));
             controllers.ForEach(c => bindings.ImportRoutes(c));
-            var factory = new CloudConnectorFactory(_connectionConfiguration, bindings, () => _connectionConfiguration.LicenseKey,
+            ICloudConnectorFactory factory = _connectionConfiguration.MtaEnabled
+                ? (ICloudConnectorFactory)new MtaCloudConnectorFactory(_connectionConfiguration, tokens, gateKeeper, requestContextBuilder, controllers, new List<RouteBinding>(),
+                    boundRoutes, ApplicationData, rights, () => _connectionConfiguration.LicenseKey)
+                : new CloudConnectorFactory(_connectionConfiguration, bindings, () => _connectionConfiguration.LicenseKey,
                 new ServerEventMessageBuilder(new Compressor(), new ConnectionServiceClient.JsonSerializer(), EventChunkSize, new MessageIdProvider()),
                 () => ApplicationData.Licence.ValidLicence);
             _connectionWatchdog = new CloudConnectorWatchdog(bindings, factory, _eventDispatcher.UseEventChannel);

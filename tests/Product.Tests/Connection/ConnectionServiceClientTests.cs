@@ -241,16 +241,20 @@ namespace Product.Tests.Connection
             watchdog.TimerCallback(null);
             var connector = watchdog.GetCloudConnector();
             Assert.Equal(StatusCode.Connected, connector.Status.StatusCode);
-            watchdog.DisconnectIfRequired();
-            _toDispose.Add(new Disconnect(connector));
+            _toDispose.Add(new Disconnect(watchdog));
             return connector;
         }
 
+        // the watchdog ends the connector as the server's disconnect does
         private class Disconnect : IDisposable
         {
-            private readonly ICloudConnector _connector;
-            public Disconnect(ICloudConnector connector) => _connector = connector;
-            public void Dispose() => ((MtaCloudConnector)_connector).Disconnect();
+            private readonly CloudConnectorWatchdog _watchdog;
+            public Disconnect(CloudConnectorWatchdog watchdog) => _watchdog = watchdog;
+            public void Dispose()
+            {
+                _watchdog.DisconnectIfRequired();
+                _watchdog.TimerCallback(null);
+            }
         }
 
         private static string Compressed(JObject request)
@@ -263,7 +267,7 @@ namespace Product.Tests.Connection
             }
         }
 
-        private JObject LegacyRequest(string transactionId, string route, JObject parameters) => new JObject
+        internal static JObject LegacyRequest(string transactionId, string route, JObject parameters) => new JObject
         {
             ["type"] = "legacyRequest", ["transactionId"] = transactionId,
             ["request"] = new JObject { ["okReplyUrl"] = "reply/ok", ["errorReplyUrl"] = "reply/error", ["edProRequest"] = route, ["params"] = Compressed(parameters) }

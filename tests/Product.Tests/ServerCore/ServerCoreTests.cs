@@ -13,6 +13,7 @@ using CyviVik;
 using Definitions;
 using Newtonsoft.Json.Linq;
 using Product.Tests.CloudClients;
+using Product.Tests.Connection;
 using Server;
 using Web;
 using Xunit;
@@ -104,6 +105,20 @@ namespace Product.Tests.ServerCore
         }
 
         private JObject Json(HttpResponseMessage response) => JObject.Parse(response.Content.ReadAsStringAsync().Result);
+
+        // AlroRia started again after its settings and config.json changed
+        private void StartAgain(Action<clsTaltetraSettings> changeSettings, Action<JObject> changeConfig)
+        {
+            _server.StopNow();
+            var settingsFile = Path.Combine(DataFolder, clsTaltetraSettings.SettingsFileName);
+            var settings = clsTaltetraSettings.Load(settingsFile);
+            changeSettings(settings);
+            settings.Save(settingsFile);
+            var config = JObject.Parse(File.ReadAllText(ServerCoreFiles.ConfigFile));
+            changeConfig(config);
+            File.WriteAllText(ServerCoreFiles.ConfigFile, config.ToString());
+            _server.StartNow("AlroRia", _endpoint);
+        }
 
         [Fact]
         public void ManagedPoliciesOfTheServerAreListed()
@@ -235,6 +250,26 @@ namespace Product.Tests.ServerCore
 
             Assert.True((bool)Json(Send(HttpMethod.Get, "disconnect-from-connection-service"))["success"]);
             WaitFor(() => _connectionService.Connections.Values.All(c => c.Stream == null));
+        }
+
+        [Fact]
+        public void WithMtaEnabledTheDeviceClientAnswersTheDeviceApisRequestsUntilDisconnected()
+        {
+            StartAgain(s => { }, c => { c["connection_service"]["MtaEnabled"] = true; c["connection_service"]["EnrollmentUrl"] = _connectionService.Url; });
+
+            Assert.True((bool)Json(Send(HttpMethod.Get, "connect-to-connection-service"))["success"]);
+            _connectionService.Queue("SCHOOL-1", ConnectionServiceClientTests.LegacyRequest("tx-1", "Get:routes", new JObject { ["data"] = new JObject() }));
+            WaitFor(() => _connectionService.DeviceResponses.Count == 1);
+            var routes = JObject.Parse((string)_connectionService.DeviceResponses.Single()["response"])["Result"]["data"];
+            Assert.Contains("Get:AvailableGroups", routes.Select(r => (string)r));
+
+            Send(HttpMethod.Get, "disconnect-from-connection-service");
+            WaitFor(() =>
+            {
+                var polls = _connectionService.DeviceTokens.Count;
+                Thread.Sleep(300);
+                return polls == _connectionService.DeviceTokens.Count;
+            });
         }
 
         [Fact]
