@@ -76,7 +76,8 @@ namespace CyviVik
             var groups = ApplicationData.Groups;
             if (!string.IsNullOrEmpty(settings.LogFileLocation))
             {
-                _accessProxy = new AccessProxy();
+                // the nightly backup's expiry: the logs' lifetime and folder (the server keeps no index of video recordings)
+                _accessProxy = new AccessProxy { LogRetentionProvider = () => LogsMaximumLifetimeInDays, LogPathProvider = () => settings.LogFileLocation, RefreshVideoRecordingsIndexProvider = () => { } };
                 _accessProxy.DALStartup(settings.LogFileLocation);
             }
 

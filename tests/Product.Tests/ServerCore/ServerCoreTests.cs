@@ -5,6 +5,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
+using System.Reflection;
 using System.Text;
 using System.Threading;
 using ApplicationDataDLL;
@@ -270,6 +271,29 @@ namespace Product.Tests.ServerCore
                 Thread.Sleep(300);
                 return polls == _connectionService.DeviceTokens.Count;
             });
+        }
+
+        [Fact]
+        public void TheNightlyExpiryDeletesTheLogsOlderThanTheServersLogLifetime()
+        {
+            var logs = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "serverlogs-" + Guid.NewGuid().ToString("N"))).FullName;
+            string Images(int daysAgo) => Directory.CreateDirectory(Path.Combine(logs, "Images", DateTime.Now.AddDays(-daysAgo).ToString("yyyy-MM-dd"))).FullName;
+            string expired = Images(91), kept = Images(89);
+            try
+            {
+                StartAgain(s => s.LogFileLocation = logs, c => { });
+                var warehouse = (DorsaTra.AccessProxy)typeof(TaltetraServer).GetField("_accessProxy", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(_server);
+
+                warehouse.BackupManager.PerformExpiry();
+
+                Assert.False(Directory.Exists(expired));
+                Assert.True(Directory.Exists(kept));
+            }
+            finally
+            {
+                Stop();
+                Directory.Delete(logs, true);
+            }
         }
 
         [Fact]
