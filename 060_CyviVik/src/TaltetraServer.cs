@@ -99,7 +99,7 @@ namespace CyviVik
             var clientChannel = new ClientChannel(MessageHandler);
             var groupPolicyService = new GroupPolicyService(new AppliedGroupPolicyCalculator(groups, policies), clientsInGroups);
             var sisImportService = new SisImportService();
-            var injector = new GroupsInjector(AddGroups, rights => rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight), RemoveGroups,
+            var injector = new GroupsInjector(AddGroups, rights => { rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight); ApplicationData.SaveSettings(); }, RemoveGroups,
                 (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => ConsoleCommandsMessageHandler.RemoveMembers(g, members)),
                 (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => g.GroupMembers.AddRange(members)), "server");
             var sisConfiguration = new CleverConfigurationPersister(modLockFile.ReadOrWriteEncryptedTextFile, CleverService.EncryptedFilename, sisImportService);

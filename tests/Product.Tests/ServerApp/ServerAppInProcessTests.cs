@@ -118,7 +118,7 @@ namespace Product.Tests.ServerApp
         {
             Directory.CreateDirectory(Path.Combine(DataFolder, "CSVImport"));
             File.WriteAllText(Path.Combine(DataFolder, "CSVImport", "students.csv"), "Username,Class\namy,Maths\nbob,Maths\n");
-            File.WriteAllText(Path.Combine(DataFolder, "CSVImport", "teachers.csv"), "Username,Class\nmrs.t,Maths\n");
+            File.WriteAllText(Path.Combine(DataFolder, "CSVImport", "teachers.csv"), "Username,Class\n\nmrs.t,Maths\n");
             Assert.Equal("OK", Ask("SAVE_SIS_IMPORT_SOURCE_CONFIGURATION", "Csv"));
         }
 
@@ -170,6 +170,7 @@ namespace Product.Tests.ServerApp
             controller.PerformImport().Wait();
 
             Assert.Contains("Maths", GroupNames().Single(n => n.Contains("Maths")));
+            Assert.Contains(clsTaltetraSettings.Load(Path.Combine(DataFolder, clsTaltetraSettings.SettingsFileName)).ConsoleAccessRights.CopyOfConsoleAccessRightsList, r => r.EntityName == "mrs.t");
             Assert.Equal(Ask("CLEVER_GET_LAST_IMPORT_STATUS"), status.Text);
             Assert.StartsWith("OK", status.Text);
             Assert.Equal(DateTime.Parse(Ask("CLEVER_GET_LAST_IMPORT_TIME")).ToString("dd/MM/yy   HH:mm:ss"), time.Text);
