@@ -41,6 +41,6 @@ namespace Definitions
     {
         Hashed,
         Encrypted,
-        Inclusion,
+        Inclusion = Hashed,
     }
 }

@@ -77,6 +77,16 @@ namespace Product.Tests.Policy
         }
 
         [Fact]
+        public void Test_MatchesAPolicyOfHashedWordsOnly_UnderBothNamesOfTheTermType()
+        {
+            foreach (var type in new[] { TermType.Hashed, TermType.Inclusion })
+            {
+                var item = MakeItem(type, Triggers.All, "buy", "drugs");
+                Assert.Equal("buy drugs", new PolicyTester().Test(new[] { MakePolicy(item) }, "I want to BUY Drugs tonight").Single().Term);
+            }
+        }
+
+        [Fact]
         public void Test_SkipsDisabledItemsOtherTriggersAndNonAdjacentWords()
         {
             var inclusion = MakeItem(TermType.Inclusion, Triggers.All, "bad", "word");
