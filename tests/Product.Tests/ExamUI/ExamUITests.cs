@@ -131,17 +131,24 @@ namespace Product.Tests.ExamUI
             return found;
         }
 
+        // the designer, with the named exam chosen in its list
+        ExamWizardWindow OpenDesigner(ClientExamMassStore store, string name)
+        {
+            var wnd = new ExamWizardWindow(f.Host, f.Shell);
+            wnd.Show();
+            wnd.StartEditor(store);
+            var exams = Find<ListBox>(wnd, l => l.Name == "lstExams" && l.Items.Cast<object>().Any(o => o.ToString() == name));
+            exams.SelectedIndex = exams.Items.Cast<object>().ToList().FindIndex(o => o.ToString() == name);
+            return wnd;
+        }
+
         [Fact]
         public void QuestionEditWizard_AddChoiceAndSave_StoresTheQuestionOnServer()
         {
             string name = "Edit " + Guid.NewGuid();
             var (store, exam, q) = NewExam(name);
-            using (var wnd = new ExamWizardWindow(f.Host, f.Shell))
+            using (var wnd = OpenDesigner(store, name))
             {
-                wnd.Show();
-                wnd.StartEditor(store);
-                var exams = Find<ListBox>(wnd, l => l.Name == "lstExams" && l.Items.Cast<object>().Any(o => o.ToString() == name));
-                exams.SelectedIndex = exams.Items.Cast<object>().ToList().FindIndex(o => o.ToString() == name);
                 Find<ListBox>(wnd, l => l.Name == "lstQuestions" && l.Items.Count == 1).SelectedIndex = 0;
                 Find<ButtonX>(wnd, b => b.Name == "btnEditQuestion").PerformClick();
 
@@ -153,6 +160,25 @@ namespace Product.Tests.ExamUI
                 Assert.NotNull(Find<EditPanelChoiceCorrect>(wizard));
                 MouseUp(Find<ButtonX>(wizard, b => b.Name == "btnSaveAndExit"));
                 ExamShellFixture.Pump(() => ((MultiChoice)ServerExamMassStore().getQuestion(q.GetID()).answerDetail).AnswerCount == 4);
+            }
+        }
+
+        [Fact]
+        public void AddQuestion_ChosenTypeOpensTheEditor_AndTheQuestionTextIsSaved()
+        {
+            string name = "Add " + Guid.NewGuid();
+            var (store, _, _) = NewExam(name);
+            using (var wnd = OpenDesigner(store, name))
+            {
+                Find<ButtonX>(wnd, b => b.Name == "btnAddQuestion").PerformClick();
+                var selector = Find<ClientExam.EditorWizard.QuestionTypeSelector>(wnd);
+                Find<ButtonX>(selector, b => b.Name == "btn" + Essay.XML_ClassTag).PerformClick();
+
+                var wizard = Find<QuestionEditWizard>(wnd);
+                Find<TextBoxX>(wizard, t => t.Name == "txtEditText").Text = "Describe rain";
+                ((Essay)selector.SelectedQuestion.answerDetail).MarkLater = true;
+                MouseUp(Find<ButtonX>(wizard, b => b.Name == "btnSaveAndExit"));
+                ExamShellFixture.Pump(() => ServerExamMassStore().getQuestion(selector.SelectedQuestion.GetID()).questionDetail?.text == "Describe rain");
             }
         }
 

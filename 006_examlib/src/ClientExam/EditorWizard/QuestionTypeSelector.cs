@@ -41,6 +41,7 @@ namespace ClientExam.EditorWizard
         {
             Question q = _massStore.AddQuestion();
             if (q == null || q.GetID() == uint.MaxValue) return;
+            q.questionDetail = new QuestionDetail(_massStore);
             q.answerDetail = Question.getAnswer(_massStore, (string)type);
             q.answerDetail.SetDefaults();
             q.updateMeInStore();
