@@ -124,9 +124,8 @@ Namespace DorbeRo
                     Process.Start("/bin/ln", "-s """ & f & """ """ & dir & """").WaitForExit()
                 Next
                 File.Copy(Path.Combine(BinDir, "DorbeRo.exe"), Path.Combine(dir, "DorbeRo.exe"))
-                File.WriteAllText(Path.Combine(dir, "DorbeRo.exe.config"), File.ReadAllText(Path.Combine(BinDir, "DorbeRo.exe.config")).Replace("<configuration>",
-                    "<configuration><configSections><sectionGroup name=""mainsoft.directoryservices""><section name=""settings"" type=""System.Configuration.NameValueSectionHandler, System"" /></sectionGroup></configSections>" &
-                    "<mainsoft.directoryservices><settings><add key=""servername"" value=""127.0.0.1"" /><add key=""port"" value=""" & ldap.Port & """ /></settings></mainsoft.directoryservices>"))
+                File.WriteAllText(Path.Combine(dir, "DorbeRo.exe.config"), File.ReadAllText(Path.Combine(BinDir, "DorbeRo.exe.config")).Replace("</configSections>",
+                    "</configSections><mainsoft.directoryservices><settings><add key=""servername"" value=""127.0.0.1"" /><add key=""port"" value=""" & ldap.Port & """ /></settings></mainsoft.directoryservices>"))
                 Dim info As New ProcessStartInfo("mono", """" & Path.Combine(dir, "DorbeRo.exe") & """ " & Encode("TEST_GET_AD_GROUPS")) With {.UseShellExecute = False, .RedirectStandardOutput = True}
                 info.EnvironmentVariables("XDG_DATA_HOME") = NewTempDir()
                 Dim p As Process = Process.Start(info)
