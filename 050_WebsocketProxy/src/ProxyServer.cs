@@ -55,9 +55,10 @@ public class ProxyServer
         {
             _listener.Close();
         }
-        catch (ObjectDisposedException)
+        catch (InvalidOperationException)
         {
-            // the listener disposes the stream of a connection that a WebSocket has already closed
+            // closing a connection whose WebSocket has already ended finds its stream disposed (ObjectDisposedException)
+            // or no longer writable
         }
     }
 

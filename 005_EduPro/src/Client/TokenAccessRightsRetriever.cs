@@ -4,6 +4,7 @@ using ApplicationDataDLL;
 using Client.TabControl;
 using GarneRo.Core;
 using log4net;
+using RalmeVo;
 
 namespace Client
 {
@@ -24,7 +25,8 @@ namespace Client
             try
             {
                 var principal = _validatorFactory.BuildTokenValidator().Validate(token).Result;
-                var user = principal.FindFirst("email")?.Value ?? principal.Identity?.Name;
+                var email = principal.GetEmail();
+                var user = email != "" ? email : principal.Identity?.Name;
                 var rights = user == null ? null : _userSearchFactory.Build().FindAccessRights(user) as clsAccessRight2;
                 return rights != null ? Option.Some(rights) : Option.None<clsAccessRight2>();
             }

@@ -451,41 +451,70 @@ namespace Product.Tests.Client
         }
 
         [Fact]
-        public void WebRtcRelayPageLoadsInTheRendererWhenTheFeatureAndItsFilesArePresent()
+        public void EnableWebRtcRequestTurnsTheFeatureOnAndAnswersOnceTheRelayPageHasLoaded()
         {
             var toggle = WebRtcToggle.FeatureTogglePath;
-            var manifest = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "imperorelay-manifest.txt");
-            Directory.CreateDirectory(Path.GetDirectoryName(toggle));
-            File.WriteAllText(manifest, "C:\\Build\\TaltetraRelay\\EduPro.dll\r\nC:\\Build\\readme\r\n");
+            File.Delete(toggle);
+            var browser = new WebRtcBrowser(new PipeConsoleChannel(), new PeerMessageRouter(), new FixedSessions("1"), new RightsFromToken());
             try
             {
-                WebRtcToggle.EnableFeatureToggle();
+                var pump = new ClientRequestAdapter();
+                browser.AddHandlersTo(pump);
+                var sent = new List<string>();
+                pump.WireUpSendMessage(m => { sent.Add(m); return ""; });
+
+                Assert.False(WebRtcToggle.IsWebRtcEnabled);
+                Assert.True(TaltetraClientSVC.Program.Dispatch(pump, "-1|ClientRequest\u0001EnableWebRtc\u0002{\"msgId\":\"m1\"}"));
                 Assert.True(WebRtcToggle.IsWebRtcEnabled);
-                WebRtcBrowser.Initialize();
-                var browser = new WebRtcBrowser(new PipeConsoleChannel(), new PeerMessageRouter(), new FixedSessions("1"), new RightsFromToken());
-                var responder = new RecordingResponder();
-                var relay = browser.Open(responder);
-                Assert.NotNull(relay);
-                Assert.Equal(new[] { "Enabled" }, responder.Responses);
-                browser.Close(relay);
-                WebRtcBrowser.Shutdown();
+                Assert.True(TaltetraClientSVC.Program.Dispatch(pump, "-1|ClientRequest\u0001EnableWebRtc\u0002{\"msgId\":\"m2\"}"));
+                Assert.Equal(new[] { "m1", "m2" }.Select(id => "ClientResponse\u0001EnableWebRtc\u0002{\"msgId\":\"" + id + "\",\"response\":\"Enabled\"}"), sent);
             }
             finally
             {
+                browser.Close(null);
+                WebRtcBrowser.Shutdown();
                 File.Delete(toggle);
-                File.Delete(manifest);
             }
         }
 
-        private class RecordingResponder : IClientResponseTransmitter
+        [Fact]
+        public void CloudTokenNamingItsUserByEmailGivesThatConsoleUsersRights()
         {
-            public readonly List<string> Responses = new List<string>();
-            public string MessageId => "m";
-            public TimeSpan Timeout => TimeSpan.FromSeconds(30);
-            public DateTime ExpiryTimeUtc => DateTime.UtcNow.AddSeconds(30);
-            public void SendResponse(string propertyData) => Responses.Add(propertyData);
-            public void SendResponse(JToken jToken) => Responses.Add(jToken.ToString());
-            public void SendError(string error) => Responses.Add("error: " + error);
+            var key = new System.Security.Cryptography.RSACryptoServiceProvider(2048);
+            var config = Path.GetTempFileName();
+            using (var issuer = new OidcIssuer.OidcMetadataServer())
+            {
+                Product.Tests.CloudClients.MonoTrustStore.Trust(issuer.Certificate);
+                issuer.SigningKeys["key-1"] = key.ExportParameters(false);
+                // the agent reads the identity provider's settings from its .config: an application domain of its own has them
+                File.WriteAllText(config, "<configuration><appSettings>" +
+                    $"<add key='SigningKey:MetadataAddress' value='{issuer.MetadataAddress}'/><add key='TokenValidation:Audience' value='agent'/>" +
+                    $"<add key='TokenValidation:Issuer' value='{issuer.Issuer}'/></appSettings></configuration>");
+                var agent = AppDomain.CreateDomain("agent", null, new AppDomainSetup { ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, ConfigurationFile = config });
+                string Token(System.Security.Cryptography.RSA signer) => new System.IdentityModel.Tokens.Jwt.JwtSecurityTokenHandler().CreateEncodedJwt(issuer.Issuer, "agent",
+                    new System.Security.Claims.ClaimsIdentity(new[] { new System.Security.Claims.Claim("email", "dana@school.example") }), null, DateTime.UtcNow.AddHours(1), null,
+                    new Microsoft.IdentityModel.Tokens.SigningCredentials(new Microsoft.IdentityModel.Tokens.RsaSecurityKey(signer) { KeyId = "key-1" }, "RS256"));
+                try
+                {
+                    agent.SetData("tokens", new[] { Token(key), Token(new System.Security.Cryptography.RSACryptoServiceProvider(2048)) });
+                    agent.DoCallBack(() =>
+                    {
+                        var data = new clsApplicationData { TaltetraSettings = new clsTaltetraSettings() };
+                        data.TaltetraSettings.CloudConfiguration.ConsoleAccessRightsDomain = "school.example";
+                        data.TaltetraSettings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "dana", AllowedToControl = true });
+                        var rights = new TokenAccessRightsRetriever(new global::Client.TabControl.TokenValidatorFactory(), new ConsoleUserSearchFactory(data));
+                        AppDomain.CurrentDomain.SetData("users", ((string[])AppDomain.CurrentDomain.GetData("tokens"))
+                            .Select(token => rights.ReadAccessRights(token).Match(() => "refused", r => r.EntityName)).ToArray());
+                    });
+                    Assert.Equal(new[] { "dana", "refused" }, (string[])agent.GetData("users"));
+                }
+                finally
+                {
+                    AppDomain.Unload(agent);
+                    File.Delete(config);
+                    Product.Tests.CloudClients.MonoTrustStore.Untrust(issuer.Certificate);
+                }
+            }
         }
 
         private class FixedSessions : ISessionProvider

@@ -198,8 +198,23 @@ namespace EduPro.Client.WebRtc
 
         public void AddHandlersTo(IClientRequestPump pump) 
         {
+            pump.AddRequestHandler("EnableWebRtc", EnableWebRtc);
             _relayEngine.AddHandlersTo(pump);
             _remoteControlEngine.AddHandlersTo(pump);
+        }
+
+        private void EnableWebRtc(string data, IClientResponseTransmitter responder)
+        {
+            WebRtcToggle.EnableFeatureToggle();
+            Initialize();
+            if (_browser == null)
+            {
+                Open(responder);
+            }
+            else
+            {
+                responder.SendResponse("Enabled");
+            }
         }
 
         public void Close(IWebRtcRelay relayEngine)
