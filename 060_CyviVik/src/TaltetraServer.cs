@@ -182,6 +182,7 @@ namespace CyviVik
                 new RemoteDistrictAppTokenProvider(LicenceServerUri(), WebRequest.Create, () => ApplicationData.Licence.ActivationCode),
                 () => groups.CopyOfGroupList, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList, sisImportService)));
             clientStats.RegisterWithMessageHandler();
+            MessageHandler.Register(new ClientLogsMessageHandler(Clients, ApplicationData, clientsInGroups, () => _accessProxy, () => _emailAlerts));
             _examShell = new ServerShell();
             foreach (var command in ExamCommandNames())
                 MessageHandler.RegisterClientMessageHandler(command, ClientAuthLevel.Console, p => p.ReturnData = _examShell.ExamCommand(string.IsNullOrEmpty(p.TheData) ? command : command + "@" + p.TheData));
