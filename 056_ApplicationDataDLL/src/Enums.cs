@@ -5,7 +5,7 @@ namespace ApplicationDataDLL
     {
         Unknown,
         Online,
-        Connected,
+        Connected = Online,
         StatusOK,
         UnableToLog,
         STATUS_UNKNOWN,

@@ -162,7 +162,7 @@ namespace CyviVik
             public string UserName { get; set; } = "";
             public string UserFullName { get; set; } = "";
             public int SessionID => 0;
-            public StatusType Status { get; set; } = StatusType.Connected;
+            public StatusType Status { get; set; } = StatusType.Unknown;
             public ClientType TypeOfClient => ClientType.Student;
             public OperatingSystemType OperatingSystem => OperatingSystemType.Windows;
             public string ClientVersionAsString { get; set; } = "";

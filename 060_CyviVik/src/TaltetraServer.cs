@@ -74,6 +74,13 @@ namespace CyviVik
             ApplicationData = new clsApplicationData();
             var settings = ApplicationData.TaltetraSettings;
             var groups = ApplicationData.Groups;
+            // the built-in groups that 042's ManageController fills by name, under the GUIDs that ClientController and the lessons find them by
+            foreach (var builtIn in new[] { Tuple.Create(BuiltInGroups.LockedScreensUsers, "Screens Locked"), Tuple.Create(BuiltInGroups.LockedScreensComputers, "Screens Locked (COMPUTER)"),
+                Tuple.Create(BuiltInGroups.InternetDisabledUsers, "Internet Banned"), Tuple.Create(BuiltInGroups.InternetDisabledComputers, "Internet Banned (COMPUTER)") }
+                .Where(b => groups.GroupFromGuid(clsBuiltInGroupGUIDS.GetBuiltInGroupGuid(b.Item1)) == null))
+                groups.Add(new clsGroup { GroupNameAndType = { GroupGUID = clsBuiltInGroupGUIDS.GetBuiltInGroupGuid(builtIn.Item1), GroupName = builtIn.Item2,
+                    GroupType = builtIn.Item2.EndsWith("(COMPUTER)") ? GroupType.BuiltInComputerGroup : GroupType.BuiltInUserGroup } });
+            groups.SaveChanges();
             if (!string.IsNullOrEmpty(settings.LogFileLocation))
             {
                 _accessProxy = new AccessProxy();
@@ -277,7 +284,7 @@ namespace CyviVik
         private static bool CanUseLogViewer(clsConsoleAccessRights rights, string user, FeaturePermission permission)
         {
             var right = rights.GetAccessRightForEntity(user);
-            return (permission == FeaturePermission.LogViewerRead || permission == FeaturePermission.LogViewerFullAccess) && right != null && right.CanUseLogViewer != 0;
+            return right != null && (permission == FeaturePermission.LogViewerRead || permission == FeaturePermission.LogViewerFullAccess ? right.CanUseLogViewer != 0 : right.FullAccess);
         }
 
         private IEnumerable<ClientKey> ActiveClientKeys()

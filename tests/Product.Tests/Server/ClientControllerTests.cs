@@ -52,7 +52,7 @@ namespace Product.Tests.Server
         public void PeerConnectionOffer_ToADisconnectedClientOrByAStranger_IsNotSent()
         {
             var controller = PeerConnection();
-            _f.Amy.Status = StatusType.Online;
+            _f.Amy.Status = StatusType.Unknown;
             Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
             _f.Amy.Status = StatusType.Connected;
             Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "pupil", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);

@@ -18,7 +18,7 @@ namespace Product.Tests.ServerCore
     [Collection("ServerCore")]
     public class ClientLinkTests : IDisposable
     {
-        private readonly ServerCoreFiles _files = new ServerCoreFiles();
+        private readonly ServerCoreFiles _files = new ServerCoreFiles("Groups.xml");
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
 
         public ClientLinkTests()

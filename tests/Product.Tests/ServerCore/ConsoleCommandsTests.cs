@@ -144,8 +144,8 @@ namespace Product.Tests.ServerCore
             new GroupsCache(_console.SendMessageToServer, consoleData).UpdateCache().Wait();
             new PolicyCache(_console.SendMessageToServer, consoleData).UpdateCache().Wait();
 
-            Assert.Equal(new[] { "Year 7", "Detention" }, consoleData.GroupsList);
-            Assert.Equal(new[] { "g-1", "g-2" }, consoleData.Groups.CopyOfGroupList.Select(g => g.GroupNameAndType.GroupGUID));
+            Assert.Equal(new[] { "Year 7", "Detention", "Screens Locked", "Screens Locked (COMPUTER)", "Internet Banned", "Internet Banned (COMPUTER)" }, consoleData.GroupsList);
+            Assert.Equal(new[] { "g-1", "g-2", "SCREENSLOCKED", "SCREENSLOCKEDCOMPUTER", "INTERNETBANNED", "INTERNETBANNEDCOMPUTER" }, consoleData.Groups.CopyOfGroupList.Select(g => g.GroupNameAndType.GroupGUID));
             Assert.Equal("amy", consoleData.Groups.GroupFromGuid("g-1").GroupMembers.Single().MemberName);
             Assert.Equal(new[] { "<Year 7 Allow List>", "Printing" }, consoleData.PolicyList);
         }
@@ -163,7 +163,7 @@ namespace Product.Tests.ServerCore
         }
     
         [Fact]
-        public void ManageRoutes_AddAClientToAGroupAndOpenAUrlOnIt()
+        public void ManageRoutes_AddAClientToAGroupOrABuiltInGroup_MessageItAndOpenAUrlOnIt()
         {
             var amy = new Workstation();
             _server.Clients.Add(amy);
@@ -179,6 +179,15 @@ namespace Product.Tests.ServerCore
 
                 Assert.True((bool)Route("manage/openurl", new { browser = "Default", url = "http://127.0.0.1/", clients })["success"], "open");
                 Assert.Equal(Tuple.Create("OPENFILE", "http://127.0.0.1/\b"), amy.Received.Single(m => m.Item1 == "OPENFILE"));
+
+                Assert.True((bool)Route("manage/lockscreen", new { clients, timeoutMins = 5, reason = "focus" })["success"], "lock");
+                Assert.True((bool)Route("manage/disable-internet", new { clients, timeoutMins = 5, reason = "focus" })["success"], "internet");
+                Assert.Contains(amy.Received, m => m.Item1 == "ADDGROUPMEMBERS" && m.Item2.StartsWith("Screens Locked\u0001"));
+                foreach (var builtIn in new[] { BuiltInGroups.LockComputers, BuiltInGroups.DisabledInternet })
+                    Assert.Equal("amy", _server.ApplicationData.Groups.GroupFromGuid(clsBuiltInGroupGUIDS.GetBuiltInGroupGuid(builtIn)).GroupMembers.Single().MemberName);
+
+                Assert.True((bool)Route("manage/sendmessage", new { clients, font = "", sender = "Mr Jones", message = "Homework" })["success"], "message");
+                Assert.True(SpinWait.SpinUntil(() => amy.Received.Any(m => m.Item1 == "SENDMESSAGE" && m.Item2.StartsWith("{\\rtf1") && m.Item2.Contains("Homework")), 20000), "no SENDMESSAGE");
             }
             finally
             {

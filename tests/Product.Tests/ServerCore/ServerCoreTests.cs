@@ -11,9 +11,11 @@ using ApplicationDataDLL;
 using ConnectionService;
 using CyviVik;
 using Definitions;
+using EduPro.Client;
 using Newtonsoft.Json.Linq;
 using Product.Tests.CloudClients;
 using Server;
+using TaltetraClientSVC;
 using Web;
 using Xunit;
 
@@ -232,6 +234,60 @@ namespace Product.Tests.ServerCore
 
             Assert.True((bool)Json(Send(HttpMethod.Get, "disconnect-from-connection-service"))["success"]);
             WaitFor(() => _connectionService.Connections.Values.All(c => c.Stream == null));
+        }
+
+        // a route as the cloud requests it through the connection service, with the access token the server gives the user
+        private JToken CloudRoute(string route, string user, object data)
+        {
+            if (!_connectionService.Connections.Values.Any(c => c.Stream != null))
+            {
+                Send(HttpMethod.Get, "connect-to-connection-service");
+                WaitFor(() => _connectionService.Connections.Values.Any(c => c.Stream != null));
+            }
+            var token = route == "Post:user/authorize" ? null : (string)CloudRoute("Post:user/authorize", user, new { identity = new { email = user } })["data"]["token"];
+            var id = Guid.NewGuid();
+            _connectionService.Request(route, id, new JObject { ["headers"] = new JObject { ["user"] = user, ["accesstoken"] = token }, ["data"] = JObject.FromObject(data) });
+            Reply reply = null;
+            WaitFor(() => (reply = _connectionService.Replies.FirstOrDefault(r => (string)r.Body["Metadata"]["RequestId"] == id.ToString())) != null);
+            return reply.Body["Result"];
+        }
+
+        [Fact]
+        public void AFullAccessUserHasTheFeaturePermissionsOfTheRoutes()
+        {
+            _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2 { EntityName = "principal", FullAccess = true });
+
+            Assert.Equal(_server.ApplicationData.Groups.CopyOfGroupList.Count, (int)CloudRoute("Get:stats/group-count", "principal", new { })["data"]);
+            Assert.Contains("missing permission in console access rights", (string)CloudRoute("Get:stats/group-count", "head", new { })["description"]);
+        }
+
+        [Fact]
+        public void AnAgentOnTheClientListenerIsConnectedForItsPeerConnectionOffer()
+        {
+            _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2
+                { EntityName = "principal", FullAccess = true, BypassRemoteControlSecurity = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
+            _server.ApplicationData.Groups.GroupFromGuid("g-1").GroupMembers.Add(new clsGroup.clsGroupMember { MemberName = Environment.MachineName, MemberFilterType = FilterType.Computer_Name });
+            var pump = new ClientRequestAdapter();
+            pump.AddRequestHandler("EnableWebRtc", (data, responder) => responder.SendResponse("OK"));
+            pump.AddRequestHandler("GetPeerConnectionOffer", (data, responder) => responder.SendResponse("offer-sdp"));
+            var agent = new ServerLink("127.0.0.1", _server.ClientListener.Port);
+            pump.WireUpSendMessage(message => agent.Send(message) ? "" : null);
+            agent.MessageReceived += message => TaltetraClientSVC.Program.Dispatch(pump, message);
+            agent.Start();
+            try
+            {
+                WaitFor(() => _server.Clients.ClientList.Any());
+                var offer = CloudRoute("Get:client/PeerConnectionOffer", "principal",
+                    new { clientId = _server.Clients.ClientList.Single().ID, connectionId = "c1", iceServers = new[] { "stun:127.0.0.1" } });
+
+                Assert.True((bool)offer["success"], offer.ToString());
+                Assert.Equal("offer-sdp", (string)offer["data"]["response"]);
+            }
+            finally
+            {
+                agent.Stop();
+            }
+            WaitFor(() => !_server.Clients.ClientList.Any());
         }
 
         [Fact]
