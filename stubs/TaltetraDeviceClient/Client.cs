@@ -139,6 +139,7 @@ namespace Taltetra.Device.Client
                 {
                     _logger.LogWarning($"Polling device events failed: {e.Message}");
                 }
+                catch (OperationCanceledException) { }
                 try { await Task.Delay(100, _stop.Token); } catch (TaskCanceledException) { }
             }
         }
