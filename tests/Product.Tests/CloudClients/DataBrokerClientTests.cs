@@ -69,7 +69,7 @@ namespace Product.Tests.CloudClients
             _broker.Dispose();
         }
 
-        private static void WaitFor(Func<bool> condition, int seconds = 20)
+        internal static void WaitFor(Func<bool> condition, int seconds = 20)
         {
             var until = DateTime.UtcNow.AddSeconds(seconds);
             while (!condition())

@@ -70,16 +70,8 @@ namespace Product.Tests.ServerCore
             Directory.Delete(_logs, true);
         }
 
-        private static void WaitFor(Func<bool> condition)
-        {
-            // the warehouse writes the logs it was given every 30 seconds
-            var until = DateTime.UtcNow.AddSeconds(45);
-            while (!condition())
-            {
-                Assert.True(DateTime.UtcNow < until, "timed out");
-                Thread.Sleep(200);
-            }
-        }
+        // the warehouse writes the logs it was given every 30 seconds
+        private static void WaitFor(Func<bool> condition) => CloudClients.DataBrokerClientTests.WaitFor(condition, 45);
 
         [Fact]
         public void ACaptureAndAWebsiteAreKeptInTheWarehouseAndTheCapturesAlertIsMailed()

@@ -348,6 +348,7 @@ namespace Product.Tests.ServerCore
             finally
             {
                 Stop();
+                DorsaTra.DataAccess.WarehouseLogs.WHLLayer.Shutdown();
                 Directory.Delete(logs, true);
             }
         }
