@@ -349,7 +349,8 @@ namespace Product.Tests.ServerCore
             {
                 Stop();
                 DorsaTra.DataAccess.WarehouseLogs.WHLLayer.Shutdown();
-                Directory.Delete(logs, true);
+                // the warehouse's start may still be writing its stores in the background
+                SpinWait.SpinUntil(() => { try { Directory.Delete(logs, true); return true; } catch (IOException) { return false; } }, 20000);
             }
         }
 
