@@ -36,12 +36,12 @@ namespace CyviVik
         private readonly IDuplicateCaptureFilter _duplicates = new DuplicateCaptureFilter(
             new ExpiringDataSet<ViolationLogIdentifier>(new GarneRo.Core.TimeProvider(), DuplicateCaptureWindow, new ViolationLogIdentifierEqualityComparer()));
 
-        public ClientLogsMessageHandler(Clients clients, clsApplicationData appData, ClientsInGroupsProvider clientsInGroups, Func<AccessProxy> warehouse, Func<IEmailAlerts> emailAlerts)
+        public ClientLogsMessageHandler(Clients clients, clsApplicationData appData, ClientsInGroupsProvider clientsInGroups, AppliedGroupPolicyCalculator groupSettings, Func<AccessProxy> warehouse, Func<IEmailAlerts> emailAlerts)
         {
             _clients = clients;
             _appData = appData;
             _clientsInGroups = clientsInGroups;
-            _groupSettings = new AppliedGroupPolicyCalculator(appData.Groups, appData.Policies);
+            _groupSettings = groupSettings;
             _warehouse = warehouse;
             _emailAlerts = emailAlerts;
         }

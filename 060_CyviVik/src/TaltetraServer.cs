@@ -80,7 +80,8 @@ namespace CyviVik
                 .Where(b => groups.GroupFromGuid(clsBuiltInGroupGUIDS.GetBuiltInGroupGuid(b.Item1)) == null))
                 groups.Add(new clsGroup { GroupNameAndType = { GroupGUID = clsBuiltInGroupGUIDS.GetBuiltInGroupGuid(builtIn.Item1), GroupName = builtIn.Item2,
                     GroupType = builtIn.Item2.EndsWith("(COMPUTER)") ? GroupType.BuiltInComputerGroup : GroupType.BuiltInUserGroup } });
-            groups.SaveChanges();
+            if (groups.ChangesNeedSaving)
+                groups.SaveChanges();
             if (!string.IsNullOrEmpty(settings.LogFileLocation))
             {
                 // the nightly backup's expiry: the logs' lifetime and folder (the server keeps no index of video recordings)
@@ -104,7 +105,8 @@ namespace CyviVik
             lessonsService.LessonEnded = lessonEnded;
             var policies = ApplicationData.Policies;
             var clientChannel = new ClientChannel(MessageHandler);
-            var groupPolicyService = new GroupPolicyService(new AppliedGroupPolicyCalculator(groups, policies), clientsInGroups);
+            var groupSettings = new AppliedGroupPolicyCalculator(groups, policies);
+            var groupPolicyService = new GroupPolicyService(groupSettings, clientsInGroups);
             var sisImportService = new SisImportService();
             var injector = new GroupsInjector(AddGroups, rights => { rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight); ApplicationData.SaveSettings(); }, RemoveGroups,
                 (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => ConsoleCommandsMessageHandler.RemoveMembers(g, members)),
@@ -190,7 +192,7 @@ namespace CyviVik
                 new RemoteDistrictAppTokenProvider(LicenceServerUri(), WebRequest.Create, () => ApplicationData.Licence.ActivationCode),
                 () => groups.CopyOfGroupList, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList, sisImportService)));
             clientStats.RegisterWithMessageHandler();
-            MessageHandler.Register(new ClientLogsMessageHandler(Clients, ApplicationData, clientsInGroups, () => _accessProxy, () => _emailAlerts));
+            MessageHandler.Register(new ClientLogsMessageHandler(Clients, ApplicationData, clientsInGroups, groupSettings, () => _accessProxy, () => _emailAlerts));
             _examShell = new ServerShell();
             foreach (var command in ExamCommandNames())
                 MessageHandler.RegisterClientMessageHandler(command, ClientAuthLevel.Console, p => p.ReturnData = _examShell.ExamCommand(string.IsNullOrEmpty(p.TheData) ? command : command + "@" + p.TheData));
