@@ -6,10 +6,10 @@ namespace ApplicationDataDLL
         Unknown,
         Online,
         Connected = Online,
-        StatusOK,
+        StatusOK = Online,
+        STATUS_CONNECTED = Online,
         UnableToLog,
         STATUS_UNKNOWN,
-        STATUS_CONNECTED,
         STATUS_OFFLINE,
         STATUS_DISABLED,
     }

@@ -310,6 +310,25 @@ namespace Product.Tests.ServerCore
         }
 
         [Fact]
+        public void TwoAnnouncedAgentsAreCountedAsConnectedByTheActiveClientsStats()
+        {
+            var agents = new[] { new ServerLink("127.0.0.1", _server.ClientListener.Port), new ServerLink("127.0.0.1", _server.ClientListener.Port) };
+            foreach (var agent in agents) agent.Start();
+            try
+            {
+                WaitFor(() => _server.Clients.ClientList.Count() == 2);
+                var counts = Json(Send(HttpMethod.Get, "connection-service-api/route/stats/clients-os-active", "deputy"))["data"]["response"];
+
+                Assert.Equal(2, (int)counts["data"]["Windows"]);
+            }
+            finally
+            {
+                foreach (var agent in agents) agent.Stop();
+            }
+            WaitFor(() => !_server.Clients.ClientList.Any());
+        }
+
+        [Fact]
         public void WithMtaEnabledTheDeviceClientAnswersTheDeviceApisRequestsUntilDisconnected()
         {
             StartAgain(s => { }, c => { c["connection_service"]["MtaEnabled"] = true; c["connection_service"]["EnrollmentUrl"] = _connectionService.Url; });
