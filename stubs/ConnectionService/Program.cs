@@ -1,7 +1,7 @@
 // Stand-in for the maker's cloud connection service: starts ConnectionServiceServer on 127.0.0.1, writes its
 // certificate to CERT_FILE (for `cert-sync --user CERT_FILE`, so that Mono's HTTPS clients trust it) and takes one
 // line each from the console:  request ROUTE [JSON object of headers/data]   or   device DEVICE_ID JSON_MESSAGE
-// (the replies and the devices' responses that came in are printed after each line)
+// (the replies, the server events and the devices' responses that came in are printed after each line)
 // Usage: ConnectionService.exe PORT CERT_FILE
 using System;
 using System.IO;
@@ -29,6 +29,8 @@ namespace ConnectionService
                         service.Queue(parts[1], JObject.Parse(parts[2]));
                     while (service.Replies.TryDequeue(out var reply))
                         Console.WriteLine("{0} {1}", reply.Kind, reply.Body);
+                    while (service.ServerEvents.TryDequeue(out var serverEvent))
+                        Console.WriteLine("event {0}", serverEvent);
                     while (service.DeviceResponses.TryDequeue(out var response))
                         Console.WriteLine("device {0}", response.ToString(Newtonsoft.Json.Formatting.None));
                 }
