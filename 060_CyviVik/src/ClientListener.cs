@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -29,13 +30,16 @@ namespace CyviVik
         private readonly ConcurrentDictionary<int, ClientConnection> _connections = new ConcurrentDictionary<int, ClientConnection>();
         private readonly string _preSharedKey;
         private readonly TcpListener _listener;
+        private readonly Action<IEnumerable<IClient>> _statusChanged;
         private int _lastId;
 
         /// <param name="settings">config.json's "client_listener" section, or null for the defaults</param>
-        public ClientListener(ServerMessageHandler messageHandler, Clients clients, JToken settings)
+        /// <param name="statusChanged">told of a client that announced itself or disconnected</param>
+        public ClientListener(ServerMessageHandler messageHandler, Clients clients, JToken settings, Action<IEnumerable<IClient>> statusChanged)
         {
             _messageHandler = messageHandler;
             _clients = clients;
+            _statusChanged = statusChanged;
             _preSharedKey = (string)settings?["PreSharedKey"] ?? "";
             _listener = new TcpListener(IPAddress.Parse((string)settings?["Address"] ?? "127.0.0.1"), (int?)settings?["Port"] ?? 5555);
         }
@@ -113,6 +117,11 @@ namespace CyviVik
                 _connections.TryRemove(connection.ID, out _);
                 _clients.Remove(connection);
                 connection.Close();
+                if (connection.Status == StatusType.Online)
+                {
+                    connection.Status = StatusType.STATUS_OFFLINE;
+                    _statusChanged(new[] { connection });
+                }
             }
         }
 
@@ -128,6 +137,7 @@ namespace CyviVik
                 _clients.Add(connection);
             }
             Log.InfoFormat("Client {0} announced: {1} {2}", connection.ID, connection.ComputerName, connection.UserName);
+            _statusChanged(new[] { connection });
             connection.SendMessageToClient("ANNOUNCE\u0001\u0001", connection.ID.ToString());
         }
 

@@ -25,13 +25,15 @@ namespace CyviVik
         private readonly IMessageHandler _messageHandler;
         private readonly IClients _clients;
         private readonly Func<InsightReporting> _reporting;
+        private readonly Action<clsGroup> _groupChanged;
 
-        public ConsoleCommandsMessageHandler(clsApplicationData appData, IMessageHandler messageHandler, IClients clients, Func<InsightReporting> reporting)
+        public ConsoleCommandsMessageHandler(clsApplicationData appData, IMessageHandler messageHandler, IClients clients, Func<InsightReporting> reporting, Action<clsGroup> groupChanged)
         {
             _appData = appData;
             _messageHandler = messageHandler;
             _clients = clients;
             _reporting = reporting;
+            _groupChanged = groupChanged;
             // ECHO "ECHO\x01\x01ids\x01COMMAND\x01who\x02data" (042's open url, log on, send message): COMMAND with the data to the clients of the comma-separated ids
             messageHandler.RegisterClientMessageHandler("ECHO", ClientAuthLevel.Console, (args, data) =>
             {
@@ -120,19 +122,20 @@ namespace CyviVik
         private string ChangeGroupMembers(string command, string data, Action<clsGroup, List<clsGroup.clsGroupMember>> change)
         {
             var separator = data.IndexOf(ParamTag);
-            if (ChangeGroup(_appData.Groups, data.Substring(0, separator), g => change(g, clsXMLSerialise.DeSerialise<List<clsGroup.clsGroupMember>>(data.Substring(separator + 1)))))
+            if (ChangeGroup(_appData.Groups, data.Substring(0, separator), g => change(g, clsXMLSerialise.DeSerialise<List<clsGroup.clsGroupMember>>(data.Substring(separator + 1))), _groupChanged))
                 _messageHandler.NotifyAllClients(command, data);
             return "";
         }
 
-        /// <summary>Changes the group of that name and saves the groups; false when there is no such group.</summary>
-        internal static bool ChangeGroup(clsGroups groups, string groupName, Action<clsGroup> change)
+        /// <summary>Changes the group of that name, saves the groups and tells changed; false when there is no such group.</summary>
+        internal static bool ChangeGroup(clsGroups groups, string groupName, Action<clsGroup> change, Action<clsGroup> changed)
         {
             var group = groups.GroupFromGuid(groups.GroupGuidFromName(groupName));
             if (group == null)
                 return false;
             change(group);
             groups.SaveChanges();
+            changed(group);
             return true;
         }
 

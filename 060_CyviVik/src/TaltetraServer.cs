@@ -103,14 +103,19 @@ namespace CyviVik
             LessonEvents.RegisterLessonEnded(_eventDispatcher, ref lessonEnded);
             lessonsService.LessonStarted = lessonStarted;
             lessonsService.LessonEnded = lessonEnded;
+            Action<IEnumerable<IClient>> clientStatusChanged = null;
+            ClientEvents.Register(_eventDispatcher, ref clientStatusChanged);
+            Action<IEnumerable<GroupsWithClients>> builtInGroupsChanged = null;
+            _eventDispatcher.RegisterBuiltInGroupsEventPipelines(clientsInGroups, ref builtInGroupsChanged);
+            Action<clsGroup> groupChanged = g => builtInGroupsChanged(new[] { new GroupsWithClients { Group = g, Clients = clientsInGroups.GroupClients(g).ToList() } });
             var policies = ApplicationData.Policies;
             var clientChannel = new ClientChannel(MessageHandler);
             var groupSettings = new AppliedGroupPolicyCalculator(groups, policies);
             var groupPolicyService = new GroupPolicyService(groupSettings, clientsInGroups);
             var sisImportService = new SisImportService();
             var injector = new GroupsInjector(AddGroups, rights => { rights.ToList().ForEach(settings.ConsoleAccessRights.AddAccessRight); ApplicationData.SaveSettings(); }, RemoveGroups,
-                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => ConsoleCommandsMessageHandler.RemoveMembers(g, members)),
-                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => g.GroupMembers.AddRange(members)), "server");
+                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => ConsoleCommandsMessageHandler.RemoveMembers(g, members), groupChanged),
+                (name, members, who) => ConsoleCommandsMessageHandler.ChangeGroup(ApplicationData.Groups, name, g => g.GroupMembers.AddRange(members), groupChanged), "server");
             var sisConfiguration = new CleverConfigurationPersister(modLockFile.ReadOrWriteEncryptedTextFile, CleverService.EncryptedFilename, sisImportService);
             var groupAccessService = new GroupAccessService(injector, userSearch, sisConfiguration, () => settings.ConsoleAccessRights.CopyOfConsoleAccessRightsList);
             var groupNamingService = new GroupNamingService(groups);
@@ -185,7 +190,7 @@ namespace CyviVik
 
             MessageHandler.Register(new ApplicationDataMessageHandler(ApplicationData));
             MessageHandler.Register(new ConsoleSettingsMessageHandler(ApplicationData));
-            MessageHandler.Register(new ConsoleCommandsMessageHandler(ApplicationData, MessageHandler, Clients, () => _reporting));
+            MessageHandler.Register(new ConsoleCommandsMessageHandler(ApplicationData, MessageHandler, Clients, () => _reporting, groupChanged));
             MessageHandler.Register(new InformationService(ActiveClientKeys, SendMessageToAllClients, SendMessageToClient, GetDataSources));
             MessageHandler.Register(sisImportService);
             MessageHandler.Register(new CleverMessageRouter(new CleverService(new CleverClientProvider(), sisConfiguration, injector,
@@ -203,7 +208,7 @@ namespace CyviVik
             _emailAlerts = new Server.Email.EmailAlerts(AppDomain.CurrentDomain.BaseDirectory, settings.EmailsServerSettings);
             _reporting = new InsightReporting(ApplicationData.DataFolder, ConfigFile, () => ApplicationData.Licence, GetDataSources());
             _reporting.Start();
-            ClientListener = new ClientListener(MessageHandler, Clients, _config != null ? JObject.Parse(_config)["client_listener"] : null);
+            ClientListener = new ClientListener(MessageHandler, Clients, _config != null ? JObject.Parse(_config)["client_listener"] : null, clientStatusChanged);
             ClientListener.Start();
         }
 

@@ -310,6 +310,37 @@ namespace Product.Tests.ServerCore
         }
 
         [Fact]
+        public void ALockOfAnAgentAndItsDisconnectAreSentAsTheFiltersServerEvents()
+        {
+            _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.AddAccessRight(new clsAccessRight2
+                { EntityName = "principal", FullAccess = true, GroupsConsoleCanAccess = { new clsGroupsAccess("Year 7", AccessType.GroupAccessFull) } });
+            _server.ApplicationData.Groups.GroupFromGuid("g-1").GroupMembers.Add(new clsGroup.clsGroupMember { MemberName = Environment.MachineName, MemberFilterType = FilterType.Computer_Name });
+            var agent = new ServerLink("127.0.0.1", _server.ClientListener.Port);
+            agent.Start();
+            JObject Event(string filterId) => _connectionService.ServerEvents.FirstOrDefault(e => (string)e["filterid"] == filterId);
+            try
+            {
+                WaitFor(() => _server.Clients.ClientList.Any());
+                var id = _server.Clients.ClientList.Single().ID;
+                CloudRoute("Post:serverevents/AddGroupClientLockedStatus", "principal", new { filterId = "f-lock", groupGuid = "g-1" });
+                CloudRoute("Post:serverevents/AddClientEventFilter", "principal", new { filterId = "f-client", clientIds = new[] { id.ToString() } });
+
+                Assert.True((bool)CloudRoute("Post:manage/lockscreen", "principal", new { clients = new[] { new { id } }, timeoutMins = 5, reason = "focus" })["success"]);
+
+                WaitFor(() => Event("f-lock") != null);
+                var locked = Event("f-lock")["data"];
+                Assert.Equal(("g-1", "lockedscreens", 1, id), ((string)locked["groupguid"], (string)locked["statustype"], (int)locked["clientcount"], (int)locked["clientids"].Single()));
+                agent.Stop();
+                WaitFor(() => Event("f-client") != null);
+                Assert.Equal("STATUS_OFFLINE", (string)Event("f-client")["data"].Single()["status"]);
+            }
+            finally
+            {
+                agent.Stop();
+            }
+        }
+
+        [Fact]
         public void WithMtaEnabledTheDeviceClientAnswersTheDeviceApisRequestsUntilDisconnected()
         {
             StartAgain(s => { }, c => { c["connection_service"]["MtaEnabled"] = true; c["connection_service"]["EnrollmentUrl"] = _connectionService.Url; });
