@@ -265,14 +265,18 @@ namespace CyviVik
         private void AddGroups(IEnumerable<clsGroup> added, string data, string who)
         {
             var groups = ApplicationData.Groups;
+            var policies = ApplicationData.Policies;
             foreach (var group in added)
             {
                 var existing = groups.GroupFromGuid(group.GroupNameAndType.GroupGUID);
                 if (existing != null)
                     groups.Remove(existing);
                 groups.Add(group);
+                foreach (var name in DefaultPolicies.Names(group.Name).Intersect(group.GroupPolicies.Select(p => p.PolicyName)).Where(n => policies.FindPolicy(n) == null))
+                    policies.Add(new clsPolicy { PolicyName = name });
             }
             groups.SaveChanges();
+            policies.SaveChanges();
         }
 
         private void RemoveGroups(IEnumerable<string> groupGuids, string who)

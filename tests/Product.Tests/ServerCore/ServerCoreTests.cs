@@ -34,8 +34,8 @@ namespace Product.Tests.ServerCore
     public class ServerCoreTests : IDisposable
     {
         private static readonly string BaseDirectory = ServerCoreFiles.BaseDirectory, DataFolder = ServerCoreFiles.DataFolder;
-        // the program's Data folder ships Groups.xml and ManagedPolicies.xml: they are put back afterwards
-        private readonly ServerCoreFiles _files = new ServerCoreFiles("SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml");
+        // the program's Data folder ships Groups.xml, ManagedPolicies.xml and Policies.xml: they are put back afterwards
+        private readonly ServerCoreFiles _files = new ServerCoreFiles("SettingsV2.xml", "Groups.xml", "ManagedPolicies.xml", "Licence.xml", "Policies.xml");
         private readonly ConnectionServiceServer _connectionService = new ConnectionServiceServer();
         private readonly WebEndpoint _endpoint = new WebEndpoint();
         private readonly TaltetraServer _server = TaltetraServerInstance.TaltetraServer;
@@ -166,6 +166,23 @@ namespace Product.Tests.ServerCore
 
             Send(HttpMethod.Post, "connection-service-api/user/unauthorizedcreate", body: "{\"request\":{\"users\":[\"newteacher\"],\"groupIDs\":[\"g-1\"]}}");
             Assert.Equal("Year 7", _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.GetAccessRightForEntity("newteacher").GroupsConsoleCanAccess.Single().GroupName);
+        }
+
+        [Fact]
+        public void AGroupCreatedThroughTheWebEndpointGetsItsAllowListAndItsLessonExpires()
+        {
+            var deputy = _server.ApplicationData.TaltetraSettings.ConsoleAccessRights.GetAccessRightForEntity("deputy");
+            deputy.CanUseAllowList = deputy.CanUseBlockList = true;
+            JToken Route(string route, object data) => Json(Send(HttpMethod.Post, "connection-service-api/route/" + route, "deputy",
+                body: JObject.FromObject(new { headers = new { user = "deputy" }, data }).ToString()))["data"]["response"];
+            var group = new { id = "gc-35", name = "Maths 7A", origin = "Google", type = "UserGroup", usersWithAccess = new string[0], members = new object[0] };
+
+            Assert.True((bool)Route("groups/create", new { request = new { groups = new[] { group } } })["success"], "create");
+            Assert.True((bool)Route("lessons/start", new { groupGuid = "gc-35", expiryTime = DateTime.UtcNow.AddSeconds(3) })["success"], "start");
+            Assert.True((bool)Route("manage/add-allowed-website", new { groupGuid = "gc-35", allowedWebsite = new { item = "example.org" } })["success"], "allow");
+
+            WaitFor(() => _server.ApplicationData.Groups.GroupFromGuid("gc-35").Lesson == null);
+            Assert.Empty(new clsPolicies(Path.Combine(DataFolder, clsPolicies.PoliciesFileName)).FindPolicy("<Maths 7A Allow List>").AllowList);
         }
 
         private class Client : IClient
