@@ -144,7 +144,7 @@ namespace Clever.ImportClients
             var parts = input.Split(new[] {','});
 
             return !IsBlankCsvEntry(parts)
-                ? new CsvEntry {Username = parts[0], ClassName = parts[1]}
+                ? new CsvEntry {Username = parts[0], ClassName = parts.Length > 1 ? parts[1] : null}
                 : new CsvEntry();
         }
 

@@ -179,6 +179,16 @@ namespace Product.Tests.Policy
         }
 
         [Fact]
+        public async Task CleverClient_CsvToken_SkipsARowWithoutAClass()
+        {
+            Directory.CreateDirectory(Path.Combine(_dataDir, "CSVImport"));
+            File.WriteAllText(Path.Combine(_dataDir, "CSVImport", "students.csv"), "Username,Class\n\ncarl\namy,Maths\n");
+
+            using (var client = new CleverClient(CsvImport.CsvToken))
+                Assert.Equal(new[] { "amy" }, (await client.GetStudentsForSchool("CSV")).Select(s => s.Credentials.DistrictUsername));
+        }
+
+        [Fact]
         public void ClientConfig_ReadsTheFileKeepsDefaultsAndResolvesDefaultPathsBesideTheProgram()
         {
             Directory.CreateDirectory(_dataDir);
