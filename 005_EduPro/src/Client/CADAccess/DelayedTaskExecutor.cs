@@ -13,19 +13,25 @@ namespace Client.CADAccess
     {
         private readonly object _currentTaskLock = new object();
         private Task _currentTask;
+        private int _generation;
 
         public void RunTaskAfterDelay(Task task, TimeSpan delay)
         {
+            int generation;
             lock (_currentTaskLock)
             {
                 _currentTask = task;
+                generation = ++_generation;
             }
 
             Task.Delay(delay).ContinueWith(t =>
             {
                 lock (_currentTaskLock)
                 {
-                    _currentTask.RunSynchronously();
+                    if (generation == _generation)
+                    {
+                        _currentTask.RunSynchronously();
+                    }
                 }
             });
         }
@@ -35,6 +41,7 @@ namespace Client.CADAccess
             lock (_currentTaskLock)
             {
                 _currentTask = new Task(() => { });
+                _generation++;
             }
         }
     }
