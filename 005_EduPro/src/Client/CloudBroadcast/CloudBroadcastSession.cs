@@ -52,7 +52,10 @@ namespace Client.CloudBroadcast
             catch (Exception e)
             {
                 Log.Info(e);
-                _closeBroadcast();
+                if (!TokenSource.Token.IsCancellationRequested)
+                {
+                    _closeBroadcast();
+                }
             }
         }
 
