@@ -341,6 +341,34 @@ namespace Product.Tests.Client
             Assert.True(view.Closed);
         }
 
+        [Fact]
+        public void BroadcastEndsWhenTheRelayClosesItsConnectionAndNotWhenANewOneStarts()
+        {
+            var relay = new TcpListener(IPAddress.Loopback, 0);
+            relay.Start();
+            var view = new RecordingView();
+            var service = new CloudBroadcastService(new CloudBroadcastSessionFactory(), view);
+            service.Start((IPEndPoint)relay.LocalEndpoint, "b1");
+            using (var first = relay.AcceptTcpClient())
+            {
+                ReadExactly(first.GetStream(), 6);
+                service.Start((IPEndPoint)relay.LocalEndpoint, "b2");
+                view.Closed = false;
+                Assert.Equal(0, first.GetStream().Read(new byte[1], 0, 1));
+            }
+            var accept = relay.AcceptTcpClientAsync();
+            Assert.True(accept.Wait(5000));
+            using (var second = accept.Result)
+            {
+                ReadExactly(second.GetStream(), 6);
+                Thread.Sleep(200);
+                Assert.False(view.Closed);
+                second.Client.Shutdown(SocketShutdown.Send);
+                WaitFor(() => view.Closed);
+            }
+            relay.Stop();
+        }
+
         private class RecordingView : ICloudBroadcastView, ICloudBroadcastViewFactory
         {
             public readonly System.Collections.Concurrent.ConcurrentQueue<byte[]> Images = new System.Collections.Concurrent.ConcurrentQueue<byte[]>();

@@ -34,6 +34,10 @@ namespace Client.CloudBroadcast
             {
                 var previouslyRead = bytesRead;
                 var readAsync = await stream?.ReadAsync(buffer, bytesRead, messageSize - bytesRead, cancellationToken);
+                if (readAsync == 0)
+                {
+                    throw new EndOfStreamException();
+                }
                 bytesRead = previouslyRead + readAsync;
             }
             return bytesRead;
