@@ -45,22 +45,24 @@ namespace Client.Patch
                 using (var stream = response.GetResponseStream())
                 using (var streamReader = new StreamReader(stream))
                 {
-                    var toFile = new FileStream(filename, FileMode.Create);
-                    var aes = new AesCryptoServiceProvider()
+                    using (var toFile = new FileStream(filename, FileMode.Create))
+                    using (var aes = new AesCryptoServiceProvider()
                     {
                         Key = key,
                         IV = IV,
-                    };
-                    var decryptor = aes.CreateDecryptor();
-                    var desEncypt = new CryptoStream(toFile, decryptor, CryptoStreamMode.Write);
-                    streamReader.BaseStream.CopyTo(desEncypt);
-                    
-                    
-                    desEncypt.FlushFinalBlock();
-                    toFile.Close();
-                    desEncypt.Close();
+                    })
+                    using (var decryptor = aes.CreateDecryptor())
+                    using (var desEncypt = new CryptoStream(toFile, decryptor, CryptoStreamMode.Write))
+                    {
+                        streamReader.BaseStream.CopyTo(desEncypt);
+                        
+                        
+                        desEncypt.FlushFinalBlock();
+                        toFile.Close();
+                        desEncypt.Close();
 
-                    return true;
+                        return true;
+                    }
                 }
             }
             catch (Exception ex)
