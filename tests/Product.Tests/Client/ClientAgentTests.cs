@@ -231,6 +231,7 @@ namespace Product.Tests.Client
 
                 var keydown = new { type = "keypress", body = new { type = "keydown", key = "a", keyCode = 65 } };
                 router.RouteToClient(Frame(new { type = "remotecontrol", id = "c1", clientId = "12", authenticationtoken = "bad", remoteControl = keydown }, new byte[0]));
+                router.RouteToClient(Frame(new { type = "remotecontrol", id = "c2", clientId = "12", authenticationtoken = "good", remoteControl = keydown }, new byte[0]));
                 router.RouteToClient(Frame(new { type = "remotecontrol", id = "c1", clientId = "12", authenticationtoken = "good", remoteControl = keydown }, new byte[0]));
                 router.RouteToClient(Frame(new { type = "remotecontrol", id = "c1", clientId = "12", authenticationtoken = "good",
                     remoteControl = new { type = "specialkeypress", body = new { type = "ctrlaltdel" } } }, new byte[0]));

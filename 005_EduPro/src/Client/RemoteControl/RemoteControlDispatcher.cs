@@ -47,9 +47,12 @@ namespace Client.RemoteControl
                         _accessRightsProvider.ReadAccessRights(cloudDispatchHeader.AuthenticationToken)
                             .Bind(IsAllowedToControl)
                             .Bind(rights => IsAllowedAccess(cloudDispatchHeader, rights))
-                            .Bind(cloudHeader => Dispatch(header, cloudHeader))
                             .Match(() => StoreToken(cloudDispatchHeader, RemoteControlAuthorize.NotAllowed),
-                                r => StoreToken(cloudDispatchHeader, RemoteControlAuthorize.Allowed));
+                                cloudHeader =>
+                                {
+                                    Dispatch(header, cloudHeader);
+                                    return StoreToken(cloudDispatchHeader, RemoteControlAuthorize.Allowed);
+                                });
                         break;
                 }
             }
