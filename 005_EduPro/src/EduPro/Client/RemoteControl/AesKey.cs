@@ -22,9 +22,11 @@ namespace EduPro.Client.RemoteControl
             var keyBytes = new byte[16];
             random.GetBytes(keyBytes);
             keyBytes = keySha.ComputeHash(keyBytes);
+            Array.Resize(ref keyBytes, 32);
             var ivBytes = new byte[8];
             random.GetBytes(ivBytes);
             ivBytes = keySha.ComputeHash(ivBytes);
+            Array.Resize(ref ivBytes, 16);
             
             return new AesKey
             {
