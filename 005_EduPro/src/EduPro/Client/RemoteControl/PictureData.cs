@@ -4,7 +4,7 @@ namespace EduPro.Client.RemoteControl
     {
         public MessageHeader Header { get; set; }
 
-        public byte[] Payload => Data.SubArray(SizeOfHeader, Header.Length);
+        public byte[] Payload => Data.SubArray(SizeOfHeader, SizeOfPayload);
         public int SizeOfPayload => Header.Length - SizeOfHeader;
         public int PayloadOffset => SizeOfHeader;
     }
