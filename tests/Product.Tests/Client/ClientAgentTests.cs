@@ -307,7 +307,7 @@ namespace Product.Tests.Client
             Assert.Equal((int)MessageType.PictureData, BitConverter.ToUInt16(fragments[0], 10));
             Assert.Equal(header.Data, fragments[0].Skip(14).Take(12));
             Assert.Equal(jpeg, fragments[0].Skip(26).Concat(fragments[1].Skip(6)).Concat(fragments[2].Skip(6)));
-            Assert.Equal(0.5, PictureFragger.CalculateScale(new PictureData { ScreenWidth = 1000, ScreenHeight = 800 }, new ScreenshotSize { Width = 500, Height = 312 }));
+            Assert.Equal(0.39, PictureFragger.CalculateScale(new PictureData { ScreenWidth = 1000, ScreenHeight = 800 }, new ScreenshotSize { Width = 500, Height = 312 }));
         }
 
         private class NoUsageReport : IDataUseageReporter

@@ -27,7 +27,7 @@ namespace EduPro.Client.RemoteControl
             var scalePicture = Math.Min(1.0d, scaleForHeight);
             var scaleScreenshot = Math.Min(1.0d, scaleForWidth);
 
-            return Math.Max(scalePicture, scaleScreenshot);
+            return Math.Min(scalePicture, scaleScreenshot);
         }
 
         public static IEnumerable<byte[]> GetFragmentationBytes(byte[] jpegBytes, int chunkSize, PictureHeader header,
