@@ -20,7 +20,7 @@ namespace EduPro.Client.WebRtc
         private ChromiumWebBrowser _browser;
         private readonly IWebRtcRelay _relayEngine;
         private readonly RemoteControlEngine _remoteControlEngine;
-        private readonly TaltetraRelayProcessWatcher _watcher;
+        private TaltetraRelayProcessWatcher _watcher;
 
         private static readonly ILog Log = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType);
         private static readonly string AppDirectory = System.AppDomain.CurrentDomain.BaseDirectory;
@@ -225,6 +225,8 @@ namespace EduPro.Client.WebRtc
 
                 _watcher.TaltetraRelayStopped -= OnTaltetraRelayStopped;
                 _watcher.Stop();
+                _watcher = new TaltetraRelayProcessWatcher();
+                _watcher.TaltetraRelayStopped += OnTaltetraRelayStopped;
 
                 if (relayEngine != null)
                 {
