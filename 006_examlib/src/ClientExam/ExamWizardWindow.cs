@@ -524,7 +524,7 @@ namespace ClientExam
         {
             if (obj is uint)
             {
-                string storeLocation = _clientShell.GetWholeExamToExport((uint)obj);
+                string storeLocation = _clientShell != null ? _clientShell.GetWholeExamToExport((uint)obj) : null;
 
                 utils.Log.LogMessage("exam.client.wizard", utils.LogLevel.DEBUG, "exam export Opening FolderDialog saved to={0}", storeLocation);
                 try
@@ -639,7 +639,7 @@ namespace ClientExam
         {
             if (this.InvokeRequired)
             {
-                this.BeginInvoke(new delObjEventargs(ctrlDeploy_evDeployed), new object[] { sender, e });
+                this.BeginInvoke(new delObjEventargs(ctrlSelectTask_evShowFeedback), new object[] { sender, e });
                 return;
             }
             //for recalling an already deployed exam (if you exited out of the feedback)
