@@ -258,17 +258,28 @@ namespace ClientExam.QuestionEditors.DragDropUI
             if (_question != null)
             {
                 //in case someone has clicked on us before resetting
+                var oldCtrls = new List<DraggableItemControl>();
                 foreach (Control ctrl in Controls)
                 {
                     if (ctrl is DraggableItemControl)
                     {
                         RemoveEditHandlers(ctrl as DraggableItemControl);
                         RemoveCorrectHandlers(ctrl as DraggableItemControl);
+                        oldCtrls.Add(ctrl as DraggableItemControl);
                     }
                 }
 
                 //clear
                 Controls.Clear();
+                //release old items once any event currently running on them has finished
+                if (IsHandleCreated)
+                {
+                    BeginInvoke((MethodInvoker)delegate { foreach (DraggableItemControl old in oldCtrls) { old.Dispose(); } });
+                }
+                else
+                {
+                    foreach (DraggableItemControl old in oldCtrls) { old.Dispose(); }
+                }
                 answerCtrls.Clear();
                 storyCtrls.Clear();
                 UserCtrls.Clear();
