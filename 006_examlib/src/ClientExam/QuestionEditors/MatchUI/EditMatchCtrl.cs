@@ -291,6 +291,8 @@ namespace ClientExam.QuestionEditors.MatchUI
 				{
 					_PreviousLocation = e.Location;
 					_OriginalLocation = pic.Location;
+					listPicBoxes.Clear();
+					listPicBoxes.AddRange(answerRenderings);
 					this.AutoSize = true;
 				}
 			}
