@@ -168,12 +168,12 @@ namespace ClientExam.QuestionWizard.ColorPicEditPanels
             if (_answer.PaletteObj.DefaultForeColor.A == colorBlock1.color.A)
                 if (_answer.PaletteObj.DefaultForeColor.R == colorBlock1.color.R)
                     if (_answer.PaletteObj.DefaultForeColor.G == colorBlock1.color.G)
-                        if (_answer.PaletteObj.DefaultForeColor.B == colorBlock1.color.B)
+                        if (_answer.PaletteObj.DefaultForeColor.B == colorBlock1.color.B && _answer.PaletteObj.NumOfPaletteColors > 0)
                             _answer.PaletteObj.DefaultForeColor = _answer.PaletteObj.PaletteColors[0];
             if (_answer.PaletteObj.DefaultBackColor.A == colorBlock1.color.A)
                 if (_answer.PaletteObj.DefaultBackColor.R == colorBlock1.color.R)
                     if (_answer.PaletteObj.DefaultBackColor.G == colorBlock1.color.G)
-                        if (_answer.PaletteObj.DefaultBackColor.B == colorBlock1.color.B)
+                        if (_answer.PaletteObj.DefaultBackColor.B == colorBlock1.color.B && _answer.PaletteObj.NumOfPaletteColors > 1)
                             _answer.PaletteObj.DefaultBackColor = _answer.PaletteObj.PaletteColors[1];
 
             _ctrl.UpdatePaletteDisplay();
