@@ -306,11 +306,9 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
                     for (int i = 0; i < _answer.CorrectAnswers.Count; i++)
                     {
                         var cA = _answer.CorrectAnswers[i];
-                        if (((Item)cA).Text == ((Item)il).Text)
+                        if (((Item)cA).Text == ((Item)il).Text && ((Item)cA).ImageID == ((Item)il).ImageID)
                         {
                             ((Item)cA).Text = txt.Text;
-
-                            break;
                         }
                     }
                     
