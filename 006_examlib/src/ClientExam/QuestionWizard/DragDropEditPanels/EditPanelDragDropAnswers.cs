@@ -71,7 +71,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
             {
                 var il = new ItemLocation(_answer.massStore, new Point(0, 0), StaticValues.ItemMinSize, String.Format("{0} {1}", ClientShell.getLanguagePhrase("Answer"), targetCount + 1), uint.MaxValue);
                 _answer.addAnswer(il, targetCount);
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.ThreadCorrectSizesRecalcSaveRedraw));
+                ThreadCorrectSizesRecalcSaveRedraw(null);
 
                 List<ItemLocation> all = new List<ItemLocation>( _answer.Answers );
                 all.AddRange( _answer.UserAnswers );

@@ -67,7 +67,7 @@ namespace ClientExam.QuestionWizard.MatchEditPanels
                 var loc = new ItemLocation(_answer.massStore, new Point(0, 0), new Size(32, 32), string.Format("{0}",idx),uint.MaxValue);
 				_answer.addAnswer(loc,idx);
 
-				ThreadPool.QueueUserWorkItem(ThreadedCorrectRecalcSaveRedraw);
+				ThreadedCorrectRecalcSaveRedraw(null);
 				Size Min = _answer.MinSize;
 				
 				if(_ctrl.Parent != null)
@@ -204,7 +204,7 @@ namespace ClientExam.QuestionWizard.MatchEditPanels
 				int idx = (int)t.Tag;
 
 				(_answer.Answers[idx]).Text = t.Text;
-				ThreadPool.QueueUserWorkItem(ThreadedCorrectRecalcSaveRedraw);
+				ThreadedCorrectRecalcSaveRedraw(null);
 			}
 		}
 
