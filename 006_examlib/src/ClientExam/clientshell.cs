@@ -257,8 +257,11 @@ namespace ClientExam
                     if (feedbackctl != null)
                         feedbackctl.UpdateMessage(argsToUse);
                     
-                    Success = true;
-                    mre.Set();
+                    if (lastCommandSent == "SendToStatusClient")
+                    {
+                        Success = true;
+                        mre.Set();
+                    }
                     return;
                 }
                 else

@@ -305,6 +305,19 @@ namespace Product.Tests.ExamUI
             finally { f.Shell.feedbackctl = null; }
         }
 
+        [Fact]
+        public void StatusUpdateArrivingWhileACommandWaits_TheCommandStillGetsItsAnswer()
+        {
+            var (store, exam, q) = NewExam("Status");
+            string status = "SendToStatusClient@pc1@7";
+            f.Shell.CommandResponse(ref status); // a student's status reaches the UI thread before the command's answer
+            var sent = typeof(ClientShell).GetField("lastCommandSent", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+            var command = Task.Run(() => f.Shell.getExamById(exam.GetID()));
+            System.Threading.SpinWait.SpinUntil(() => sent.GetValue(f.Shell) != null, 10000);
+            ExamShellFixture.Pump(() => command.IsCompleted);
+            Assert.Contains("Status", command.Result);
+        }
+
         // Answers the modal dialogs that open next on this thread in turn. A dialog nothing was queued for, or one still
         // open 10 s after its answer, is noted and every dialog closed, so the test fails instead of hanging.
         static Timer AnswerDialogs(List<string> unexpected, params Action<Form>[] answers)
