@@ -86,7 +86,7 @@ static class RtfBitmapRipper {
             while (startOfImgData > -1) //-1 is what .NET returns when string is not found using IndexOf(string).
             {
 
-                rawImgDataEndPos = rtfToRip.IndexOf("}", startOfImgData);
+                rawImgDataEndPos = FindGroupEnd(rtfToRip, startOfImgData);
 
                 RawBitmapData bitmapToAdd = RetrieveRawBitmapData(rtfToRip.Substring(startOfImgData, (rawImgDataEndPos - startOfImgData)));
 
@@ -223,6 +223,24 @@ static class RtfBitmapRipper {
     static bool IsDigit(int character)
     {
         return (character >= 48 && character <= 57);
+    }
+
+    /// <summary>
+    /// Finds the closing brace matching the group opened at <paramref name="groupStart"/>.
+    /// </summary>
+    /// <param name="rtf">The rtf text.</param>
+    /// <param name="groupStart">Position of the opening brace.</param>
+    /// <returns>Position of the matching closing brace, or -1 if not found.</returns>
+    private static int FindGroupEnd(string rtf, int groupStart)
+    {
+        int depth = 0;
+        for (int i = groupStart; i < rtf.Length; i++)
+        {
+            if (rtf[i] == '\\') { i++; continue; } //Skip escaped characters.
+            if (rtf[i] == '{') depth++;
+            else if (rtf[i] == '}' && --depth == 0) return i;
+        }
+        return -1;
     }
 
     /// <summary>
