@@ -162,6 +162,7 @@ using System.Drawing;
                             catch (Exception ex)
                             {
                                 Log.LogMessage("exam.client.clientfilestore", LogLevel.l_error, "Exception reading file ex={0}", ex.ToString());
+                                this.files.removeItem(iID);
                                 return null;
                             }
                             this.files.updateItem(iID, ai);
@@ -230,7 +231,6 @@ using System.Drawing;
                         Log.LogMessage("exam.client.filestore", LogLevel.l_warning, "exception restoring backup files ex={0}", ex2.ToString());
                     }
                 }
-                files = null;
             }
         }
 
