@@ -66,6 +66,8 @@ namespace examlib
         protected override void OnResize(EventArgs e)
         {
             bmpCache = null;
+            base.OnResize(e);
+            this.Invalidate();
         }
 
         protected override void OnPaint(PaintEventArgs e)
