@@ -65,7 +65,10 @@ namespace examlib
 
         protected override void OnResize(EventArgs e)
         {
+            if (bmpCache != null) bmpCache.Dispose();
             bmpCache = null;
+            if (bmpCachehighlight != null) bmpCachehighlight.Dispose();
+            bmpCachehighlight = null;
             base.OnResize(e);
             this.Invalidate();
         }

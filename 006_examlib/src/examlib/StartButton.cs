@@ -54,7 +54,11 @@ namespace examlib
 
         protected override void OnResize(EventArgs e)
         {			
+            if (bmpCache != null) bmpCache.Dispose();
             bmpCache = null;
+            if (bmpCachehighlight != null) bmpCachehighlight.Dispose();
+            bmpCachehighlight = null;
+            base.OnResize(e);
         }
 
         protected override void OnPaint(PaintEventArgs e)
