@@ -342,6 +342,7 @@ namespace examlib.UserControls.ColorPicUI {
 
             case PaletteConfig.DrawType.Fill: {
                 // floodfill
+                if(X < 0 || Y < 0 || X >= pictureBox1.Image.Width || Y >= pictureBox1.Image.Height) { break; }
                 if(rightButton) { FloodFill((Bitmap) pictureBox1.Image, X, Y, ErasePen.Color); }
                 else { FloodFill((Bitmap) pictureBox1.Image, X, Y, CurrentPen.Color); }
                 pictureBox1.Invalidate();
