@@ -83,16 +83,29 @@ namespace examlib.UserControls.Draggable
         }
 
         #region image loading
+        readonly object _imgLock = new object();
+        int _loadGen = 0;
         private void loadImage()
         {
-            imageLoaded = false;
-            System.Threading.ThreadPool.QueueUserWorkItem(ThreadedLoadImage);
+            int gen;
+            lock (_imgLock)
+            {
+                imageLoaded = false;
+                gen = ++_loadGen;
+            }
+            System.Threading.ThreadPool.QueueUserWorkItem(ThreadedLoadImage, gen);
         }
         void ThreadedLoadImage(object obj)
         {
-            storeImg = ((Item)Value).getImage();
-            if (storeImg != null)
-                imageLoaded = true;
+            Image img = ((Item)Value).getImage();
+            lock (_imgLock)
+            {
+                if ((int)obj != _loadGen)
+                    return;
+                storeImg = img;
+                if (storeImg != null)
+                    imageLoaded = true;
+            }
             resetCacheImg();
         }
         #endregion
@@ -111,10 +124,16 @@ namespace examlib.UserControls.Draggable
         }
         private void resetCacheImg()
         {
-            if (_cacheImage != null)
-                _cacheImage.Dispose();
-            _cacheImage = null;
-            this.Invalidate();
+            lock (_imgLock)
+            {
+                if (_cacheImage != null)
+                    _cacheImage.Dispose();
+                _cacheImage = null;
+            }
+            if (this.InvokeRequired)
+                this.BeginInvoke(new MethodInvoker(this.Invalidate));
+            else
+                this.Invalidate();
         }
         #endregion
 
@@ -144,7 +163,7 @@ namespace examlib.UserControls.Draggable
         }
         private static void checkValue(DraggableItemControl fromObj)
         {
-            if (!fromObj.EditMode && ((Item)fromObj.Value).isNull())
+            if (!fromObj.EditMode && (fromObj.itemType == DraggableType.BACKGROUND || ((Item)fromObj.Value).isNull()))
             {
                 fromObj.Draggable = false;
                 fromObj.resetCacheImg();
@@ -197,6 +216,8 @@ namespace examlib.UserControls.Draggable
 
         protected override void OnPaint(PaintEventArgs e)
         {
+            lock (_imgLock)
+            {
             if (_cacheImage == null)
             {
                 Bitmap _tmp = new Bitmap(this.Size.Width, this.Size.Height);
@@ -272,6 +293,7 @@ namespace examlib.UserControls.Draggable
             if (_cacheImage != null)
             {
                 e.Graphics.DrawImageUnscaled(_cacheImage, 0, 0);
+            }
             }
         }
         #endregion imagedisplaying on the control
