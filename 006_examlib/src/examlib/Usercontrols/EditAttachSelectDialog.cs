@@ -433,9 +433,13 @@ namespace examlib.UserControls
 
             ((ClientFileStore)((ClientExamMassStore)massStore).getFileStore()).CancelAddFile();
 
-            ((ClientExamMassStore)massStore).ClientShell.m_FileSvr.Stop();
+            ClientShell cancelShell = ((ClientExamMassStore)massStore).ClientShell;
+            if (cancelShell != null && cancelShell.m_FileSvr != null)
+            {
+                cancelShell.m_FileSvr.Stop();
 
-            ((ClientExamMassStore)massStore).ClientShell.m_FileSvr = null;
+                cancelShell.m_FileSvr = null;
+            }
 
 
 
@@ -605,6 +609,8 @@ namespace examlib.UserControls
 
                         uploadProgress.Visible = true;
 
+                        cancelled = false;
+
 
 
 						ThreadPool.QueueUserWorkItem(checkDupAndAddFile, filename);
@@ -759,7 +765,16 @@ namespace examlib.UserControls
 
             {
 
-                newItem.readInFile(filename);
+                try
+                {
+                    newItem.readInFile(filename);
+                }
+                catch (Exception ex)
+                {
+                    Log.LogMessage("exam.client.attach", LogLevel.error, "attach dialog - Error reading in File={0} ex={1}", filename, ex.ToString());
+                    MessageBoxEx.Show(ClientShell.getLanguagePhrase("Error reading in file") + ". " + ClientShell.getLanguagePhrase("If its a network location please copy the file to your desktop and try again"), ClientShell.getLanguagePhrase("Error reading in file"));
+                    return new object[] { true };
+                }
 
             }
 
@@ -919,6 +934,7 @@ namespace examlib.UserControls
                     Log.LogMessage("exam.client.attach", LogLevel.error, "attach dialog - Error reading in File={0} ex={1}", filename, ex.ToString());
 
                     MessageBoxEx.Show(ClientShell.getLanguagePhrase("Error reading in file") + ". " + ClientShell.getLanguagePhrase("If its a network location please copy the file to your desktop and try again"), ClientShell.getLanguagePhrase("Error reading in file"));
+                    updateItemPanelWithNewItem(null);
                     return;
 
                 }
