@@ -338,11 +338,13 @@ namespace examlib.UserControls.HotSpotUI
             if (_answer.hotSpotMode == HotspotDrawMode.None)
             {
                 Point p = Point.Round(mousePos);
+                bool pointAdded = false;
                 if (e.Button == MouseButtons.Left)
                 {
                     if ((_answer.MaxToSelect == 0 && _answer.getSelectedPointCount() < 70) || _answer.getSelectedPointCount() < _answer.MaxToSelect)
                     {
                         _answer.addSelectedPoint(p);
+                        pointAdded = true;
                     }
                 }
                 else if (e.Button == MouseButtons.Right)
@@ -362,6 +364,11 @@ namespace examlib.UserControls.HotSpotUI
                             rightClickMenu.Location = menuShowPosition;
                         }
                     }
+                }
+                if (!pointAdded)
+                {
+                    backPanel.Invalidate();
+                    return;
                 }
             }
 
