@@ -180,7 +180,7 @@ namespace examlib.UserControls.OrderRankUI
             e.Effect = DragDropEffects.Move;
             Highlight(sender, true);
             CheckBox but = sender as CheckBox;
-            if (but != null && dragIcon != but)
+            if (but != null && dragIcon != null && dragIcon != but)
             {
                 moveButton((int)dragIcon.Tag, (int)but.Tag);
             }
