@@ -226,6 +226,7 @@ namespace Product.Tests.ExamUI
             {
                 print.ExamToDisplay = exam;
                 Assert.Equal("Which is two?", Find<Label>(print, l => l.Name == "QuestionTextLabel").Text);
+                Assert.Equal("Question 1", All(print).OfType<LabelX>().Single(l => l.Text.StartsWith("Question ")).Text);
             }
         }
 

@@ -57,7 +57,7 @@ namespace examlib.UserControls
                 for (int i = 0; i < this.ExamToDisplay.GetNumberOfQuestions(); i++)
                 {
                     LabelX label = new LabelX();
-                    label.Text = string.Format("{0} {1}", ClientShell.getLanguagePhrase("Question"), i);
+                    label.Text = string.Format("{0} {1}", ClientShell.getLanguagePhrase("Question"), i + 1);
                     label.AutoSize = true;
                     label.Visible = true;
                     int left = centerX - label.Size.Width / 2;
