@@ -421,6 +421,9 @@ namespace Product.Tests.ExamUI
                 ExamShellFixture.Pump(() => grid.Rows.Count == 1);
                 Assert.Equal(name, grid.Rows[0].Cells[0].Value);
                 Assert.Equal(File.ReadAllBytes(png), ((AttachmentItem)grid.Rows[0].Tag).rawFile);
+
+                files.setFiles(NewExam("No attachments").q); // the next question's files replace the rows
+                ExamShellFixture.Pump(() => grid.Rows.Count == 0);
             }
         }
 

@@ -62,7 +62,7 @@ namespace examlib.UserControls.QuestionUI
             }
             else
             {
-                System.Threading.ThreadPool.QueueUserWorkItem(new WaitCallback(getAttachmentsAndDisplay));
+                System.Threading.ThreadPool.QueueUserWorkItem(new WaitCallback(getAttachmentsAndDisplay), q);
                 if (!handlerAdded)
                 {
                     dataGridView.DoubleClick += new EventHandler(dataGridView_DoubleClick);
@@ -78,7 +78,8 @@ namespace examlib.UserControls.QuestionUI
 
         private void getAttachmentsAndDisplay(Object obj)
         {
-            List<AttachmentItem> files = _q.questionDetail.getAttachmentlist();
+            Question q = (Question)obj;
+            List<AttachmentItem> files = q.questionDetail.getAttachmentlist();
             DisplayAttachments(files);
         }
         private void DisplayAttachments(List<AttachmentItem> files)
@@ -88,6 +89,7 @@ namespace examlib.UserControls.QuestionUI
                 this.BeginInvoke(new Action<List<AttachmentItem>>(DisplayAttachments), new object[] { files });
                 return;
             }
+            dataGridView.Rows.Clear();
             foreach (AttachmentItem file in files)
             {
                 DataGridViewRow gridRow = new DataGridViewRow();
