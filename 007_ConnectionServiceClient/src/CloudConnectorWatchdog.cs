@@ -144,9 +144,16 @@ namespace ConnectionServiceClient
                 return;
             }
 
-            _cloudConnector = _cloudConnectorFactory.Build();
-            _registerServerEventsAction(_cloudConnector);
-            _cloudConnector.Connect();
+            try
+            {
+                _cloudConnector = _cloudConnectorFactory.Build();
+                _registerServerEventsAction(_cloudConnector);
+                _cloudConnector.Connect();
+            }
+            catch (Exception e)
+            {
+                Log.ErrorFormat("CloudConnector Connecting threw an exception: {0}", e);
+            }
         }
 
         private void Disconnect() {

@@ -171,6 +171,12 @@ namespace Product.Tests.Connection
             var http = Config();
             http.ServiceUrl = http.ServiceUrl.Replace("https:", "http:");
             Assert.Throws<ArgumentException>(() => LegacyFactory(http, Bindings(http)).Build());
+            var keyless = new CloudConnectorWatchdog(null, LegacyFactory(Config(""), Bindings(Config(""))), c => { });
+            keyless.ConnectIfRequired();
+            keyless._secondsToHeartbeatTimeout = 1;
+            keyless.TimerCallback(null);
+            Assert.Null(keyless.GetCloudConnector());
+            keyless.DisconnectIfRequired();
 
             var connector = ConnectLegacy(Bindings(Config()));
             var connection = _server.Connections.Values.Single();
