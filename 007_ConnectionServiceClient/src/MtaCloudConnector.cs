@@ -84,6 +84,7 @@ namespace ConnectionServiceClient
                 client => client.Stop().GetAwaiter().GetResult(),
                 () => Log.Info("Unable to stop as Multi Tenancy Client is not initialised.")
             );
+            IsConnected = false;
             Status = new ConnectionStatus(StatusCode.NotRunning, StatusMessages.NotRunning);
             Log.InfoFormat("Finished Disconnecting from Server Mediator");
         }
