@@ -65,9 +65,7 @@ namespace ConnectionServiceClient
         {
             try
             {
-                var dataJson = jObject["data"];
-
-                if (parameters.Length == 0 || dataJson == null)
+                if (parameters.Length == 0)
                     return method.Invoke(service, null);
                 
                 var methodParameters = parameters.Select(p => BuildParameter(p, jObject)).ToArray();
@@ -97,7 +95,7 @@ namespace ConnectionServiceClient
             if (functionParameter.ParameterType == typeof(RequestContext))
                 return _contextBuilder.Build(request);
 
-            var requestProperty = request["data"][functionParameter.Name];
+            var requestProperty = request["data"]?[functionParameter.Name];
             if (requestProperty != null)
                 return requestProperty.ToObject(functionParameter.ParameterType);
 

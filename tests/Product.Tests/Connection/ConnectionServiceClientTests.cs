@@ -37,6 +37,9 @@ namespace Product.Tests.Connection
             [ConnectionServiceRoute("ping", false)]
             public object Ping() => new { pong = true };
 
+            [ConnectionServiceGet("me")]
+            public object Me(RequestContext context) => new { user = context.User };
+
             [ConnectionServicePost("lessons")]
             public object PostLesson(string name) => throw new InvalidOperationException("no lesson " + name);
         }
@@ -126,12 +129,13 @@ namespace Product.Tests.Connection
             bindings.ImportRoutes(new LessonsController());
             ConnectLegacy(bindings);
             var connectionId = _server.Connections.Keys.Single();
-            Guid allowed = Guid.NewGuid(), refused = Guid.NewGuid(), failing = Guid.NewGuid(), open = Guid.NewGuid();
+            Guid allowed = Guid.NewGuid(), refused = Guid.NewGuid(), failing = Guid.NewGuid(), open = Guid.NewGuid(), noData = Guid.NewGuid();
 
             _server.Request("Get:lessons", allowed, Request(Teacher, new { count = 3 }));
             _server.Request("Get:lessons", refused, Request("head@school.example", new { count = 3 }));
             _server.Request("Post:lessons", failing, Request(Teacher, new { name = "maths" }));
             _server.Request("ping", open, new JObject());
+            _server.Request("Get:me", noData, new JObject { ["headers"] = new JObject { ["accesstoken"] = Token(Teacher), ["user"] = Teacher } });
 
             var ok = ReplyTo(allowed);
             Assert.Equal(("ok", connectionId), (ok.Kind, ok.ConnectionId));
@@ -143,6 +147,7 @@ namespace Product.Tests.Connection
             Assert.Equal("error", error.Kind);
             Assert.Contains("no lesson maths", (string)error.Body["Exception"]["Message"]);
             Assert.True((bool)ReplyTo(open).Body["Result"]["pong"]);
+            Assert.Equal("teacher", (string)ReplyTo(noData).Body["Result"]["user"]);
         }
 
         [Fact]
