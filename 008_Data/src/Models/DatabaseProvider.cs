@@ -41,7 +41,8 @@ namespace Data.Models
         {
             try
             {
-                return db.ConnectionString.Substring(0, db.ConnectionString.IndexOf(";", StringComparison.Ordinal)).Replace("Data Source=", "");
+                var end = db.ConnectionString.IndexOf(";", StringComparison.Ordinal);
+                return db.ConnectionString.Substring(0, end < 0 ? db.ConnectionString.Length : end).Replace("Data Source=", "");
             }
             catch (Exception)
             {
