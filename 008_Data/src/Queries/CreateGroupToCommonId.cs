@@ -27,7 +27,7 @@ namespace Data.Queries {
                 UPDATE
                     GroupToCommonId
                 SET
-                    CommonId = 1 + (
+                    CommonId = 1 + IFNULL((
                         SELECT
                             IFNULL(CommonId, 0)
                         FROM
@@ -35,8 +35,11 @@ namespace Data.Queries {
                         AS
                             Previous
                         WHERE
-                            Previous.ID = last_insert_rowid() - 1
-                    )
+                            Previous.ID < last_insert_rowid()
+                        ORDER BY
+                            Previous.ID DESC
+                        LIMIT 1
+                    ), 0)
                 WHERE
                     ID = last_insert_rowid();
 

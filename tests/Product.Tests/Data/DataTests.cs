@@ -203,6 +203,10 @@ namespace Product.Tests.Data
                 var link = db.Query(new CreateGroupToCommonId(5, ShardFolder.Cut));
                 Assert.Equal(101, link.CommonId);
                 Assert.Equal(5, link.GroupId);
+
+                var empty = new Database(new Session(f.Create("e.sqlite", rows: false)), 2, DateTime.Now);
+                var first = empty.Query(new CreateCapture(new CaptureContent { DateOfRecord = anchor, User = "new", Trigger = "t", PolicyName = "p" }));
+                Assert.True(empty.Query(new HasAccessToCapture(first.Id, new long[] { 1 })));
             }
         }
     }
