@@ -124,8 +124,12 @@ namespace DataAccessLayer
 
         public void RetryFailed()
         {
-            List<IQueueObject> failed = new List<IQueueObject>(FailedDataObjectQueue);
-            PurgeFailedQueue();
+            List<IQueueObject> failed;
+            lock (FailedDataObjectQueue)
+            {
+                failed = new List<IQueueObject>(FailedDataObjectQueue);
+                PurgeFailedQueue();
+            }
             foreach (IQueueObject failedObj in failed)
             {
                 QueueOperation(failedObj);
@@ -134,7 +138,10 @@ namespace DataAccessLayer
 
         public void PurgeFailedQueue()
         {
-            FailedDataObjectQueue.Clear();
+            lock (FailedDataObjectQueue)
+            {
+                FailedDataObjectQueue.Clear();
+            }
         }
 
         private void CreateQueueWorkers()
@@ -323,7 +330,10 @@ namespace DataAccessLayer
             OperationFailed.Raise(this, new OperationFailedEventArgs(operation.ObjectType, result.Failure));
             if (result.ShouldRequeue)
             {
-                FailedDataObjectQueue.Add(operation);
+                lock (FailedDataObjectQueue)
+                {
+                    FailedDataObjectQueue.Add(operation);
+                }
             }
         }
 
