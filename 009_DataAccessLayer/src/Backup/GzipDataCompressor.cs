@@ -16,7 +16,7 @@ namespace DataAccessLayer.Backup
         /// <returns>Task with success or failure status (can check CompressionResult to determine the outcome)</returns>
         public static async System.Threading.Tasks.Task<CompressionResult> CompressFileAsync(string sourcePath, string targetPath)
         {
-            var valResult = DataCompressorHelpers.ValidateInput(sourcePath, targetPath);
+            var valResult = DataCompressorHelpers.ValidateInput(sourcePath, targetPath + ".gz");
 
             if (valResult != CompressionResult.ValidationComplete) return valResult;
 
@@ -46,7 +46,7 @@ namespace DataAccessLayer.Backup
         /// <returns>Success or failure status (can check CompressionResult to determine the outcome)</returns>
         public static CompressionResult CompressFile(string sourcePath, string targetPath)
         {
-            var valResult = DataCompressorHelpers.ValidateInput(sourcePath, targetPath);
+            var valResult = DataCompressorHelpers.ValidateInput(sourcePath, targetPath + ".gz");
 
             if (valResult != CompressionResult.ValidationComplete) return valResult;
 

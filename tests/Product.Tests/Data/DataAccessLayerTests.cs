@@ -1,6 +1,7 @@
 using Dapper;
 using DataAccessLayer;
 using DataAccessLayer.Attributes;
+using DataAccessLayer.Backup;
 using DataAccessLayer.Models.Datasources;
 using DataAccessLayer.Models.Queries;
 using DataAccessLayer.Models.QueueObjects;
@@ -312,6 +313,28 @@ namespace Product.Tests.Data
 
                 f.Run(new PerformBackupOperation { BackupPath = zip, AdditionalPaths = new string[0], BackupCompleteCallback = r => backup = r });
                 Assert.Equal(BackupOpResult.TargetAlreadyExists, backup.ResultStatus);
+            }
+        }
+
+        [Fact]
+        public void GzipCompress_KeepsAnExistingArchive()
+        {
+            var folder = Path.Combine(Path.GetTempPath(), "gz_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            try
+            {
+                var source = Path.Combine(folder, "Default.sqlite");
+                var target = Path.Combine(folder, "backup");
+                File.WriteAllText(source, "first");
+                Assert.Equal(CompressionResult.Complete, GzipDataCompressor.CompressFile(source, target));
+                File.WriteAllText(source, "second");
+                Assert.Equal(CompressionResult.TargetAlreadyExists, GzipDataCompressor.CompressFile(source, target));
+                Assert.Equal(CompressionResult.Complete, GzipDataCompressor.DecompressFile(target + ".gz", Path.Combine(folder, "restored")));
+                Assert.Equal("first", File.ReadAllText(Path.Combine(folder, "restored")));
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
             }
         }
 
