@@ -9,7 +9,7 @@ namespace DataAccessLayer.EventArgs
 
 		public bool IsBulkOperation { get; set; }
 
-		public bool IsDatasourceSpecified => (this.DatasourceID == 0);
+		public bool IsDatasourceSpecified => (this.DatasourceID != 0);
 
 		public int DatasourceID { get; set; }
 

@@ -19,11 +19,11 @@ namespace DataAccessLayer.Analysis.Events
         public bool IsBulkOperation { get; set; }
 
         /// <summary>
-        /// True while DatasourceID is left at its default of 0
+        /// True if DatasourceID is set (not 0)
         /// </summary>
         public bool IsDatasourceSpecified
         {
-            get { return DatasourceID == 0; }
+            get { return DatasourceID != 0; }
         }
 
         /// <summary>
