@@ -12,7 +12,7 @@ namespace DataAccessLayer.Extensions
 				return 0;
 			}
 
-			return (collection as ICollection<T>).Count;
+			return System.Linq.Enumerable.Count(collection);
 		}
 
 		public static System.Type GetItemType<T>(this IEnumerable<T> enumerable)
