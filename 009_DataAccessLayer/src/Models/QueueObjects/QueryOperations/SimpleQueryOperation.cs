@@ -110,7 +110,7 @@ namespace DataAccessLayer.Models.QueueObjects.QueryOperations
             /* This gets all the values relating to a specifc criterion */
             Command += "(SELECT " + Fields.ToString() + ", CommonID ";
             Command += "FROM " + Table;
-            Command += " WHERE " + condition;
+            if (!String.IsNullOrWhiteSpace(condition)) Command += " WHERE " + condition;
             Command += ")";
 
             //If there is a group condition to query.
