@@ -141,7 +141,7 @@ namespace DataAccessLayer.Models.Schema {
         /// <param name="tableName"></param>
         /// <returns></returns>
         public IEnumerable<Table> GetRelatedTablesForTable( String tableName ) {
-            IEnumerable<String> foreignKeyTables = GetForeignKeysForTable( tableName ).Select( x => x.Table );
+            IEnumerable<String> foreignKeyTables = GetForeignKeysForTable( tableName ).Select( x => x.ToTable );
             return Tables.Values.Where( x => foreignKeyTables.Contains( x.Name ) );
         }
 
