@@ -50,7 +50,7 @@ namespace DataAccessLayer.Models.Schema
 
         public Index GetPrimaryKeyForAddedTable(string tableName)
         {
-            return this.AddedIndexes.Where(x => x.Table == tableName).FirstOrDefault();
+            return this.AddedIndexes.Where(x => x.Table == tableName && x.IsPrimaryKey()).FirstOrDefault();
         }
 
         public IEnumerable<Index> GetAddedIndexes()
