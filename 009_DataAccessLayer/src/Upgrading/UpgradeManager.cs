@@ -89,12 +89,12 @@ namespace DataAccessLayer.Upgrading
         {
             while(upgradeOp.NextStep())
             {
-                upgradeOp.StatusChanged(upgradeOp, upgradeOp.Status);
+                if (upgradeOp.StatusChanged != null) upgradeOp.StatusChanged(upgradeOp, upgradeOp.Status);
             }
 
             if(upgradeOp.Status != UpgradingOperationStatus.Complete)
             {
-                upgradeOp.FailureRaised(upgradeOp, upgradeOp.Status, upgradeOp.Failure);
+                if (upgradeOp.FailureRaised != null) upgradeOp.FailureRaised(upgradeOp, upgradeOp.Status, upgradeOp.Failure);
                 upgradeOp.Teardown();
             }           
         }
