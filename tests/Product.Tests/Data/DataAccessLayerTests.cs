@@ -409,5 +409,12 @@ namespace Product.Tests.Data
             var wrongPassword = new DatasourceConnectionString { ConnectionString = stored.ConnectionString, Password = "other" };
             Assert.Null(wrongPassword.ConnectionStringUnEncrypted);
         }
+
+        [Fact]
+        public void ConnectionString_WithPassword_ReadsItsPropertiesDecrypted()
+        {
+            var stored = new DatasourceConnectionString { Password = "secret", ConnectionString = "Data Source=/x/a.sqlite;Version=3" };
+            Assert.Equal("/x/a.sqlite", stored.GetPropertyValue<string>("Data Source"));
+        }
     }
 }

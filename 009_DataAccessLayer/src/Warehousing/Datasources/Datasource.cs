@@ -70,7 +70,7 @@ namespace DataAccessLayer.Warehousing.Datasources
         public Dictionary<string, object> ConnectionStringPropMap()
         {
             var map = new Dictionary<string, object>();
-            foreach (var pair in ConnectionString.Split(';'))
+            foreach (var pair in ConnectionStringUnEncrypted.Split(';'))
             {
                 var parts = pair.Split('=');
                 if (parts.Length == 2)

@@ -383,7 +383,7 @@ namespace DataAccessLayer.Warehousing.Datasources
 
             try
             {
-                var conString = connString.ConnectionString;
+                var conString = connString.ConnectionStringUnEncrypted;
                 var index = conString.IndexOf("=");
                 if (index > 0)
                 {
