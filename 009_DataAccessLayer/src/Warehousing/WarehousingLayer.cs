@@ -641,7 +641,10 @@ namespace DataAccessLayer.Warehousing
 					}
 					catch (DataAccessException ex)
 					{
-						qResult.AddFailedResponder(datasource.Id, ex.InnerException);
+						lock (results)
+						{
+							qResult.AddFailedResponder(datasource.Id, ex.InnerException);
+						}
 					}
 				});
 			}
@@ -693,7 +696,10 @@ namespace DataAccessLayer.Warehousing
 					}
 					catch (DataAccessException ex)
 					{
-						qResult.AddFailedResponder(datasource.Id, ex.InnerException);
+						lock (results)
+						{
+							qResult.AddFailedResponder(datasource.Id, ex.InnerException);
+						}
 					}
 				});
 			}
@@ -733,7 +739,7 @@ namespace DataAccessLayer.Warehousing
 				foreach (var dsId in query.Datasources)
 				{
 					var ds = DataManager.GetDatasource(dsId);
-					if (!ds.IsValid())
+					if (ds == null || !ds.IsValid())
 						continue;
 
 					datasources.Add(ds);

@@ -258,6 +258,24 @@ namespace Product.Tests.Data
         }
 
         [Fact]
+        public void LogViewerQueryWithoutConditions_OverNamedDatasources_SkipsUnknownOnes()
+        {
+            using (var f = new DalFixture())
+            {
+                using (var c = DalFixture.Open(f.DefaultShard))
+                    c.Execute("INSERT INTO WebsiteLogs (DateOfRecord, User, CommonID) VALUES (@now, 'ann', 1)", new { now = DateTime.UtcNow });
+                var query = new SimpleQueryOperation("WebsiteLogs") { BindingType = typeof(WebsiteRow), Datasources = new[] { f.Layer.Datasources.Single().Id, 99 } };
+                query.Fields.AddField("ID");
+                query.Fields.AddField("User");
+                query.Outputs.AddField("ID");
+                query.Outputs.AddField("User");
+                var result = Query(f, query);
+                Assert.Equal(QueryResultState.Complete, result.OverallResult);
+                Assert.Equal("ann", result.Results.Cast<WebsiteRow>().Single().User);
+            }
+        }
+
+        [Fact]
         public void FailedDataOperation_IsReported_AndRetriedLater()
         {
             using (var f = new DalFixture())
