@@ -520,11 +520,14 @@ namespace DataBrokerClient.Client
 
         private static byte[] ResizeImage(byte[] data)
         {
-            var img = new System.Drawing.Bitmap(System.Drawing.Image.FromStream(new MemoryStream(data)),
-                new System.Drawing.Size(Constants.Width, Constants.Height));
-            var ms = new MemoryStream();
-            img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg);
-            return ms.ToArray();
+            using (var source = System.Drawing.Image.FromStream(new MemoryStream(data)))
+            using (var img = new System.Drawing.Bitmap(source,
+                new System.Drawing.Size(Constants.Width, Constants.Height)))
+            {
+                var ms = new MemoryStream();
+                img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg);
+                return ms.ToArray();
+            }
         }
 
         private Dictionary<string, string> GetConfiguration()
