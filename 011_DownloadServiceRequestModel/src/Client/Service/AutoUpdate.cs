@@ -132,7 +132,7 @@ namespace DownloadService.RequestModel.Client.Service
                 return string.Empty;
             }
             DirectoryInfo dir = new DirectoryInfo(AutoUpdatePath);
-            foreach (FileInfo fi in dir.GetFiles())
+            foreach (FileInfo fi in dir.GetFiles().OrderByDescending(f => f.LastWriteTimeUtc))
             {
                 if (fi.Extension.ToLower().Equals(".json"))
                 {
