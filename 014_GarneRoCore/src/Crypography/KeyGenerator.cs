@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Security.Cryptography;
+using System.Text;
 
 namespace GarneRo.Core.Crypography
 {
@@ -13,7 +14,9 @@ namespace GarneRo.Core.Crypography
                 return null;
             }
 
-            var passwordBytes = password.Select(Convert.ToByte).ToArray();
+            var passwordBytes = password.All(c => c <= 255)
+                ? password.Select(Convert.ToByte).ToArray()
+                : Encoding.UTF8.GetBytes(password);
 
             using (var sha512 = SHA512.Create())
             {

@@ -137,6 +137,12 @@ namespace Product.Tests.Foundation
             Assert.Equal(16, iv.Length);
             Assert.NotEqual(key.Take(16), iv);
             Assert.NotEqual(key, KeyGenerator.GenerateKey("classroon"));
+            using (var sha = SHA512.Create())
+            {
+                var hash = sha.ComputeHash(Encoding.UTF8.GetBytes("класс"));
+                Assert.Equal(hash.Take(32), KeyGenerator.GenerateKey("класс"));
+                Assert.Equal(hash.Skip(32).Take(16), IvGenerator.GenerateIv("класс"));
+            }
 
             byte[] cipher;
             using (var aes = Aes.Create())
