@@ -107,13 +107,18 @@ namespace examdata.client.examProperties
             get => _fileName;
             set
             {
-                if (value.IndexOf(Path.DirectorySeparatorChar) != -1)
+                int sepIndex = Math.Max(value.LastIndexOf(Path.DirectorySeparatorChar), value.LastIndexOf(Path.AltDirectorySeparatorChar));
+                if (sepIndex != -1)
                 {
-                    _fileName = value.Substring(value.LastIndexOf(Path.DirectorySeparatorChar) + 1);
+                    _fileName = value.Substring(sepIndex + 1);
                 }
                 else
                 {
                     _fileName = value;
+                }
+                if (_fileName == "." || _fileName == "..")
+                {
+                    _fileName = string.Empty;
                 }
             }
         }
