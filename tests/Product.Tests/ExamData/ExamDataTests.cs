@@ -89,6 +89,9 @@ namespace Product.Tests.ExamData
             Assert.Equal(ValidateResult.MissingQuestions, s.AddExam().validate());
             var exam = ThreeQuestionExam(s);
             Assert.Equal(ValidateResult.Good, exam.validate());
+            var lost = s.AddExam();
+            lost.AddQuestion(new Question(99, s), 0);
+            Assert.Equal(ValidateResult.Good, lost.validate());
             ((MultiChoice)s.Q[1].answerDetail).ClearCorrectAnswers();
             Assert.Equal(ValidateResult.MissingCorrectAnswer, exam.validate());
             s.Q[1].questionDetail.text = "";

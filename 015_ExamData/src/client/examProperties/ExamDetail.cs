@@ -567,7 +567,7 @@ namespace examdata.client.examProperties
             }
             foreach (uint storeID in questionsStoreIndexIds)
             {
-                Log.LogMessage("Exam.examdetail", LogLevel.L_DEBUG, "massstore={0} question={1}", massStore, massStore != null ? massStore.getQuestion(storeID).ToString() : "NULL massstore");
+                Log.LogMessage("Exam.examdetail", LogLevel.L_DEBUG, "massstore={0} question={1}", massStore, massStore != null ? (massStore.getQuestion(storeID)?.ToString() ?? "NULL question") : "NULL massstore");
                 if (massStore != null && massStore.getQuestion(storeID) != null)
                 {
                     ValidateResult ret = massStore.getQuestion(storeID).Validate();
