@@ -217,6 +217,7 @@ namespace Product.Tests.ExamData
             ItemLocation At(int y, string text) => new ItemLocation(s, new Point(10, y), new Size(50, 20), text, uint.MaxValue);
             Assert.Equal(1, MarkOf(Make(At(10, "cat"), At(40, "dog"))));
             Assert.Equal(0, MarkOf(Make(At(10, "cat"), At(70, "dog"))));
+            Assert.Equal(0, MarkOf(Make(At(10, "dog"), At(40, "cat"))));
             Assert.Equal(-1, MarkOf(Make()));
         }
 

@@ -173,7 +173,7 @@ namespace examdata.client.examProperties.answers
                                     || !string.IsNullOrEmpty(userAnswer.Text))
                                 {
                                     // the user answer is wrong
-                                    return -2;
+                                    break;
                                 }
                             }
                         }
