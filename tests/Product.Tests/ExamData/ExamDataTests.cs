@@ -246,6 +246,14 @@ namespace Product.Tests.ExamData
             Assert.Equal(new[] { "The sky is", "and grass is", "." }, back.Strings);
             Assert.Equal("blue", back.getCorrectAnswer(0));
             Assert.Equal(2, back.getNumOfLists());
+
+            var twoLines = new DropDown(s);
+            twoLines.addListCombo(new List<string> { "red", "blue" });
+            twoLines.addNewLine(1);
+            twoLines.addListCombo(new List<string> { "green", "pink" });
+            twoLines.setUserAnswer(0, 0);
+            twoLines.setUserAnswer(0, 2);
+            Assert.Equal(1, MarkOf(twoLines));
         }
 
         [Fact]

@@ -577,7 +577,7 @@ namespace examdata.client.examProperties.answers
                 return -1;
             else if (MarksPerItem == 0)
             {
-                if (score == listOfAnswers.Count)
+                if (score == countScorableItems())
                     return 1;
                 else
                     return 0;
@@ -586,9 +586,18 @@ namespace examdata.client.examProperties.answers
                 return score * MarksPerItem;
         }
 
+        private int countScorableItems()
+        {
+            int count = 0;
+            foreach (DropDownItems tmp in listOfAnswers)
+                if (tmp != null && !tmp.IsNull)
+                    count++;
+            return count;
+        }
+
         public override Int32 maxMarks()
         {
-            return AnswerUtils.maxMarks(listOfAnswers.Count, MarksPerItem);
+            return AnswerUtils.maxMarks(countScorableItems(), MarksPerItem);
         }
 
         public override object Clone()
