@@ -339,7 +339,7 @@ namespace examdata.client.examProperties.answers
             if (obj is ItemArea)
             {
                 ItemArea i = (ItemArea)obj;
-                if (i.selectArea.Equals(this._selectArea))
+                if ((i.selectArea == null && this._selectArea == null) || (i.selectArea != null && this._selectArea != null && i.selectArea.SequenceEqual(this._selectArea)))
                     if (i.DrawColor.Equals(this._DrawColor))
                         return base.Equals(i);
             }
