@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using Rect = System.Drawing.Rectangle;
 using System.Xml;
 using utils;
@@ -18,7 +19,8 @@ namespace examdata.client.examProperties.answers
             if (obj is ItemAreaHighlight)
             {
                 ItemAreaHighlight other = (ItemAreaHighlight)obj;
-                if (other.highlightArea.Equals(highlightArea))
+                if ((other.highlightArea == null && highlightArea == null) ||
+                    (other.highlightArea != null && highlightArea != null && other.highlightArea.SequenceEqual(highlightArea)))
                     return base.Equals(other);
             }
             return false;
