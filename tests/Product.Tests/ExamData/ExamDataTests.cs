@@ -194,6 +194,13 @@ namespace Product.Tests.ExamData
             Assert.True(m.addUserAnswer(3, 0));
             Assert.True(m.addUserAnswer(1, 2));
             Assert.Equal(1, MarkOf(m));
+            for (int i = 0; i < 4; i++) m.addAnswer(new ItemLocation(m.massStore, new Point(0, 30 * i), new Size(20, 20), "side" + i, uint.MaxValue), i);
+            var sb = new StringBuilder();
+            using (var w = XmlWriter.Create(sb)) m.XmlSerialize(w);
+            var back = new Match(new MemStore());
+            back.PopulateFromXmlSerializer(XmlReader.Create(new StringReader(sb.ToString())));
+            Assert.Equal(new[] { "side0", "side1", "side2", "side3" }, back.Answers.Select(a => a.Text));
+            Assert.Equal(2, back.CorrectAnswers.Count);
             var half = new Match(new MemStore()) { MarksPerItem = 2 };
             half.addCorrectAnswer(0, 3);
             half.addCorrectAnswer(1, 2);

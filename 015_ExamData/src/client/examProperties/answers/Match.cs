@@ -424,6 +424,7 @@ namespace examdata.client.examProperties.answers
                 ForeColor = this.ForeColor,
                 implementsBackgroundImage = this.implementsBackgroundImage,
                 MinSize = this.MinSize,
+                MaxLinks = this.MaxLinks,
                 TimeAllowed = this.TimeAllowed
             };
         }
