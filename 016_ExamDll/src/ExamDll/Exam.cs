@@ -314,7 +314,7 @@ namespace ExamDll
             {
                 if (bStart)
                 {
-                    _iCurrentNum = -1;
+                    _iCurrentNum = _listQuestions.Count;
                 }
                 _iCurrentNum--;
                 return _listQuestions[_iCurrentNum];
