@@ -36,8 +36,8 @@ namespace Icu
                     throw new System.Exception(string.Format("Error on ubrk_open, error: '{0}'", errorCode));
                 }
 
-                var start = 0;
-                var end = ubrk.ubrk_first_57(bi);
+                var start = ubrk.ubrk_first_57(bi);
+                var end = ubrk.ubrk_next_57(bi);
 
                 while (end != ubrk.UBRK_DONE)
                 {
