@@ -184,7 +184,11 @@ namespace Taltetra.Enrollment.Client
                 throw new ArgumentException(message);
             }
 
-            if (!Uri.TryCreate(baseEnrollmentUri, deviceId ?? "", out var enrollmentUri) || !enrollmentUri.IsWellFormedOriginalString())
+            var basePath = baseEnrollmentUri.AbsolutePath;
+            if (!basePath.EndsWith("/"))
+                baseEnrollmentUri = new Uri(baseEnrollmentUri, "./" + basePath.Substring(basePath.LastIndexOf('/') + 1) + "/");
+
+            if (deviceId == "." || deviceId == ".." || !Uri.TryCreate(baseEnrollmentUri, Uri.EscapeDataString(deviceId ?? ""), out var enrollmentUri) || !enrollmentUri.IsWellFormedOriginalString())
             {
                 var message = $"Enrollment request Uri '{baseUri}/{deviceId}' is invalid.";
                 _logger.LogError(message);

@@ -31,6 +31,7 @@ namespace Product.Tests.CloudClients
 
                 Assert.Equal("device-1", got.Map(e => e.DeviceId).IfNone(""));
                 Assert.Equal("org-A", refreshed.Map(e => e.OrgKey).IfNone(""));
+                Assert.True((await Client(server.BaseUrl.TrimEnd('/'), "app-secret").GetDeviceEnrollment("device-1", "org-A")).IsSome);
             }
         }
 
