@@ -71,8 +71,8 @@ namespace Taltetra.Service.Common.Extensions
             T sourceModel)
         {
             foreach (var field in fields)
-                destinationJObject.Add(field.JsonFieldName,
-                    new JValue(field.FieldInfo.GetValue(sourceModel)));
+                destinationJObject[field.JsonFieldName] =
+                    new JValue(field.FieldInfo.GetValue(sourceModel));
         }
     }
 

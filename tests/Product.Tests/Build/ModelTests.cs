@@ -52,6 +52,7 @@ namespace Product.Tests.Build
             Assert.Equal("admin", (string)patch["roles"][0]);
             Assert.Equal("r2", (string)patch["revision"]);
             Assert.Equal(5, (int)patch["sequence"]);
+            Assert.Equal("r2", (string)original.CreateJObjectWithEventMetaDataAndSpecifiedFields(new[] { "roles", "revision" }, updated)["revision"]);
         }
     }
 
