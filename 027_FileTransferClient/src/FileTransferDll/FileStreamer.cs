@@ -23,6 +23,7 @@ namespace FileTransferDll
 		string _strFileName;
 		string _strFileSize;
 		long _iFileSize;
+		bool _bFileSizeFound;
 		
 		private NetworkStream _networkStream;
 		public NetworkStream TheNetworkStream
@@ -212,6 +213,10 @@ namespace FileTransferDll
 						{
 							bFilenameFound = GetFileDetails(bytes, iBytesRecvd, ref iBytesProcessedThisTime);
 						}
+						else if (_bFileSizeFound == false)
+						{
+							_bFileSizeFound = GetFileSizeFromStream(bytes, iBytesRecvd, ref iBytesProcessedThisTime);
+						}
 
 						int iBytesLeft = iBytesRecvd - iBytesProcessedThisTime;
 						
@@ -338,7 +343,11 @@ namespace FileTransferDll
 				}
 			}
 
-			iBytesProcessed++;  // move past the 1B for the file size
+			if (bFileDetailsFound)
+			{
+				iBytesProcessed++;  // move past the 1B for the file size
+			}
+			_bFileSizeFound = bFileDetailsFound;
 
 			return bFilenameRecvd || bFileDetailsFound;
 		}

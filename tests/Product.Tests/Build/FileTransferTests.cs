@@ -64,6 +64,31 @@ namespace Product.Tests.Build
         }
 
         [Fact]
+        public void HeaderSplitAcrossReads_FileArrivesWithoutTheSizeField()
+        {
+            string recv = Directory.CreateDirectory(Path.Combine(_dir, "recv")).FullName + Path.DirectorySeparatorChar;
+            var done = new ManualResetEventSlim();
+            var server = StartServer(FileDirection.RECV, recv, null, done, f => { });
+            try
+            {
+                using (var sender = new TcpClient())
+                {
+                    sender.Connect(IPAddress.Loopback, server.Port);
+                    // the first read holds the name and only the start of the size field "13"
+                    foreach (string part in new[] { "notes.txt\u001B1", "3\u001Bhello, world!" })
+                    {
+                        byte[] bytes = System.Text.Encoding.UTF8.GetBytes(part);
+                        sender.GetStream().Write(bytes, 0, bytes.Length);
+                        Thread.Sleep(300);
+                    }
+                }
+                Assert.True(done.Wait(5000));
+                Assert.Equal("hello, world!", File.ReadAllText(Path.Combine(recv, "notes.txt")));
+            }
+            finally { server.Stop(); }
+        }
+
+        [Fact]
         public void ServerInSendMode_ClientReceivesIntoFolder()
         {
             string source = MakeFile("pushed.bin");
