@@ -172,9 +172,12 @@ namespace FileTransferServer
 					_tlsServer.Server.Close();
 					_tlsServer = null;
 
-					foreach (FileStreamer stream in activeStreams)
+					lock (activeStreams)
 					{
-						stream.abort = true;
+						foreach (FileStreamer stream in activeStreams)
+						{
+							stream.abort = true;
+						}
 					}
 					
 				}
@@ -207,10 +210,10 @@ namespace FileTransferServer
 		{
 			try
 			{
-				_iProgressBytesProcessed += bytesProcessed;
+				long processed = Interlocked.Add(ref _iProgressBytesProcessed, bytesProcessed);
 				if (_progressDelegate != null)
 				{
-					_progressDelegate(_iProgressBytesProcessed, _iProgressBytesTotal);
+					_progressDelegate(processed, Interlocked.Read(ref _iProgressBytesTotal));
 				}
 			}
 			catch (Exception ex)
@@ -228,7 +231,7 @@ namespace FileTransferServer
 		/// <param name="iSize">the filesize that we should increase the total filesize by</param>
 		private void ThreadFileSizeHandler(long iSize)
 		{
-			_iProgressBytesTotal += iSize;
+			Interlocked.Add(ref _iProgressBytesTotal, iSize);
 		}
 
 		/// <summary>
@@ -239,8 +242,8 @@ namespace FileTransferServer
 		private void FileProcessedHandler(long iSize)
 		{
 			// remove it from the total bytes
-			_iProgressBytesTotal -= iSize;
-			_iProgressBytesProcessed -= iSize;
+			Interlocked.Add(ref _iProgressBytesTotal, -iSize);
+			Interlocked.Add(ref _iProgressBytesProcessed, -iSize);
 		}
 
 		/// <summary>
@@ -254,13 +257,13 @@ namespace FileTransferServer
 			{
 				List<object> paramList = objParams as List<object>;
 				// increment the number of clients currently connected
-				_iNumClientsTotal++;
+				Interlocked.Increment(ref _iNumClientsTotal);
 
 				NetworkStream n = (NetworkStream)paramList[0];
 				string strRecvFolder = ((string)paramList[1]);
 
 				FileStreamer stream = new FileStreamer(n);
-				activeStreams.Add(stream);
+				lock (activeStreams) { activeStreams.Add(stream); }
 
 				stream.TheFileSizeDelegate = new FileSizeDelegate(ThreadFileSizeHandler);
 				stream.TheBytesProcessedDelegate = new BytesProcessedDelegate(FileStreamProgressHandler);
@@ -290,9 +293,9 @@ namespace FileTransferServer
 				}
 				
 				// increment the number of completed clients
-				_iNumClientsDone++;
+				Interlocked.Increment(ref _iNumClientsDone);
 
-				activeStreams.Remove(stream);
+				lock (activeStreams) { activeStreams.Remove(stream); }
 			}
 			catch (Exception ex)
 			{
