@@ -129,7 +129,7 @@ namespace InventoryDllTest
 			{
 				this._strMan = val;
 			}
-			if ((s == EInventoryItem_MEMORY.MODEL.ToString()) || (s == "MEMORYTYPE"))
+			if (s == EInventoryItem_MEMORY.MODEL.ToString())
 			{
 				this._strModel = val;
 			}
@@ -145,7 +145,7 @@ namespace InventoryDllTest
 			{
 				this._strSpeed = val;
 			}
-			if (s == EInventoryItem_MEMORY.TYPE.ToString())
+			if ((s == EInventoryItem_MEMORY.TYPE.ToString()) || (s == "MEMORYTYPE"))
 			{
 				this._strType = val;
 			}
