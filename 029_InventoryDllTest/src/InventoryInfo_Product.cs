@@ -88,16 +88,10 @@ namespace InventoryDllTest
                  xk = Registry.LocalMachine.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Installer\UserData\S-1-5-18\Products");
             }
 
-            if (xk.GetSubKeyNames().Length != 0)
-            {
-                xmlReturnDoc = new XmlDocument();
-            }
-            if (xk.GetSubKeyNames().Length > 1)
-            {
-                xmlEleRoot = xmlReturnDoc.CreateElement(EInventoryItem_Main.ITEM.ToString());
-                xmlReturnDoc.AppendChild(xmlEleRoot);
-                XMLHelper.XmlSetAttribute(xmlReturnDoc, xmlEleRoot, "name", EInventoryItem_WMIClass.PRODUCT.ToString());
-            }
+            xmlReturnDoc = new XmlDocument();
+            xmlEleRoot = xmlReturnDoc.CreateElement(EInventoryItem_Main.ITEM.ToString());
+            xmlReturnDoc.AppendChild(xmlEleRoot);
+            XMLHelper.XmlSetAttribute(xmlReturnDoc, xmlEleRoot, "name", EInventoryItem_WMIClass.PRODUCT.ToString());
 
             int i = 0;
             foreach (String sk in xk.GetSubKeyNames())
@@ -223,7 +217,7 @@ namespace InventoryDllTest
 
                         _strVersion = (string)regKey2.GetValue("DisplayVersion");
                         if (_strVersion == null || _strVersion == "")
-                            _strVersion = (string)regKey2.GetValue("Version");
+                            _strVersion = Convert.ToString(regKey2.GetValue("Version"));
                         if (_strVersion == null || _strVersion == "")
                             _strVersion = "no version found";
 
@@ -303,7 +297,7 @@ namespace InventoryDllTest
 
                     _strVersion = (string)regKey2.GetValue("DisplayVersion");
                     if (_strVersion == null || _strVersion == "")
-                        _strVersion = (string)regKey2.GetValue("Version");
+                        _strVersion = Convert.ToString(regKey2.GetValue("Version"));
                     if (_strVersion == null || _strVersion == "")
                         _strVersion = "no version found";
 

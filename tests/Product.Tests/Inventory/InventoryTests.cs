@@ -129,6 +129,21 @@ namespace Product.Tests.Inventory
         }
 
         [Fact]
+        public void GenerateLocal_ListsAnUninstallEntryWhoseVersionIsANumber()
+        {
+            using (var key = Registry.LocalMachine.OpenSubKey(_uninstallKey, true))
+            {
+                key.SetValue("DisplayName", "Paint Studio");
+                key.SetValue("Version", 33619968);
+            }
+
+            XmlDocument doc = InventoryManager.Instance.GenerateLocal();
+
+            Assert.Equal("33619968", Text(doc, "/Root/SOFTWARE//*[NAME='Paint Studio']/VERSION"));
+            Assert.Equal("2.1", Text(doc, "/Root/SOFTWARE//*[NAME='Geometry Lab']/VERSION"));
+        }
+
+        [Fact]
         public void DecodeInventoriesFromXml_ParsesGeneratedXmlForLookups()
         {
             string xml = InventoryManager.Instance.GenerateLocal().OuterXml;
