@@ -40,22 +40,25 @@ namespace NorraTor.Comms.Connections.Console
 
         public bool TryConnect(string[] ipList, int port)
         {
-            try
+            foreach (var ip in ipList)
             {
-                if (TryConnectToSpecificIP("127.0.0.1", port))
+                try
                 {
-                    _logger.LogInformation($"Connected to 127.0.0.1:{port}");
-                    Authenticate();
-                    _isConnected = true;
-                    _receiveThread = new Thread(ReceiveThread);
-                    _receiveThread.Start();
-                    return true;
+                    if (TryConnectToSpecificIP(ip, port))
+                    {
+                        _logger.LogInformation($"Connected to {ip}:{port}");
+                        Authenticate();
+                        _isConnected = true;
+                        _receiveThread = new Thread(ReceiveThread);
+                        _receiveThread.Start();
+                        return true;
+                    }
                 }
-            }
-            catch (Exception ex)
-            {
-                _logger.LogError($"Exception for address 127.0.0.1:{port}: {ex}");
-                _isConnected = false;
+                catch (Exception ex)
+                {
+                    _logger.LogError($"Exception for address {ip}:{port}: {ex}");
+                    _isConnected = false;
+                }
             }
 
             return false;
@@ -176,8 +179,11 @@ namespace NorraTor.Comms.Connections.Console
                     {
                         using (var csDecrypt = new CryptoStream(msDecrypt, transform, CryptoStreamMode.Read))
                         {
-                            decrypted = new byte[data.Length];
-                            var read = csDecrypt.Read(decrypted, 0, decrypted.Length);
+                            using (var msPlain = new MemoryStream())
+                            {
+                                csDecrypt.CopyTo(msPlain);
+                                decrypted = msPlain.ToArray();
+                            }
                         }
                     }
                 }
