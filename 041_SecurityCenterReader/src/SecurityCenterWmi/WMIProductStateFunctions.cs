@@ -52,13 +52,14 @@ namespace SecurityCenterReader.SecurityCenterWmi
         }
 
         /// <summary>
-        /// Returns true if the state specified in in the notUptoDate mask for both AV and AS (0x0010)
+        /// Returns true if the state specified is not in the notUptoDate mask for both AV and AS (0x0010)
         /// </summary>
         /// <param name="productState">ProductState as unsigned integer</param>
         /// <returns></returns>
         public static bool IsUpToDate(string productState)
         {
-            return GetValueFromMask(productState, NotUptoDateMaskProduct);
+            uint result;
+            return uint.TryParse(productState, out result) && (result & NotUptoDateMaskProduct) == 0;
         }
 
         /// <summary>
