@@ -155,7 +155,7 @@ namespace SecurityCenterReader.Utils
                     keyLength = 256;
                     break;
                 case WMIBitLockerEncryptionMethods.XTS_AES_256:
-                    keyLength = 384;
+                    keyLength = 512;
                     break;
             }
 
