@@ -6,15 +6,15 @@ namespace Server.CleverService
     {
         public static bool HasValidUsername(this Teacher t)
         {
-            return
+            return !(
                 string.IsNullOrWhiteSpace(t?.Credentials?.DistrictUsername) &&
-                string.IsNullOrWhiteSpace(t?.Email);
+                string.IsNullOrWhiteSpace(t?.Email));
         }
 
         public static bool HasValidUsername(this Student s)
         {
-            return string.IsNullOrWhiteSpace(s?.Credentials?.DistrictUsername) &&
-                   string.IsNullOrWhiteSpace(s?.Email);
+            return !(string.IsNullOrWhiteSpace(s?.Credentials?.DistrictUsername) &&
+                   string.IsNullOrWhiteSpace(s?.Email));
         }
     }
 }
