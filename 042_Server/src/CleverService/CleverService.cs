@@ -187,8 +187,11 @@ namespace Server.CleverService
                 returnMessage = "ERROR: Error importing SIS sections";
                 UpdateLastImportStatus(returnMessage);
             }
+            finally
+            {
+                StopImport();
+            }
 
-            StopImport();
             return returnMessage;
         }
 
