@@ -138,9 +138,9 @@ namespace Server
             Log.InfoFormat("Removing the following lesson based block list items from group with guid: '{0}' items: '[{1}]'", group.GroupGuid, string.Join(",", group.Lesson.BlockedWebsites));
 
             var allowListPolicy = AllowListPolicyForGroup(group.GroupGuid);
-            var allowListItemsToBeRemoved = RemoveLessonBasedAllowListItems(group, allowListPolicy);
+            var allowListItemsToBeRemoved = allowListPolicy?.AllowList == null ? new List<clsAllowListItem>() : RemoveLessonBasedAllowListItems(group, allowListPolicy);
             var blockListPolicy = BlockListPolicyForGroup(group.GroupGuid);
-            var blockListItemsToBeRemoved = RemoveLessonBasedBlockListItems(group, blockListPolicy);
+            var blockListItemsToBeRemoved = blockListPolicy?.BlockList == null ? new List<clsBlockListItem>() : RemoveLessonBasedBlockListItems(group, blockListPolicy);
 
             AuditAllowListItemRemoval(group, allowListItemsToBeRemoved);
             AuditBlockListItemRemoval(group, blockListItemsToBeRemoved);
@@ -153,8 +153,8 @@ namespace Server
                 _policies.SaveChanges();
             }
             
-            NotifyClientsOfRemovePolicyItems(allowListItemsToBeRemoved, allowListPolicy.PolicyName);
-            NotifyClientsOfRemovePolicyItems(blockListItemsToBeRemoved, blockListPolicy.PolicyName);
+            NotifyClientsOfRemovePolicyItems(allowListItemsToBeRemoved, allowListPolicy?.PolicyName);
+            NotifyClientsOfRemovePolicyItems(blockListItemsToBeRemoved, blockListPolicy?.PolicyName);
         }
 
         private static List<clsAllowListItem> RemoveLessonBasedAllowListItems(clsGroup group, clsPolicy allowListPolicy)

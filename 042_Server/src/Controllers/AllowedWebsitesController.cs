@@ -87,6 +87,11 @@ namespace Server.Controllers
 
             var policy = AllowListPolicyForGroup(groupGuid);
 
+            if (policy?.AllowList == null)
+            {
+                return AllowListDoesNotExistForGroupError();
+            }
+
             policy.AllowAndBlockListExpiryTime = expiryTime.FixSafariMaxTime();
             _expirer.TestExpiryNow();
             _policies.ChangesNeedSaving = true;
@@ -239,6 +244,11 @@ namespace Server.Controllers
             Log.InfoFormat("DeleteAllowedWebsite: for group with guid: {0}, deleting item '{1}'", groupGuid, allowedWebsite.Item);
             var policy = AllowListPolicyForGroup(groupGuid);
 
+            if (policy?.AllowList == null)
+            {
+                return AllowListDoesNotExistForGroupError();
+            }
+
             if (RemovedAllowedWebsite(context.User, groupGuid, policy, allowedWebsite))
             {
                 _lessonsService.RemoveAllowListItems(groupGuid, new List<AllowedWebsite>{allowedWebsite});
@@ -261,6 +271,11 @@ namespace Server.Controllers
             if (!groupAccessCheck.Success)
             {
                 return groupAccessCheck;
+            }
+
+            if (AllowListPolicyForGroup(groupGuid)?.AllowList == null)
+            {
+                return AllowListDoesNotExistForGroupError();
             }
 
             DeleteAllowedWebsitesFromPolicy(context, groupGuid);

@@ -81,6 +81,20 @@ namespace Product.Tests.Server
         }
 
         [Fact]
+        public void LessonExpirer_EndsTheLessonOfAGroupWithoutAllowOrBlockList()
+        {
+            var expirer = new LessonExpirer(_f.Data.Policies, _handler, Lessons(), new PolicyToGroupFinder(_f.Data.Groups), _f.Data.Groups,
+                new CloudActionLoggerService(_handler), _f.Clients, _f.Data.TaltetraSettings);
+            var group = new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "G2", GroupName = "Class 7B" } };
+            _f.Data.Groups.Add(group);
+            group.Lesson = new clsLesson { LessonExpiry = new DateTime(2030, 1, 1, 10, 0, 0, DateTimeKind.Utc) };
+
+            expirer.ExpiryCheck(group.Lesson.LessonExpiry);
+
+            Assert.Null(_f.Data.Groups.GroupFromGuid("G2").Lesson);
+        }
+
+        [Fact]
         public void LessonsStart_ForAGroupTheUserCannotAccess_IsRefused()
         {
             var lessons = Lessons();
