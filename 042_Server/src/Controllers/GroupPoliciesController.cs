@@ -248,6 +248,7 @@ namespace Server.Controllers
 					groupPolicy = groupPolicy,
 					policy = filteredPolicies.FirstOrDefault(g => g.PolicyName == groupPolicy.PolicyName)
 				})
+				.Where(a => a.policy != null)
 				.Select(a => new { a.groupPolicy, a.policy, groupPolicyProperties = a.groupPolicy.GetProperties(section.SectionProperties("groupPolicy")) })
 				.Select(a => new { a.groupPolicy, a.groupPolicyProperties, otherPolicyProperties = a.policy.GetProperties(section.SectionProperties("policy")) })
 				.Select(a => a.groupPolicyProperties.Merge(a.otherPolicyProperties));
