@@ -18,7 +18,7 @@ namespace Server.Controllers
             SettingsChanged = settingsChanged;
         }
 
-        [ConnectionServicePost("settings/sensitive-users", RequiresAuthorization = false)]
+        [ConnectionServicePost("settings/sensitive-users", RequiresAuthorization = true)]
         public SharedDataModels.ApiResponse SetSensitiveUsers(List<string> sensitiveUsers)
         {
             var sensitiveUsersToSet = GenerateFullUserListFromInput(sensitiveUsers);
