@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using log4net;
 using System.Reflection;
+using System.Runtime.CompilerServices;
 using Data;
 using Data.Core.Services;
 using Data.Models;
@@ -173,6 +174,7 @@ namespace Server.Data
             private readonly Queue<IEnumerable<T>> _chunks = new Queue<IEnumerable<T>>();
             private IEnumerable<T> _resolvedItems;
             private Action<IEntity> _mergeAction;
+            private readonly ConditionalWeakTable<object, object> _rawIds = new ConditionalWeakTable<object, object>();
 
             private long _lastReturnedIndex;
             private readonly int _dbIndex;
@@ -200,6 +202,7 @@ namespace Server.Data
                 } 
                 
                 var chunk = dbItems.OrderBy(x => x.Id).ToList();
+                chunk.ForEach(x => GetIdForItemRetrieval(x));
 
                 _mergeAction = _transformFactory.GetActionForEntityType(chunk.FirstOrDefault(), _dbIndex);
                 
@@ -254,7 +257,7 @@ namespace Server.Data
             
             private long GetIdForItemRetrieval(T item)
             {
-                return _config.RetrieveItemsByCommonId ? item.CommonId : item.Id;
+                return (long)_rawIds.GetValue(item, x => _config.RetrieveItemsByCommonId ? item.CommonId : item.Id);
             }
         }
     }

@@ -155,6 +155,20 @@ namespace Product.Tests.Data
             }
         }
 
+        [Fact]
+        public void StreamableDataSource_StreamsEveryNewerItemOfEachShard_TheLaterShardsIdsOffset()
+        {
+            using (var f = new ShardFolder())
+            {
+                var services = new[] { "a.sqlite", "b.sqlite" }.Select((name, i) => new WebsiteService(new Database(new Session(f.Create(name)), i + 1, DateTime.Now.AddDays(i)))).ToList();
+
+                var items = new global::Server.Data.StreamableDataSource<Website>(services, 1, new global::Server.Data.TransformFactory(), new global::Server.Data.StreamableDataSourceConfig())
+                    .GetItemsNewerThan(ShardFolder.Cut);
+
+                Assert.Equal(new[] { 2L, 3L, 5000000002L, 5000000003L }, items.Select(x => x.Id));
+            }
+        }
+
         private static CaptureQueryFilters Filters(IEnumerable<string> users = null) => new CaptureQueryFilters
         {
             Severity = new[] { SharedDataModels.CaptureSeverity.Severe },
