@@ -73,7 +73,15 @@ namespace Server
             {
                 while (true)
                 {
-                    ExpiryCheck(DateTime.UtcNow);
+                    try
+                    {
+                        ExpiryCheck(DateTime.UtcNow);
+                    }
+                    catch (Exception e) when (!(e is ThreadAbortException))
+                    {
+                        Log.Error("Unexpected Exception during policy expiry check: " + e);
+                        Thread.Sleep(SlightlyLongerThanOneMinuteInMilliseconds);
+                    }
                     SleepUntilNextExpiryCheck();
                 }
             }
