@@ -32,7 +32,7 @@ namespace Server.Services
 
         public ConnectionServiceClient.ApiResponse CheckFeatureAccessForActiveClients(FeatureName featureName, ConnectionServiceClient.RequestContext context, ClientDetails[] clients, Definitions.GroupType builtInGroupType)
         {
-            return CheckFeatureAccessForClientSelector(featureName, context, clients, builtInGroupType, GetAllClientDetailsFromGroups);
+            return CheckFeatureAccessForClientSelector(featureName, context, clients, builtInGroupType, GetActiveClientDetailsFromGroups);
         }
 
         public ConnectionServiceClient.ApiResponse CheckFeatureAccessForAllClients(FeatureName featureName, ConnectionServiceClient.RequestContext context, ClientDetails[] clients, Definitions.GroupType builtInGroupType)
