@@ -115,6 +115,10 @@ namespace Server.Services
             {
                 accessibleGroups = accessibleGroups.Where(g => filters.Groups.Contains(g.GroupNameAndType.GroupGUID)).ToList();
             }
+            if (TheUsersPresentDoNotRelateToThisServer(filters))
+            {
+                return new Dictionary<string, long>();
+            }
             var captures = HasAccessToEntireNetwork(accessibleGroups) ?
                 GetGroupedUserAccessibleCaptures(new List<long>(), filters) :
                 AccessibleGroupDatabaseIdsForUser(accessibleGroups).Chunk(maxSqlVariables)
@@ -140,6 +144,11 @@ namespace Server.Services
             if (filters.Groups.Any())
             {
                 accessibleGroups = accessibleGroups.Where(g => filters.Groups.Contains(g.GroupNameAndType.GroupGUID)).ToList();
+            }
+
+            if (TheUsersPresentDoNotRelateToThisServer(filters))
+            {
+                return new Dictionary<string, IDictionary<string, long>>();
             }
 
             var captures = HasAccessToEntireNetwork(accessibleGroups) ?

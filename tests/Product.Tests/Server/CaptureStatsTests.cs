@@ -66,5 +66,21 @@ namespace Product.Tests.Server
             Assert.All(counts.Properties(), p => Assert.Equal(1, (int)p.Value));
             Assert.Empty(none.Properties());
         }
+
+        [Fact]
+        public void CaptureCounts_FilteredToUsersOfAnotherServerOnly_AreEmpty()
+        {
+            _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
+            var db = new Database(new Session(_shards.Create("s.sqlite")), 1, DateTime.Now);
+            var service = new CaptureAggregatorService(new DatabaseAggregator(new List<IDatabase> { db }), _f.Access, new GroupService(db), new Clock(), new Details());
+            var controller = new global::Server.Controllers.Stats.CaptureStatsController(service);
+            var filters = new { users = new[] { new { name = "user1", origin = new { server = "LIC-2" } } } };
+
+            var counts = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "teacher", new { grouping = "User", filters })["data"];
+            var byMonth = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count-with-granularity", "teacher", new { grouping = "User", filters, granularity = "Month" })["data"];
+
+            Assert.Empty(counts.Properties());
+            Assert.Empty(byMonth.Properties());
+        }
     }
 }
