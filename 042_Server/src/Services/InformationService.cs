@@ -70,6 +70,7 @@ namespace Server.Services
                 ExpectedKeyCountExcludingServer(),
                 ExpectedClientIdsExcludingServer());
 
+            _sendFinalResponseOnTimeoutCancellationTokenSource?.Cancel();
             _sendFinalResponseOnTimeoutCancellationTokenSource = new CancellationTokenSource();
             CancellationToken token = _sendFinalResponseOnTimeoutCancellationTokenSource.Token;
 
