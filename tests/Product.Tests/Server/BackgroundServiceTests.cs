@@ -192,6 +192,28 @@ namespace Product.Tests.Server
         }
 
         [Fact]
+        public void DeviceStats_OfAnUnmanagedChromebook_SkipItsLocationAndKeepTheRest()
+        {
+            var handler = new TestMessageHandler();
+            var geo = new DeviceStatsStore<GeoLocation>(new MemoryPersister<GeoLocation>(), new ManualTimer(), _f.Clients);
+            var storage = new DeviceStorageService();
+            var stats = new ClientStatsMessageHandler(handler);
+            stats.RegisterConsumer(typeof(GeoLocation), geo);
+            stats.RegisterConsumer(typeof(DriveStats), storage);
+            stats.RegisterWithMessageHandler();
+            _f.Clients.All.Add(new TestClient { ID = 2, ComputerName = "CB2", OperatingSystem = OperatingSystemType.ChromeOS });
+
+            handler.Handlers["DEVICESTATS"](new MessageParams(id => _f.Clients.GetClientById(id))
+            {
+                ClientSocketID = 2,
+                TheData = "{\"GeoLocation\":{\"Longitude\":1.5,\"Latitude\":52.0},\"DriveStats\":{\"Capacity\":1000,\"FreeSpace\":50}}"
+            });
+
+            Assert.Empty(geo.GetStats(new[] { 2 }));
+            Assert.Equal(new[] { 2 }, storage.GetDeviceIdsWithFreeSpaceLessThan(10));
+        }
+
+        [Fact]
         public void PollingDataImporter_ReadsTheDataBrokerCertificateFile()
         {
             var file = Path.Combine(Directory.CreateDirectory(_f.Folder).FullName, "certificate.txt");

@@ -66,7 +66,7 @@ namespace Server.Services.Stats
                 Type foundType = _consumers.Keys.FirstOrDefault(k => k.Name == statName);
                 if (foundType != null)
                 {
-                    if (StatIsGeoLocationAndClientIsNotManagedChromebook(foundType, client)) return;
+                    if (StatIsGeoLocationAndClientIsNotManagedChromebook(foundType, client)) continue;
 
                     var parsedStat = (IDeviceStat)stat.Value.ToObject(foundType);
                     if (_transformers.ContainsKey(foundType))
