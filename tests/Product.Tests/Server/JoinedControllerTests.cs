@@ -206,6 +206,17 @@ namespace Product.Tests.Server
         }
 
         [Fact]
+        public void DeviceUserHistory_OverLessThanADayAcrossMidnight_ReadsTheLastDaysLogToo()
+        {
+            var folder = WriteComputerLog(Path.Combine(_f.Folder, "ComputerLoggingV2"), "PC1", new DateTime(2026, 3, 2), "amy", 8, 9);
+            var controller = new DeviceHistoryController(_f.Access, History(folder));
+
+            var history = _f.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 3, 1, 12, 0, 0), endDate = new DateTime(2026, 3, 2, 10, 0, 0) });
+
+            Assert.Equal("amy", (string)Assert.Single(history["data"]["userLogonTimes"])["username"]);
+        }
+
+        [Fact]
         public void UnusedDevices_AreTheSeenDevicesWithoutALogonInTheirComputerLogs()
         {
             var now = DateTime.UtcNow;

@@ -69,7 +69,7 @@ namespace Server.Services.Stats.DeviceHistory
 
         private static IEnumerable<DateTime> DateRange(DateTime startDate, DateTime endDate)
         {
-            return Enumerable.Range(0, (endDate - startDate).Days + 1).Select(d => startDate.AddDays(d));
+            return Enumerable.Range(0, (endDate.Date - startDate.Date).Days + 1).Select(d => startDate.Date.AddDays(d));
         }
     }
 }
