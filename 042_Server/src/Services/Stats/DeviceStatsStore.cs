@@ -75,7 +75,7 @@ namespace Server.Services.Stats
             {
                 var clientIdsAsList = clientIds.ToList();
                 //SONAR - I'm sorry but this LINQ logic is far easier to read this way instead of having a bunch of for each loops.
-                IEnumerable<IClient> clients = clientIdsAsList.Select(id => _clients.GetClientById(id));
+                IEnumerable<IClient> clients = clientIdsAsList.Select(id => _clients.GetClientById(id)).Where(c => c != null);
                 var content = _details.Where(deviceInfo => clients.Any(c => c.ComputerName == deviceInfo.Key))
                     .Select(
                         stats => new
