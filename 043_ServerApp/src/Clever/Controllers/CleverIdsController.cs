@@ -179,7 +179,8 @@ namespace ServerApp.Clever.Controllers
             }
 
             _schoolIdTextBox.Text = "";
-            _schoolIdListView.Items.Add(new ListViewItem(new[] { school.Id, school.Name }) { Name = school.Id });
+            if(!_schoolIdListView.Items.ContainsKey(school.Id))
+                _schoolIdListView.Items.Add(new ListViewItem(new[] { school.Id, school.Name }) { Name = school.Id });
 
             SetDistrictIdEnabledState();
             _scheduledImportCheckBox.Enabled = true;
