@@ -139,6 +139,18 @@ namespace Product.Tests.ServerApp
         }
 
         [Fact]
+        public void Import_ServerRequestFails_EnablesTheImportButtonAgain()
+        {
+            _adapter.Handlers["CLEVER_IMPORT_GROUPS"] = p => throw new InvalidOperationException("no link to the server");
+            var controller = new ImportController(_import, new LabelX(), new LabelX(), _adapter);
+            controller.Initialise(_config);
+
+            Assert.ThrowsAny<Exception>(() => controller.PerformImport().Wait());
+
+            Assert.True(_import.Enabled);
+        }
+
+        [Fact]
         public void ImportSource_ChoosingCsv_ShowsTheCsvPathsAndDisablesTheCleverIds()
         {
             var dropdown = new ComboBox();

@@ -55,7 +55,17 @@ namespace ServerApp.Clever.Controllers
         private void InitialiseLastImportChecking()
         {
             _lastImportTimer = new Timer(1000) {AutoReset = true};
-            _lastImportTimer.Elapsed += async (s, e) => await GetLastImportTimeAndStatus();
+            _lastImportTimer.Elapsed += async (s, e) =>
+            {
+                try
+                {
+                    await GetLastImportTimeAndStatus();
+                }
+                catch (Exception)
+                {
+                    _lastImportStatusCheckInProgress = false;
+                }
+            };
             _lastImportTimer.Start();
         }
         
@@ -69,13 +79,19 @@ namespace ServerApp.Clever.Controllers
             _importButton.Enabled = false;
 
             _lastImportTimer.Stop();
-            _lastImportStatus.Text = _adapter.GetPhrase("Fetching...");
-            await _adapter.SendMessageToServerAsync(new Message("CLEVER_IMPORT_GROUPS", _sisConfiguration.SchoolIds));
+            try
+            {
+                _lastImportStatus.Text = _adapter.GetPhrase("Fetching...");
+                await _adapter.SendMessageToServerAsync(new Message("CLEVER_IMPORT_GROUPS", _sisConfiguration.SchoolIds));
 
-            await GetLastImportTimeAndStatus();
-
-            _lastImportTimer.Start();
-            _importButton.Enabled = true;
+                await GetLastImportTimeAndStatus();
+            }
+            finally
+            {
+                _lastImportStatusCheckInProgress = false;
+                _lastImportTimer.Start();
+                _importButton.Enabled = true;
+            }
         }
 
         private async Task GetLastImportTimeAndStatus()
