@@ -460,6 +460,7 @@ namespace serverstores
                                 byte[] btmpCount = reader.ReadBytes(4);
                                 reader.ReadByte();
                                 int iCount = BitConverter.ToInt32(btmpCount, 0);
+                                List<uint> headerIds = new List<uint>();
                                 for (int i = 0; i < iCount; i++)
                                 {
                                     AttachmentItem item = AttachmentItem.CreateFromHeaderByteArray(reader);
@@ -469,9 +470,10 @@ namespace serverstores
                                         fileStore.NextID = (uint)item.GetID() + 1;
                                     }
                                     fileStore.updateItem((uint)item.GetID(), item);
+                                    headerIds.Add((uint)item.GetID());
                                 }
 
-                                uint[] ids = fileStore.GetKeys();
+                                uint[] ids = headerIds.ToArray();
                                 for (int i = 0; i < iCount; i++)
                                 {
                                     AttachmentItem item = fileStore.getByID(ids[i]);
