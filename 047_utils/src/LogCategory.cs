@@ -107,7 +107,7 @@ namespace utils
             }
             catch (Exception e)
             {
-                Log.LogLoggingError(string.Format("Exception writing loglevel={0} log={1} \nexp={2}", level, string.Format(format, args), e.ToString()));
+                Log.LogLoggingError(string.Format("Exception writing loglevel={0} log={1} \nexp={2}", level, format, e.ToString()));
             }
         }
 
