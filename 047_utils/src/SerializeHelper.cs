@@ -331,7 +331,7 @@ namespace utils
                     using (MemoryStream ms = new MemoryStream())
                     {
                         i.Save(ms, SerializeImageFormat);
-                        w.WriteValue(Convert.ToBase64String(ms.GetBuffer()));
+                        w.WriteValue(Convert.ToBase64String(ms.ToArray()));
                     }
                     w.WriteEndElement();
                 }
@@ -383,9 +383,9 @@ namespace utils
             foreach (PointF p in value)
             {
                 if (szVal.Length > 0) szVal.Append(',');
-                szVal.Append(p.X);
+                szVal.Append(p.X.ToString(System.Globalization.CultureInfo.InvariantCulture));
                 szVal.Append('^');
-                szVal.Append(p.Y);
+                szVal.Append(p.Y.ToString(System.Globalization.CultureInfo.InvariantCulture));
             }
             writer.WriteAttributeString(szAttributeName, szVal.ToString());
         }
@@ -419,7 +419,7 @@ namespace utils
             foreach (string sz in value.Split(','))
             {
                 string[] parts = sz.Split('^');
-                lstPointF.Add(new PointF((float)Convert.ToDouble(parts[0]), (float)Convert.ToDouble(parts[1])));
+                lstPointF.Add(new PointF((float)Convert.ToDouble(parts[0], System.Globalization.CultureInfo.InvariantCulture), (float)Convert.ToDouble(parts[1], System.Globalization.CultureInfo.InvariantCulture)));
             }
             return lstPointF.ToArray();
         }

@@ -113,6 +113,33 @@ namespace Product.Tests.ExamData
         }
 
         [Fact]
+        public void PointFArray_RoundTripsUnderACommaDecimalCulture()
+        {
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                var area = new[] { new PointF(1.5f, 2.25f), new PointF(3f, 4.75f) };
+                var sb = new StringBuilder();
+                using (var w = XmlWriter.Create(sb))
+                {
+                    w.WriteStartElement("area");
+                    SerializeHelper.XMLSerializePointFArray(w, "pts", area);
+                    w.WriteEndElement();
+                }
+                using (var r = XmlReader.Create(new StringReader(sb.ToString())))
+                {
+                    r.MoveToContent();
+                    Assert.Equal(area, SerializeHelper.XMLDeserializePointArray(r.GetAttribute("pts")));
+                }
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+        }
+
+        [Fact]
         public void Compression_RoundTripsAndRejectsNonGzip()
         {
             byte[] data = Encoding.UTF8.GetBytes(new string('q', 10000) + "end");
