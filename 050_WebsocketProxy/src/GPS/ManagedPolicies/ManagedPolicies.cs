@@ -416,6 +416,8 @@ public class ManagedPolicies : IEnumerable<ManagedPolicy>
 
     public string ToXmlString(Encoding encoding, bool indent = false, string indentChars = "")
     {
+        if (TempFileProvider == null)
+            return XmlUtilities.ToXmlString(encoding, Serialise(), indent, indentChars);
         lock (PolicyCacheLock)
         {
             if (!_cachedPoliciesXMLValid)
@@ -436,6 +438,8 @@ public class ManagedPolicies : IEnumerable<ManagedPolicy>
 
     public string OverlaysToXmlString(Encoding encoding, bool indent = false, string indentChars = "")
     {
+        if (TempFileProvider == null)
+            return XmlUtilities.ToXmlString(encoding, SerialiseOverlays(), indent, indentChars);
         lock (OverlayCacheLock)
         {
             if (!_cachedOverlaysXMLValid)
