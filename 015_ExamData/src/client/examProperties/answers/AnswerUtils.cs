@@ -164,7 +164,7 @@ namespace examdata.client.examProperties.answers
                 }
             }
 
-            if (MarksPerItem == 0) //use normal mark methodology
+            if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED) //use normal mark methodology
             {
                 if (successfulTurns == correctAnswers.Count)
                     return 1;
@@ -183,7 +183,7 @@ namespace examdata.client.examProperties.answers
         /// <returns></returns>
         public static int maxMarks(int numOfCorrectAnswers, int MarksPerItem)
         {
-            if (MarksPerItem == 0)
+            if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED)
                 return 1;
             return ((int)numOfCorrectAnswers * (int)MarksPerItem);
         }

@@ -49,7 +49,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(XmlWriter writer)
         {
-            if ((this._mark != -1) && (_mark != -2))
+            if ((this._mark != StaticValues.MARK_UNANSWERED) && (_mark != StaticValues.MARK_NEEDSMARKING))
             {
                 writer.WriteAttributeString(XML_Mark, _mark.ToString());
             }

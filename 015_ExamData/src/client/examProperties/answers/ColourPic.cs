@@ -97,7 +97,7 @@ namespace examdata.client.examProperties.answers
         /// <returns></returns>
         protected override int markExam()
         {
-            return -2;
+            return StaticValues.MARK_NEEDSMARKING;
         }
 
         public override int maxMarks()
@@ -107,7 +107,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(XmlWriter writer)
         {
-            if ((this._mark != -1) && (_mark != -2))
+            if ((this._mark != StaticValues.MARK_UNANSWERED) && (_mark != StaticValues.MARK_NEEDSMARKING))
             {
                 writer.WriteAttributeString(XML_Mark, _mark.ToString());
             }

@@ -146,9 +146,9 @@ namespace examdata.client.examProperties.answers
         #region stuff
         protected override Int32 markExam()
         {
-            if (MarkLater) return -2;
+            if (MarkLater) return StaticValues.MARK_NEEDSMARKING;
 
-            if (userSelected.Count == 0) return -1;
+            if (userSelected.Count == 0) return StaticValues.MARK_UNANSWERED;
 
             int numRight = 0;
             foreach (ItemLocation userAnswer in userSelected)
@@ -181,7 +181,7 @@ namespace examdata.client.examProperties.answers
 
                 }
             }
-            if (MarksPerItem == 0)
+            if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED)
             {
                 if (numRight == this.correctAnswers.Count)
                     return 1;
@@ -199,7 +199,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(System.Xml.XmlWriter writer)
         {
-            if (_mark != -1 && _mark != -2)
+            if (_mark != StaticValues.MARK_UNANSWERED && _mark != StaticValues.MARK_NEEDSMARKING)
                 writer.WriteAttributeString(XML_Mark, _mark.ToString());
 
             writer.WriteStartElement(XML_UserTag);

@@ -351,7 +351,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(System.Xml.XmlWriter writer)
         {
-            if (_mark != -1 && _mark != -2)
+            if (_mark != StaticValues.MARK_UNANSWERED && _mark != StaticValues.MARK_NEEDSMARKING)
                 writer.WriteAttributeString(XML_Mark, _mark.ToString());
             writer.WriteAttributeString(XML_UserTag, SerializeHelper.getDelimitedStringFromIntList(userAnswers));
         }
@@ -575,7 +575,7 @@ namespace examdata.client.examProperties.answers
                 }
             if (unanswered)
                 return -1;
-            else if (MarksPerItem == 0)
+            else if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED)
             {
                 if (score == countScorableItems())
                     return 1;

@@ -87,7 +87,7 @@ namespace examdata.client.examProperties.answers
 
             // if no marks for partially correct, then this was marked correct
             // only if they got them all right
-            if (this.MarksPerItem == 0)
+            if (this.MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED)
             {
                 if (correctKeywordInAnswer == 0 || correctKeywordInAnswer != this.correctKeywords.Count)
                     return 0;
@@ -108,7 +108,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(System.Xml.XmlWriter writer)
         {
-            if (this._mark !=-1 && this._mark != -2)
+            if (this._mark != StaticValues.MARK_UNANSWERED && this._mark != StaticValues.MARK_NEEDSMARKING)
                 writer.WriteAttributeString(XML_Mark, this._mark.ToString());
             writer.WriteAttributeString(XML_UserTag, this.UserText);
         }

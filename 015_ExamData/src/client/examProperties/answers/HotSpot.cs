@@ -126,7 +126,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(System.Xml.XmlWriter writer)
         {
-            if (this._mark != -1 && this._mark != -2)
+            if (this._mark != StaticValues.MARK_UNANSWERED && this._mark != StaticValues.MARK_NEEDSMARKING)
                 writer.WriteAttributeString(XML_Mark, this._mark.ToString());
             if (this.userSelected.Count > 0)
             {

@@ -135,8 +135,8 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(XmlWriter writer)
         {
-            if (this._mark != -1)
-                if (this._mark != -2)
+            if (this._mark != StaticValues.MARK_UNANSWERED)
+                if (this._mark != StaticValues.MARK_NEEDSMARKING)
                     writer.WriteAttributeString(MultiChoice.XML_Mark, this._mark.ToString());
 
             if (this.userSelected.Count > 0)

@@ -140,7 +140,7 @@ namespace examdata.client.examProperties.answers
                 }
             }
 
-            if (MarksPerItem == 0) //use normal mark methodology
+            if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED) //use normal mark methodology
             {
                 if (successfulTurns == correctAnswers.Count)
                     return 1;
@@ -305,7 +305,7 @@ namespace examdata.client.examProperties.answers
 
         public override void GenerateXmlStudent(XmlWriter writer)
         {
-            if (_mark != -1 && _mark != -2)
+            if (_mark != StaticValues.MARK_UNANSWERED && _mark != StaticValues.MARK_NEEDSMARKING)
             {
                 writer.WriteAttributeString(XML_Mark, _mark.ToString());
             }
