@@ -250,8 +250,8 @@ namespace examdata.client.examProperties.answers
         public override void XmlSerialize(XmlWriter writer)
         {
             writer.WriteStartElement(XML_ClassTag);
-            writer.WriteAttributeString((string)XML_MarkLaterTag, (string)this._markLater.ToString());
-            writer.WriteAttributeString((string)XML_MarksPerItemTag, (string)this._marksPerItem.ToString());
+            writer.WriteAttributeString(XML_MarkLaterTag, this._markLater.ToString());
+            writer.WriteAttributeString(XML_MarksPerItemTag, this._marksPerItem.ToString());
             writer.WriteAttributeString(XML_TimeAllowedTag, TimeAllowed.ToString());
             writer.WriteAttributeString(XML_MinSizeTag, MinSize.Width.ToString() + "," + MinSize.Height.ToString());
 
