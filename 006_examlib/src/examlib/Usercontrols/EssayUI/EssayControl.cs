@@ -52,7 +52,6 @@ namespace examlib.UserControls.EssayUI
 
         protected override void UpdateLayoutControl()
         {
-            var x = QuestionToDisplay;
         }
 
         protected override void DisplayControl()
