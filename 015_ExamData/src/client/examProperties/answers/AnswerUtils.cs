@@ -143,9 +143,9 @@ namespace examdata.client.examProperties.answers
             //if no answer recorded, dont mark, thus not sucessful
             if (userSelected.Count == 0)
             {
-                return -1;
+                return StaticValues.MARK_UNANSWERED;
             }
-            if (userSelected.Count > correctAnswers.Count) return -2; //can't be marked
+            if (userSelected.Count > correctAnswers.Count) return StaticValues.MARK_NEEDSMARKING; //can't be marked
 
             int successfulTurns = 0;
 

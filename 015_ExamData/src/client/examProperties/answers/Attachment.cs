@@ -34,11 +34,11 @@ namespace examdata.client.examProperties.answers
         {
             if (attachment == null && String.IsNullOrEmpty(this.comment))
             {
-                return -1;
+                return StaticValues.MARK_UNANSWERED;
             }
             else
             {
-                return -2;
+                return StaticValues.MARK_NEEDSMARKING;
             }
         }
 

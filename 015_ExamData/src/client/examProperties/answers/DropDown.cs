@@ -557,7 +557,7 @@ namespace examdata.client.examProperties.answers
             // something has gone wrong if :-
             // If userAnswers.Count==0 then there where no combo lists there in the first place.
             if (MarkLater || userAnswers.Count != listOfAnswers.Count)
-                return -2;
+                return StaticValues.MARK_NEEDSMARKING;
 
             bool unanswered = true;
             Int32 score = 0;
@@ -574,7 +574,7 @@ namespace examdata.client.examProperties.answers
                     index++;
                 }
             if (unanswered)
-                return -1;
+                return StaticValues.MARK_UNANSWERED;
             else if (MarksPerItem == StaticValues.MARKSPERITEM_ALLNEEDED)
             {
                 if (score == countScorableItems())

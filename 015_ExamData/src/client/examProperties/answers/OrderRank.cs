@@ -120,14 +120,14 @@ namespace examdata.client.examProperties.answers
         protected override int markExam()
         {
             if (MarkLater)
-                return -2;
+                return StaticValues.MARK_NEEDSMARKING;
 
             //if no answer recorded, dont mark, thus not sucessful
             if (userSelected.Count == 0)
             {
-                return -1;
+                return StaticValues.MARK_UNANSWERED;
             }
-            if (userSelected.Count != correctAnswers.Count) return -2;
+            if (userSelected.Count != correctAnswers.Count) return StaticValues.MARK_NEEDSMARKING;
 
             int successfulTurns = 0;
             //for each answer set user chose, check if each is correct
