@@ -17,7 +17,7 @@ Partial Public Class frmBrowseADGroups
     ''' many dialogs open.
     ''' </summary>
     Shared Sub New()
-        'ISSUE: (BLCP-817) App wont close automatically after session
+        'So the app closes automatically when the session ends
         Application.AddMessageFilter(New AppMessageFilter())
     End Sub
 
