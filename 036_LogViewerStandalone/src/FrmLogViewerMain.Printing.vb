@@ -102,12 +102,12 @@ Partial Public Class FrmLogViewerMain
       iTotalColEndProefixed = tvWindows.Columns(0).Width.Absolute + tvWindows.Columns(2).Width.Absolute
       ' A 35 pixel margin is kept. Example: tree 600 wide, column 0 at 120 and column 2 at 100
       ' gives column 1 600 - 220 - 35 = 345.
-      iWidthMinusFixedCols = tvWindows.Width - iTotalColEndProefixed - CInt(35)
+      iWidthMinusFixedCols = tvWindows.Width - iTotalColEndProefixed - 35
       tvWindows.Columns(1).Width.Absolute = iWidthMinusFixedCols
 
       'tvApplications - fixed width col0 and col2, autoWidth final column
       iTotalColEndProefixed = tvApplications.Columns(0).Width.Absolute + tvApplications.Columns(2).Width.Absolute
-      iWidthMinusFixedCols = tvApplications.Width - iTotalColEndProefixed - CInt(35)
+      iWidthMinusFixedCols = tvApplications.Width - iTotalColEndProefixed - 35
       tvApplications.Columns(1).Width.Absolute = iWidthMinusFixedCols
       ' The fill column never drops below 50, even on a narrow tree.
       If tvApplications.Columns(1).Width.Absolute < 50 Then
@@ -116,7 +116,7 @@ Partial Public Class FrmLogViewerMain
 
       'tvWebsites     - fixed width col0, autoWidth final column
       iTotalColEndProefixed = tvWebsites.Columns(0).Width.Absolute
-      iWidthMinusFixedCols = tvWebsites.Width - iTotalColEndProefixed - CInt(35)
+      iWidthMinusFixedCols = tvWebsites.Width - iTotalColEndProefixed - 35
       tvWebsites.Columns(1).Width.Absolute = iWidthMinusFixedCols
       If tvWebsites.Columns(1).Width.Absolute < 50 Then
         tvWebsites.Columns(1).Width.Absolute = 50
@@ -127,7 +127,7 @@ Partial Public Class FrmLogViewerMain
                               tvPrintouts.Columns(1).Width.Absolute + _
                               tvPrintouts.Columns(3).Width.Absolute + _
                               tvPrintouts.Columns(4).Width.Absolute + _
-                              tvPrintouts.Columns(2).Width.Absolute) = (tvPrintouts.Width - iTotalColEndProefixed - CInt(35))
+                              tvPrintouts.Columns(2).Width.Absolute) = (tvPrintouts.Width - iTotalColEndProefixed - 35)
 
       ' The printer column is kept at least 50 wide.
       If tvPrintouts.Columns(2).Width.Absolute < 50 Then
@@ -136,7 +136,7 @@ Partial Public Class FrmLogViewerMain
 
       'tvDeletedFiles - fluid width col(1)
       iTotalColEndProefixed = tvDeletedFiles.Columns(0).Width.Absolute
-      iWidthMinusFixedCols = tvDeletedFiles.Width - iTotalColEndProefixed - CInt(35)
+      iWidthMinusFixedCols = tvDeletedFiles.Width - iTotalColEndProefixed - 35
       tvDeletedFiles.Columns(1).Width.Absolute = iWidthMinusFixedCols
       If tvDeletedFiles.Columns(1).Width.Absolute < 50 Then
         tvDeletedFiles.Columns(1).Width.Absolute = 50
@@ -152,7 +152,7 @@ Partial Public Class FrmLogViewerMain
                               tvViolations.Columns(7).Width.Absolute + _
                               tvViolations.Columns(8).Width.Absolute
       ' Eight fixed columns and a 50 pixel margin are subtracted; column 5 takes the rest.
-      iWidthMinusFixedCols = tvViolations.Width - iTotalColEndProefixed - CInt(50)
+      iWidthMinusFixedCols = tvViolations.Width - iTotalColEndProefixed - 50
       tvViolations.Columns(5).Width.Absolute = iWidthMinusFixedCols
       ' AutoSize runs first, but the width is then forced to 50, so 50 is the final width.
       If tvViolations.Columns(5).Width.Absolute < 50 Then
