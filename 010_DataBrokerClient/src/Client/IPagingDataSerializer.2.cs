@@ -1,7 +1,0 @@
-namespace DataBrokerClient.Client
-{
-	public interface IPagingDataSerializer
-	{
-		string Next();
-	}
-}
