@@ -1,211 +1,440 @@
-using System;
-using System.Collections.Generic;
-using System.Drawing;
-using System.Windows.Forms;
-using examlib;
+using ClientExam;
 using examdata;
 using examdata.client.examProperties;
 using examdata.client.examProperties.answers;
-using ClientExam;
-using System.Drawing.Drawing2D;
+using examlib.Usercontrols;
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Drawing;
+using System.Windows.Forms;
 
 namespace examlib.UserControls.HotSpotUI
 {
-    public class EditHotSpotCtrl : HotSpotCtrl, IEditMode
-    {
-        bool parentsizechangedHandlerAdded = false;
-        public EditHotSpotCtrl() : base()
+    public class HotSpotCtrl : CustomUserControl
+    {        
+        // "global" variables
+        protected HotSpot _answer;
+
+        private ContextMenuStrip rightClickMenu;
+        private ToolStripMenuItem deleteItem;
+        private System.ComponentModel.IContainer components = null;
+
+        protected MyPanel backPanel;
+
+        private Point highlightPoint = Point.Empty;
+
+        public HotSpotCtrl()
+        {
+            InitializeComponent();
+
+            DoubleBuffered = true;
+            var x = this.Handle; // otherwise Taskbar puts a gap before this control.
+            AddPaintHandler();
+        }               
+
+        #region virtual methods
+        internal override String HowToStr()
+        {
+            return ClientShell.getLanguagePhrase("Click to mark your answer");
+        }
+
+        [System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Usage", "CA1801:ReviewUnusedParameters", MessageId = "sender", Justification="no use")]
+        [System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Usage", "CA1801:ReviewUnusedParameters", MessageId = "e", Justification="no use")]
+        internal override void OnScroll(object sender, ScrollEventArgs e)
         {
         }
-        
-        private void Parent_SizeChanged(object sender, System.EventArgs e)
+        #endregion
+
+        #region Locate in parent
+        Point ValidateLocation(Point p, Control sender)
         {
-            this.Size = new System.Drawing.Size(this.Parent.ClientRectangle.Width - 16, this.Parent.ClientRectangle.Height - 16);
+            Control c= sender.Parent;
+            
+            if (p.X < 0) // left
+            {
+                p.X = 0;
+            }
+            if (p.Y < 0) // top
+            {
+                p.Y = 0;
+            }
+            if ((p.X + sender.Width) > c.Width) // right
+            {
+                p.X = c.Width - sender.Width;
+            }
+            if ((p.Y + sender.Height) > c.Height) // bottom
+            {
+                p.Y = c.Height - sender.Height;
+            }
+            return p;
         }
-       
-        public override void showPanelForBackground()
+        #endregion
+
+        #region Calc min size
+        public override void calcMinSize()
         {
-            Display();
+            Size minSize = new Size(0, 0);
+
+            if (_answer.getBackgroundImageID() != UInt32.MaxValue)
+            {
+                Size bgSize = _answer.getBackgroundImage().Size;
+                if (bgSize.Width > minSize.Width)
+                {
+                    minSize.Width = bgSize.Width;
+                }
+                if (bgSize.Height > minSize.Height)
+                {
+                    minSize.Height = bgSize.Height;
+                }
+            }
+
+            for (int i = 0; i < _answer.AnswerCount; i++)
+            {
+                ItemArea ia = _answer.getAnswer(i);
+
+                float maxX = 0;
+                float maxY = 0;
+                if (ia.selectArea != null)
+                {
+                    foreach (System.Drawing.PointF p in ia.selectArea)
+                    {
+                        if (maxX < p.X)
+                        {
+                            maxX = p.X;
+                        }
+                        if (maxY < p.Y)
+                        {
+                            maxY = p.Y;
+                        }
+                    }
+                }
+                if (maxX > minSize.Width)
+                {
+                    minSize.Width = (int)(maxX + 1);
+                }
+                if (maxY > minSize.Height)
+                {
+                    minSize.Height = (int)(maxY + 1);
+                }
+            }
+
+            _answer.MinSize = minSize;
+        }
+        #endregion
+
+        protected virtual void AddPaintHandler()
+        {
+            backPanel.Paint += backgroundPanel_Paint;
+        }
+
+        #region CustomUserControl Methods
+
+        protected override void setQuestionToDisplay(Question value)
+        {
+            if (value.answerDetail is HotSpot)
+            {
+                _question = value;
+                _answer = (HotSpot)_question.answerDetail;
+                UpdateLayout();
+                Display();
+            }
+        }
+
+        protected override void UpdateLayoutControl()
+        {
+            Question quest = QuestionToDisplay;
         }
 
         protected override void DisplayControl()
         {
-            Size size1 = this._answer.MinSize;
-            displayScale = 1.0;
-            this.MinimumSize = size1;
-            this.Size = this.MinimumSize;
-            this.BackColor = this._answer.BackColor;
-            this.backPanel.BackColor = this.BackColor;
-            this.Font = examlib.Usercontrols.DrawingUtils.getFontFromNameAndSize(_answer.FontFamily, _answer.FontSize);
-            this.backPanel.Font = this.Font;
-            this.backPanel.Invalidate();
-            this.backPanel.BackgroundImage = this.BackgroundImage;
-            this.BackgroundImage = null;
-            this.backPanel.BackgroundImageLayout = ImageLayout.None;
-            if (this.Parent != null)
-            {
-                this.Size = new System.Drawing.Size(this.Parent.ClientRectangle.Width - 16, this.Parent.ClientRectangle.Height - 16);
+            backPanel.BackgroundImage = BackgroundImage;
+            BackgroundImage = null;
+            backPanel.BackgroundImageLayout = ImageLayout.None;
 
-                if (!parentsizechangedHandlerAdded)
-                {
-                    this.Parent.SizeChanged += new System.EventHandler(Parent_SizeChanged);
-                    parentsizechangedHandlerAdded = true;
-                }
-            }
-            else
+            Size size = _answer.MinSize;
+            if (backPanel.BackgroundImage != null)
             {
-                if (this.Width < StaticValues.minSize.Width)
+                size = backPanel.BackgroundImage.Size;
+            }           
+            
+            double displayScale = 1;
+            if (parentCtrl != null && (parentCtrl.WidthAnswer < size.Width || parentCtrl.HeightAnswer < size.Height))
+            {
+                double wDisplayScale = (double)parentCtrl.WidthAnswer / size.Width;
+                double hDisplayScale = (double)parentCtrl.HeightAnswer / size.Height;
+
+                if (wDisplayScale < hDisplayScale)
                 {
-                    this.Size = new System.Drawing.Size(StaticValues.minSize.Width, this.Height);
+                    displayScale = wDisplayScale;
                 }
-                if (this.Height < StaticValues.minSize.Height)
+                else
                 {
-                    this.Size = new System.Drawing.Size(this.Width, StaticValues.minSize.Height);
+                    displayScale = hDisplayScale;
+                }
+                size = new Size((int)((double)size.Width * displayScale), (int)((double)size.Height * displayScale));
+                if (backPanel.BackgroundImage != null)
+                {
+                    backPanel.BackgroundImage = DrawingUtils.resizeImage(backPanel.BackgroundImage, size);
                 }
             }
-            OnLayoutAnswerControl(new object(), System.EventArgs.Empty);
+            this.displayScale = displayScale;
+            MinimumSize = size;
+
+            Size = MinimumSize;
+
+            BackColor = _answer.BackColor;
+            backPanel.BackColor = BackColor;
+
+            Font = DrawingUtils.getFontFromNameAndSize(_answer.FontFamily, _answer.FontSize);
+            backPanel.Font = Font;
+
+            rightClickMenu = new ContextMenuStrip();
+            deleteItem = new ToolStripMenuItem();
+            rightClickMenu.Items.AddRange(new ToolStripItem[] {
+                deleteItem });
+
+            rightClickMenu.Size = new Size(153, 48);
+
+            deleteItem.Size = new Size(152, 22);
+            deleteItem.Text = ClientShell.getLanguagePhrase("Delete");
+            deleteItem.Click += deleteItem_Click;
+
+            rightClickMenu.MouseLeave += rightClickMenu_MouseLeave;
+
+            OnLayoutAnswerControl(new object(), EventArgs.Empty);
+            backPanel.Invalidate();
         }
-        #region drawing
 
-        private void backgroundPanel_Paint(object sender, PaintEventArgs e)
+        protected override void ControlShutDown()
         {
-            using (Pen newPen = new Pen(Color.Black))
-            {
-                e.Graphics.DrawRectangle(newPen, new Rectangle(0, 0, this.Width - 1, this.Height - 1));
-            }
+        }
 
-            for (int index = 0; index < _answer.AnswerCount; ++index)
+        internal override void lockDisplayforMarking(Boolean lockDisplay)
+        {
+            Enabled = !lockDisplay;
+        }
+
+        #endregion
+
+        #region Handling the dynamic mouse click context menu
+        public void backgroundPanel_Paint(object sender, PaintEventArgs e)
+        {
+            try
             {
-                ItemArea itemarea = _answer.getAnswer(index);
-                if (itemarea.selectArea == null || itemarea.selectArea.Length == 0 || itemarea.DrawColor == Color.Transparent)
+                for (int i = 0; i < _answer.AnswerCount; i++)
                 {
-                    continue;
-                }
-                switch (_answer.hotSpotMode)
-                {
-                    case HotspotDrawMode.OutLine:
-                        using (Pen drawPen = new Pen(itemarea.DrawColor))
+                    ItemArea itemArea = _answer.getAnswer(i);
+
+                    if (itemArea != null && itemArea.selectArea != null && itemArea.selectArea.Length > 0)
+                    {
+                        // Set hotspot area to be displayed
+                        PointF[] displayArea = new PointF[itemArea.selectArea.Length];
+                        for (int j = 0; j < itemArea.selectArea.Length; j++)
                         {
-                            e.Graphics.DrawPolygon(drawPen, itemarea.selectArea);
+                            displayArea[j] = new PointF(itemArea.selectArea[j].X * (float)displayScale, itemArea.selectArea[j].Y * (float)displayScale);
                         }
-                        break;
-                    case HotspotDrawMode.Filled:
-                        using (Brush fill = new SolidBrush(itemarea.DrawColor))
+                        // Go paint it, or not below...
+                        switch (_answer.hotSpotMode)
                         {
-                            e.Graphics.FillPolygon(fill, itemarea.selectArea);
-                            
-                        }
-                        break;
-                }
-                if (recordCorrectAnswers && _answer.CorrectAnswersContains(index))
-                {
-                    using (Pen drawPen = new Pen(Theme.HotSpotCorrectCol1, 4))
-                    {
-                        e.Graphics.DrawPolygon(drawPen, itemarea.selectArea);
-                    }
-                    using (Pen drawPen = new Pen(Theme.HotSpotCorrectCol2, 4))
-                    {
-                        drawPen.DashPattern = new float[] { 4.0F, 3.0F };
-                        e.Graphics.DrawPolygon(drawPen, itemarea.selectArea);
-                    }
-                }
-            }
-
-            if (CurPathPoints != null && _shapeMode && CurPathPoints.Count > 0)
-            {
-                using (Pen drawPen = new Pen(new SolidBrush(_shapeSelectColor), 2.0F))
-                {
-                    PointF[] points = CurPathPoints.ToArray();
-                    if (points.Length > 2)
-                    {
-                        e.Graphics.DrawPolygon(drawPen, points);
-                    }
-                    else if (points.Length == 2)
-                    {
-                        e.Graphics.DrawLine(drawPen, points[0], points[1]);
-                    }
-                    else
-                    {
-                        e.Graphics.DrawPolygon(drawPen, new PointF[] {
-                                    new PointF(points[0].X, points[0].Y),
-                                    new PointF(points[0].X - 10, points[0].Y - 10),
-                                    new PointF(points[0].X, points[0].Y),
-                                    new PointF(points[0].X + 10, points[0].Y - 10),
-                                    new PointF(points[0].X, points[0].Y),
-                                    new PointF(points[0].X + 10, points[0].Y + 10),
-                                    new PointF(points[0].X, points[0].Y),
-                                    new PointF(points[0].X - 10, points[0].Y + 10)
-                                     });
-                    }
-                }
-            }
-        }
-        private bool _shapeMode = false;
-        private Color _shapeSelectColor = Color.Black;
-        private int _shapeIndex = -1;
-        bool recordCorrectAnswers = false;
-        List<PointF> CurPathPoints = new List<PointF>();
-
-        public void StartShape(Color c, int iShapeIndex)
-        {
-            _shapeMode = true;
-            _shapeSelectColor = c;
-            _shapeIndex = iShapeIndex;
-        }
-        public void EndShape(int iShapeIndex)
-        {
-            if (CurPathPoints.Count > 2)
-            {
-                _answer.getAnswer(iShapeIndex).selectArea = CurPathPoints.ToArray();
-                _answer.getAnswer(iShapeIndex).DrawColor = this._shapeSelectColor;
-            }
-            _shapeMode = false;
-            CurPathPoints = new List<PointF>();
-            _shapeIndex = -1;
-            ItemUpdate();
-            return;
-        }
-
-        protected override void backgroundPanel_Click(object sender, MouseEventArgs e)
-        {
-            if (_shapeIndex != -1)
-            {
-                // add the mouse click position to the path of points for the current shape
-                Point pt = this.PointToClient(Control.MousePosition);
-                if (CurPathPoints.Count == 0 || CurPathPoints[CurPathPoints.Count - 1] != pt)
-                {
-                    CurPathPoints.Add(pt);
-                }
-                backPanel.Invalidate();
-            }
-            else if (recordCorrectAnswers)
-            {
-                PointF pt = new PointF(e.X, e.Y);
-                for (int indx = 0; indx < _answer.AnswerCount; ++indx )
-                {
-                    ItemArea selArea = _answer.getAnswer(indx);
-                    if (selArea == null)
-                        continue;
-                    using (GraphicsPath path1 = new GraphicsPath())
-                    {
-                        if (selArea.selectArea != null && selArea.selectArea.Length > 0)
-                            path1.AddPolygon(selArea.selectArea);
-
-                        using (Region selAreaRegion = new Region(path1))
-                        {
-                            if (selAreaRegion.IsVisible(pt))
-                            {
-                                if (_answer.CorrectAnswersContains(indx))
+                            case HotspotDrawMode.OutLine:
                                 {
-                                    _answer.removeCorrectAnswer(indx);
-                                    _answer.updateMeInStore();
-                                    backPanel.Invalidate();
+                                    using (Pen selectPen = new Pen(Theme.DragDropUserCol))
+                                    {
+                                        e.Graphics.DrawPolygon(selectPen, displayArea);
+                                    }
+                                    break;
                                 }
-                                else if (_answer.MaxToSelect == 0 || _answer.correctCount < _answer.MaxToSelect)
+                            case HotspotDrawMode.Filled:
                                 {
-                                    _answer.addCorrectAnswer(indx);
-                                    _answer.updateMeInStore();
-                                    backPanel.Invalidate();
+                                    using (System.Drawing.Brush fillBrush = new SolidBrush(Theme.DragDropUserCol))
+                                    {
+                                        e.Graphics.FillPolygon(fillBrush, displayArea);
+                                    }
+                                    break;
+                                }
+                        }
+
+                        // Handling the display of correct answers after "candidate has marked all answers".
+                        if (Enabled && _answer.hotSpotMode == HotspotDrawMode.None)
+                        {
+                            continue; // the only place of this scenario, accept skiping the rest
+                        }
+                        if (_answer.UserAnswersContains(i))
+                        {
+                            // first pen
+                            using (Pen correctAnswerPen1 = new Pen(Theme.HotSpotCorrectCol1, 4))
+                            {
+                                e.Graphics.DrawPolygon(correctAnswerPen1, displayArea);
+                            }
+                            
+                            // second pen - marked corect answer
+                            using (Pen correctAnswerPen2 = new Pen(Theme.HotSpotCorrectCol2, 4))
+                            {
+                                correctAnswerPen2.DashPattern = new float[] { 4, 3 };
+                                e.Graphics.DrawPolygon(correctAnswerPen2, displayArea);
+                            }
+                        }
+                    }
+                }
+
+                // handle X corrects mark drawing
+                if (_answer.hotSpotMode == HotspotDrawMode.None && _answer.hasSelectedPoints())
+                {
+                    for (int i = 0; i < _answer.getSelectedPointCount(); i++)
+                    {
+                        Point cursorPos = _answer.getSelectedPoint(i);
+
+                        float hotspotAnswerPointX = cursorPos.X * (float)displayScale;
+                        float hotspotAnswerPointY = cursorPos.Y * (float)displayScale;
+
+                        // first helping cross
+                        using (Pen hotSpotCursorPen1 = new Pen(new SolidBrush(Theme.HotSpotCorrectCol1), 2))
+                        {
+                            e.Graphics.DrawPolygon(hotSpotCursorPen1, new PointF[] {
+                                new PointF(hotspotAnswerPointX, hotspotAnswerPointY),       new PointF(hotspotAnswerPointX-10, hotspotAnswerPointY+10),
+                                new PointF(hotspotAnswerPointX, hotspotAnswerPointY),       new PointF(hotspotAnswerPointX-10, hotspotAnswerPointY-10)});
+                        }
+                        // second helping cross
+                        using (Pen hotSpotCursorPen2 = new Pen(new SolidBrush(Theme.HotSpotCorrectCross2), 2))
+                        {
+                            e.Graphics.DrawPolygon(hotSpotCursorPen2, new PointF[] {
+                                new PointF(hotspotAnswerPointX, hotspotAnswerPointY),       new PointF(hotspotAnswerPointX+10, hotspotAnswerPointY-10),
+                                new PointF(hotspotAnswerPointX, hotspotAnswerPointY),       new PointF(hotspotAnswerPointX+10, hotspotAnswerPointY+10)});
+                        }
+                        
+                    }
+                    if (!highlightPoint.IsEmpty)
+                    {
+                        float hotspotHighLightPointX = highlightPoint.X * (float)displayScale;
+                        float hotspotHighLightPointY = highlightPoint.Y * (float)displayScale;
+                        using (Pen hotSpotHighLightCursorPen = new Pen(new SolidBrush(Theme.HotSpotHighLightCol), 2))
+                        {
+                            e.Graphics.DrawPolygon(hotSpotHighLightCursorPen, new PointF[] {
+                                new PointF(hotspotHighLightPointX, hotspotHighLightPointY), new PointF(hotspotHighLightPointX-10, hotspotHighLightPointY+10),
+                                new PointF(hotspotHighLightPointX, hotspotHighLightPointY), new PointF(hotspotHighLightPointX-10, hotspotHighLightPointY-10)});
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                utils.Log.LogMessage("exam.client.hotspotcontrol", utils.LogLevel.ERROR, "exception in backgroundpanel_paint error={0}", ex);
+                e.Graphics.DrawString(ex.ToString(), Font, Brushes.Red, new PointF(0, 0));
+            }
+        }
+        [System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Design", "CA1031:DoNotCatchGeneralExceptionTypes")]
+        protected virtual void backgroundPanel_Click(object sender, MouseEventArgs e)
+        {
+            if(LockedNoMoreAnswers)
+            {
+                return;
+            }
+
+            PointF mousePos = PointToClient(MousePosition);
+            mousePos = new PointF(mousePos.X / (float)displayScale, mousePos.Y / (float)displayScale);
+
+            // check if we have to use the new draw on clicked spot, if yes - go with this
+            if (_answer.hotSpotMode == HotspotDrawMode.None)
+            {
+                Point p = Point.Round(mousePos);
+                bool pointAdded = false;
+                if (e.Button == MouseButtons.Left)
+                {
+                    if ((_answer.MaxToSelect == 0 && _answer.getSelectedPointCount() < 70) || _answer.getSelectedPointCount() < _answer.MaxToSelect)
+                    {
+                        _answer.addSelectedPoint(p);
+                        pointAdded = true;
+                    }
+                }
+                else if (e.Button == MouseButtons.Right)
+                {
+                    Rectangle tolerance = new Rectangle(p, new Size(20, 20));
+                    tolerance.Offset(-10, -10);
+                    for (int i = 0; i < _answer.getSelectedPointCount(); i++)
+                    {
+                        Point point = _answer.getSelectedPoint(i);
+                        if (tolerance.Contains(point))
+                        {
+                            highlightPoint = point;
+                            ContextMenuStrip = rightClickMenu;
+                            rightClickMenu.Show();
+                            Point menuShowPosition = new Point(MousePosition.X, MousePosition.Y);
+                            menuShowPosition.Offset(-5, -5);
+                            rightClickMenu.Location = menuShowPosition;
+                        }
+                    }
+                }
+                if (!pointAdded)
+                {
+                    backPanel.Invalidate();
+                    return;
+                }
+            }
+
+            // Without new style at the end you will occur populateAnswers() - what is not a necessity.
+            // To continue in this, itemsarea must be based correctly after.
+            
+            utils.Log.LogMessage("exam.client.hotspot", utils.LogLevel.DEBUG1, "MouseClick Location={0}", mousePos.ToString());
+
+            populateAnswers(mousePos);
+
+            backPanel.Invalidate();
+        }
+
+        private void populateAnswers(PointF mousePos)
+        {
+            // first generate a search order.
+            // this order to start with the correct answers so that if a crossover is valid it will mark the correct ones
+            // this remove the problem with overlapping images with a common clickable part.
+            List<int> searchOrder = new List<int>(_answer.AnswerCount);
+            for (int i = 0; i < _answer.correctCount; i++)
+            {
+                searchOrder.Add(_answer.getCorrectAnswer(i));
+
+            }
+            for (int i = 0; i < _answer.AnswerCount; i++)
+            {
+                if (!searchOrder.Contains(i))
+                {
+                    searchOrder.Add(i);
+                }
+
+            }
+
+            // now loop through this order, check if the mouse click is inside the answer
+            // and if so update the user ans
+            foreach (int ansNo in searchOrder)
+            {
+                ItemArea answer = _answer.getAnswer(ansNo);
+                if (answer != null)
+                {
+                    utils.Log.LogMessage("exam.client.hotspot", utils.LogLevel.DEBUG1, "IA bounds={0}", answer.selectArea);
+                    using (System.Drawing.Drawing2D.GraphicsPath GP = new System.Drawing.Drawing2D.GraphicsPath())
+                    {
+                        if (answer.selectArea != null && answer.selectArea.Length > 0)
+                        {
+                            GP.AddPolygon(answer.selectArea);
+                            using (Region R = new Region(GP))
+                            {
+                                if (R.IsVisible(mousePos))
+                                {
+                                    if (_answer.UserAnswersContains(ansNo))
+                                    {
+                                        if (_answer.hotSpotMode != HotspotDrawMode.None)
+                                        {
+                                            _answer.removeUserAnswer(ansNo);
+                                        }
+                                    }
+                                    else
+                                    {
+                                        if (_answer.MaxToSelect == 0
+                                            || _answer.UserCount < _answer.MaxToSelect)
+                                        {
+                                            _answer.addUserAnswer(ansNo);
+                                        }
+                                    }
+
                                 }
                             }
                         }
@@ -214,43 +443,61 @@ namespace examlib.UserControls.HotSpotUI
             }
         }
 
-        public void selectCorrectAnswers(bool turnOn)
+        private void rightClickMenu_MouseLeave(object sender, EventArgs e)
         {
-            recordCorrectAnswers = turnOn;
+            ContextMenuStrip = null;
+            rightClickMenu.Hide();
+            highlightPoint = Point.Empty;
             backPanel.Invalidate();
         }
 
-        protected override void AddPaintHandler()
+        void deleteItem_Click(object sender, EventArgs e)
         {
-            backPanel.Paint += new System.Windows.Forms.PaintEventHandler(backgroundPanel_Paint);
+            if (!highlightPoint.IsEmpty)
+            {
+                _answer.removeSelectedPoint(highlightPoint);
+                _answer.ClearUserAnswers();
+
+                for (int i = 0; i < _answer.getSelectedPointCount(); i++)
+                {
+                    populateAnswers(_answer.getSelectedPoint(i));
+                }
+
+                rightClickMenu_MouseLeave(new object(), EventArgs.Empty);
+            }
         }
         #endregion
-        ClientExam.QuestionWizard.SuperEditPanel[] IEditMode.GetEditPanels()
+        protected override void Dispose(bool disposing)
         {
-            ClientExam.QuestionWizard.HotSpotEditPanels.EditPanelHotSpotFinal epHotSPotFinal = new ClientExam.QuestionWizard.HotSpotEditPanels.EditPanelHotSpotFinal();
-            epHotSPotFinal.init(_answer, this);
-            return new ClientExam.QuestionWizard.SuperEditPanel[] { new ClientExam.QuestionWizard.EditPanelGenericBackImg(_answer, this),
-                                                         new ClientExam.QuestionWizard.HotSpotEditPanels.EditPanelHotSpots(_answer, this),
-                                                         epHotSPotFinal };
+            if (disposing && (components != null))
+            {
+                components.Dispose();
+            }
+            base.Dispose(disposing);
         }
 
-        private void ItemUpdate()
+        private void InitializeComponent()
         {
-            _question.updateMeInStore();
-        }
-    }
-    
-    public class MyPanel : System.Windows.Forms.Panel
-    {
-        public MyPanel()
-            : base()
-        {
-            this.DoubleBuffered = true; 
-        }
-        protected override Point ScrollToControl(Control activeControl)
-        {
-            return this.DisplayRectangle.Location;
-        }
+            this.backPanel = new examlib.UserControls.HotSpotUI.MyPanel();
+            this.SuspendLayout();
 
+            // 
+            // backPanel
+            // 
+            this.backPanel.Dock = DockStyle.Fill;
+            this.backPanel.MouseClick += new System.Windows.Forms.MouseEventHandler(this.backgroundPanel_Click);
+            // 
+            // HotSpotCtrl
+            // 
+            this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
+            this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None;
+            this.AutoSizeMode = AutoSizeMode.GrowAndShrink;
+            this.Controls.Add(this.backPanel);
+            this.Name = "HotSpotCtrl";
+            this.Size = new System.Drawing.Size(481, 411);
+            this.ResumeLayout(false);
+            this.PerformLayout();
+
+        }
     }
 }
