@@ -41,11 +41,11 @@ namespace InventoryDllTest
         /// Returns the Inventory from the InventoryManager list for the given PCName
         /// </summary>
         /// <param name="strPCName">PC name for which we search the inventory</param>
-        /// <param name="whatever">Access key; nothing is returned unless it matches the expected value</param>
+        /// <param name="accessKey">Access key; nothing is returned unless it matches the expected value</param>
         /// <returns></returns>
-        public Inventory GetInventory(string strPCName, string whatever)
+        public Inventory GetInventory(string strPCName, string accessKey)
         {
-            if (whatever != "FenviRen") return null;
+            if (accessKey != "FenviRen") return null;
             foreach (Inventory inv in _invList)
             {
                 if (inv.PCName == strPCName)
