@@ -74,7 +74,7 @@ namespace InventoryDllTest
 			set { _strTime = value; }
 		}
 
-		public List<InventoryInfo_IEEE1394Controller> One_Three_Nine_Four
+		public List<InventoryInfo_IEEE1394Controller> IEEE1394Controller
 		{
 			get { return _1394; }
 			set { _1394 = value; }

@@ -304,7 +304,7 @@ namespace InventoryDllTest
                     inv.IdeController.Add((InventoryInfo_IdeController)invInfo);
                     break;
                 case EInventoryItem_WMIClass.IEEE1394CONTROLLER:
-                    inv.One_Three_Nine_Four.Add((InventoryInfo_IEEE1394Controller)invInfo);
+                    inv.IEEE1394Controller.Add((InventoryInfo_IEEE1394Controller)invInfo);
                     break;
                 case EInventoryItem_WMIClass.IRDEVICE:
                     inv.IrDevice.Add((InventoryInfo_IrDevice)invInfo);

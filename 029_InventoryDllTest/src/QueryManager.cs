@@ -637,7 +637,7 @@ namespace InventoryDllTest
 
             case EInventoryItem_WMIClass.IEEE1394CONTROLLER:
             {
-                for (int i = 0; i < inv.One_Three_Nine_Four.Count; i++)
+                for (int i = 0; i < inv.IEEE1394Controller.Count; i++)
                 {
                     EInventoryItem_IEEE1394CONTROLLER selectedSingleInfo = (EInventoryItem_IEEE1394CONTROLLER)(Enum.Parse(typeof(EInventoryItem_IEEE1394CONTROLLER), strSingleInfo));
                     retList.Add(QueryIEEE1394Info(inv, selectedSingleInfo, i));
@@ -1898,7 +1898,7 @@ namespace InventoryDllTest
         {
         
             String retString = "";
-            InventoryInfo_IEEE1394Controller tempController = inv.One_Three_Nine_Four[iIndex];
+            InventoryInfo_IEEE1394Controller tempController = inv.IEEE1394Controller[iIndex];
 
 
             switch (i)
