@@ -19,18 +19,18 @@ namespace InventoryDllTest
 		private string _strTime;
 		private List<InventoryInfo_IEEE1394Controller> _1394;
 		private List<InventoryInfo_BaseBoard> _bb;
-		private List<InventoryInfo_Battery> _b;
+		private List<InventoryInfo_Battery> _battery;
 		private List<InventoryInfo_BIOS> _bios;
 		private List<InventoryInfo_CDROM> _cdrom;
 		private List<InventoryInfo_ComputerSystem> _cs;
 		private List<InventoryInfo_DiskDrive> _dd;
-		private List<InventoryInfo_Display> _d;
-		private List<InventoryInfo_Fan> _f;
+		private List<InventoryInfo_Display> _display;
+		private List<InventoryInfo_Fan> _fan;
 		private List<InventoryInfo_HeatPipe> _hp;
 		private List<InventoryInfo_IdeController> _ide;
 		private List<InventoryInfo_IrDevice> _ir;
-		private List<InventoryInfo_Keyboard> _k;
-		private List<InventoryInfo_Memory> _m;
+		private List<InventoryInfo_Keyboard> _keyboard;
+		private List<InventoryInfo_Memory> _memoryBank;
 		private List<InventoryInfo_NetworkAdapter> _na;
 		private List<InventoryInfo_OS> _os;
 		private List<InventoryInfo_ParallelPort> _pp;
@@ -39,13 +39,13 @@ namespace InventoryDllTest
 		private List<InventoryInfo_PortableBattery> _pb;
 		private List<InventoryInfo_PortConnector> _pc;
 		private List<InventoryInfo_POTSModem> _pots;
-		private List<InventoryInfo_Printer> _p;
+		private List<InventoryInfo_Printer> _printer;
 		private List<InventoryInfo_Processor> _proc;
 		private List<InventoryInfo_Product> _prod;
-		private List<InventoryInfo_Refrigeration> _r;
+		private List<InventoryInfo_Refrigeration> _refrigeration;
 		private List<InventoryInfo_ScsiController> _scsi;
 		private List<InventoryInfo_SerialPort> _sp;
-		private List<InventoryInfo_Sound> _s;
+		private List<InventoryInfo_Sound> _sound;
 		private List<InventoryInfo_SystemEnclosure> _se;
 		private List<InventoryInfo_UsbController> _usb;
 		private List<InventoryInfo_VideoAdapter> _va;
@@ -88,8 +88,8 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Battery> Battery
 		{
-			get { return _b; }
-			set { _b = value; }
+			get { return _battery; }
+			set { _battery = value; }
 		}
 
 		public List<InventoryInfo_BIOS> BIOS
@@ -118,14 +118,14 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Display> Display
 		{
-			get { return _d; }
-			set { _d = value; }
+			get { return _display; }
+			set { _display = value; }
 		}
 
 		public List<InventoryInfo_Fan> Fan
 		{
-			get { return _f; }
-			set { _f = value; }
+			get { return _fan; }
+			set { _fan = value; }
 		}
 
 		public List<InventoryInfo_HeatPipe> HeatPipe
@@ -148,14 +148,14 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Keyboard> Keyboard
 		{
-			get { return _k; }
-			set { _k = value; }
+			get { return _keyboard; }
+			set { _keyboard = value; }
 		}
 
 		public List<InventoryInfo_Memory> MemoryBank
 		{
-			get { return _m; }
-			set { _m = value; }
+			get { return _memoryBank; }
+			set { _memoryBank = value; }
 		}
 
 		public List<InventoryInfo_NetworkAdapter> NetworkAdapter
@@ -208,8 +208,8 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Printer> Printer
 		{
-			get { return _p; }
-			set { _p = value; }
+			get { return _printer; }
+			set { _printer = value; }
 		}
 
 		public List<InventoryInfo_Processor> Processor
@@ -226,8 +226,8 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Refrigeration> Refrigeration
 		{
-			get { return _r; }
-			set { _r = value; }
+			get { return _refrigeration; }
+			set { _refrigeration = value; }
 		}
 
 		public List<InventoryInfo_ScsiController> ScsiController
@@ -244,8 +244,8 @@ namespace InventoryDllTest
 
 		public List<InventoryInfo_Sound> Sound
 		{
-			get { return _s; }
-			set { _s = value; }
+			get { return _sound; }
+			set { _sound = value; }
 		}
 
 		public List<InventoryInfo_SystemEnclosure> SystemEnclosure
@@ -282,18 +282,18 @@ namespace InventoryDllTest
 			_strTime = "";
 			_1394 = new List<InventoryInfo_IEEE1394Controller>();
 			_bb = new List<InventoryInfo_BaseBoard>();
-			_b = new List<InventoryInfo_Battery>();
+			_battery = new List<InventoryInfo_Battery>();
 			_bios = new List<InventoryInfo_BIOS>();
 			_cdrom = new List<InventoryInfo_CDROM>();
 			_cs = new List<InventoryInfo_ComputerSystem>();
 			_dd = new List<InventoryInfo_DiskDrive>();
-			_d = new List<InventoryInfo_Display>();
-			_f = new List<InventoryInfo_Fan>();
+			_display = new List<InventoryInfo_Display>();
+			_fan = new List<InventoryInfo_Fan>();
 			_hp = new List<InventoryInfo_HeatPipe>();
 			_ide = new List<InventoryInfo_IdeController>();
 			_ir = new List<InventoryInfo_IrDevice>();
-			_k = new List<InventoryInfo_Keyboard>();
-			_m = new List<InventoryInfo_Memory>();
+			_keyboard = new List<InventoryInfo_Keyboard>();
+			_memoryBank = new List<InventoryInfo_Memory>();
 			_na = new List<InventoryInfo_NetworkAdapter>();
 			_os = new List<InventoryInfo_OS>();
 			_pp = new List<InventoryInfo_ParallelPort>();
@@ -302,13 +302,13 @@ namespace InventoryDllTest
 			_pb = new List<InventoryInfo_PortableBattery>();
 			_pc = new List<InventoryInfo_PortConnector>();
 			_pots = new List<InventoryInfo_POTSModem>();
-			_p = new List<InventoryInfo_Printer>();
+			_printer = new List<InventoryInfo_Printer>();
 			_proc = new List<InventoryInfo_Processor>();
 			_prod = new List<InventoryInfo_Product>();
-			_r = new List<InventoryInfo_Refrigeration>();
+			_refrigeration = new List<InventoryInfo_Refrigeration>();
 			_scsi = new List<InventoryInfo_ScsiController>();
 			_sp = new List<InventoryInfo_SerialPort>();
-			_s = new List<InventoryInfo_Sound>();
+			_sound = new List<InventoryInfo_Sound>();
 			_se = new List<InventoryInfo_SystemEnclosure>();
 			_usb = new List<InventoryInfo_UsbController>();
 			_va = new List<InventoryInfo_VideoAdapter>();
@@ -341,7 +341,7 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.BATTERY)
 			{
-				foreach (InventoryInfo_Battery i in _b)
+				foreach (InventoryInfo_Battery i in _battery)
 				if (i.Name == id)
 					return i;
 			}
@@ -371,13 +371,13 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.DISPLAY)
 			{
-				foreach (InventoryInfo_Display i in _d)
+				foreach (InventoryInfo_Display i in _display)
 				if (i.Name == id)
 					return i;
 			}
 			else if (cls == EInventoryItem_WMIClass.FAN)
 			{
-				foreach (InventoryInfo_Fan i in _f)
+				foreach (InventoryInfo_Fan i in _fan)
 				if (i.Name == id)
 					return i;
 			}
@@ -407,13 +407,13 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.KEYBOARD)
 			{
-				foreach (InventoryInfo_Keyboard i in _k)
+				foreach (InventoryInfo_Keyboard i in _keyboard)
 				if (i.Name == id)
 					return i;
 			}
 			else if (cls == EInventoryItem_WMIClass.MEMORY)
 			{
-				foreach (InventoryInfo_Memory i in _m)
+				foreach (InventoryInfo_Memory i in _memoryBank)
 				if (i.Name == id)
 					return i;
 			}
@@ -467,7 +467,7 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.PRINTER)
 			{
-				foreach (InventoryInfo_Printer i in _p)
+				foreach (InventoryInfo_Printer i in _printer)
 				if (i.Name == id)
 					return i;
 			}
@@ -485,7 +485,7 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.REFRIGERATION)
 			{
-				foreach (InventoryInfo_Refrigeration i in _r)
+				foreach (InventoryInfo_Refrigeration i in _refrigeration)
 				if (i.Name == id)
 					return i;
 			}
@@ -503,7 +503,7 @@ namespace InventoryDllTest
 			}
 			else if (cls == EInventoryItem_WMIClass.SOUND)
 			{
-				foreach (InventoryInfo_Sound i in _s)
+				foreach (InventoryInfo_Sound i in _sound)
 				if (i.Manufacturer == id)
 					return i;
 			}
