@@ -220,8 +220,8 @@ namespace utils
             }
         }
 
-        public static Queue<object[]> Q = new Queue<object[]>();
-        private static object oQLock = new object();
+        public static Queue<object[]> MessageQueue = new Queue<object[]>();
+        private static object oMessageQueueLock = new object();
         private static void QueueMessage(string name, LogLevel level, string format, params object[] args)
         {
             LogCategory cat = getFromListByName(name, level);
@@ -232,15 +232,15 @@ namespace utils
             }
 
             format = name + " " + level.ToString() + " thread~" + Thread.CurrentThread.ManagedThreadId.ToString() + "~\t\t" + format;
-            lock (oQLock)
+            lock (oMessageQueueLock)
             {
                 if (args == null || args.Length == 0)
                 {
-                    Q.Enqueue(new Object[] { cat, level, format });
+                    MessageQueue.Enqueue(new Object[] { cat, level, format });
                 }
                 else
                 {
-                    Q.Enqueue(new Object[] { cat, level, format, args });
+                    MessageQueue.Enqueue(new Object[] { cat, level, format, args });
                 }
             }
         }
@@ -248,14 +248,14 @@ namespace utils
         private static bool bDisposing = false;
         private void thLogging()
         {
-            while (bDisposing == false || Q.Count > 0)
+            while (bDisposing == false || MessageQueue.Count > 0)
             {
-                if (Q.Count > 0)
+                if (MessageQueue.Count > 0)
                 {
                     Object[] arrToLog = null;
-                    lock (oQLock)
+                    lock (oMessageQueueLock)
                     {
-                        arrToLog = Q.Dequeue();
+                        arrToLog = MessageQueue.Dequeue();
                     }
                     if (arrToLog != null)
                     {
