@@ -11,7 +11,7 @@ namespace DataAccessLayer.Connection.Abstraction
 
         protected List<DataObject> ParseDatatable(DataTable table)
         {
-            var x = new List<DataObject>();
+            var dataObjects = new List<DataObject>();
             foreach(DataRow row in table.Rows)
             {
                 var rv = new DataObject();
@@ -19,9 +19,9 @@ namespace DataAccessLayer.Connection.Abstraction
                 {                                        
                     rv.AddPair(col.ColumnName, row[col]);
                 }
-                x.Add(rv);
+                dataObjects.Add(rv);
             }
-            return x;
+            return dataObjects;
         }
         public abstract SQLDatatypes ParseDataTypes(string dataType);
     }
