@@ -14,7 +14,7 @@ using Taltetra.Service.Users.Models;
 using Taltetra.Testing.Models;
 using Xunit;
 
-namespace Product.Tests.Build
+namespace Product.Tests.Models
 {
     public class ServiceResultTests
     {

@@ -6,7 +6,7 @@ using System.Threading;
 using FileTransferDll;
 using Xunit;
 
-namespace Product.Tests.Build
+namespace Product.Tests.FileTransfer
 {
     public class FileTransferTests : IDisposable
     {

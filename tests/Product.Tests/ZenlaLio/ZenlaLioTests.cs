@@ -2,7 +2,7 @@ using System.Threading;
 using Xunit;
 using ZenlaLio.Performance;
 
-namespace Product.Tests.Build
+namespace Product.Tests.ZenlaLio
 {
     public class ZenlaLioTests
     {
