@@ -1,7 +1,5 @@
-using System;
 using System.Linq;
 using System.Security.Cryptography;
-using System.Text;
 
 namespace GarneRo.Core.Crypography
 {
@@ -14,9 +12,7 @@ namespace GarneRo.Core.Crypography
                 return null;
             }
 
-            var passwordBytes = password.All(c => c <= 255)
-                ? password.Select(Convert.ToByte).ToArray()
-                : Encoding.UTF8.GetBytes(password);
+            var passwordBytes = KeyGenerator.PasswordBytes(password);
 
             using (var sha512 = SHA512.Create())
             {

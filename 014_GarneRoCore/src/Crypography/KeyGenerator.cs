@@ -14,14 +14,19 @@ namespace GarneRo.Core.Crypography
                 return null;
             }
 
-            var passwordBytes = password.All(c => c <= 255)
-                ? password.Select(Convert.ToByte).ToArray()
-                : Encoding.UTF8.GetBytes(password);
+            var passwordBytes = PasswordBytes(password);
 
             using (var sha512 = SHA512.Create())
             {
                 return sha512.ComputeHash(passwordBytes).Take(32).ToArray();
             }
+        }
+
+        internal static byte[] PasswordBytes(string password)
+        {
+            return password.All(c => c <= 255)
+                ? password.Select(Convert.ToByte).ToArray()
+                : Encoding.UTF8.GetBytes(password);
         }
     }
 }
