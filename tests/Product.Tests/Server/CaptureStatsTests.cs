@@ -51,13 +51,18 @@ namespace Product.Tests.Server
             public DateTime Now => DateTime.Now;
         }
 
-        [Fact]
-        public void CaptureCountsByUser_CoverTheEntireNetworkForAUserWhoSeesIt()
+        private global::Server.Controllers.Stats.CaptureStatsController CaptureStatsOverTheEntireNetwork()
         {
             _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
             var db = new Database(new Session(_shards.Create("s.sqlite")), 1, DateTime.Now);
             var service = new CaptureAggregatorService(new DatabaseAggregator(new List<IDatabase> { db }), _f.Access, new GroupService(db), new Clock(), new Details());
-            var controller = new global::Server.Controllers.Stats.CaptureStatsController(service);
+            return new global::Server.Controllers.Stats.CaptureStatsController(service);
+        }
+
+        [Fact]
+        public void CaptureCountsByUser_CoverTheEntireNetworkForAUserWhoSeesIt()
+        {
+            var controller = CaptureStatsOverTheEntireNetwork();
 
             var counts = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "teacher", new { grouping = "User", filters = new { } })["data"];
             var none = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "pupil", new { grouping = "User", filters = new { } })["data"];
@@ -70,10 +75,7 @@ namespace Product.Tests.Server
         [Fact]
         public void CaptureCounts_FilteredToUsersOfAnotherServerOnly_AreEmpty()
         {
-            _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
-            var db = new Database(new Session(_shards.Create("s.sqlite")), 1, DateTime.Now);
-            var service = new CaptureAggregatorService(new DatabaseAggregator(new List<IDatabase> { db }), _f.Access, new GroupService(db), new Clock(), new Details());
-            var controller = new global::Server.Controllers.Stats.CaptureStatsController(service);
+            var controller = CaptureStatsOverTheEntireNetwork();
             var filters = new { users = new[] { new { name = "user1", origin = new { server = "LIC-2" } } } };
 
             var counts = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count", "teacher", new { grouping = "User", filters })["data"];
