@@ -186,7 +186,7 @@ Module modMain
 
     Private Function InstallTaltetra(p_MsiName As String) As Integer
         Try
-            Dim msiexec As Process = New Process()
+            Using msiexec As Process = New Process()
             Dim CurDir As [String] = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
             Dim splitToken As [String] = "Updates"
             Dim AppDir As [String] = ""
@@ -212,6 +212,7 @@ Module modMain
                 msiexec.Kill()
                 Return -1
             End If
+            End Using
         Catch e As Exception
             Logger.Error(e)
             ' Any exception also returns -2 and is retried.
@@ -316,9 +317,9 @@ Module modMain
 
             If (lCommand.Length > 0) Then
                 If p_bUninstallTaltetraClient Then
-                    ' ToUpper makes the match case-insensitive. The entry's own switch is kept,
-                    ' for example "MsiExec.exe /X{ID}" becomes " /X{ID}".
-                    lCommand = lCommand.ToUpper.Replace("MSIEXEC.EXE", "")
+                    ' ToUpper makes the match case-insensitive. An install switch becomes a removal,
+                    ' for example "MsiExec.exe /I{ID}" or "MsiExec.exe /X{ID}" becomes " /X{ID}".
+                    lCommand = lCommand.ToUpper.Replace("MSIEXEC.EXE /I", " /X").Replace("MSIEXEC.EXE", "")
                 Else
                     ' An install-style string is turned into a removal, for example "MsiExec.exe
                     ' /I{ID}" becomes " /x{ID}".
