@@ -42,7 +42,6 @@ Public Class clsNamedPipes
       ByVal hTemplateFile As IntPtr) As Integer
 
     Private m_SendMessageToServerLockObject As Object = New Object()
-    Private m_SendMessageToServerHandleReply As String = ""
 
 
     Public Class PipeClient
@@ -104,12 +103,11 @@ Public Class clsNamedPipes
 
         Try
 
-            ' The worker reads these by index 0, 1 and 2, so the order of the Add calls must
+            ' The worker reads these by index 0, 1, 2 and 3, so the order of the Add calls must
             ' match.
             Dim threadParams = New List(Of Object)
 
-            ' While the caller waits, the lock keeps other requests from clearing or overwriting
-            ' the shared reply field.
+            ' The lock lets one caller at a time start a request and wait for its reply.
             Using TimedLock.Lock(m_SendMessageToServerLockObject, 10)
 
                 'add the parameters in right order:
@@ -117,6 +115,7 @@ Public Class clsNamedPipes
                 threadParams.Add(pPipeName) '0
                 threadParams.Add(pMessage) '1
                 threadParams.Add(pWaitForResponse) '2
+                threadParams.Add("") '3
 
                 Dim newThread = New Threading.Thread(AddressOf SendMessageToPipeServerThread)
                 newThread.Name = "SendMessageToPipeServerThread"
@@ -127,10 +126,10 @@ Public Class clsNamedPipes
 
                 If pWaitForResponse Then
                     ' On timeout this call returns "", but the worker keeps running and may still
-                    ' write the reply field later.
+                    ' write the reply into this call's parameters later.
                     If newThread.Join(15 * 1000) Then
                         'thread completed
-                        SendMessageToPipeServer = m_SendMessageToServerHandleReply
+                        SendMessageToPipeServer = CStr(threadParams(3))
                     End If
                 End If
 
@@ -144,7 +143,7 @@ Public Class clsNamedPipes
 
     ''' <summary>
     ''' Worker thread: opens the pipe, sends the message and leaves the decoded reply in
-    ''' m_SendMessageToServerHandleReply; every failure leaves it "".
+    ''' params(3); every failure leaves it "".
     ''' </summary>
     Private Sub SendMessageToPipeServerThread(ByVal pThreadObject As Object)
 
@@ -165,7 +164,7 @@ Public Class clsNamedPipes
             If InStr(pipeName, "\\.\pipe") = 0 Then pipeName = "\\.\pipe\" & pipeName
 
             'clear previous response before send new request
-            m_SendMessageToServerHandleReply = ""
+            params(3) = ""
 
             'try to open a named pipe; wait for it, if necessary 
             Do
@@ -187,8 +186,7 @@ Public Class clsNamedPipes
                 ' with a call to GetLastWin32Error by the runtime. 
 
                 Select Case Marshal.GetLastWin32Error
-                    ' A successful wait loops straight back to CreateFile without checking the
-                    ' count.
+                    ' A successful wait loops back to CreateFile while the count allows.
                     Case ERROR_PIPE_BUSY
                         'pipe instance not opened - will keep trying every 500 ms
                         nCountNamedPipeCallsToServer = nCountNamedPipeCallsToServer + 1
@@ -200,12 +198,14 @@ Public Class clsNamedPipes
                         'then it would try for at least that many times - 
                         'so we need to interpret this as saying try at least this max number of tries
                         If WaitNamedPipe(pipeName, 500) = 1 Then
-
+                            If nCountNamedPipeCallsToServer > 10 Then
+                                Exit Do
+                            End If
 
                         Else
                             Thread.Sleep(500) 'wait half  a second before trying again incase a server pipe instance came clear after first connection and reconnection
 
-                            ' The count is only checked when the wait fails. Each such round takes
+                            ' The count is checked whether the wait fails or succeeds. Each failed round takes
                             ' at most about one second (500 ms wait plus 500 ms sleep), so 11
                             ' failed rounds stay near 11 seconds, under the caller's 15-second
                             ' join.
@@ -338,7 +338,7 @@ Public Class clsNamedPipes
                         ' All chunks are decoded together, so a UTF-8 character split across two
                         ' reads still decodes correctly. If nothing arrived, the reply stays "" as
                         ' cleared before sending.
-                        m_SendMessageToServerHandleReply = System.Text.Encoding.UTF8.GetString(messageFromServer.ToArray)
+                        params(3) = System.Text.Encoding.UTF8.GetString(messageFromServer.ToArray)
                     End If
 
                 End If
