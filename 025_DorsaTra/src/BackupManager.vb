@@ -352,6 +352,7 @@ Public Class BackupManager
 			End If
 		Catch ex As Exception
 			Log.Error("Error creating backup archive", ex)
+			perfResult = New DataAccessLayer.Models.QueueObjects.DataOperations.BackupResult(DataAccessLayer.Models.QueueObjects.DataOperations.BackupOpResult.OperationFailed) With {.Failure = ex}
 		End Try
 
 		'Raise the back up operation completed event
