@@ -64,6 +64,7 @@ Namespace DataAccess.Caching
         Private m_dataAccessApi As New iLogQueryHighLevelAPI
         Dim m_rebuildingCache As Boolean = False
         Dim m_builtCache As Boolean = False
+        Private ReadOnly m_rebuildLock As New Object
 
         ''' <summary>
         ''' Returns true if the cached log data is fully populated. This could take a while depending on the amount of log data.
@@ -117,8 +118,15 @@ Namespace DataAccess.Caching
 
         Private Async Sub RebuildAllTask(fileLocation As String)
             ' A rebuild requested while another is running is ignored rather than queued.
-            If Enabled AndAlso Not m_rebuildingCache Then
-                m_rebuildingCache = True
+            Dim startRebuild As Boolean = False
+            SyncLock m_rebuildLock
+                If Enabled AndAlso Not m_rebuildingCache Then
+                    m_rebuildingCache = True
+                    startRebuild = True
+                End If
+            End SyncLock
+            If startRebuild Then
+                Try
                 Log.Info("Started creating the iLog cache.")
 
                 ' One AccessLayer serves all three queries, which run one after another in the
@@ -146,9 +154,13 @@ Namespace DataAccess.Caching
 
                 ' Both flags change only after all three lookups are rebuilt, so Ready turns true
                 ' only when dates, computers and users are all populated.
-                m_rebuildingCache = False
                 m_builtCache = True
                 Log.Info("Finished creating the iLog cache.")
+                Catch ex As Exception
+                    Log.Error("Creating the iLog cache failed.", ex)
+                Finally
+                    m_rebuildingCache = False
+                End Try
             End If
         End Sub
 
