@@ -12,7 +12,7 @@ Public Class DataLookupCache(Of TData)
     Public ReadOnly Property Data() As HashSet(Of TData)
         Get
             SyncLock m_DataCacheLock
-                Return m_DataCache
+                Return New HashSet(Of TData)(m_DataCache, m_DataCache.Comparer)
             End SyncLock
         End Get
     End Property
