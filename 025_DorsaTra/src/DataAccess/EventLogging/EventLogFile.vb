@@ -67,7 +67,7 @@ Public Class EventLogFile
 
                  ' Some old logic, create dir for file if needed
                 Dim fileDirectory As String = Path.GetDirectoryName(FileLocation)
-                If (Not Directory.Exists(fileDirectory)) Then
+                If (Not String.IsNullOrEmpty(fileDirectory) AndAlso Not Directory.Exists(fileDirectory)) Then
                     Directory.CreateDirectory(fileDirectory)
                 End If
                 File.WriteAllText(FileLocation, sourceData)
