@@ -42,6 +42,9 @@ Public Class GroupsHighLevelAPI
             If repoItem.GroupName <> existingGroup.GroupName Or repoItem.GroupType <> existingGroup.GroupType Then
                 repoItem.ID = existingGroup.ID
                 repo.Update(repoItem)
+                SyncLock _groupCacheLock
+                    _groupCache.Item(clientGroup.GroupId) = repoItem
+                End SyncLock
             End If
         End If
     End Sub

@@ -208,6 +208,14 @@ Namespace DorsaTra
             Assert.Empty(sharp.GetAllIssues())
         End Sub
         <Fact>
+        Public Sub Groups_RenamedBack_StoreTheFirstNameAgain()
+            Dim groups = f.Proxy.GroupsDataAccess
+            For Each name In {"Year 7", "Year 8", "Year 7"}
+                groups.AddOrUpdateIfExists(New ClientLogGroup("g-2", name, ApplicationDataDLL.LogGroupType.UserGroup))
+            Next
+            Assert.Equal("Year 7", Assert.Single(groups.GetGroupListForGuidAndName({"g-2"}.ToList(), New List(Of String))).GroupName)
+        End Sub
+        <Fact>
         Public Sub DoBackupNow_ArchivesTheStores_ThenExpiresOldImageFolders()
             Dim images = Path.Combine(f.Folder, "Images")
             Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-40).ToString("yyyy-MM-dd")))
