@@ -206,6 +206,7 @@ Namespace DorsaTra
             Assert.Equal("MUST_REPLACE", sharp.CanDeleteUser("teacher"))
             sharp.DeleteExpiredIssues(DateTime.Now.AddDays(1))
             Assert.Empty(sharp.GetAllIssues())
+            Assert.Equal("TRUE", sharp.CanDeleteUser("teacher"))
         End Sub
         <Fact>
         Public Sub Groups_RenamedBack_StoreTheFirstNameAgain()

@@ -89,11 +89,12 @@ Namespace DataAccess.Repositories
                     connection.Open()
 
                     ' INSERT…SELECT turns usernames into user IDs; names with no SharpUsers row
-                    ' are skipped. The method returns what ExecuteNonQuery puts in rowID, not
-                    ' autoIssueID.
+                    ' are skipped. The method returns autoIssueID.
                     ExecuteNonQuery(connection, "INSERT INTO SharpUsersToIssues (UserID, IssueID) SELECT ID, @issueID FROM SharpUsers WHERE Username IN @usernames", rowID, New With {.issueID = autoIssueID, .usernames = item.AssignedTo.Select(Function(x) x.Username)})
 
                 End Using
+
+                rowID = autoIssueID
             End SyncLock
 
             Return rowID
@@ -162,9 +163,9 @@ Namespace DataAccess.Repositories
         Public Sub AssignUsersToIssue(item As SharpIssueItem, users As List(Of SharpUserItem))
             ' Replaces the whole assignee list. An empty list leaves the issue unassigned, and a
             ' user listed twice gets two link rows.
-            RemoveAllAssignedUsersForIssue(item.ID)
-
             SyncLock databaseLock
+                RemoveAllAssignedUsersForIssue(item.ID)
+
                 Using connection = Me.Connection
                     connection.Open()
 
@@ -284,8 +285,10 @@ Namespace DataAccess.Repositories
                     connection.Open()
                     ' The comparison is against 'yyyy-MM-dd' text. A CreatedDate on expiryDate
                     ' itself sorts after that text and is kept.
+                    Dim linkSql As String = "DELETE FROM SharpUsersToIssues WHERE IssueID IN (SELECT ID FROM SharpIssues WHERE CreatedDate < @expiryDate)"
                     Dim sql As String = String.Format("DELETE FROM SharpIssues WHERE CreatedDate < '{0:yyyy-MM-dd}'", expiryDate)
                     Dim rows As Integer = 0
+                    ExecuteNonQuery(connection, linkSql, rows, New With {.expiryDate = expiryDate.ToString("yyyy-MM-dd")})
                     ExecuteNonQuery(connection, sql, rows, Nothing)
                 End Using
             End SyncLock
