@@ -78,7 +78,7 @@ Namespace DorsaTra
             File.Copy(Path.Combine(f.Folder, "text", "cata.logs"), Path.Combine(folder, "text", "cata.logs"))
             Dim store = Path.Combine(f.Folder, "text", "Default.sqlite")
             Sql(store, "INSERT INTO ApplicationLogs (DateOfRecord, Hostname, User, Path) VALUES ('2025-10-01 09:00:00', 'pc0', 'untagged', 'old.exe')")
-            Run(folder, Sub(m) m.MigrateiLog2Data())
+            Assert.True(Run(folder, Sub(m) m.MigrateiLog2Data()).Succeeded)
             Dim entireNetwork = Sql(Path.Combine(folder, "groupData.iLogData"), "SELECT ID FROM Groups WHERE GroupGuid = 'ENTIRENETWORK'")
             Assert.Equal(CLng(entireNetwork), CLng(Sql(store, "SELECT g.GroupId FROM ApplicationLogs a JOIN GroupToCommonId g ON g.CommonId = a.CommonID WHERE a.User = 'untagged'")))
             ' Every later start runs it again over the group store it made: logs untagged since are linked too.

@@ -445,11 +445,11 @@ Namespace DataAccess.UpgradePaths
             ' Stops before any log row is tagged if no group ID of at least 1 was obtained.
             If CreatedGroupId < 1 Then Return False
             CreateLogs()
-            Return False
+            Return True
         End Function
 
         Public Overrides Function PostFixTarget() As Boolean
-            Return False
+            Return True
         End Function
 
         Public Overrides Function ValidateTarget() As Boolean
