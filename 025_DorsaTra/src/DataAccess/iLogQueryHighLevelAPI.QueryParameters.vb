@@ -93,10 +93,11 @@ Namespace DataAccess
             selectQuery.Fields.AddField(BuildFieldWithDistinct("DistinctApplication", "ID"), FieldModifier.None)
             selectQuery.DistinctParams = BuildFieldWithDistinct("DistinctApplication", "ID")
 
-            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}}
+            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}, {"@groupId", groupId}}
             ' This compares DateOfRecord as-is, without strftime, so dateOfLog must equal the
             ' stored value exactly rather than just the day.
             selectQuery.Conditions.AddParameter("DistinctApplication.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
+            selectQuery.Conditions.AddParameter("GroupToCommonId.GroupId", EqualityOperator.Equals, "@groupId")
             selectQuery.Params = parameters
             selectQuery.BindingType = GetType(ApplicationResult)
 
@@ -117,8 +118,9 @@ Namespace DataAccess
             selectQuery.Fields.AddField(BuildFieldWithDistinct("DistinctWebsite", "ID"), FieldModifier.None)
             selectQuery.DistinctParams = BuildFieldWithDistinct("DistinctWebsite", "ID")
 
-            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}}
+            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}, {"@groupId", groupId}}
             selectQuery.Conditions.AddParameter("DistinctWebsite.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
+            selectQuery.Conditions.AddParameter("GroupToCommonId.GroupId", EqualityOperator.Equals, "@groupId")
 
             selectQuery.Params = parameters
             selectQuery.BindingType = GetType(WebsiteResult)
@@ -138,8 +140,9 @@ Namespace DataAccess
             selectQuery.Joining.AddJoining("GroupToCommonId", GetFullCommonIdQueryText("GroupToCommonId"),
                                            GetFullCommonIdQueryText("PrintLogs"), JoinType.LeftJoin)
 
-            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}}
+            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}, {"@groupId", groupId}}
             selectQuery.Conditions.AddParameter("DistinctPrint.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
+            selectQuery.Conditions.AddParameter("GroupToCommonId.GroupId", EqualityOperator.Equals, "@groupId")
 
             selectQuery.Params = parameters
             selectQuery.BindingType = GetType(PrintedDocumentResult)
@@ -159,8 +162,9 @@ Namespace DataAccess
             selectQuery.Joining.AddJoining("GroupToCommonId", GetFullCommonIdQueryText("GroupToCommonId"),
                                            GetFullCommonIdQueryText("FileAndFolderLogs"), JoinType.LeftJoin)
 
-            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}}
+            Dim parameters As New Dictionary(Of String, Object) From {{"@dateOfLog", dateOfLog}, {"@groupId", groupId}}
             selectQuery.Conditions.AddParameter("DistinctFile.DateOfRecord", EqualityOperator.Equals, "@dateOfLog")
+            selectQuery.Conditions.AddParameter("GroupToCommonId.GroupId", EqualityOperator.Equals, "@groupId")
 
             selectQuery.Params = parameters
             selectQuery.BindingType = GetType(DeleteFileResult)
