@@ -143,7 +143,7 @@ Namespace DataAccess
                 .DateOfLog = dateOfLog,
                 .Username = username,
                 .ClientId = computer,
-                .GroupId = If(groupIdList Is Nothing, Nothing, groupIdList(0))
+                .GroupId = If(groupIdList Is Nothing, CType(Nothing, Integer?), groupIdList(0))
             }
 
             ' The same GenericParameters object is passed both as the query parameter and, through
