@@ -679,7 +679,7 @@ Partial Public Class iLogReportQueryHighLevelAPI
         DirectCast(dbQueryOP, DataAccessLayer.Models.QueueObjects.QueryOperations.RawQueryOperation).BindingType = GetType(DTO.QueryResults.TopViolations)
 
 
-        Return Await ExecuteQueryWithLimit(dbQueryOP, 0)
+        Return Await ExecuteQueryWithLimit(dbQueryOP, limit)
     End Function
 
     Public Async Function GetTopEscalatedSevereViolationsExtended(query As ReportQuery, Optional limit As Int32 = 0) As Task(Of IEnumerable(Of Object))
@@ -726,7 +726,7 @@ Partial Public Class iLogReportQueryHighLevelAPI
         DirectCast(dbQueryOP, DataAccessLayer.Models.QueueObjects.QueryOperations.RawQueryOperation).BindingType = GetType(DTO.QueryResults.TopViolations)
 
 
-        Return Await ExecuteQueryWithLimit(dbQueryOP, 0)
+        Return Await ExecuteQueryWithLimit(dbQueryOP, limit)
     End Function
 
     ''' <summary>
@@ -767,7 +767,7 @@ Partial Public Class iLogReportQueryHighLevelAPI
         dbQueryOP.Ordering.AddOrdering("Total", DataAccessLayer.Queries.CommandBuilder.Ordering.SortOrder.DESCENDING)
         DirectCast(dbQueryOP, DataAccessLayer.Models.QueueObjects.QueryOperations.RawQueryOperation).BindingType = GetType(DTO.QueryResults.TopViolationsSeverity)
 
-        Return Await ExecuteQueryWithLimit(dbQueryOP, 0)
+        Return Await ExecuteQueryWithLimit(dbQueryOP, limit)
     End Function
 
     ''' <summary>
