@@ -106,7 +106,7 @@ Namespace Scheduling
             End If
 
             m_nextInterval = nextDateTimeInterval.AddMilliseconds(nextIntervalMS)
-            Return nextIntervalMS
+            Return CLng((m_nextInterval - Now).TotalMilliseconds)
 
         End Function
 
