@@ -73,7 +73,13 @@ Namespace Scheduling
             RaiseEvent Elapsed()
 
             'Reset timer
-            m_timer.Change(Interval, -1)
+            Dim t As System.Threading.Timer = m_timer
+            If m_enabled AndAlso t IsNot Nothing Then
+                Try
+                    t.Change(Interval, -1)
+                Catch ex As System.ObjectDisposedException
+                End Try
+            End If
         End Sub
 
     End Class
