@@ -107,7 +107,7 @@ Public Class Service1
 
             Thread.Sleep(4000)
             Try
-                Dim svcCtrl As New ServiceController("TaltetraClientSVC")
+                Using svcCtrl As New ServiceController("TaltetraClientSVC")
 
                 If svcCtrl IsNot Nothing Then
                     ' Only a Stopped service is started; a missing service throws and is logged
@@ -117,6 +117,7 @@ Public Class Service1
                         svcCtrl.Start()
                     End If
                 End If
+                End Using
             Catch ex As Exception
                 LogToFile("Failed to start TaltetraClientSVC: " & ex.ToString, "C:\TaltetraUnresponsive.txt")
             End Try
