@@ -75,8 +75,10 @@ Public Class clsDumpProcess
             Dim hProcess As IntPtr = OpenProcess(PROCESS_ALL_ACCESS, 0, pid)
             If hProcess <> IntPtr.Zero Then
                 Dim dmpResult As Integer = 0
+                Dim dmpError As Integer = 0
                 Try
                     dmpResult = MiniDumpWriteDump(hProcess, pid, fs.DangerousGetHandle, FlagsForDotNetApps, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero)
+                    dmpError = Marshal.GetLastWin32Error()
                 Catch ex As Exception
                     Service1.LogToFile("MiniDumpWriteDump() for PID " & pid & " failed. Exception:" & vbCrLf & ex.ToString(), "C:\TaltetraUnresponsive.txt")
                 End Try
@@ -98,7 +100,7 @@ Public Class clsDumpProcess
                     m_saveSlots.Add(dumpfile)
                     Return dumpfile
                 Else
-                    Service1.LogToFile("MiniDumpWriteDump() for PID " & pid & " failed with HRESULT " & Marshal.GetLastWin32Error(), "C:\TaltetraUnresponsive.txt")
+                    Service1.LogToFile("MiniDumpWriteDump() for PID " & pid & " failed with HRESULT " & dmpError, "C:\TaltetraUnresponsive.txt")
                     Try
                         File.Delete(dumpfile)
                     Catch ex As Exception
@@ -108,6 +110,12 @@ Public Class clsDumpProcess
             Else
                 ' This error can be read because OpenProcess is declared with SetLastError.
                 Service1.LogToFile("OpenProcess() for PID " & pid & " failed with error " & Marshal.GetLastWin32Error(), "C:\TaltetraUnresponsive.txt")
+                If fs IsNot Nothing Then fs.Dispose()
+                Try
+                    File.Delete(dumpfile)
+                Catch ex As Exception
+                    Service1.LogToFile("Delete File: " & dumpfile & " failed: Exception:" & vbCrLf & ex.ToString(), "C:\TaltetraUnresponsive.txt")
+                End Try
             End If
         End If
 
