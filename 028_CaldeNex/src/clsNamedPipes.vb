@@ -199,7 +199,6 @@ Public Class clsNamedPipes
     Private m_PipeInstancesToCreate As Integer = 0
     Private m_AlreadyStartingPipe As Boolean = False
     Private m_SendMessageToServerLockObject As New Object
-    Private m_SendMessageToServerHandleReply As String = ""
 #End Region
     ''' <summary>
     ''' The 5000 ms timer is created stopped. ListenForClients starts it when a client is accepted.
@@ -397,10 +396,8 @@ Public Class clsNamedPipes
                     If m_pipeClients(i) Is Nothing Then
                         m_pipeClients.RemoveAt(i)
                     Else
-                        'Update Connection Tick 
-                        'Compares then updates connection time
-                        'specific for this pipe since it connected and got processed
-                        If m_pipeClients(i).connectionTime < lngSystemTicks Then
+                        'A connection time ahead of the current tick is brought back to it
+                        If m_pipeClients(i).connectionTime > lngSystemTicks Then
                             m_pipeClients(i).connectionTime = lngSystemTicks
                         End If
 
@@ -503,7 +500,7 @@ Public Class clsNamedPipes
 
 
             Try
-                For Each pClient As PipeClient In m_pipeClients
+                For Each pClient As PipeClient In m_pipeClients.ToArray()
                     Try
                         'Forced closing
                         CloseThisHandle(pClient.handle, True, True)
@@ -631,8 +628,7 @@ Public Class clsNamedPipes
                     ' a reply that exactly fills whole buffers. It ends the read without being
                     ' added to the message.
                     If lngBytesRead = 1 Then
-                        If data(0) <> 0 Then Continue Do
-                        Exit Do
+                        If data(0) = 0 Then Exit Do
                     End If
 
                     ' Only the bytes from this read are copied, since data still holds older bytes
@@ -755,9 +751,9 @@ Public Class clsNamedPipes
 #Region "Client Pipe"
     ''' <summary>
     ''' Runs the exchange on a worker thread and waits at most 15000 ms. The reply comes back
-    ''' through m_SendMessageToServerHandleReply, and the lock on m_SendMessageToServerLockObject
-    ''' serializes callers sharing that field. Without pWaitForResponse, or on timeout, the result
-    ''' is "".
+    ''' through the parameter list handed to that call's worker, and the lock on
+    ''' m_SendMessageToServerLockObject serializes callers. Without pWaitForResponse, or on
+    ''' timeout, the result is "".
     ''' </summary>
     Public Function SendMessageToPipeServer(pPipeName As String, pMessage As String, pWaitForResponse As Boolean) As String
         Dim strRetVal As String = ""
@@ -767,6 +763,7 @@ Public Class clsNamedPipes
                 Params.Add(pPipeName)
                 Params.Add(pMessage)
                 Params.Add(pWaitForResponse)
+                Params.Add("")
                 Dim _thread As New Thread(AddressOf SendMessageToPipeServerThread) With {
                     .Name = "SendMessageToPipeServerThread",
                     .IsBackground = True
@@ -774,7 +771,7 @@ Public Class clsNamedPipes
                 _thread.Start(Params)
 
                 If pWaitForResponse AndAlso _thread.Join(15000) Then
-                    strRetVal = m_SendMessageToServerHandleReply
+                    strRetVal = CStr(Params(3))
                 End If
             End Using
 
@@ -803,7 +800,7 @@ Public Class clsNamedPipes
 
             ' Cleared first so a failed connection or an empty reply returns "" rather than an
             ' earlier reply.
-            m_SendMessageToServerHandleReply = ""
+            Params(3) = ""
 
             'Open a Pipe Handle.We need a handle before we send a command.
             Do
@@ -814,16 +811,16 @@ Public Class clsNamedPipes
 
                     lngRetval = Marshal.GetLastWin32Error
                     ' A busy server is waited on for up to 500 ms per try, and the loop gives up
-                    ' only after more than 10 failed waits. ERROR_FILE_NOT_FOUND means no server
+                    ' after more than 10 busy tries. ERROR_FILE_NOT_FOUND means no server
                     ' instance exists, so it stops after one short pause. Other errors get up to
                     ' four attempts 30 ms apart.
                     If lngRetval = ERROR_PIPE_BUSY Then
                         lngRetries = lngRetries + 1
                         If WaitNamedPipe(pPipeName, 500) <> 1 Then
                             Thread.Sleep(500)
-                            If lngRetries > 10 Then
-                                Exit Do
-                            End If
+                        End If
+                        If lngRetries > 10 Then
+                            Exit Do
                         End If
 
                     ElseIf lngRetval = ERROR_FILE_NOT_FOUND Then
@@ -935,7 +932,7 @@ Public Class clsNamedPipes
 
                 'See if we found the response
                 If lstComplete.Count > 0 Then
-                    m_SendMessageToServerHandleReply = Encoding.UTF8.GetString(lstComplete.ToArray)
+                    Params(3) = Encoding.UTF8.GetString(lstComplete.ToArray)
                 End If
 
             End If
