@@ -39,10 +39,9 @@ Public Class Form1
                     For Each line As String In file_list
                         ' Splitting on CRLF leaves an empty last item when the file ends with a
                         ' newline; it is skipped here.
-                        If Not String.IsNullOrEmpty(line) Then
+                        If Not String.IsNullOrEmpty(line) AndAlso line.Contains("\") Then
                             ' Each line is name, backslash, address. A line with no backslash
-                            ' throws at 43, which ends the loop and shows the access error;
-                            ' entries read before it stay.
+                            ' is skipped, so the entries after it still load.
                             Dim serverName As String = line.Split("\")(0)
                             Dim serverIP As String = line.Split("\")(1)
                             ' AddServer also appends to ServerLST and rewrites serverlist.txt, so
