@@ -68,7 +68,7 @@ Public Class WebBrowserControl
             System.Threading.Thread.Sleep(250)
             Application.DoEvents()
         End While
-        If Me.DocumentText = "Navigation Canceled" Then
+        If Me.DocumentTitle = "Navigation Canceled" Then
             ignoreScreenshot = True
         End If
         ' Creates a drawing of a control
