@@ -22,6 +22,7 @@ Partial Public Class frmCollectFile
     Dim m_DownloadsLocation As String = "" 'member
     Dim m_DownloadsLocationOther As String = "" 'member
     Dim m_NumOfClients As Integer = NumOfClients
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     Public Sub New()
 
@@ -147,7 +148,11 @@ Partial Public Class frmCollectFile
 
             Dim bmp As Bitmap = My.Resources.action_collect_file
             scaleIcon(bmp, 0.5, Me.Icon)
-            Me.Icon = Icon.FromHandle(My.Resources.send_file.GetHicon)
+            Dim hIcon As IntPtr = My.Resources.send_file.GetHicon
+            Using tmpIcon As Icon = Icon.FromHandle(hIcon)
+                Me.Icon = CType(tmpIcon.Clone(), Icon)
+            End Using
+            DestroyIcon(hIcon)
 
             MessageBoxEx.EnableGlass = False
 
@@ -233,7 +238,7 @@ Partial Public Class frmCollectFile
                 Dim usrName As String = baseName.Substring(0, index).Trim
                 Dim datenow As DateTime = DateTime.Now
                 'create sub directory names in the download directory
-                newDirectoryName = System.IO.Path.DirectorySeparatorChar & usrName & "-" & datenow.Hour & datenow.Minute
+                newDirectoryName = System.IO.Path.DirectorySeparatorChar & usrName & "-" & datenow.ToString("HHmm")
                 fullPathNewName = IO.Path.GetDirectoryName(filename) & newDirectoryName
                 Dim isCancelPacket As Boolean = False
                 If filename.EndsWith(clsFileRunner.cancelName) Then
@@ -260,6 +265,9 @@ Partial Public Class frmCollectFile
 
                         Exit While
                     End While
+                    If filename <> newDirectoryName Then
+                        filename = System.IO.Path.DirectorySeparatorChar & baseName
+                    End If
                 End If
 
                 'Now update the ListView with the file that was received.
