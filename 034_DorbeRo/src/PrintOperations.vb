@@ -53,7 +53,7 @@ Public Class PrintOperations
         Log.Info("Entering PrintLogs")
         Try
             Me.PrintDocument_entries = New PrintDocument
-            Dim pd = New PrintDialog With {
+            Using pd = New PrintDialog With {
                     .Document = Me.PrintDocument_entries,
                     .UseEXDialog = False,
                     .AllowSomePages = False,
@@ -71,7 +71,7 @@ Public Class PrintOperations
 
                 Me.PrintDocument_entries.Print()
             End If
-            pd.Dispose()
+            End Using
         Catch ex As Exception
             Log.Error("Exception while printing Logs: " & ex.ToString())
         End Try
@@ -165,7 +165,7 @@ Public Class PrintOperations
         Try
             Log.Info("Setting up defaults")
             Me.PrintDocument_violations = New PrintDocument
-            Dim pd = New PrintDialog With {
+            Using pd = New PrintDialog With {
                     .Document = Me.PrintDocument_violations,
                     .UseEXDialog = False,
                     .AllowSomePages = False,
@@ -196,7 +196,7 @@ Public Class PrintOperations
                 Log.Info("Printing")
                 Me.PrintDocument_violations.Print()
             End If
-            pd.Dispose()
+            End Using
         Catch ex As Exception
             Log.Error("Exception while printing Violations: " & ex.ToString())
         End Try
@@ -273,14 +273,14 @@ Public Class PrintOperations
 
     ''' <summary>
     ''' True once the page position is within 40 units of the page bottom. It then requests another
-    ''' page and adds this page's position to _iCurrentPrintYPos. Callers must stop drawing and
+    ''' page and advances _iCurrentPrintYPos past the lines this page drew. Callers must stop drawing and
     ''' return at once.
     ''' </summary>
     Private Function NeedNewPage(ByVal currentYpos As Integer, ByRef printer As System.Drawing.Printing.PrintPageEventArgs) As Boolean
         Dim bResult As Boolean = False
         If currentYpos >= (printer.PageBounds.Height - 40) Then
             printer.HasMorePages = True
-            Me._iCurrentPrintYPos += currentYpos
+            Me._iCurrentPrintYPos = Math.Max(Me._iCurrentPrintYPos, 40) + currentYpos - 40
             bResult = True
         End If
         Return bResult
@@ -298,10 +298,13 @@ Public Class PrintOperations
         ' Only 14 and 16 get their own size. 12, 10 and any other value print in Arial 10.
         Select Case fontsize
             Case 12
+                stdFont.Dispose()
                 stdFont = New Font("Arial", 10)
             Case 14
+                stdFont.Dispose()
                 stdFont = New Font("Arial", 14)
             Case 16
+                stdFont.Dispose()
                 stdFont = New Font("Arial", 16)
         End Select
 
@@ -311,6 +314,7 @@ Public Class PrintOperations
             y += dropY
         End If
         yposCounter += dropY
+        stdFont.Dispose()
         Return y
     End Function
 

@@ -571,8 +571,8 @@ finish:
       printer.HasMorePages = True
       'increment the current page number
       _iCurrentPageNum += 1
-      'save the current Y Pos so the next pages text is at the top of the page
-      _iCurrentPrintYPos += currentYpos
+      'advance the skip position past the lines this page drew (the page's Y starts at its 40 top margin)
+      _iCurrentPrintYPos = Math.Max(_iCurrentPrintYPos, 40) + currentYpos - 40
 
       bResult = True
     End If
@@ -596,10 +596,13 @@ finish:
     Dim myfont As New Font("Arial", 10)
     Select Case fontsize
       Case 12
+        myfont.Dispose()
         myfont = New Font("Arial", 10)
       Case 14
+        myfont.Dispose()
         myfont = New Font("Arial", 14)
       Case 16
+        myfont.Dispose()
         myfont = New Font("Arial", 16)
     End Select
 
@@ -613,6 +616,7 @@ finish:
 
     'increment the line counters which keeps track of the absolute and the current page number lines that are printed.
     yposCounter += dropY
+    myfont.Dispose()
 
     Return iDropAmount
   End Function

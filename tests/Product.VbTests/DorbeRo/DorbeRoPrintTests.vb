@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 Namespace DorbeRo
@@ -86,6 +87,25 @@ Namespace DorbeRo
                 Dim jobs As String() = {Path.Combine(cups.Jobs, "job-1.ps"), Path.Combine(cups.Jobs, "job-2.ps")}
                 Assert.True(WaitFor(Function() jobs.All(Function(j) File.Exists(j) AndAlso File.ReadAllText(j).TrimEnd().EndsWith("%%EOF")), 15000))
                 Assert.Equal({"%%Pages: 2", "%%Pages: 1"}, jobs.Select(Function(j) File.ReadAllLines(j).First(Function(l) l.StartsWith("%%Pages:"))).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub PrintViolationsLeavesOutNoCaptureAtAPageBreak()
+            ' A hundred captures run onto a third page.
+            Dim rows As String = String.Concat(Enumerable.Range(1, 100).Select(Function(i) "<Node><Cell>Capture " & i & ".</Cell></Node>"))
+            Using cups As New DorbeRoCups(), client As New PipeServer("IMPERONPC" & Session, Function(r) "True")
+                Dim p As Process = cups.Start("AWAITNAMEDPIPECOMMAND", "1", "42")
+                Assert.True(WaitFor(Function() client.Has("NAMED_PIPE_READY" & Chr(1) & Chr(2) & "42"), 20000))
+                Call New Global.DorbeRo.clsNamedPipes(Nothing, 1).SendMessageToPipeServer("TaltetraNPU" & Session, "PRINTVIOLATIONS" & Chr(1) & "<Log><Printouts><Tree /></Printouts><Violations><Tree>" & rows & "</Tree></Violations><Date>2026-12-14</Date></Log>", False)
+                Assert.True(WaitFor(Function() X11.PressEnter("Print"), 20000))
+                Assert.True(Ended(p, 20000))
+                Dim job As String = Path.Combine(cups.Jobs, "job-1.ps")
+                Assert.True(WaitFor(Function() File.Exists(job) AndAlso File.ReadAllText(job).TrimEnd().EndsWith("%%EOF"), 15000))
+                ' The printed text, what cairo shows between ( and ): the third page starts at capture 99.
+                Dim text As String = String.Concat(Regex.Matches(File.ReadAllText(job), "\(([^)]*)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+                Assert.Contains("Capture 99.", text)
+                Assert.Contains("Capture 100.", text)
             End Using
         End Sub
 
