@@ -312,7 +312,7 @@ Public Class clsNamedPipes
             End Try
 
             Try
-                For Each client In m_pipeClients
+                For Each client In m_pipeClients.ToArray()
                     Try
                         client.stream.Close()
                         client.stream.Dispose()
@@ -488,6 +488,7 @@ Public Class clsNamedPipes
                 params.Add(pPipeName)
                 params.Add(pMessage)
                 params.Add(pWaitForResponse)
+                params.Add("")
                 Dim lThread As New Thread(AddressOf SendMessageToPipeServerThread)
                 lThread.Name = "SendMessageToPipeServerThread"
                 lThread.IsBackground = True
@@ -495,7 +496,7 @@ Public Class clsNamedPipes
                 ' Without waiting, the call returns "" immediately. If the thread is not finished
                 ' within 15 s, "" is returned as well.
                 If pWaitForResponse AndAlso lThread.Join(15000) Then
-                    lReply = m_SendMessageToServerHandleReply
+                    lReply = CStr(params(3))
                 End If
             End Using
 
@@ -507,7 +508,6 @@ Public Class clsNamedPipes
     End Function
 
     Private m_SendMessageToServerLockObject As New Object
-    Private m_SendMessageToServerHandleReply As String = ""
     Private Sub SendMessageToPipeServerThread(ByVal pThreadObject As Object)
         Dim lPipeName As String
         Dim lMessage As String
@@ -520,9 +520,9 @@ Public Class clsNamedPipes
             lMessage = params(1)
             Dim lWaitForresponse As Boolean = params(2)
 
-            ' The reply field is cleared first so that a failed send leaves "" rather than an
+            ' The reply slot is cleared first so that a failed send leaves "" rather than an
             ' earlier reply.
-            m_SendMessageToServerHandleReply = ""
+            params(3) = ""
             Log.Debug("Creating pipe named: " & lPipeName)
             Dim pipeClient As NamedPipeClientStream = If(PipeMode = PipeTransmissionMode.Byte, New NamedPipeClientStream(".", lPipeName, PipeDirection.InOut, PipeOptions.None, System.Security.Principal.TokenImpersonationLevel.None, HandleInheritability.None), New NamedPipeClientStream(".", lPipeName, PipeAccessRights.ReadWrite, PipeOptions.None, System.Security.Principal.TokenImpersonationLevel.None, HandleInheritability.None))
             Log.Debug("Created pipe, connecting now.")
@@ -559,7 +559,7 @@ Public Class clsNamedPipes
             End While
             End If
             If dataFull.Length > 0 Then
-                m_SendMessageToServerHandleReply = Encoding.UTF8.GetString(dataFull)
+                params(3) = Encoding.UTF8.GetString(dataFull)
             End If
         Catch ex As Exception
             Log.Debug("Exception detected: " & ex.ToString & vbCrLf & "Stopping flag was " & m_StopPipe.ToString)
