@@ -239,7 +239,7 @@ Partial Public Class clsUtils
             Try
                 Try
                     If 0 < WTSQuerySessionInformation(IntPtr.Zero, CInt(WTS_CURRENT_SESSION), WTS_INFO_CLASS.WTSSessionId, buffer, strLen) Then
-                        result = Marshal.ReadInt16(buffer)
+                        result = Marshal.ReadInt32(buffer)
                     End If
                 Catch e As Exception
                 End Try
