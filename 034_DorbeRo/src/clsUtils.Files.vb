@@ -168,24 +168,26 @@ Partial Public Class clsUtils
             objZipStream = New GZipStream(objMemoryStreamOut, CompressionMode.Decompress)
 
             Dim totalCount As Integer = -1
-            Dim outBytes(0) As Byte
+            Dim outBytes(-1) As Byte
+            Dim readBuffer(pBytes.Length - 1) As Byte
 
             Do Until totalCount = 0
                 'loop to read in the data until we have all of it
-                totalCount = objZipStream.Read(pBytes, 0, pBytes.Length)
+                totalCount = objZipStream.Read(readBuffer, 0, readBuffer.Length)
                 If totalCount > 0 Then
 
 
                     ReDim Preserve outBytes(UBound(outBytes) + totalCount)
-                    Array.ConstrainedCopy(pBytes, 0, outBytes, UBound(outBytes) - totalCount, totalCount)
+                    Array.ConstrainedCopy(readBuffer, 0, outBytes, UBound(outBytes) + 1 - totalCount, totalCount)
 
                 End If
 
             Loop
 
-            Return pBytes
+            Return outBytes
         Catch ex As Exception
             'better to return zipped than to return nothing
+            DecompressBytes = pBytes
         Finally
             Try
                 If objZipStream IsNot Nothing Then
@@ -198,7 +200,6 @@ Partial Public Class clsUtils
                 End If
             Catch ex As Exception
             End Try
-            DecompressBytes = pBytes
         End Try
 
     End Function
@@ -356,23 +357,32 @@ Partial Public Class clsUtils
                 Dim installer As Object
                 installer = CreateObject("WindowsInstaller.Installer")
                 ' Open mode 0 opens the installer database read-only.
-                Dim Database As Object = installer.OpenDatabase(pFilename, 0)
-                Dim SQL As String = "SELECT * FROM Property WHERE Property = 'ProductVersion'"
-                Dim View As Object = Database.OpenView(SQL)
-                View.Execute()
-                ' Column 2 of the Property table holds the value, and dots are removed, so "1.2.3"
-                ' becomes "123". With no ProductVersion row, Fetch returns Nothing, which throws
-                ' and yields "0".
-                Dim ProductVersion As String = View.Fetch().StringData(2).ToString.Replace(".", "")
-                View.close()
-                'clean up memory
+                Dim Database As Object = Nothing
+                Dim View As Object = Nothing
                 Try
-                    WindowsApi.Msi.MsiCloseAllHandles()
-                    View = Nothing
-                Catch ex As Exception
-                End Try
+                    Database = installer.OpenDatabase(pFilename, 0)
+                    Dim SQL As String = "SELECT * FROM Property WHERE Property = 'ProductVersion'"
+                    View = Database.OpenView(SQL)
+                    View.Execute()
+                    ' Column 2 of the Property table holds the value, and dots are removed, so "1.2.3"
+                    ' becomes "123". With no ProductVersion row, Fetch returns Nothing, which throws
+                    ' and yields "0".
+                    Dim ProductVersion As String = View.Fetch().StringData(2).ToString.Replace(".", "")
 
-                Return ProductVersion
+                    Return ProductVersion
+                Finally
+                    'clean up memory
+                    Try
+                        If View IsNot Nothing Then View.close()
+                    Catch ex As Exception
+                    End Try
+                    Try
+                        WindowsApi.Msi.MsiCloseAllHandles()
+                        View = Nothing
+                        Database = Nothing
+                    Catch ex As Exception
+                    End Try
+                End Try
 
             Else
                 If File.Exists(pFilename) Then
