@@ -36,7 +36,7 @@ Partial Public Class clsUtils
         Public Declare Function WFEnumerateServersW Lib "wfapi.dll" (ByRef pDomainName As String, ByVal Reserved As Integer, ByVal Version As Integer, ByRef pServerName As Integer, ByRef pCount As Integer) As Boolean
 
         Public Declare Function WFOpenServerA Lib "wfapi.dll" (ByRef pServerName As String) As Integer
-        Public Declare Function WFOpenServerW Lib "wfapi.dll" (ByRef pServerName As String) As Integer
+        Public Declare Unicode Function WFOpenServerW Lib "wfapi.dll" (ByRef pServerName As String) As Integer
 
         Public Declare Function WFEnumerateSessionsA Lib "wfapi.dll" (ByVal hServer As Integer, ByVal Reserved As Integer, ByVal Version As Integer, ByRef pSessionInfo As Integer, ByRef pCount As Integer) As Boolean
         Public Declare Function WFEnumerateSessionsW Lib "wfapi.dll" (ByVal hServer As Integer, ByVal Reserved As Integer, ByVal Version As Integer, ByRef pSessionInfo As Integer, ByRef pCount As Integer) As Boolean
@@ -54,17 +54,17 @@ Partial Public Class clsUtils
 
 
         Public Declare Function WFQueryUserConfigA Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef ppBuffer As Integer, ByRef pBytesReturned As Integer) As Boolean
-        Public Declare Function WFQueryUserConfigW Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef ppBuffer As Integer, ByRef pBytesReturned As Integer) As Boolean
+        Public Declare Unicode Function WFQueryUserConfigW Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef ppBuffer As Integer, ByRef pBytesReturned As Integer) As Boolean
 
         Public Declare Function WFSetUserConfigA Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef pBuffer As String, ByVal DataLength As Integer) As Boolean
-        Public Declare Function WFSetUserConfigW Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef pBuffer As String, ByVal DataLength As Integer) As Boolean
+        Public Declare Unicode Function WFSetUserConfigW Lib "wfapi.dll" (ByRef pServerName As String, ByRef pUserName As String, ByVal WFConfigClass As WF_CONFIG_CLASS, ByRef pBuffer As String, ByVal DataLength As Integer) As Boolean
 
         Public Declare Function WFSendMessageA Lib "wfapi.dll" (ByVal hServer As Integer, ByVal SessionId As Integer, ByRef pTitle As String, ByVal TitleLength As Integer, ByRef pMessage As String, ByVal MessageLength As Integer, ByVal Style As Integer, ByVal timeOut As Integer, ByRef pResponse As Integer, ByVal bWait As Boolean) As Boolean
-        Public Declare Function WFSendMessageW Lib "wfapi.dll" (ByVal hServer As Integer, ByVal SessionId As Integer, ByRef pTitle As String, ByVal TitleLength As Integer, ByRef pMessage As String, ByVal MessageLength As Integer, ByVal Style As Integer, ByVal timeOut As Integer, ByRef pResponse As Integer, ByVal bWait As Boolean) As Boolean
+        Public Declare Unicode Function WFSendMessageW Lib "wfapi.dll" (ByVal hServer As Integer, ByVal SessionId As Integer, ByRef pTitle As String, ByVal TitleLength As Integer, ByRef pMessage As String, ByVal MessageLength As Integer, ByVal Style As Integer, ByVal timeOut As Integer, ByRef pResponse As Integer, ByVal bWait As Boolean) As Boolean
 
         Public Declare Function WFShadowSessionA Lib "wfapi.dll" (ByRef ServerName As String, ByVal SessionId As Integer, ByVal Hotkey As Integer, ByVal HKModifier As Integer) As Integer
         Public Declare Function WFShadowSessionW Lib "wfapi.dll" (ByRef ServerName As String, ByVal SessionId As Integer, ByVal Hotkey As Integer, ByVal HKModifier As Integer) As Integer
-        Public Declare Sub RtlMoveMemory Lib "kernel32" (ByVal dest As Byte, ByVal src As Byte, ByVal byteLen As Integer)
+        Public Declare Sub RtlMoveMemory Lib "kernel32" (ByRef dest As Byte, ByRef src As Byte, ByVal byteLen As Integer)
         Public Declare Function GetLastError Lib "kernel32" () As Integer
 
 
