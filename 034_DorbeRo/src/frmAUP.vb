@@ -35,12 +35,14 @@ Public Class frmAUP
 
         Try
 
-            ' m_Accepted is set only if this call returns; any exception is swallowed and the form
-            ' closes anyway.
+            ' m_Accepted is set only if this call returns; any exception is reported and the form
+            ' stays open.
             thisParent.m_aup.RemoveAUP(True)
             m_Accepted = True
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
+            Return
         End Try
 
         Me.Close()
