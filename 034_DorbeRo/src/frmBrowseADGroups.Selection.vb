@@ -11,11 +11,11 @@ Partial Public Class frmBrowseADGroups
 
 	Public Property OnlyShowGroups() As Boolean
 		Get
-			' Visible reads False until the form is shown, so before that this returns True
-			' whatever was set.
-			Return Not Me.chkViewContainers.Visible()
+			' Visible reads False until the form is shown, so the stored value is returned instead.
+			Return m_OnlyShowGroups
 		End Get
 		Set(ByVal value As Boolean)
+			m_OnlyShowGroups = value
 			Me.chkViewContainers.Visible = Not value
 			Me.chkViewGroups.Visible = Not value
 		End Set
