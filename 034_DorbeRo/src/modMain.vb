@@ -23,6 +23,9 @@ Module modMain
     Public Declare Function QueryPerformanceFrequency _
                         Lib "Kernel32" (ByRef X As ULong) As Integer
 
+    Private Declare Function DestroyIcon _
+                        Lib "user32" (ByVal hIcon As IntPtr) As Boolean
+
     ''' <summary>
     ''' Counter ticks divided by ticks per second. For example, curr = 30,000,000 and freq =
     ''' 10,000,000 gives 3.
@@ -61,9 +64,13 @@ Module modMain
                     ' Draws one pixel past the target on each axis so the scaled image reaches the
                     ' right and bottom edges.
                     g.DrawImage(thisbitmap, 0, 0, newbitmap.Width + 1, newbitmap.Height + 1)
-                    ' The icon wraps an HICON created here. That handle is separate from
-                    ' newbitmap, so disposing the bitmap at End Using leaves it in place.
-                    TargetIcon = Icon.FromHandle(newbitmap.GetHicon())
+                    ' The HICON created here is copied into an icon that owns its own handle,
+                    ' and the original HICON is then destroyed.
+                    Dim hIcon As IntPtr = newbitmap.GetHicon()
+                    Using tempIcon As Icon = Icon.FromHandle(hIcon)
+                        TargetIcon = CType(tempIcon.Clone(), Icon)
+                    End Using
+                    DestroyIcon(hIcon)
 
 
                 End Using

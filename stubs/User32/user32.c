@@ -1,5 +1,5 @@
 /* Stands in for Windows' user32.dll (window styles, parents, placement and titles, finding windows, the low-level
-   keyboard hook) and
+   keyboard hook, icons) and
    for kernel32's GetModuleHandle, under Mono on X11. Built as libuser32.dll.so, the name Mono probes beside the
    assembly for "user32.dll"; TaltetraCommon.dll.config sends kernel32's GetModuleHandle here.
    A window handle is a Mono WinForms handle (an X window); the top-level X window that carries it is the one with
@@ -227,6 +227,14 @@ intptr_t SendMessage(intptr_t hwnd, uint32_t message, intptr_t wparam, intptr_t 
 {
     (void)hwnd; (void)message; (void)wparam; (void)lparam;
     return 0;
+}
+
+/* Mono's GetHicon makes a GDI+ image of its own (libgdiplus, which Mono's System.Drawing has loaded): freed here */
+int DestroyIcon(void *icon)
+{
+    void *gdiplus = dlopen("libgdiplus.so.0", RTLD_LAZY | RTLD_NOLOAD);
+    int (*dispose)(void *) = gdiplus ? (int (*)(void *))dlsym(gdiplus, "GdipDisposeImage") : NULL;
+    return dispose && dispose(icon) == 0;
 }
 
 /* WH_KEYBOARD_LL: one keyboard grab serves the chain of hooks, the newest first; each passes a key on with
