@@ -185,6 +185,7 @@ Partial Public Class FrmLogViewerMain
 
         ' Element 0 always selects the operation. The remaining elements depend on it, so each
         ' caller must build its array in the order its case reads it.
+        Try
         Select Case CType(p_ThreadParams(0), EnumOperation)
             Case EnumOperation.GetLogDates
                 '1: Retrieve log dates from server
@@ -279,7 +280,24 @@ Partial Public Class FrmLogViewerMain
                 ' This call happens on the worker thread.
                 lParent.AppendReportResultsToUI(lResult)
         End Select
+        Catch ex As ThreadAbortException
+            ' Re-raised by the runtime at the end of this block.
+        Catch ex As Exception
+            Try
+                LogError("Operation failed in client application: PerformOperationThread, " & ex.Message)
+            Catch
+            End Try
+            Try
+                InvokeLabel.BeginInvoke(New MethodInvoker(AddressOf OperationFailedUI))
+            Catch
+            End Try
+        End Try
 
+    End Sub
+
+    Private Sub OperationFailedUI()
+        m_GettingUsersForDate = False
+        HideWaitForm()
     End Sub
 
     Private Sub UpdateLogDatesUI(ByVal lstLogDates As List(Of String))
