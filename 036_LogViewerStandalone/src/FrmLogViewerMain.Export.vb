@@ -104,7 +104,7 @@ Partial Public Class FrmLogViewerMain
 
     Private Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
         ' Any exception from either export, including a missing selection, is caught below and
-        ' ends the click with no message.
+        ' shown in a message.
         Try
 
 
@@ -120,7 +120,7 @@ Partial Public Class FrmLogViewerMain
                 MessageBoxEx.Show(Me, myLanguageResources.GetPhrase("In order to export a users session log you need to select a logon time", Nothing) & vbCrLf & vbCrLf & myLanguageResources.GetPhrase("To choose a logon time you must expand a user, then the computer they were using and choose a logon time", Nothing), "Taltetra - " & myLanguageResources.GetPhrase("Export User Logs", Nothing), MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, True)
             End If
         Catch ex As Exception
-
+            MessageBoxEx.Show(Me, ex.Message, "Taltetra - " & myLanguageResources.GetPhrase("Export User Logs", Nothing), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
 
     End Sub
@@ -155,7 +155,7 @@ Partial Public Class FrmLogViewerMain
         For Each n In tvViolations.Nodes
             sLine = ""
             For Each c As DevComponents.AdvTree.Cell In n.Cells
-                sLine = sLine & c.Text & ","
+                sLine = sLine & CsvCell(c.Text) & ","
 
             Next
             sLines.Add(sLine)
@@ -178,7 +178,7 @@ Partial Public Class FrmLogViewerMain
         For Each n In tvPrintouts.Nodes
             sLine = ""
             For Each c As DevComponents.AdvTree.Cell In n.Cells
-                sLine = sLine & c.Text & ","
+                sLine = sLine & CsvCell(c.Text) & ","
 
             Next
             sLines.Add(sLine)
@@ -186,7 +186,9 @@ Partial Public Class FrmLogViewerMain
         Next
 
         SaveFileDialog1.Filter = "CSV comma seperated files (*.csv)|*.csv"
-        SaveFileDialog1.ShowDialog()
+        If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then
+            Return
+        End If
 
         Dim fileName As String = SaveFileDialog1.FileName
 
@@ -238,11 +240,11 @@ Partial Public Class FrmLogViewerMain
             sLines.Add(vbCrLf & "---Window Captions Log---")
             ' These headers are fixed strings, not read from the tree columns. They must follow
             ' the column order of each tree to line up with the cells.
-            sLines.Add("Time,Window Caption,Handle,Time Open]")
+            sLines.Add("Time,Window Caption,Handle,Time Open")
             For Each n As Node In tvWindows.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -257,7 +259,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvWebsites.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -272,7 +274,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvApplications.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -287,7 +289,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvPrintouts.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -302,7 +304,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvDeletedFiles.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -317,7 +319,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvViolations.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & c.Text & ","
+                    sLine = sLine & CsvCell(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -325,7 +327,9 @@ Partial Public Class FrmLogViewerMain
         End If
 
         SaveFileDialog1.Filter = "CSV comma seperated files (*.csv)|*.csv"
-        SaveFileDialog1.ShowDialog()
+        If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then
+            Return
+        End If
 
         Dim fileName As String = SaveFileDialog1.FileName
 
@@ -505,6 +509,14 @@ Partial Public Class FrmLogViewerMain
             Throw New ArgumentException("The logged address is not a web address.", "p_Address")
         End If
         Return siteUri
+    End Function
+
+    Private Function CsvCell(p_Text As String) As String
+        Dim text As String = If(p_Text, "")
+        If text.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then
+            Return text
+        End If
+        Return """" & text.Replace("""", """""") & """"
     End Function
 
 End Class
