@@ -60,7 +60,9 @@ Public Class FrmLogViewerReportForm
         tvResults.Nodes.Clear()
         ' Old results and the chart are cleared before the "No report" check, so choosing "No
         ' report" and pressing Report empties the view.
+        Dim oldChart As Image = panelChart.BackgroundImage
         panelChart.BackgroundImage = Nothing
+        If oldChart IsNot Nothing Then oldChart.Dispose()
         panelChart.Visible = False
         GetReportDates(strStartDate, strEndDate)
         ' Text that IsDate rejects is reset to 00:00, both in the box and in the value sent.
@@ -95,13 +97,13 @@ Public Class FrmLogViewerReportForm
             ' A term containing * is cut to its first non-empty piece and searched as a partial
             ' match. For example, "jo*" becomes "jo" and "ad*min" becomes "ad".
             If strTerm1.Contains("*") Then
-                strTerm1 = strTerm1.Split(New String() {"*"}, StringSplitOptions.RemoveEmptyEntries)(0)
+                strTerm1 = strTerm1.TrimStart("*"c).Split("*"c)(0)
                 userNameExact = False
             End If
         End If
         If strTerm2 <> "" Then
             If strTerm2.Contains("*") Then
-                strTerm2 = strTerm2.Split(New String() {"*"}, StringSplitOptions.RemoveEmptyEntries)(0)
+                strTerm2 = strTerm2.TrimStart("*"c).Split("*"c)(0)
                 computerNameExact = False
             End If
         End If
@@ -127,7 +129,7 @@ Public Class FrmLogViewerReportForm
                 tvResults.Columns(1).Text = myLanguageResources.GetPhrase("User")
                 ' For user logons the single visible box is labelled "PC name", so its text goes
                 ' in the computer-name position.
-                ExecuteReport(LogViewerDll.Enums.SearchOption.UserLogons, "", strTerm1, strStartDate, strEndDate, strStartTime, strEndTime, userNameExact, computerNameExact)
+                ExecuteReport(LogViewerDll.Enums.SearchOption.UserLogons, "", strTerm1, strStartDate, strEndDate, strStartTime, strEndTime, computerNameExact, userNameExact)
             Case 5
                 tvResults.Columns(0).Text = myLanguageResources.GetPhrase("Time")
                 tvResults.Columns(1).Text = myLanguageResources.GetPhrase("Window")
@@ -231,7 +233,9 @@ Public Class FrmLogViewerReportForm
         End If
         tvResults.EndUpdate(True)
         panelChart.BackgroundImageLayout = ImageLayout.Center
+        Dim oldChart As Image = panelChart.BackgroundImage
         panelChart.BackgroundImage = renderer.DrawChart(chart)
+        If oldChart IsNot Nothing Then oldChart.Dispose()
         panelChart.Visible = True
     End Sub
 
@@ -388,7 +392,7 @@ Public Class FrmLogViewerReportForm
         If tvResults.Nodes.Count = 0 Then Exit Sub
         Dim sb As New Text.StringBuilder
         SaveFileDialog1.Filter = "CSV comma seperated files (*.csv)|*.csv"
-        SaveFileDialog1.ShowDialog()
+        If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
         Dim strFileName As String
         strFileName = SaveFileDialog1.FileName
         ' An empty file name here means no file was chosen, and nothing is written.
@@ -396,7 +400,7 @@ Public Class FrmLogViewerReportForm
             ' Each row is written as the count, then a comma, then the caption text.
             sb.AppendLine(myLanguageResources.GetPhrase("Count") & "," & myLanguageResources.GetPhrase("Resource"))
             For Each row As DevComponents.AdvTree.Node In tvResults.Nodes
-                sb.AppendLine(row.Text & "," & row.Cells(1).Text)
+                sb.AppendLine(CsvField(row.Text) & "," & CsvField(If(row.Cells.Count > 1, row.Cells(1).Text, "")))
             Next
             ' If the write fails, nothing is shown. The success message appears only after
             ' WriteAllText returns.
@@ -408,6 +412,12 @@ Public Class FrmLogViewerReportForm
             End Try
         End If
     End Sub
+
+    Private Function CsvField(strValue As String) As String
+        If strValue Is Nothing Then Return ""
+        If strValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return strValue
+        Return """" & strValue.Replace("""", """""") & """"
+    End Function
 
     ''' <summary>
     ''' This handler is attached in the constructor with AddHandler, not with Handles. It tells the
