@@ -79,12 +79,12 @@ Public Class frmLogViewerSearchForm
             Return
         End If
 
-        ' "|" separates several terms, and each term runs as its own search. Empty pieces are
-        ' dropped, but a piece of only spaces survives and becomes an empty term after trimming.
+        ' "|" separates several terms, and each term runs as its own search. Empty pieces and
+        ' pieces of only spaces are dropped.
         Dim searchData As String() = Me.txtSearchFor.Text.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
         Dim searchTerms As New List(Of String)
         For Each si As String In searchData
-            searchTerms.Add(si.Trim)
+            If si.Trim.Length > 0 Then searchTerms.Add(si.Trim)
         Next
 
         ' The indexes follow the item order set in the designer and relabelled in Load.
@@ -113,6 +113,7 @@ Public Class frmLogViewerSearchForm
             ' "All Dates" is the translated entry at index 0. It expands to a span from the last
             ' listed date to the first real date at index 1.
             If strStartDate = myLanguageResources.GetPhrase("All Dates") Then
+                If Me.ComboBox_dates.Items.Count < 2 Then Return
                 strEndDate = Me.ComboBox_dates.Items(1)
                 strStartDate = Me.ComboBox_dates.Items(Me.ComboBox_dates.Items.Count - 1)
             End If
@@ -342,7 +343,7 @@ Public Class frmLogViewerSearchForm
         If Me.tvResults.Nodes.Count <> 0 Then
             Dim StrBuilder As New StringBuilder
             SaveFileDialog1.Filter = "CSV comma seperated files (*.csv)|*.csv"
-            SaveFileDialog1.ShowDialog()
+            If SaveFileDialog1.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return
             Dim strFilePath As String = SaveFileDialog1.FileName
             ' An empty file name ends the export without writing anything.
             If strFilePath.Length > 0 Then
@@ -352,15 +353,15 @@ Public Class frmLogViewerSearchForm
 
                 For Each Node As DevComponents.AdvTree.Node In Me.tvResults.Nodes
                     ' Column 0 comes from the node text, and columns 1 to 5 come from the cells.
-                    StrBuilder.AppendLine(Node.Text & "," & Node.Cells(1).Text & "," & Node.Cells(2).Text & "," & Node.Cells(3).Text & "," & Node.Cells(4).Text & "," & Node.Cells(5).Text)
+                    StrBuilder.AppendLine(CsvField(Node.Text) & "," & CsvField(Node.Cells(1).Text) & "," & CsvField(Node.Cells(2).Text) & "," & CsvField(Node.Cells(3).Text) & "," & CsvField(Node.Cells(4).Text) & "," & CsvField(Node.Cells(5).Text))
                 Next
 
-                ' If the write fails, the success message is skipped and nothing else is shown.
+                ' If the write fails, the success message is skipped and the error is shown instead.
                 Try
                     System.IO.File.WriteAllText(strFilePath, StrBuilder.ToString)
                     MessageBoxEx.Show(myLanguageResources.GetPhrase("Successfully Exported Results"), myLanguageResources.GetPhrase("Success"), MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Catch ex As Exception
-
+                    MessageBoxEx.Show(ex.Message, "Taltetra - " & myLanguageResources.GetPhrase("Export"), MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
             End If
@@ -371,6 +372,11 @@ Public Class frmLogViewerSearchForm
     Private Sub frmLogViewerSearchForm_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
 
     End Sub
+
+    Private Function CsvField(ByVal value As String) As String
+        If value Is Nothing OrElse value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
+    End Function
 
     Private Sub ComboBox_searchIn_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox_searchIn.SelectedIndexChanged
 
