@@ -58,10 +58,10 @@ Public Class FrmLogViewerViolationImageForm
             End If
 
             ' If the height still overflows, it is scaled again against page height - 80, with the
-            ' width recomputed from the original image width.
+            ' width recomputed from the current width.
             If (t1 > e.PageBounds.Height - 40) Then
                 Dim dif As Double = CType(e.PageBounds.Height - 80, Double) / CType(t1, Double)
-                t = CType(CType(_img.Width, Double) * dif - 80.0, Integer)
+                t = CType(CType(t, Double) * dif - 80.0, Integer)
                 t1 = CType(CType(t1, Double) * dif - 80.0, Integer)
             End If
 
@@ -77,6 +77,7 @@ Public Class FrmLogViewerViolationImageForm
             End Using
 
             e.Graphics.DrawImage(TryCast(newImage, Image), p)
+            newImage.Dispose()
         End If
 
 
@@ -103,7 +104,7 @@ Public Class FrmLogViewerViolationImageForm
                 Try
                     ' The image is redrawn onto a fresh bitmap of the same size, and that copy is
                     ' what gets saved.
-                    Dim newImage = New Bitmap(_img.Width, _img.Height)
+                    Using newImage As New Bitmap(_img.Width, _img.Height)
                     Using graphics__1 = Drawing.Graphics.FromImage(newImage)
                         graphics__1.InterpolationMode = InterpolationMode.HighQualityBicubic
                         graphics__1.SmoothingMode = SmoothingMode.HighQuality
@@ -111,8 +112,10 @@ Public Class FrmLogViewerViolationImageForm
                         graphics__1.CompositingQuality = CompositingQuality.HighQuality
                         graphics__1.DrawImage(_img, 0, 0, _img.Width, _img.Height)
                     End Using
-                    newImage.Save(filename)
+                    newImage.Save(filename, Imaging.ImageFormat.Bmp)
+                    End Using
                 Catch ex As Exception
+                    MessageBoxEx.Show(Me, "Error: " & ex.ToString(), "Taltetra - " & modMain.myLanguageResources.GetPhrase("Save As", Nothing), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
                 End Try
 
             End If
@@ -142,7 +145,7 @@ Public Class FrmLogViewerViolationImageForm
             Try
 
 
-                Dim objPDMain As New PrintDialog
+                Using objPDMain As New PrintDialog
                 objPDMain.Document = pd
 
                 Dim doPrint As Boolean
@@ -152,6 +155,7 @@ Public Class FrmLogViewerViolationImageForm
                 If (doPrint = True) Then
                     pd.Print()
                 End If
+                End Using
 
             Catch ex As Exception
                 MessageBoxEx.Show(Me, "Error: " & ex.ToString(), "Taltetra - " & modMain.myLanguageResources.GetPhrase("Print Logs", Nothing), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
@@ -161,6 +165,7 @@ Public Class FrmLogViewerViolationImageForm
         End Try
 
         RemoveHandler pd.PrintPage, AddressOf printDoc_PrintPage
+        pd.Dispose()
 
     End Sub
 
