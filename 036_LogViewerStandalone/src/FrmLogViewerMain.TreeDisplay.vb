@@ -170,9 +170,15 @@ Partial Public Class FrmLogViewerMain
                 DisplayEntries(strDate, strUser, strPC, strLogonTime)
                 tvDates.SelectedNode = p_Node
             Catch ex As Exception
-                ' If loading fails, this ends the violations update so that tree does not stay
-                ' frozen; the wait form is still hidden below.
+                ' If loading fails, this ends the update of every log tree so none stays frozen,
+                ' and reports the error; the wait form is still hidden below.
+                tvWindows.EndUpdate()
+                tvApplications.EndUpdate()
+                tvWebsites.EndUpdate()
+                tvPrintouts.EndUpdate()
+                tvDeletedFiles.EndUpdate()
                 tvViolations.EndUpdate()
+                DevComponents.DotNetBar.MessageBoxEx.Show(Me, ex.Message, "Taltetra - " & myLanguageResources.GetPhrase("Taltetra Log Viewer"), MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
             HideWaitForm()
         End If
@@ -472,14 +478,14 @@ Partial Public Class FrmLogViewerMain
                     Thread.Sleep(200)
                     If Environment.TickCount > startTick + 30000 Then Exit While
                 End While
-                HighlightLogItem(searchOption, strEntryTime, strCaption)
+                HighlightLogItem(searchOption, strEntryTime, strCaption, strPCName)
                 tvDates.SelectedNode = nodeToSelect
                 Me.Show()
             End If
         End If
     End Sub
 
-    Private Sub HighlightLogItem(ByVal pSearchType As LogViewerDll.Enums.SearchOption, ByVal pEntryTime As String, ByVal pCaption As String)
+    Private Sub HighlightLogItem(ByVal pSearchType As LogViewerDll.Enums.SearchOption, ByVal pEntryTime As String, ByVal pCaption As String, ByVal pPCName As String)
         Dim treeview As DevComponents.AdvTree.AdvTree = Nothing
 
         Select Case pSearchType
@@ -505,12 +511,15 @@ Partial Public Class FrmLogViewerMain
         If treeview IsNot Nothing Then
             Dim captionNumber As Integer = 1
             For Each NodeItem As DevComponents.AdvTree.Node In treeview.Nodes
-                ' For printouts the match uses cell 2; every other tab matches on cell 1.
+                ' For printouts the match uses cell 3; every other tab matches on cell 1.
                 If pSearchType = LogViewerDll.Enums.SearchOption.PrintedDocuments Then
-                    captionNumber = 2
+                    captionNumber = 3
                 End If
-                ' Matching is on exact cell text, and only the first matching node is selected.
-                If NodeItem.Cells(captionNumber).Text = pCaption Then
+                ' A printout's found item reads "<title> to <printer> from <computer>".
+                Dim strItem As String = NodeItem.Cells(captionNumber).Text
+                If captionNumber = 3 Then strItem = strItem & " to " & NodeItem.Cells(2).Text & " from " & pPCName
+                ' Matching is on exact text, and only the first matching node is selected.
+                If strItem = pCaption Then
                     treeview.Focus()
                     ' Pending messages are processed between focusing and selecting, and again
                     ' after selecting, so the tab change and focus take effect first.
