@@ -314,7 +314,7 @@ Public Class PackageDiscovery
         LogToFile(CurrentUserSid & "\SOFTWARE\Classes\ActivatableClasses\Package\" & pPackageIDFullname & "\Server\", "C:\MetroAppDebugOut.txt")
 
         ' First location: the first Server subkey that has an AppUserModelId value wins.
-        Using RegistryKey = Microsoft.Win32.Registry.Users.CreateSubKey(CurrentUserSid & "\SOFTWARE\Classes\ActivatableClasses\Package\" & pPackageIDFullname & "\Server\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
+        Using RegistryKey = Microsoft.Win32.Registry.Users.OpenSubKey(CurrentUserSid & "\SOFTWARE\Classes\ActivatableClasses\Package\" & pPackageIDFullname & "\Server\", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
             If Not RegistryKey Is Nothing Then
                 For Each regsubk In RegistryKey.GetSubKeyNames()
                     Using subKey As Microsoft.Win32.RegistryKey = RegistryKey.OpenSubKey(regsubk)
