@@ -18,7 +18,7 @@ Partial Public Class PackageLaunchInterface
         AO_NOERRORUI = &H2
         'Do not steal the foreground from the current foreground app. Instead, 
         'the app is activated in the background.
-        AO_NOSPLACESCREEN = &H3 'Windows 8.1 and later.
+        AO_NOSPLACESCREEN = &H4 'Windows 8.1 and later.
     End Enum
 
     ''' <summary>
@@ -62,11 +62,11 @@ Partial Public Class PackageLaunchInterface
         ' Activation runs under the session user's token so the app opens for that user. The
         ' Finally always reverts the token, even when activation throws.
         cntx = Impersonation.StartImperosonation
-        Dim newProcessId As Integer
-        Dim appActivationManager As IApplicationActivationManager = New ApplicationActivationManager
         ' The result code and the new process ID are discarded and exceptions are swallowed, so
         ' callers get no signal whether the launch succeeded.
         Try
+            Dim newProcessId As Integer
+            Dim appActivationManager As IApplicationActivationManager = New ApplicationActivationManager
 
             'Calling native iApplicationActivationManager.activateApplication() method
             appActivationManager.ActivateApplication(appUserModelId, Nothing, ACTIVATEOPTIONS.AO_NONE, newProcessId)
