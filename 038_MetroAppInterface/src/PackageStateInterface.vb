@@ -72,8 +72,8 @@ Partial Public Class PackageStateInterface
     ''' <remarks></remarks>
     Public Shared Function RegisterForPackageStateChanges(ByRef packageFullName As String, ByVal PackageExecutionStateChangeNotification As MetroPackage, ByRef pdwCookie As UInteger) As Integer
         Dim packageSet As IPackageDebugSettings = New PackageDebugSettings
-        Dim notification As IntPtr
-        Marshal.StructureToPtr(PackageExecutionStateChangeNotification, notification, True)
+        Dim notification As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(PackageExecutionStateChangeNotification))
+        Marshal.StructureToPtr(PackageExecutionStateChangeNotification, notification, False)
         Return packageSet.RegisterForPackageStateChanges(packageFullName, notification, pdwCookie)
     End Function
 
