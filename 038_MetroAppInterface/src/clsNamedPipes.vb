@@ -183,7 +183,7 @@ Public Class clsNamedPipes
             pPipeData = ConvertStringFromBase64String(pPipeData)
 
             pFirstCharOfOneInPipeData = pPipeData.IndexOf(Chr(1))
-            If pFirstCharOfOneInPipeData = 0 Then
+            If pFirstCharOfOneInPipeData < 0 Then
                 LogToFile("No chr(1) so ignoring", "C:\MetroAppDebugOut.txt")
             End If
             If pFirstCharOfOneInPipeData > 0 Then
@@ -320,7 +320,7 @@ Public Class clsNamedPipes
                     If m_pipeClients.Item(i) Is Nothing Then
                         m_pipeClients.RemoveAt(i)
                     Else
-                        If m_pipeClients.Item(i).connectionTime < pSystemUpTime Then
+                        If m_pipeClients.Item(i).connectionTime > pSystemUpTime Then
                             m_pipeClients.Item(i).connectionTime = pSystemUpTime
                         End If
                         If pSystemUpTime - m_pipeClients.Item(i).connectionTime > 15 Then
@@ -408,7 +408,7 @@ Public Class clsNamedPipes
         End Try
 
         Try
-            For Each pClient In m_pipeClients
+            For Each pClient In m_pipeClients.ToArray()
                 Try
                     CloseThisHandle(pClient.handle, True, True)
                     Threading.Thread.Sleep(50)
@@ -497,11 +497,8 @@ Public Class clsNamedPipes
                     If pBytesRead = 0 Then
                         Exit Do
 
-                    ElseIf pBytesRead = 1 Then
-                        If pBuffer(0) <> 0 Then
-                        Else
-                            Exit Do
-                        End If
+                    ElseIf pBytesRead = 1 AndAlso pBuffer(0) = 0 Then
+                        Exit Do
                     Else
                         Dim pByteToProcessControl As Byte() = New Byte(pBytesRead - 1) {}
                         Array.Copy(pBuffer, pByteToProcessControl, pBytesRead)
@@ -587,7 +584,6 @@ Public Class clsNamedPipes
     End Sub
 
     Private m_SendMessageToServerLockObject As Object = New Object
-    Private m_SendMessageToServerHandleReply As String = ""
 
     Public Function SendMessageToPipeServer(ByVal pPipeName As String, ByVal pMessage As String, ByVal pWaitForResponse As Boolean) As String
         Dim pMessageReply As String = ""
@@ -599,6 +595,7 @@ Public Class clsNamedPipes
                 pListParam.Add(pPipeName)
                 pListParam.Add(pMessage)
                 pListParam.Add(pWaitForResponse)
+                pListParam.Add("")
 
 
 
@@ -609,7 +606,7 @@ Public Class clsNamedPipes
 
                 If pWaitForResponse Then
                     If pThread.Join(15000) Then
-                        pMessageReply = m_SendMessageToServerHandleReply
+                        pMessageReply = CStr(pListParam.Item(3))
                     End If
                 End If
 
@@ -632,7 +629,7 @@ Public Class clsNamedPipes
             If InStr(pPipeName, "\\.\pipe") = 0 Then
                 pPipeName = "\\.\pipe\" & pPipeName
             End If
-            m_SendMessageToServerHandleReply = ""
+            pListParam.Item(3) = ""
 
             Do
                 pPipeHandle = CreateFile(pPipeName, GENERIC_READ Or GENERIC_WRITE, FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
@@ -641,7 +638,7 @@ Public Class clsNamedPipes
                     If pErrorOnCreate = ERROR_PIPE_BUSY Then
                         pConnectionAttempts += 1
                         If WaitNamedPipe(pPipeName, 500) = 1 Then
-                            Continue Do
+                            If pConnectionAttempts <= 10 Then Continue Do
                         Else
                             Thread.Sleep(500)
                             If pConnectionAttempts <= 10 Then
@@ -723,7 +720,7 @@ Public Class clsNamedPipes
 
 
                 If pChunkedResponse.Count > 0 Then
-                    m_SendMessageToServerHandleReply = Encoding.UTF8.GetString(pChunkedResponse.ToArray)
+                    pListParam.Item(3) = Encoding.UTF8.GetString(pChunkedResponse.ToArray)
                 End If
             End If
 

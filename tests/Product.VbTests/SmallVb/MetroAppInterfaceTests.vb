@@ -67,6 +67,22 @@ Namespace SmallVb
             Assert.Equal("FALSE", Send("BLOCKLIST", "<MetroBlockStatus><Blocks>"))
         End Sub
 
+        <Fact>
+        Public Sub AnEarlierSendsLateReplyIsNotTakenForTheReplyOfALaterOne()
+            Dim pipe As New clsNamedPipes(Nothing, 1)
+            Using late As New PipeServer("MetroLate", Function(r)
+                                                          Threading.Thread.Sleep(300)
+                                                          Return "True"
+                                                      End Function),
+                  silent As New PipeServer("MetroSilent", Function(r)
+                                                              Threading.Thread.Sleep(1000)
+                                                              Return ""
+                                                          End Function)
+                pipe.SendMessageToPipeServer("MetroLate", "A", False)
+                Assert.Equal("", pipe.SendMessageToPipeServer("MetroSilent", "B", True))
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
