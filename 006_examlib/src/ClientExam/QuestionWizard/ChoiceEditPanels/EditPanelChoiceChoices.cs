@@ -76,7 +76,7 @@ namespace ClientExam.QuestionWizard.ChoiceEditPanels
 
         protected override void btnAdd_Click(object sender, EventArgs e)
         {
-            if (_answer.AnswerCount < 70)
+            if (_answer.AnswerCount < StaticValues.MaxItems)
             {
                 Int32 next = _answer.AnswerCount;
                 _answer.addAnswer(new Item(_answer.massStore, string.Format("{0}",next), UInt32.MaxValue), next, false);

@@ -141,7 +141,7 @@ namespace ClientExam.QuestionWizard.ColorPicEditPanels
 
         private void btnAddToPalette_Click(object sender, EventArgs e)
         {
-            if (_answer.PaletteObj.NumOfPaletteColors < 70)
+            if (_answer.PaletteObj.NumOfPaletteColors < examdata.StaticValues.MaxItems)
             {
                 _answer.PaletteObj.AddColor(colorBlock1.color);
                 _ctrl.UpdatePaletteDisplay();

@@ -67,7 +67,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
         protected override void btnAdd_Click( object sender, EventArgs e )
         {
             var targetCount = _answer.Answers.Count;
-            if (targetCount + _answer.UserAnswers.Count + _answer.Storyboard.Count <= 70)
+            if (targetCount + _answer.UserAnswers.Count + _answer.Storyboard.Count <= StaticValues.MaxItems)
             {
                 var il = new ItemLocation(_answer.massStore, new Point(0, 0), StaticValues.ItemMinSize, String.Format("{0} {1}", ClientShell.getLanguagePhrase("Answer"), targetCount + 1), uint.MaxValue);
                 _answer.addAnswer(il, targetCount);

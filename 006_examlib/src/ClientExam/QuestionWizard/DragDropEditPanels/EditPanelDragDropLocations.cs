@@ -61,7 +61,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
 
         protected override void btnAdd_Click( object sender, EventArgs e )
         {
-            if ( _answer.UserAnswers.Count + _answer.Answers.Count + _answer.Storyboard.Count <= 70 )
+            if ( _answer.UserAnswers.Count + _answer.Answers.Count + _answer.Storyboard.Count <= StaticValues.MaxItems )
             {
                 ItemLocation il = new ItemLocation(_answer.massStore, new Point(0, 0), StaticValues.ItemMinSize, null, uint.MaxValue);
                 _answer.addUserAnswer (il);

@@ -44,7 +44,7 @@ namespace ClientExam.QuestionWizard.DragDropEditPanels
         protected override void btnAdd_Click(object sender, EventArgs e)
         {
             int count = _answer.Storyboard.Count;
-            if (count + _answer.Answers.Count + _answer.UserAnswers.Count <= 70)
+            if (count + _answer.Answers.Count + _answer.UserAnswers.Count <= StaticValues.MaxItems)
             {
                 _answer.addStoryboard(new ItemLocation(_answer.massStore, new Point(0, 0), StaticValues.ItemMinSize, string.Format("{0} {1}", ClientShell.getLanguagePhrase("Label"), count + 1), uint.MaxValue), count);
                 RecalcSaveAndReDrawAnswer();

@@ -70,7 +70,7 @@ namespace ClientExam.QuestionWizard.HotSpotEditPanels
         protected override void btnAdd_Click(object sender, EventArgs e)
         {
             int iCurrentAnswerNumber = _answer.AnswerCount;
-            if (iCurrentAnswerNumber > 70)
+            if (iCurrentAnswerNumber > StaticValues.MaxItems)
             {
                 MessageBox.Show(this,
                                 ClientShell.getLanguagePhrase("You have reached the maximum amount of items allowed."),

@@ -62,7 +62,7 @@ namespace ClientExam.QuestionWizard.MatchEditPanels
 		{
             int idx = _answer.Answers.Count;
 
-			if(idx <= 70)
+			if(idx <= StaticValues.MaxItems)
 			{
                 var loc = new ItemLocation(_answer.massStore, new Point(0, 0), new Size(32, 32), string.Format("{0}",idx),uint.MaxValue);
 				_answer.addAnswer(loc,idx);

@@ -379,7 +379,7 @@ namespace examlib.UserControls.DropDownUI
                 DevComponents.DotNetBar.Controls.TextBoxX tbx = (DevComponents.DotNetBar.Controls.TextBoxX)sender;
                 if (tbx.Tag != null && tbx.Tag is int && tbx.SelectionLength > 0)
                 {
-                    if (_answer.getNumOfLists() < 70)
+                    if (_answer.getNumOfLists() < examdata.StaticValues.MaxItems)
                     {
 
                         int index = (int)tbx.Tag;
