@@ -471,32 +471,32 @@ namespace ClientExam.QuestionEditors.DragDropUI
                         {
 
 
-                            int edge = other.Location.X - 10;
-                            int edge2 = other.Location.X + 10;
+                            int edge = other.Location.X - StaticValues.snapToGridAllowance;
+                            int edge2 = other.Location.X + StaticValues.snapToGridAllowance;
                             //  //check left
                             if (loc.X > edge && loc.X < edge2)
                             {
                                 loc.X = other.Location.X;
                             }
 
-                            edge = other.Location.Y - 10;
-                            edge2 = other.Location.Y + 10;
+                            edge = other.Location.Y - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.Y + StaticValues.snapToGridAllowance;
                             //  //check top
                             if (loc.Y > edge && loc.Y < edge2)
                             {
                                 loc.Y = other.Location.Y;
                             }
 
-                            edge = other.Location.X + other.Size.Width - 10;
-                            edge2 = other.Location.X + other.Size.Width + 10;
+                            edge = other.Location.X + other.Size.Width - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.X + other.Size.Width + StaticValues.snapToGridAllowance;
                             // check right
                             if (loc.X > edge && loc.X < edge2)
                             {
                                 loc.X = other.Location.X + other.Size.Width;
                             }
 
-                            edge = other.Location.Y + other.Size.Height - 10;
-                            edge2 = other.Location.Y + other.Size.Height + 10;
+                            edge = other.Location.Y + other.Size.Height - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.Y + other.Size.Height + StaticValues.snapToGridAllowance;
                             //  //check bottom
                             if (loc.Y > edge && loc.Y < edge2)
                             {
@@ -504,8 +504,8 @@ namespace ClientExam.QuestionEditors.DragDropUI
                             }
 
                             //snap right edges together
-                            edge = other.Location.X - 10;
-                            edge2 = other.Location.X + 10;
+                            edge = other.Location.X - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.X + StaticValues.snapToGridAllowance;
                             //  //check left
                             if (loc.X + dragControl.Size.Width > edge)
                             {
@@ -516,8 +516,8 @@ namespace ClientExam.QuestionEditors.DragDropUI
                                 }
                             }
 
-                            edge = other.Location.Y - 10;
-                            edge2 = other.Location.Y + 10;
+                            edge = other.Location.Y - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.Y + StaticValues.snapToGridAllowance;
                             //  //check top
                             if (loc.Y + dragControl.Size.Height > edge)
                             {
@@ -527,8 +527,8 @@ namespace ClientExam.QuestionEditors.DragDropUI
                                 }
                             }
 
-                            edge = other.Location.X + other.Size.Width - 10;
-                            edge2 = other.Location.X + other.Size.Width + 10;
+                            edge = other.Location.X + other.Size.Width - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.X + other.Size.Width + StaticValues.snapToGridAllowance;
                             // check right
                             if (loc.X + dragControl.Size.Width > edge)
                             {
@@ -538,8 +538,8 @@ namespace ClientExam.QuestionEditors.DragDropUI
                                 }
                             }
 
-                            edge = other.Location.Y + other.Size.Height - 10;
-                            edge2 = other.Location.Y + other.Size.Height + 10;
+                            edge = other.Location.Y + other.Size.Height - StaticValues.snapToGridAllowance;
+                            edge2 = other.Location.Y + other.Size.Height + StaticValues.snapToGridAllowance;
                             //  //check bottom
                             if (loc.Y + dragControl.Size.Height > edge)
                             {

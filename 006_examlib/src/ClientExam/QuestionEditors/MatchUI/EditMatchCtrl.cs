@@ -203,33 +203,33 @@ namespace ClientExam.QuestionEditors.MatchUI
 						{
 							if (_picDragging != p)
 							{
-								int min = p.Location.X - 10;
-								int max = p.Location.X + 10;
+								int min = p.Location.X - StaticValues.snapToGridAllowance;
+								int max = p.Location.X + StaticValues.snapToGridAllowance;
 								if (point.X > min && point.X < max)
 								{
 									point.X = p.Location.X;
 								}
-								min = p.Location.Y - 10;
-								max = p.Location.Y + 10;
+								min = p.Location.Y - StaticValues.snapToGridAllowance;
+								max = p.Location.Y + StaticValues.snapToGridAllowance;
 								if (point.Y > min && point.Y < max)
 								{
 									point.Y = p.Location.Y;
 								}
-								min = p.Location.X + p.Size.Width - 10;
-								max = p.Location.X + p.Size.Width + 10;
+								min = p.Location.X + p.Size.Width - StaticValues.snapToGridAllowance;
+								max = p.Location.X + p.Size.Width + StaticValues.snapToGridAllowance;
 								if (point.X > min && point.X < max)
 								{
 									point.X = p.Location.X + p.Size.Width;
 								}
-								min = p.Location.Y + p.Size.Height - 10;
-								max = p.Location.Y + p.Size.Height + 10;
+								min = p.Location.Y + p.Size.Height - StaticValues.snapToGridAllowance;
+								max = p.Location.Y + p.Size.Height + StaticValues.snapToGridAllowance;
 								if (point.Y > min && point.Y < max)
 								{
 									point.Y = p.Location.Y + p.Size.Height;
 								}
 
-								min = p.Location.X - 10;
-								max = p.Location.X + 10;
+								min = p.Location.X - StaticValues.snapToGridAllowance;
+								max = p.Location.X + StaticValues.snapToGridAllowance;
 								if (point.X + _picDragging.Size.Width > min)
 								{
 									if (point.X + _picDragging.Size.Width < max)
@@ -237,8 +237,8 @@ namespace ClientExam.QuestionEditors.MatchUI
 										point.X = p.Location.X - _picDragging.Size.Width;
 									}
 								}
-								min = p.Location.Y - 10;
-								max = p.Location.Y + 10;
+								min = p.Location.Y - StaticValues.snapToGridAllowance;
+								max = p.Location.Y + StaticValues.snapToGridAllowance;
 								if (point.Y + +_picDragging.Size.Height > min)
 								{
 									if (point.Y + +_picDragging.Size.Height < max)
@@ -246,8 +246,8 @@ namespace ClientExam.QuestionEditors.MatchUI
 										point.Y = p.Location.Y - _picDragging.Size.Height;
 									}
 								}
-								min = p.Location.X + p.Size.Width - 10;
-								max = p.Location.X + p.Size.Width + 10;
+								min = p.Location.X + p.Size.Width - StaticValues.snapToGridAllowance;
+								max = p.Location.X + p.Size.Width + StaticValues.snapToGridAllowance;
 								if (point.X + _picDragging.Size.Width > min)
 								{
 									if (point.X + _picDragging.Size.Width < max)
@@ -255,8 +255,8 @@ namespace ClientExam.QuestionEditors.MatchUI
 										point.X = p.Location.X + p.Size.Width - _picDragging.Size.Width;
 									}
 								}
-								min = p.Location.Y + p.Size.Height - 10;
-								max = p.Location.Y + p.Size.Height + 10;
+								min = p.Location.Y + p.Size.Height - StaticValues.snapToGridAllowance;
+								max = p.Location.Y + p.Size.Height + StaticValues.snapToGridAllowance;
 								if (point.Y + _picDragging.Size.Height > min)
 								{
 									if (point.Y + _picDragging.Size.Height < max)
