@@ -25,7 +25,7 @@ namespace examlib.UserControls
             _quest = quest;
             InitializeComponent();
 			this.DoubleBuffered = true;
-            tcTimeAllowed.Maximum = 12 * 60 * 60;
+            tcTimeAllowed.Maximum = examdata.StaticValues.MaxSecsPerQuestion;
             btnTiming.Text = ClientShell.getLanguagePhrase("Unlimited Time");
             lblTime.Text = ClientShell.getLanguagePhrase("Time Limit");
             btnTiming.Left = lblTime.Right + 8;

@@ -673,7 +673,7 @@ namespace examlib.UserControls.DropDownUI
 
         private void btnAddItem_Click(object sender, EventArgs e)
         {
-            if (_answer.getAnswerListSize(ComboListIndex) < 20)
+            if (_answer.getAnswerListSize(ComboListIndex) < examdata.StaticValues.MaxDropDownOptions)
             {
                 _answer.addAnswerToCombo(_answer.getAnswerListSize(ComboListIndex).ToString(), ComboListIndex);
                 _answer.updateMeInStore();
