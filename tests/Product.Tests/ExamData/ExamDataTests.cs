@@ -15,20 +15,20 @@ namespace Product.Tests.ExamData
     // an in-memory mass store for the exam objects under test
     class MemStore : IExamMassStore
     {
-        public readonly Dictionary<uint, Question> Q = new Dictionary<uint, Question>();
-        public readonly Dictionary<uint, GradingScheme> G = new Dictionary<uint, GradingScheme>();
-        public readonly Dictionary<uint, ExamDetail> E = new Dictionary<uint, ExamDetail>();
+        public readonly Dictionary<uint, Question> Questions = new Dictionary<uint, Question>();
+        public readonly Dictionary<uint, GradingScheme> GradeSchemes = new Dictionary<uint, GradingScheme>();
+        public readonly Dictionary<uint, ExamDetail> Exams = new Dictionary<uint, ExamDetail>();
         public override IFileStore getFileStore() => null;
-        public override GradingScheme AddGradeScheme() => G[(uint)G.Count] = new GradingScheme((uint)G.Count, this);
-        public override Question AddQuestion() => Q[(uint)Q.Count] = new Question((uint)Q.Count, this);
-        public override ExamDetail AddExam() => E[(uint)E.Count] = new ExamDetail((uint)E.Count, this);
-        public override Question getQuestion(uint index) => Q.TryGetValue(index, out var q) ? q : null;
-        public override GradingScheme getGradeScheme(uint index) => G[index];
-        public override ExamDetail getExam(uint index) => E[index];
-        public override Dictionary<uint, string> GetGradingSchemeSummaryList() => G.ToDictionary(p => p.Key, p => p.Value.Name);
-        public override void updateQuestion(uint curInd, Question updatedQuestion) => Q[curInd] = updatedQuestion;
-        public override void updateGrade(uint curInd, GradingScheme updatedGrade) => G[curInd] = updatedGrade;
-        public override void updateExam(uint curInd, ExamDetail updatedExam) => E[curInd] = updatedExam;
+        public override GradingScheme AddGradeScheme() => GradeSchemes[(uint)GradeSchemes.Count] = new GradingScheme((uint)GradeSchemes.Count, this);
+        public override Question AddQuestion() => Questions[(uint)Questions.Count] = new Question((uint)Questions.Count, this);
+        public override ExamDetail AddExam() => Exams[(uint)Exams.Count] = new ExamDetail((uint)Exams.Count, this);
+        public override Question getQuestion(uint index) => Questions.TryGetValue(index, out var q) ? q : null;
+        public override GradingScheme getGradeScheme(uint index) => GradeSchemes[index];
+        public override ExamDetail getExam(uint index) => Exams[index];
+        public override Dictionary<uint, string> GetGradingSchemeSummaryList() => GradeSchemes.ToDictionary(p => p.Key, p => p.Value.Name);
+        public override void updateQuestion(uint curInd, Question updatedQuestion) => Questions[curInd] = updatedQuestion;
+        public override void updateGrade(uint curInd, GradingScheme updatedGrade) => GradeSchemes[curInd] = updatedGrade;
+        public override void updateExam(uint curInd, ExamDetail updatedExam) => Exams[curInd] = updatedExam;
     }
 
     public class ExamDataTests
@@ -69,8 +69,8 @@ namespace Product.Tests.ExamData
             Assert.Same(exam.GetQuestionByIndexInThisExam(2), exam.GetQuestion(2));
 
             Assert.Equal(-1, ExamDetail.getTotalQuestionTimesForExam(exam));
-            s.Q[0].answerDetail.TimeAllowed = 30;
-            s.Q[2].answerDetail.TimeAllowed = 60;
+            s.Questions[0].answerDetail.TimeAllowed = 30;
+            s.Questions[2].answerDetail.TimeAllowed = 60;
             Assert.Equal(90, ExamDetail.getTotalQuestionTimesForExam(exam));
 
             exam.setTimeTaken(20);
@@ -92,14 +92,14 @@ namespace Product.Tests.ExamData
             var lost = s.AddExam();
             lost.AddQuestion(new Question(99, s), 0);
             Assert.Equal(ValidateResult.Good, lost.validate());
-            ((MultiChoice)s.Q[1].answerDetail).ClearCorrectAnswers();
+            ((MultiChoice)s.Questions[1].answerDetail).ClearCorrectAnswers();
             Assert.Equal(ValidateResult.MissingCorrectAnswer, exam.validate());
-            s.Q[1].questionDetail.text = "";
+            s.Questions[1].questionDetail.text = "";
             Assert.Equal(ValidateResult.MissingQuestionText, exam.validate());
 
             // q0 right (50 marks per item), q1 wrong, q2 unanswered
-            s.Q[0].answerDetail.MarksPerItem = 50;
-            ((MultiChoice)s.Q[1].answerDetail).addCorrectAnswer(0);
+            s.Questions[0].answerDetail.MarksPerItem = 50;
+            ((MultiChoice)s.Questions[1].answerDetail).addCorrectAnswer(0);
             Assert.Equal(50, exam.Mark());
 
             var scheme = s.AddGradeScheme();
@@ -128,7 +128,7 @@ namespace Product.Tests.ExamData
             Assert.Equal(600, back.TimeAllowed);
             Assert.Equal(ExamDetail.Order.Random, back.QuestionOrder);
             Assert.False(back.IsAllowedToGoBack);
-            Assert.Same(s.Q[2], back.GetQuestion(0));
+            Assert.Same(s.Questions[2], back.GetQuestion(0));
             Assert.Equal(scheme.GetID(), back.gradingToApplyID);
 
             var sb2 = new StringBuilder();
