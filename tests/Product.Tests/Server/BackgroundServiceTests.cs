@@ -22,9 +22,9 @@ namespace Product.Tests.Server
 {
     public class BackgroundServiceTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         // A minimal SMTP server on 127.0.0.1 that records each message's envelope and data.
         internal sealed class SmtpListener : IDisposable
@@ -79,7 +79,7 @@ namespace Product.Tests.Server
         public void EmailAlerts_QueuedAlertsToOneRecipient_GoAsOneMailThroughTheSmtpServer()
         {
             using (var smtp = new SmtpListener())
-            using (var alerts = new EmailAlerts(_f.Folder, new clsEmailSettings { ServerAddress = "127.0.0.1", Port = smtp.Port, MailFrom = "server@school.example" }) { SpamCooldown = TimeSpan.Zero })
+            using (var alerts = new EmailAlerts(_fixture.Folder, new clsEmailSettings { ServerAddress = "127.0.0.1", Port = smtp.Port, MailFrom = "server@school.example" }) { SpamCooldown = TimeSpan.Zero })
             {
                 alerts.AddEmailAlertToQueue("head@school.example", "Capture alert", "first");
                 alerts.AddEmailAlertToQueue("HEAD@school.example", "ignored subject", "second");
@@ -105,7 +105,7 @@ namespace Product.Tests.Server
             using (var smtp = new SmtpListener())
             {
                 var settings = new clsEmailSettings { Port = smtp.Port, MailFrom = "server@school.example" };
-                using (var alerts = new EmailAlerts(_f.Folder, settings))
+                using (var alerts = new EmailAlerts(_fixture.Folder, settings))
                 {
                     alerts.AddEmailAlertToQueue("head@school.example", "Capture alert", "first");
                     alerts.SendEmailTimerElapsed(null, null);
@@ -119,7 +119,7 @@ namespace Product.Tests.Server
         [Fact]
         public void ZipUpdateWatcher_CallsBackWithTheChangedFile()
         {
-            var folder = Directory.CreateDirectory(_f.Folder).FullName;
+            var folder = Directory.CreateDirectory(_fixture.Folder).FullName;
             var zip = Path.Combine(folder, "update.zip");
             File.WriteAllText(zip, "v1");
             var changed = new ManualResetEventSlim();
@@ -170,14 +170,14 @@ namespace Product.Tests.Server
             var handler = new TestMessageHandler();
             var timer = new ManualTimer();
             var persister = new MemoryPersister<GeoLocation>();
-            var geo = new DeviceStatsStore<GeoLocation>(persister, timer, _f.Clients);
+            var geo = new DeviceStatsStore<GeoLocation>(persister, timer, _fixture.Clients);
             var storage = new DeviceStorageService();
             var stats = new ClientStatsMessageHandler(handler);
             stats.RegisterConsumer(typeof(GeoLocation), geo);
             stats.RegisterConsumer(typeof(DriveStats), storage);
             stats.RegisterWithMessageHandler();
 
-            handler.Handlers["DEVICESTATS"](new MessageParams(id => _f.Clients.GetClientById(id))
+            handler.Handlers["DEVICESTATS"](new MessageParams(id => _fixture.Clients.GetClientById(id))
             {
                 ClientSocketID = 1,
                 TheData = "{\"DriveStats\":{\"Capacity\":1000,\"FreeSpace\":50},\"GeoLocation\":{\"Longitude\":1.5,\"Latitude\":52.0}}"
@@ -195,15 +195,15 @@ namespace Product.Tests.Server
         public void DeviceStats_OfAnUnmanagedChromebook_SkipItsLocationAndKeepTheRest()
         {
             var handler = new TestMessageHandler();
-            var geo = new DeviceStatsStore<GeoLocation>(new MemoryPersister<GeoLocation>(), new ManualTimer(), _f.Clients);
+            var geo = new DeviceStatsStore<GeoLocation>(new MemoryPersister<GeoLocation>(), new ManualTimer(), _fixture.Clients);
             var storage = new DeviceStorageService();
             var stats = new ClientStatsMessageHandler(handler);
             stats.RegisterConsumer(typeof(GeoLocation), geo);
             stats.RegisterConsumer(typeof(DriveStats), storage);
             stats.RegisterWithMessageHandler();
-            _f.Clients.All.Add(new TestClient { ID = 2, ComputerName = "CB2", OperatingSystem = OperatingSystemType.ChromeOS });
+            _fixture.Clients.All.Add(new TestClient { ID = 2, ComputerName = "CB2", OperatingSystem = OperatingSystemType.ChromeOS });
 
-            handler.Handlers["DEVICESTATS"](new MessageParams(id => _f.Clients.GetClientById(id))
+            handler.Handlers["DEVICESTATS"](new MessageParams(id => _fixture.Clients.GetClientById(id))
             {
                 ClientSocketID = 2,
                 TheData = "{\"GeoLocation\":{\"Longitude\":1.5,\"Latitude\":52.0},\"DriveStats\":{\"Capacity\":1000,\"FreeSpace\":50}}"
@@ -216,7 +216,7 @@ namespace Product.Tests.Server
         [Fact]
         public void PollingDataImporter_ReadsTheDataBrokerCertificateFile()
         {
-            var file = Path.Combine(Directory.CreateDirectory(_f.Folder).FullName, "certificate.txt");
+            var file = Path.Combine(Directory.CreateDirectory(_fixture.Folder).FullName, "certificate.txt");
             var importer = new ClientCertificateInfoImporter(file);
             var received = new List<string>();
             importer.NewClientCertificateInfo += (name, password) => received.Add(name + "/" + password);

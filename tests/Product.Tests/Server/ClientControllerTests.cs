@@ -12,15 +12,15 @@ namespace Product.Tests.Server
 {
     public class ClientControllerTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
         private readonly TestMessageHandler _handler = new TestMessageHandler();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         // The client answers each request of the server's client channel as its request pump does.
         private void AnswerRequests(Func<string, JObject> answer)
         {
-            _f.Amy.OnSend = (name, message) =>
+            _fixture.Amy.OnSend = (name, message) =>
             {
                 var request = name.Split('\u0001')[1];
                 var reply = answer(request);
@@ -31,40 +31,40 @@ namespace Product.Tests.Server
         }
 
         private PeerConnectionController PeerConnection() =>
-            new PeerConnectionController(_f.Clients, new ClientChannel(_handler), _f.Access);
+            new PeerConnectionController(_fixture.Clients, new ClientChannel(_handler), _fixture.Access);
 
         [Fact]
         public void PeerConnectionOffer_EnablesWebRtcOnTheClient_AndReturnsItsOffer()
         {
-            _f.Amy.Status = StatusType.Connected;
+            _fixture.Amy.Status = StatusType.Connected;
             var controller = PeerConnection();
             AnswerRequests(request => request == "GetPeerConnectionOffer" ? new JObject { ["sdp"] = "offer-sdp" } : new JObject());
 
-            var reply = _f.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new[] { "stun:127.0.0.1" } });
+            var reply = _fixture.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new[] { "stun:127.0.0.1" } });
 
             Assert.True((bool)reply["success"], reply.ToString());
             Assert.Equal("offer-sdp", (string)reply["data"]["sdp"]);
-            Assert.Equal(new[] { "ClientRequest\u0001EnableWebRtc", "ClientRequest\u0001GetPeerConnectionOffer" }, _f.Amy.Sent.Select(s => s.Split('|')[0]));
-            Assert.Contains("stun:127.0.0.1", _f.Amy.Sent[1]);
+            Assert.Equal(new[] { "ClientRequest\u0001EnableWebRtc", "ClientRequest\u0001GetPeerConnectionOffer" }, _fixture.Amy.Sent.Select(s => s.Split('|')[0]));
+            Assert.Contains("stun:127.0.0.1", _fixture.Amy.Sent[1]);
         }
 
         [Fact]
         public void PeerConnectionOffer_ToADisconnectedClientOrByAStranger_IsNotSent()
         {
             var controller = PeerConnection();
-            _f.Amy.Status = StatusType.Unknown;
-            Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
-            _f.Amy.Status = StatusType.Connected;
-            Assert.False((bool)_f.Call(controller, "Get:peerconnection/offer", "pupil", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
-            Assert.Empty(_f.Amy.Sent);
+            _fixture.Amy.Status = StatusType.Unknown;
+            Assert.False((bool)_fixture.Call(controller, "Get:peerconnection/offer", "teacher", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
+            _fixture.Amy.Status = StatusType.Connected;
+            Assert.False((bool)_fixture.Call(controller, "Get:peerconnection/offer", "pupil", new { clientId = 1, connectionId = "c1", iceServers = new string[0] })["success"]);
+            Assert.Empty(_fixture.Amy.Sent);
         }
 
         [Fact]
         public void LogOn_SendsTheLogonToEachClientAsAnEcho()
         {
-            var controller = new LogOnController(new LogOnService(_handler), _f.Access);
+            var controller = new LogOnController(new LogOnService(_handler), _fixture.Access);
 
-            var reply = _f.Call(controller, "Post:manage/logon", "teacher",
+            var reply = _fixture.Call(controller, "Post:manage/logon", "teacher",
                 new { clients = new[] { new { id = 1 } }, logonParameters = new { username = "amy", password = "pw", domain = "SCHOOL" } });
 
             Assert.True((bool)reply["success"], reply.ToString());
@@ -78,7 +78,7 @@ namespace Product.Tests.Server
         [Fact]
         public void LogOn_ToAClientTheUserCannotSee_IsRefused()
         {
-            var reply = _f.Call(new LogOnController(new LogOnService(_handler), _f.Access), "Post:manage/logon", "pupil",
+            var reply = _fixture.Call(new LogOnController(new LogOnService(_handler), _fixture.Access), "Post:manage/logon", "pupil",
                 new { clients = new[] { new { id = 1 } }, logonParameters = new { username = "amy", password = "pw" } });
 
             Assert.False((bool)reply["success"]);
@@ -88,20 +88,20 @@ namespace Product.Tests.Server
         [Fact]
         public void ThumbnailStart_AsksTheClientToSendItsDesktop_UnlessItsUserIsSensitive()
         {
-            _f.Rights.GetAccessRightForEntity("teacher").BypassRemoteControlSecurity = true;
-            var controller = new ThumbnailController(_f.Clients, new ClientChannel(_handler), null, _f.Access, _f.Data);
+            _fixture.Rights.GetAccessRightForEntity("teacher").BypassRemoteControlSecurity = true;
+            var controller = new ThumbnailController(_fixture.Clients, new ClientChannel(_handler), null, _fixture.Access, _fixture.Data);
             AnswerRequests(request => new JObject());
 
-            var reply = _f.Call(controller, "Post:thumbnail/start", "teacher", new { clientId = 1, connectionId = "c7" });
+            var reply = _fixture.Call(controller, "Post:thumbnail/start", "teacher", new { clientId = 1, connectionId = "c7" });
 
             Assert.True((bool)reply["success"], reply.ToString());
-            var sent = Assert.Single(_f.Amy.Sent).Split('|');
+            var sent = Assert.Single(_fixture.Amy.Sent).Split('|');
             Assert.Equal("ClientRequest\u0001StartDesktopSend", sent[0]);
             Assert.Equal("c7", (string)JObject.Parse(sent[1])["ConnectionId"]);
 
-            _f.Data.TaltetraSettings.SensitiveUsers = new System.Collections.Generic.List<string> { "amy" };
-            Assert.False((bool)_f.Call(controller, "Post:thumbnail/stop", "teacher", new { clientId = 1, connectionId = "c7" })["success"]);
-            Assert.Single(_f.Amy.Sent);
+            _fixture.Data.TaltetraSettings.SensitiveUsers = new System.Collections.Generic.List<string> { "amy" };
+            Assert.False((bool)_fixture.Call(controller, "Post:thumbnail/stop", "teacher", new { clientId = 1, connectionId = "c7" })["success"]);
+            Assert.Single(_fixture.Amy.Sent);
         }
     }
 }

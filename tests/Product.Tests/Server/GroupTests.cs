@@ -18,24 +18,24 @@ namespace Product.Tests.Server
 {
     public class GroupTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         [Fact]
         public void GroupData_ListsTheUsersGroupsWithTheirConnectedMembers()
         {
-            var controller = new GroupDataController(_f.Data.Groups, _f.Data.TaltetraSettings, _f.Clients, _f.Access);
+            var controller = new GroupDataController(_fixture.Data.Groups, _fixture.Data.TaltetraSettings, _fixture.Clients, _fixture.Access);
 
-            var groups = (JArray)_f.Call(controller, "Get:AvailableGroupsWithMemberCount", "teacher", new { initialGuid = "", count = 10 })["data"];
-            var none = (JArray)_f.Call(controller, "Get:AvailableGroupsWithMemberCount", "pupil", new { initialGuid = "", count = 10 })["data"];
+            var groups = (JArray)_fixture.Call(controller, "Get:AvailableGroupsWithMemberCount", "teacher", new { initialGuid = "", count = 10 })["data"];
+            var none = (JArray)_fixture.Call(controller, "Get:AvailableGroupsWithMemberCount", "pupil", new { initialGuid = "", count = 10 })["data"];
 
             var group = Assert.Single(groups);
             Assert.Equal(ServerFixture.GroupGuid, (string)group["id"]);
             Assert.Equal("Class 7A", (string)group["name"]);
             Assert.Equal(1, (int)group["memberCount"]);
             Assert.Empty(none);
-            Assert.Equal(1, (int)_f.Call(new GroupStatsController(_f.Data.Groups), "Get:stats/group-count", "teacher")["data"]);
+            Assert.Equal(1, (int)_fixture.Call(new GroupStatsController(_fixture.Data.Groups), "Get:stats/group-count", "teacher")["data"]);
         }
 
         private GroupManagementController Management(List<clsGroup> added)
@@ -43,10 +43,10 @@ namespace Product.Tests.Server
             var injector = new GroupsInjector((groups, data, who) => added.AddRange(groups), rights => { }, (names, who) => { }, (g, m, who) => { }, (g, m, who) => { }, "webapi");
             var files = new Dictionary<string, string>();
             var persister = new CleverConfigurationPersister((name, data, mode) => mode == ReadOrWrite.Read ? "" : files[name] = data, "cleverconfiguration.dat",
-                new SisImportService(Path.Combine(_f.Folder, "sis.json")));
-            var access = new GroupAccessService(injector, new ConsoleUserSearch(_f.Rights, _f.Data.TaltetraSettings), persister, () => _f.Rights.CopyOfConsoleAccessRightsList);
-            var creation = new GroupCreationService(_f.Data.Groups, new ClsGroupsBuilder(_f.Data), injector, access, new GroupNamingService(_f.Data.Groups));
-            return new GroupManagementController(_f.Access, creation, null, null, null);
+                new SisImportService(Path.Combine(_fixture.Folder, "sis.json")));
+            var access = new GroupAccessService(injector, new ConsoleUserSearch(_fixture.Rights, _fixture.Data.TaltetraSettings), persister, () => _fixture.Rights.CopyOfConsoleAccessRightsList);
+            var creation = new GroupCreationService(_fixture.Data.Groups, new ClsGroupsBuilder(_fixture.Data), injector, access, new GroupNamingService(_fixture.Data.Groups));
+            return new GroupManagementController(_fixture.Access, creation, null, null, null);
         }
 
         private static object Request(string origin, string id) => new
@@ -62,7 +62,7 @@ namespace Product.Tests.Server
         {
             var added = new List<clsGroup>();
 
-            var reply = _f.Call(Management(added), "Post:groups/create", "teacher", Request("Google", "gc-1"));
+            var reply = _fixture.Call(Management(added), "Post:groups/create", "teacher", Request("Google", "gc-1"));
 
             Assert.True((bool)reply["success"], reply.ToString());
             var group = Assert.Single(added);
@@ -77,8 +77,8 @@ namespace Product.Tests.Server
         {
             var added = new List<clsGroup>();
 
-            Assert.False((bool)_f.Call(Management(added), "Post:groups/create", "teacher", Request("Local", "gc-2"))["success"]);
-            _f.Call(Management(added), "Post:groups/create", "teacher", Request("Google", ServerFixture.GroupGuid));
+            Assert.False((bool)_fixture.Call(Management(added), "Post:groups/create", "teacher", Request("Local", "gc-2"))["success"]);
+            _fixture.Call(Management(added), "Post:groups/create", "teacher", Request("Google", ServerFixture.GroupGuid));
 
             Assert.Empty(added);
         }
@@ -86,11 +86,11 @@ namespace Product.Tests.Server
         [Fact]
         public void ApplyPolicies_RefusesNoGroupsAndEntireNetworkWithOthers()
         {
-            var controller = new GroupPoliciesController(_f.Data.Groups, _f.Data.Policies, _f.Access, null);
+            var controller = new GroupPoliciesController(_fixture.Data.Groups, _fixture.Data.Policies, _fixture.Access, null);
 
-            var none = _f.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new string[0], policies = new object[0] });
-            var mixed = _f.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new[] { "ENTIRENETWORK", ServerFixture.GroupGuid }, policies = new object[0] });
-            var unknown = _f.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new[] { "nope" }, policies = new object[0] });
+            var none = _fixture.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new string[0], policies = new object[0] });
+            var mixed = _fixture.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new[] { "ENTIRENETWORK", ServerFixture.GroupGuid }, policies = new object[0] });
+            var unknown = _fixture.Call(controller, "Post:ApplyPolicies", "teacher", new { groupGuids = new[] { "nope" }, policies = new object[0] });
 
             Assert.Equal("No groups selected to apply profile to", (string)none["description"]);
             Assert.StartsWith("Cannot apply profile.", (string)mixed["description"]);

@@ -29,26 +29,26 @@ namespace Product.Tests.Server
     // The controllers the server core joins beside the first 22: built from 042's classes as TaltetraServer.StartNow builds them.
     public class JoinedControllerTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
         private readonly TestMessageHandler _handler = new TestMessageHandler();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         private BlockedWebsitesController BlockedWebsites() =>
-            new BlockedWebsitesController(_f.Data.Groups, _f.Data.Policies, _f.Access, new CloudActionLoggerService(_handler), _handler,
-                new ServerFixture.NoExpiry(), new LessonsService(_f.Data.Groups, _f.Data.TaltetraSettings));
+            new BlockedWebsitesController(_fixture.Data.Groups, _fixture.Data.Policies, _fixture.Access, new CloudActionLoggerService(_handler), _handler,
+                new ServerFixture.NoExpiry(), new LessonsService(_fixture.Data.Groups, _fixture.Data.TaltetraSettings));
 
         [Fact]
         public void BlockedWebsites_AddedItemIsBlockedListedAndSentToTheClients_ButNotByAUserWithoutTheBlockListRight()
         {
-            var refused = _f.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "pupil", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "games.example" } });
-            _f.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "teacher", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "games.example" } });
-            var twice = _f.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "teacher", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "GAMES.example" } });
+            var refused = _fixture.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "pupil", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "games.example" } });
+            _fixture.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "teacher", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "games.example" } });
+            var twice = _fixture.Call(BlockedWebsites(), "Post:manage/add-blocked-website", "teacher", new { groupGuid = ServerFixture.GroupGuid, blockedWebsite = new { item = "GAMES.example" } });
 
-            var listed = Assert.Single((JArray)_f.Call(BlockedWebsites(), "Get:manage/blocked-websites", "teacher", new { groupGuid = ServerFixture.GroupGuid })["data"]);
+            var listed = Assert.Single((JArray)_fixture.Call(BlockedWebsites(), "Get:manage/blocked-websites", "teacher", new { groupGuid = ServerFixture.GroupGuid })["data"]);
             Assert.Equal("games.example", (string)listed["item"]);
             Assert.Equal("teacher", (string)listed["creator"]);
-            Assert.Equal(AnswerType.Yes, _f.Data.Policies.FindPolicy("<Class 7A Block List>").BlockList.Single().BlockedURL);
+            Assert.Equal(AnswerType.Yes, _fixture.Data.Policies.FindPolicy("<Class 7A Block List>").BlockList.Single().BlockedURL);
             Assert.StartsWith("ADDPOLICYITEM|<Class 7A Block List>\u0002", Assert.Single(_handler.Notified));
             Assert.False((bool)refused["success"]);
             Assert.False((bool)twice["success"]);
@@ -58,19 +58,19 @@ namespace Product.Tests.Server
         public void BlockedWebsitesExpiryTime_IsSetOnTheGroupsBlockListPolicy()
         {
             var expiry = new DateTime(2030, 1, 2, 3, 4, 0);
-            _f.Call(BlockedWebsites(), "Post:manage/set-blocked-websites-expiry-time", "teacher", new { groupGuid = ServerFixture.GroupGuid, expiryTime = expiry });
+            _fixture.Call(BlockedWebsites(), "Post:manage/set-blocked-websites-expiry-time", "teacher", new { groupGuid = ServerFixture.GroupGuid, expiryTime = expiry });
 
-            Assert.Equal(expiry, (DateTime)_f.Call(BlockedWebsites(), "Get:manage/blocked-websites-expiry-time", "teacher", new { groupGuid = ServerFixture.GroupGuid })["data"]);
-            Assert.Equal(expiry, _f.Data.Policies.FindPolicy("<Class 7A Block List>").AllowAndBlockListExpiryTime);
+            Assert.Equal(expiry, (DateTime)_fixture.Call(BlockedWebsites(), "Get:manage/blocked-websites-expiry-time", "teacher", new { groupGuid = ServerFixture.GroupGuid })["data"]);
+            Assert.Equal(expiry, _fixture.Data.Policies.FindPolicy("<Class 7A Block List>").AllowAndBlockListExpiryTime);
         }
 
         [Fact]
         public void GroupLock_SendsTheLockScreenActionOfTheGroupsActionList_OnlyForAUserWithTheFeature()
         {
-            var controller = new GroupActionController(_f.Access, _f.Data.TaltetraSettings, new ActionPolicyItemService(_handler, _f.Access, _f.Data.Groups, _f.Data.Policies));
+            var controller = new GroupActionController(_fixture.Access, _fixture.Data.TaltetraSettings, new ActionPolicyItemService(_handler, _fixture.Access, _fixture.Data.Groups, _fixture.Data.Policies));
 
-            var locked = _f.Call(controller, "Post:group/lock", "teacher", new { groupId = ServerFixture.GroupGuid });
-            var refused = _f.Call(controller, "Post:group/lock", "pupil", new { groupId = ServerFixture.GroupGuid });
+            var locked = _fixture.Call(controller, "Post:group/lock", "teacher", new { groupId = ServerFixture.GroupGuid });
+            var refused = _fixture.Call(controller, "Post:group/lock", "pupil", new { groupId = ServerFixture.GroupGuid });
 
             Assert.True((bool)locked["success"]);
             Assert.False((bool)refused["success"]);
@@ -106,7 +106,7 @@ namespace Product.Tests.Server
         {
             var endpoint = new Endpoint();
 
-            var reply = _f.Call(new DataExtractionController(Extraction(endpoint)), "Get:data-extraction/start-now", "teacher");
+            var reply = _fixture.Call(new DataExtractionController(Extraction(endpoint)), "Get:data-extraction/start-now", "teacher");
 
             Assert.True((bool)reply["success"]);
             var until = DateTime.UtcNow.AddSeconds(10);
@@ -132,8 +132,8 @@ namespace Product.Tests.Server
         [Fact]
         public void ServerSettings_AreReadByTheSchemesPaths_AndAProfileIsAppliedThroughTheServersConsoleCommand()
         {
-            _f.Data.TaltetraSettings.EmailsServerSettings.MailFrom = "office@school.example";
-            var retriever = new TaltetraSettingsRetriever(() => _f.Data.TaltetraSettings);
+            _fixture.Data.TaltetraSettings.EmailsServerSettings.MailFrom = "office@school.example";
+            var retriever = new TaltetraSettingsRetriever(() => _fixture.Data.TaltetraSettings);
             var dispatch = new ServerMessageHandler(new Clients());
             string applied = null;
             dispatch.RegisterClientMessageHandler("SETTINGS_MAILSERVERSETTINGS", ClientAuthLevel.Console, p => { applied = p.TheData; p.ReturnData = "saved"; });
@@ -164,10 +164,10 @@ namespace Product.Tests.Server
                 }
             };
 
-            var read = _f.Call(controller, "Post:RetrieveSettings", "", new { scheme = new { Groups = new[] { new { Name = "Mail", Items = new[] { new { Name = "Sender", PropertyPath = "EmailsServerSettings.MailFrom" }, new { Name = "Other", PropertyPath = "NoSuch.Setting" } } } } } });
-            var reply = _f.Call(controller, "Post:settings/applyprofile", "teacher",
+            var read = _fixture.Call(controller, "Post:RetrieveSettings", "", new { scheme = new { Groups = new[] { new { Name = "Mail", Items = new[] { new { Name = "Sender", PropertyPath = "EmailsServerSettings.MailFrom" }, new { Name = "Other", PropertyPath = "NoSuch.Setting" } } } } } });
+            var reply = _fixture.Call(controller, "Post:settings/applyprofile", "teacher",
                 new { profile = new { name = "p", settings = new[] { new { name = "Mail Server", settings = new[] { new { name = "SMTP Port", value = 587 } } } } }, scheme });
-            var unknown = _f.Call(controller, "Post:settings/applyprofile", "teacher",
+            var unknown = _fixture.Call(controller, "Post:settings/applyprofile", "teacher",
                 new { profile = new { name = "p", settings = new[] { new { name = "Printers", settings = new object[0] } } }, scheme });
 
             var item = Assert.Single(read["data"]["Settings"].Single()["items"]);
@@ -187,16 +187,16 @@ namespace Product.Tests.Server
         }
 
         private DeviceHistoryProvider History(string folder) =>
-            new DeviceHistoryProvider(new DeviceHistoryStore(folder, _f.Clients, File.Exists, File.ReadAllLines), new DeviceHistorySanatizer(TimeZoneInfo.Utc), TimeZoneInfo.Utc);
+            new DeviceHistoryProvider(new DeviceHistoryStore(folder, _fixture.Clients, File.Exists, File.ReadAllLines), new DeviceHistorySanatizer(TimeZoneInfo.Utc), TimeZoneInfo.Utc);
 
         [Fact]
         public void DeviceUserHistory_ListsTheLogonsOfTheDevicesComputerLog_WithinAtMostThirtyDays()
         {
-            var folder = WriteComputerLog(Path.Combine(_f.Folder, "ComputerLoggingV2"), "PC1", new DateTime(2026, 3, 2), "amy", 8, 9);
-            var controller = new DeviceHistoryController(_f.Access, History(folder));
+            var folder = WriteComputerLog(Path.Combine(_fixture.Folder, "ComputerLoggingV2"), "PC1", new DateTime(2026, 3, 2), "amy", 8, 9);
+            var controller = new DeviceHistoryController(_fixture.Access, History(folder));
 
-            var history = _f.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 3, 1), endDate = new DateTime(2026, 3, 3) });
-            var tooLong = _f.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 1, 1), endDate = new DateTime(2026, 3, 3) });
+            var history = _fixture.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 3, 1), endDate = new DateTime(2026, 3, 3) });
+            var tooLong = _fixture.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 1, 1), endDate = new DateTime(2026, 3, 3) });
 
             var logon = Assert.Single(history["data"]["userLogonTimes"]);
             Assert.Equal("amy", (string)logon["username"]);
@@ -208,10 +208,10 @@ namespace Product.Tests.Server
         [Fact]
         public void DeviceUserHistory_OverLessThanADayAcrossMidnight_ReadsTheLastDaysLogToo()
         {
-            var folder = WriteComputerLog(Path.Combine(_f.Folder, "ComputerLoggingV2"), "PC1", new DateTime(2026, 3, 2), "amy", 8, 9);
-            var controller = new DeviceHistoryController(_f.Access, History(folder));
+            var folder = WriteComputerLog(Path.Combine(_fixture.Folder, "ComputerLoggingV2"), "PC1", new DateTime(2026, 3, 2), "amy", 8, 9);
+            var controller = new DeviceHistoryController(_fixture.Access, History(folder));
 
-            var history = _f.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 3, 1, 12, 0, 0), endDate = new DateTime(2026, 3, 2, 10, 0, 0) });
+            var history = _fixture.Call(controller, "Get:device/user-history", "teacher", new { deviceId = 1, startDate = new DateTime(2026, 3, 1, 12, 0, 0), endDate = new DateTime(2026, 3, 2, 10, 0, 0) });
 
             Assert.Equal("amy", (string)Assert.Single(history["data"]["userLogonTimes"])["username"]);
         }
@@ -220,17 +220,17 @@ namespace Product.Tests.Server
         public void UnusedDevices_AreTheSeenDevicesWithoutALogonInTheirComputerLogs()
         {
             var now = DateTime.UtcNow;
-            _f.Amy.Status = StatusType.Online;
-            _f.Clients.All.Add(new TestClient { ID = 2, ComputerName = "PC2", UserName = "No User Logged On", Status = StatusType.Online });
-            _f.Clients.All.Add(new TestClient { ID = 3, ComputerName = "PC3", UserName = "No User Logged On", Status = StatusType.Online });
-            _f.Clients.Members = g => _f.Clients.All;
-            var folder = WriteComputerLog(Path.Combine(_f.Folder, "ComputerLoggingV2"), "PC3", now.Date.AddDays(-2), "bob", 10, 11);
+            _fixture.Amy.Status = StatusType.Online;
+            _fixture.Clients.All.Add(new TestClient { ID = 2, ComputerName = "PC2", UserName = "No User Logged On", Status = StatusType.Online });
+            _fixture.Clients.All.Add(new TestClient { ID = 3, ComputerName = "PC3", UserName = "No User Logged On", Status = StatusType.Online });
+            _fixture.Clients.Members = g => _fixture.Clients.All;
+            var folder = WriteComputerLog(Path.Combine(_fixture.Folder, "ComputerLoggingV2"), "PC3", now.Date.AddDays(-2), "bob", 10, 11);
             var time = new GarneRo.Core.TimeProvider();
             var history = History(folder);
-            var controller = new DeviceStatsController(new global::Server.Services.Stats.DeviceStorageService(), _f.Access, null, time, _f.Clients,
-                new ClientsWithLogonTrailProvider(_f.Access, new CachingDeviceLastInUseProvider(new DeviceLastInUseProvider(history, time), time)));
+            var controller = new DeviceStatsController(new global::Server.Services.Stats.DeviceStorageService(), _fixture.Access, null, time, _fixture.Clients,
+                new ClientsWithLogonTrailProvider(_fixture.Access, new CachingDeviceLastInUseProvider(new DeviceLastInUseProvider(history, time), time)));
 
-            var count = _f.Call(controller, "Get:stats/unused-devices-count", "teacher", new { days = 7 });
+            var count = _fixture.Call(controller, "Get:stats/unused-devices-count", "teacher", new { days = 7 });
 
             Assert.Equal(1, (int)count["data"]["Count"]);
         }
@@ -240,13 +240,13 @@ namespace Product.Tests.Server
         {
             using (var shards = new ShardFolder())
             {
-                _f.Data.Groups.Add(new clsGroup(_f.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
+                _fixture.Data.Groups.Add(new clsGroup(_fixture.Data) { GroupNameAndType = new clsGroup.clsGroupNameAndType { GroupGUID = "ENTIRENETWORK", GroupName = "Entire Network", GroupType = GroupType.UserGroup } });
                 var db = new Database(new Session(shards.Create("s.sqlite")), 1, DateTime.Now);
                 var databases = new DatabaseAggregator(new List<IDatabase> { db });
-                var controller = new CaptureStatsController(new CaptureAggregatorService(databases, _f.Access, new global::Data.Core.Services.GroupService(db),
+                var controller = new CaptureStatsController(new CaptureAggregatorService(databases, _fixture.Access, new global::Data.Core.Services.GroupService(db),
                     new GarneRo.Core.TimeProvider(), new ServerDetailsService("LIC-1")));
 
-                var counts = (JObject)_f.Call(controller, "Post:stats/captures-grouping-count-with-granularity", "teacher",
+                var counts = (JObject)_fixture.Call(controller, "Post:stats/captures-grouping-count-with-granularity", "teacher",
                     new { grouping = "User", filters = new { }, granularity = "Month" })["data"];
 
                 Assert.Equal(new[] { "user1", "user2", "user3" }, counts.Properties().Select(p => p.Name).OrderBy(n => n));

@@ -16,20 +16,20 @@ namespace Product.Tests.Server
 {
     public class MessageHandlerTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         [Fact]
         public void ApplicationData_GroupsAndPolicyHashes_FollowTheData()
         {
-            var handlers = new ApplicationDataMessageHandler(_f.Data).GetMessageHandlers();
+            var handlers = new ApplicationDataMessageHandler(_fixture.Data).GetMessageHandlers();
             var groupsHash = handlers["GET_GROUPS_HASH"]("");
             var policyHash = handlers["GET_POLICY_HASH"]("");
 
-            Assert.Equal(_f.Data.Groups.GroupsMD5Hash, groupsHash);
-            Assert.Equal(_f.Data.Policies.PoliciesMD5Hash, policyHash);
-            _f.Data.Policies.Add(new clsPolicy { PolicyName = "Exams" });
+            Assert.Equal(_fixture.Data.Groups.GroupsMD5Hash, groupsHash);
+            Assert.Equal(_fixture.Data.Policies.PoliciesMD5Hash, policyHash);
+            _fixture.Data.Policies.Add(new clsPolicy { PolicyName = "Exams" });
             Assert.NotEqual(policyHash, handlers["GET_POLICY_HASH"](""));
             Assert.Equal(groupsHash, handlers["GET_GROUPS_HASH"](""));
         }
@@ -71,7 +71,7 @@ namespace Product.Tests.Server
         [Fact]
         public void SisImport_SourceIsCleverUntilCsvIsSaved()
         {
-            var path = Path.Combine(Directory.CreateDirectory(_f.Folder).FullName, "sisimport.json");
+            var path = Path.Combine(Directory.CreateDirectory(_fixture.Folder).FullName, "sisimport.json");
             var handlers = new SisImportService(path).GetMessageHandlers();
 
             Assert.Equal("Clever", handlers["SIS_IMPORT_SOURCE_CONFIGURATION"](""));
@@ -87,14 +87,14 @@ namespace Product.Tests.Server
                 (name, data, mode) => mode == ReadOrWrite.Read ? (files.TryGetValue(name, out var text) ? text : "") : files[name] = data,
                 "cleverconfiguration.dat", import);
             return new CleverService(new CleverClientProvider(), persister, injector, null,
-                () => _f.Data.Groups.CopyOfGroupList, () => _f.Rights.CopyOfConsoleAccessRightsList, import);
+                () => _fixture.Data.Groups.CopyOfGroupList, () => _fixture.Rights.CopyOfConsoleAccessRightsList, import);
         }
 
         [Fact]
         public void CleverRouter_SavedConfigurationIsReadBack_AndKeptInTheEncryptedFile()
         {
             var files = new Dictionary<string, string>();
-            var import = new SisImportService(Path.Combine(_f.Folder, "sisimport.json"));
+            var import = new SisImportService(Path.Combine(_fixture.Folder, "sisimport.json"));
             var handlers = new CleverMessageRouter(NewCleverService(files, import)).GetMessageHandlers();
 
             var config = JsonConvert.DeserializeObject<SisConfiguration>(handlers["CLEVER_RETRIEVE_ALL_CONFIGURATION"](""));

@@ -11,24 +11,24 @@ namespace Product.Tests.Server
 {
     public class RouteTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         [Fact]
         public void BoundRoutes_ListTheRoutesTheControllersBound_AndGoogleClassroomAnswersItsSetting()
         {
             var routes = new BoundRoutesService();
-            var bindings = new RequestBindings(null, null, routes, new RequestContextBuilder(new ConsoleUserSearch(_f.Rights, _f.Data.TaltetraSettings)), new Configuration());
-            _f.Data.TaltetraSettings.CloudGoogleClassroomEnabled = true;
+            var bindings = new RequestBindings(null, null, routes, new RequestContextBuilder(new ConsoleUserSearch(_fixture.Rights, _fixture.Data.TaltetraSettings)), new Configuration());
+            _fixture.Data.TaltetraSettings.CloudGoogleClassroomEnabled = true;
 
-            bindings.ImportRoutes(new GoogleClassroomController(_f.Data.TaltetraSettings));
+            bindings.ImportRoutes(new GoogleClassroomController(_fixture.Data.TaltetraSettings));
             bindings.ImportRoutes(new BoundRoutesController(routes));
 
-            var listed = ((JArray)_f.Call(new BoundRoutesController(routes), "Get:routes", "")["data"]).Select(r => (string)r).ToList();
+            var listed = ((JArray)_fixture.Call(new BoundRoutesController(routes), "Get:routes", "")["data"]).Select(r => (string)r).ToList();
             Assert.Contains("Get:google-classroom/enabled", listed);
             Assert.Contains("Get:routes", listed);
-            Assert.True((bool)_f.Call(new GoogleClassroomController(_f.Data.TaltetraSettings), "Get:google-classroom/enabled", "teacher")["data"]);
+            Assert.True((bool)_fixture.Call(new GoogleClassroomController(_fixture.Data.TaltetraSettings), "Get:google-classroom/enabled", "teacher")["data"]);
         }
     }
 }

@@ -12,9 +12,9 @@ namespace Product.Tests.Server
 {
     public class ServerEventTests : IDisposable
     {
-        private readonly ServerFixture _f = new ServerFixture();
+        private readonly ServerFixture _fixture = new ServerFixture();
 
-        public void Dispose() => _f.Dispose();
+        public void Dispose() => _fixture.Dispose();
 
         private class RunNow : ITaskRunner
         {
@@ -33,18 +33,18 @@ namespace Product.Tests.Server
             var dispatcher = new ServerEventDispatcher("LIC-1", new RunNow());
             var channel = new Channel();
             dispatcher.UseEventChannel(channel);
-            var lessons = new LessonsService(_f.Data.Groups, _f.Data.TaltetraSettings);
+            var lessons = new LessonsService(_fixture.Data.Groups, _fixture.Data.TaltetraSettings);
             Action<IEnumerable<string>> started = null;
             LessonEvents.RegisterLessonStarted(dispatcher, ref started);
             lessons.LessonStarted = started;
-            var controller = new ServerEventsController(dispatcher, _f.Access);
+            var controller = new ServerEventsController(dispatcher, _fixture.Access);
 
-            Assert.True((bool)_f.Call(controller, "Post:serverevents/lesson-started", "teacher", new { filterId = "f1", groupGuid = ServerFixture.GroupGuid })["success"]);
-            Assert.False((bool)_f.Call(controller, "Post:serverevents/lesson-started", "pupil", new { filterId = "f2", groupGuid = ServerFixture.GroupGuid })["success"]);
+            Assert.True((bool)_fixture.Call(controller, "Post:serverevents/lesson-started", "teacher", new { filterId = "f1", groupGuid = ServerFixture.GroupGuid })["success"]);
+            Assert.False((bool)_fixture.Call(controller, "Post:serverevents/lesson-started", "pupil", new { filterId = "f2", groupGuid = ServerFixture.GroupGuid })["success"]);
 
             lessons.OnLessonStarted(new[] { "other-group" });
             lessons.OnLessonStarted(new[] { ServerFixture.GroupGuid });
-            _f.Call(controller, "Post:serverevents/RemoveEventFilter", "teacher", new { filterId = "f1" });
+            _fixture.Call(controller, "Post:serverevents/RemoveEventFilter", "teacher", new { filterId = "f1" });
             lessons.OnLessonStarted(new[] { ServerFixture.GroupGuid });
 
             var sent = Assert.Single(channel.Sent);
