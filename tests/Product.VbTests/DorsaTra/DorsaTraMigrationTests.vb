@@ -8,10 +8,10 @@ Namespace DorsaTra
 
     <Collection("DorsaTra")>
     Public Class DorsaTraMigrationTests
-        Private ReadOnly f As DalFixture
+        Private ReadOnly m_Fixture As DalFixture
 
         Public Sub New(fixture As DalFixture)
-            f = fixture
+            m_Fixture = fixture
         End Sub
 
         Private Shared Function Sql(file As String, text As String) As Object
@@ -35,7 +35,7 @@ Namespace DorsaTra
 
         <Fact>
         Public Sub MigrateLocalILog_AndMigrateSharpData_CopyTheLegacyStore()
-            Dim folder = Path.Combine(f.Folder, "legacy-ilog")
+            Dim folder = Path.Combine(m_Fixture.Folder, "legacy-ilog")
             Directory.CreateDirectory(Path.Combine(folder, "Text"))
             Dim ilog = Path.Combine(folder, "Text", "TaltetraLogs.ilog")
             Dim common = "ID INTEGER, DateOfLog TEXT, TimeOfLog TEXT, User INTEGER, Computer INTEGER"
@@ -73,10 +73,10 @@ Namespace DorsaTra
         <Fact>
         Public Sub MigrateiLog2Data_LinksUntaggedLogsToTheEntireNetworkGroup()
             ' A folder without a group store, whose catalogue lists the running warehouse's datasources.
-            Dim folder = Path.Combine(f.Folder, "legacy-ilog2")
+            Dim folder = Path.Combine(m_Fixture.Folder, "legacy-ilog2")
             Directory.CreateDirectory(Path.Combine(folder, "text"))
-            File.Copy(Path.Combine(f.Folder, "text", "cata.logs"), Path.Combine(folder, "text", "cata.logs"))
-            Dim store = Path.Combine(f.Folder, "text", "Default.sqlite")
+            File.Copy(Path.Combine(m_Fixture.Folder, "text", "cata.logs"), Path.Combine(folder, "text", "cata.logs"))
+            Dim store = Path.Combine(m_Fixture.Folder, "text", "Default.sqlite")
             Sql(store, "INSERT INTO ApplicationLogs (DateOfRecord, Hostname, User, Path) VALUES ('2025-10-01 09:00:00', 'pc0', 'untagged', 'old.exe')")
             Assert.True(Run(folder, Sub(m) m.MigrateiLog2Data()).Succeeded)
             Dim entireNetwork = Sql(Path.Combine(folder, "groupData.iLogData"), "SELECT ID FROM Groups WHERE GroupGuid = 'ENTIRENETWORK'")

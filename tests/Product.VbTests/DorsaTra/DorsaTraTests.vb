@@ -57,32 +57,32 @@ Namespace DorsaTra
 
     <Collection("DorsaTra")>
     Public Class DorsaTraTests
-        Private ReadOnly f As DalFixture
+        Private ReadOnly m_Fixture As DalFixture
 
         Public Sub New(fixture As DalFixture)
-            f = fixture
+            m_Fixture = fixture
         End Sub
 
         <Fact>
         Public Sub DALStartup_PreparesAFreshFolder()
             For Each name In {"favData.iLogData", "groupData.iLogData", "sharpData.iLogData", Path.Combine("text", "Default.sqlite"), "DataAccessLog.log"}
-                Assert.True(File.Exists(Path.Combine(f.Folder, name)), name)
+                Assert.True(File.Exists(Path.Combine(m_Fixture.Folder, name)), name)
             Next
-            Assert.NotNull(f.Proxy.iLogQueryAccess)
-            Assert.NotNull(f.Proxy.BackupManager)
-            Assert.Equal(30, f.Proxy.ArchiveManager.DaysInterval)
+            Assert.NotNull(m_Fixture.Proxy.iLogQueryAccess)
+            Assert.NotNull(m_Fixture.Proxy.BackupManager)
+            Assert.Equal(30, m_Fixture.Proxy.ArchiveManager.DaysInterval)
             ' Favourites, Confide issues and the iLog2 groups each queue an upgrade of the old stores.
-            Assert.Equal(3, f.Proxy.EventLog.FetchEvents(Of UpgradeStartedEvent)().Count())
+            Assert.Equal(3, m_Fixture.Proxy.EventLog.FetchEvents(Of UpgradeStartedEvent)().Count())
         End Sub
 
         ''' <summary>Reads client log text (fields split by character 1) as the server does and stores each log under a new common id.</summary>
         Private Sub AddLogs(user As String, day As String, ParamArray rawLogs As String())
-            For Each log In f.Proxy.iLogDataAccess.CreateLogDTOObject(String.Join(ChrW(2), rawLogs), "", "")
+            For Each log In m_Fixture.Proxy.iLogDataAccess.CreateLogDTOObject(String.Join(ChrW(2), rawLogs), "", "")
                 log.Username = user
                 log.TodaysDate = day
-                log.CommonLogId = f.Proxy.iLogDataAccess.CreateCommonLogRowId()
-                f.Proxy.iLogDataAccess.AddNewLog(log)
-                f.Proxy.iLogDataAccess.CreateGroupToCommonIdLinkRecords(log.CommonLogId, {New ClientLogGroup("lab", "Lab", ApplicationDataDLL.LogGroupType.UserGroup, 7)}.ToList())
+                log.CommonLogId = m_Fixture.Proxy.iLogDataAccess.CreateCommonLogRowId()
+                m_Fixture.Proxy.iLogDataAccess.AddNewLog(log)
+                m_Fixture.Proxy.iLogDataAccess.CreateGroupToCommonIdLinkRecords(log.CommonLogId, {New ClientLogGroup("lab", "Lab", ApplicationDataDLL.LogGroupType.UserGroup, 7)}.ToList())
             Next
         End Sub
 
@@ -97,9 +97,9 @@ Namespace DorsaTra
                     Raw("LogType=2", "ComputerName=pc1", "DateTimeStamp=10:16:00", "WebsiteURL=http://example.org/"),
                     Raw("LogType=-1", "ComputerName=pc1"))
             AddLogs("bob", "2026-03-05", Raw("LogType=0", "ComputerName=pc2", "DateTimeStamp=09:00:00", "PathNameOfExe=C:\apps\notepad.exe"))
-            Dim q = f.Proxy.iLogQueryAccess
+            Dim q = m_Fixture.Proxy.iLogQueryAccess
             Dim appQuery = Function() q.GetFullApplicationLogAsync(New DTO.LogViewerQuery With {.DateStart = #2026-03-04#, .DateEnd = #2026-03-04#, .User = "ann"}, 10)
-            f.Flush(appQuery, 1)
+            m_Fixture.Flush(appQuery, 1)
 
             Assert.Equal({"ann"}, q.GetUsersForDate("2026-03-04", Nothing).Result.Cast(Of DistinctUsername).Select(Function(u) u.Username))
             Dim apps = appQuery().Result.Cast(Of ApplicationResult).ToList()
@@ -115,12 +115,12 @@ Namespace DorsaTra
                     Raw("LogType=2", "ComputerName=pc10", "DateTimeStamp=14:01:00", "WebsiteURL=http://news.example/"),
                     Raw("LogType=4", "ComputerName=pc10", "DateTimeStamp=14:02:00", "DocumentTitle=map.pdf", "PrinterName=Library", "PrintoutCopies=1", "PrintoutPages=1"),
                     Raw("LogType=5", "ComputerName=pc10", "DateTimeStamp=14:03:00", "DeletedFileName=C:\temp\old.txt"))
-            f.Proxy.iLogDataAccess.AddNewSecurityLog(New DTO.SecurityLog(String.Join(ChrW(1), {"1", "kay", "pc10", "logon"})))
-            Dim q = f.Proxy.iLogQueryAccess
+            m_Fixture.Proxy.iLogDataAccess.AddNewSecurityLog(New DTO.SecurityLog(String.Join(ChrW(1), {"1", "kay", "pc10", "logon"})))
+            Dim q = m_Fixture.Proxy.iLogQueryAccess
             Dim logonOf = Function() q.GetDistinctUserLogUsersAsync().Result.Cast(Of SecurityLogResult).SingleOrDefault(Function(r) r.Username = "kay")
             ' The group links are stored apart from the logs: wait until the group's day lists them, and for the logon.
             Dim groupDay = Function() q.GetAllDataForGroupAndDate(7, day, 100).ContinueWith(Function(t) t.Result.Where(Function(r) CType(r, UserDataAllLogResult).Username = "kay"))
-            f.Flush(groupDay, 4)
+            m_Fixture.Flush(groupDay, 4)
             DalFixture.WaitFor(Function() logonOf() IsNot Nothing)
 
             Dim userDay = Function() q.GetAllDataForUserAndDate(day, "pc10", "kay", Nothing)
@@ -144,10 +144,10 @@ Namespace DorsaTra
         Public Sub Reports_CountTopApplicationsAndSerialise()
             Dim launch = Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:00:00", "PathNameOfExe=word.exe")
             AddLogs("dan", "2026-04-01", launch, launch, Raw("LogType=0", "ComputerName=pc3", "DateTimeStamp=08:30:00", "PathNameOfExe=paint.exe"))
-            Dim r = f.Proxy.iLogReportAccess
+            Dim r = m_Fixture.Proxy.iLogReportAccess
             ' Parameters: database, user, computer, start date, start time, end date, end time, custom value.
             Dim request = Function() New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-04-01", "", "", "", ""}), 0, "")
-            f.Flush(Function() r.PerformReport(request()), 2)
+            m_Fixture.Flush(Function() r.PerformReport(request()), 2)
 
             Assert.Equal("Opened" & ChrW(1) & "Path" & ChrW(2) & "2" & ChrW(1) & "word.exe" & ChrW(2) & "1" & ChrW(1) & "paint.exe", r.PerformReportToString(request()).Result)
             Assert.Empty(r.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "dan", "", "2026-04-02", "", "", "", ""}), 0, "")).Result)
@@ -159,26 +159,26 @@ Namespace DorsaTra
         Public Sub ViolationCountBySeverity_CountsAndListsTheViolations()
             Dim violation = Function(time As String, reason As String, severity As Integer) Raw("LogType=3", "ComputerName=pc11", "DateTimeStamp=" & time, "ViolationReason=" & reason, "ViolationSeverityLevel=" & severity)
             AddLogs("ola", "2026-07-01", violation("09:00:00", "game", 2), violation("09:05:00", "game", 2), violation("09:10:00", "chat", 1))
-            Dim r = f.Proxy.iLogReportAccess
+            Dim r = m_Fixture.Proxy.iLogReportAccess
             Dim request = Function(custom As String, extended As Boolean) New DTO.ReportRequest(LogViewerReportType.ViolationCountBySeverity, String.Join(ChrW(1), {"", "ola", "", "2026-07-01", "", "", "", custom}), 0, "", extended)
-            f.Flush(Function() r.PerformReport(request("", True)), 3)
+            m_Fixture.Flush(Function() r.PerformReport(request("", True)), 3)
 
             Assert.Equal({"2 Severe", "1 Moderate"}, r.PerformReport(request("", False)).Result.Cast(Of TopViolationsSeverity).Select(Function(v) v.Total & " " & v.Severity.ToString()))
             Assert.Equal({"09:00:00", "09:05:00"}, r.PerformReport(request("Severe", True)).Result.Cast(Of ExtendedViolation).Select(Function(v) v.TimeOfLog).OrderBy(Function(t) t))
-            Assert.Equal({"chat", "game", "game"}, f.Proxy.iLogQueryAccess.GetDistinctViolationsForDetailsAsync("2026-07-01", "ola", 7).Result.Cast(Of ViolationSummaryResult).Select(Function(v) v.Reason).OrderBy(Function(t) t))
-            Assert.Equal(2, f.Proxy.iLogQueryAccess.GetViolationSessionHistoryForUser("2026-07-01", "pc11", "ola", Nothing, 2).Result.Count())
+            Assert.Equal({"chat", "game", "game"}, m_Fixture.Proxy.iLogQueryAccess.GetDistinctViolationsForDetailsAsync("2026-07-01", "ola", 7).Result.Cast(Of ViolationSummaryResult).Select(Function(v) v.Reason).OrderBy(Function(t) t))
+            Assert.Equal(2, m_Fixture.Proxy.iLogQueryAccess.GetViolationSessionHistoryForUser("2026-07-01", "pc11", "ola", Nothing, 2).Result.Count())
         End Sub
         <Fact>
         Public Sub UpdateData_ChangesTheViolationFoundByItsRecordId()
             AddLogs("cat", "2026-04-02", Raw("LogType=3", "ComputerName=pc4", "DateTimeStamp=11:00:00", "ViolationReason=game", "ViolationSeverityLevel=2"))
-            Dim q = f.Proxy.iLogQueryAccess
+            Dim q = m_Fixture.Proxy.iLogQueryAccess
             Dim query = Function() q.GetDistinctViolationsForDetailsAsync(New DTO.LogViewerQuery With {.DateStart = #2026-04-02#, .DateEnd = #2026-04-02#, .User = "cat"})
-            f.Flush(query, 1)
+            m_Fixture.Flush(query, 1)
             Dim found = CType(Assert.Single(query().Result), ViolationSummaryResult)
             Assert.Equal("game", found.Reason)
             Assert.Equal(0, found.VioStatus)
 
-            f.Proxy.iLogUpdateAccess.UpdateData(New UpdateDataRequest With {.ID = {found.RecordID, "no-dot"}.ToList(), .Table = "ViolationLogs", .Parameters = New Dictionary(Of String, Object) From {{"ViolationStatus", 4}}})
+            m_Fixture.Proxy.iLogUpdateAccess.UpdateData(New UpdateDataRequest With {.ID = {found.RecordID, "no-dot"}.ToList(), .Table = "ViolationLogs", .Parameters = New Dictionary(Of String, Object) From {{"ViolationStatus", 4}}})
             Dim until = DateTime.Now.AddSeconds(10)
             While CType(query().Result.Single(), ViolationSummaryResult).VioStatus <> 4 AndAlso DateTime.Now < until
                 Threading.Thread.Sleep(50)
@@ -187,7 +187,7 @@ Namespace DorsaTra
         End Sub
         <Fact>
         Public Sub Groups_AndSharp_AreStoredThroughTheirRepositories()
-            Dim groups = f.Proxy.GroupsDataAccess
+            Dim groups = m_Fixture.Proxy.GroupsDataAccess
             groups.AddOrUpdateIfExists(New ClientLogGroup("g-1", "Year 7", ApplicationDataDLL.LogGroupType.UserGroup))
             groups.AddOrUpdateIfExists(New ClientLogGroup("g-1", "Year 8", ApplicationDataDLL.LogGroupType.UserGroup))
             Dim stored = Assert.Single(groups.GetGroupListForGuidAndName({"g-1"}.ToList(), New List(Of String)))
@@ -196,7 +196,7 @@ Namespace DorsaTra
             groups.Remove(stored)
             Assert.Empty(groups.GetGroupListForGuidAndName({"g-1"}.ToList(), {"Year 8"}.ToList()))
 
-            Dim sharp = f.Proxy.SharpDataAccess
+            Dim sharp = m_Fixture.Proxy.SharpDataAccess
             sharp.AddUser("teacher")
             Dim issue As New ApplicationDataDLL.clsTaltetraSettings.clsSharpIssue With {.issue = "bullying", .contact = "pupil", .severity = 1, .assignto = "teacher", .UTCDateReported = DateTime.UtcNow}
             sharp.ReportIssue(TaltetraCommon.clsXMLSerialise.Serialise(issue, Nothing))
@@ -210,7 +210,7 @@ Namespace DorsaTra
         End Sub
         <Fact>
         Public Sub Groups_RenamedBack_StoreTheFirstNameAgain()
-            Dim groups = f.Proxy.GroupsDataAccess
+            Dim groups = m_Fixture.Proxy.GroupsDataAccess
             For Each name In {"Year 7", "Year 8", "Year 7"}
                 groups.AddOrUpdateIfExists(New ClientLogGroup("g-2", name, ApplicationDataDLL.LogGroupType.UserGroup))
             Next
@@ -218,16 +218,16 @@ Namespace DorsaTra
         End Sub
         <Fact>
         Public Sub DoBackupNow_ArchivesTheStores_ThenExpiresOldImageFolders()
-            Dim images = Path.Combine(f.Folder, "Images")
+            Dim images = Path.Combine(m_Fixture.Folder, "Images")
             Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-40).ToString("yyyy-MM-dd")))
             Directory.CreateDirectory(Path.Combine(images, DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd")))
-            Dim refreshed = f.VideosRefreshed
-            f.Proxy.BackupManager.DoBackupNow()
-            DalFixture.WaitFor(Function() f.VideosRefreshed > refreshed)
+            Dim refreshed = m_Fixture.VideosRefreshed
+            m_Fixture.Proxy.BackupManager.DoBackupNow()
+            DalFixture.WaitFor(Function() m_Fixture.VideosRefreshed > refreshed)
 
-            Dim backup = Assert.Single(f.Proxy.EventLog.FetchEvents(Of BackupOperationEvent)())
+            Dim backup = Assert.Single(m_Fixture.Proxy.EventLog.FetchEvents(Of BackupOperationEvent)())
             Assert.True(backup.Succeeded)
-            Dim zip = Path.Combine(f.Folder, "Backup", backup.Filename)
+            Dim zip = Path.Combine(m_Fixture.Folder, "Backup", backup.Filename)
             Using archive = IO.Compression.ZipFile.OpenRead(zip)
                 Dim names = archive.Entries.Select(Function(e) e.Name).ToList()
                 Assert.Equal(4, names.Count)
@@ -242,9 +242,9 @@ Namespace DorsaTra
         Public Sub PerformExpiry_DropsLogsPastRetention_ThenVacuums()
             AddLogs("pat", DateTime.Now.AddDays(-45).ToString("yyyy-MM-dd"), Raw("LogType=0", "ComputerName=pc12", "DateTimeStamp=10:00:00", "PathNameOfExe=old.exe"))
             AddLogs("pat", DateTime.Now.ToString("yyyy-MM-dd"), Raw("LogType=0", "ComputerName=pc12", "DateTimeStamp=00:00:01", "PathNameOfExe=new.exe"))
-            Dim patLogs = Function() CType(f.Proxy.iLogReportAccess.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "pat", "", DateTime.Now.AddDays(-60).ToString("yyyy-MM-dd"), "", DateTime.Now.ToString("yyyy-MM-dd"), "23:59:59", ""}), 0, "")), Task(Of IEnumerable(Of Object)))
-            f.Flush(patLogs, 2)
-            Dim backup = f.Proxy.BackupManager
+            Dim patLogs = Function() CType(m_Fixture.Proxy.iLogReportAccess.PerformReport(New DTO.ReportRequest(LogViewerReportType.TopApplications, String.Join(ChrW(1), {"", "pat", "", DateTime.Now.AddDays(-60).ToString("yyyy-MM-dd"), "", DateTime.Now.ToString("yyyy-MM-dd"), "23:59:59", ""}), 0, "")), Task(Of IEnumerable(Of Object)))
+            m_Fixture.Flush(patLogs, 2)
+            Dim backup = m_Fixture.Proxy.BackupManager
             Dim vacuumed As DataAccessLayer.Models.QueueObjects.DataOperations.Vacuum.VacuumResult = Nothing
             Dim original = backup.VacuumCompleteCallback
             backup.VacuumCompleteCallback = Sub(result)
@@ -263,7 +263,7 @@ Namespace DorsaTra
         End Sub
         <Fact>
         Public Sub MigrateFavoritesData_CopiesTheLegacyFavourites()
-            Dim folder = Path.Combine(f.Folder, "legacy")
+            Dim folder = Path.Combine(m_Fixture.Folder, "legacy")
             Directory.CreateDirectory(Path.Combine(folder, "Text"))
             Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(folder, "Text", "TaltetraLogs.ilog"))
                 c.Open()
@@ -289,7 +289,7 @@ Namespace DorsaTra
         End Sub
         <Fact>
         Public Sub Favourites_AddListAndRemove_SignalTheGlobalList()
-            Dim favs = f.Proxy.FavoritesDataAccess
+            Dim favs = m_Fixture.Proxy.FavoritesDataAccess
             Dim signalled As List(Of ApplicationDataDLL.FavouritesData.Favourite_Data) = Nothing
             AddHandler favs.UpdateClients, Sub(g) signalled = g
             Dim raw = Function(type As ApplicationDataDLL.FavouritesData.Favourite_Type, browser As Browser_Type) TaltetraCommon.clsXMLSerialise.Serialise(New ApplicationDataDLL.FavouritesData.Favourite_Data With {
@@ -310,16 +310,16 @@ Namespace DorsaTra
         Public Sub ArchiveNow_SendsNewLogsToANewDatasource()
             Dim active = False
             WarehouseLogs.WHLLayer.SubscribeToDatasourceBecomeActiveEvent(Sub() active = True)
-            f.Proxy.ArchiveManager.ArchiveNow()
+            m_Fixture.Proxy.ArchiveManager.ArchiveNow()
             DalFixture.WaitFor(Function() active)
-            Dim archived = Assert.Single(f.Proxy.EventLog.FetchEvents(Of ArchiveCompletedEvent)())
-            Assert.Equal(f.Folder, Path.GetDirectoryName(archived.FilePath))
-            Assert.True(f.Proxy.ArchiveManager.LastArchiveTime > DateTime.Now.AddMinutes(-1))
+            Dim archived = Assert.Single(m_Fixture.Proxy.EventLog.FetchEvents(Of ArchiveCompletedEvent)())
+            Assert.Equal(m_Fixture.Folder, Path.GetDirectoryName(archived.FilePath))
+            Assert.True(m_Fixture.Proxy.ArchiveManager.LastArchiveTime > DateTime.Now.AddMinutes(-1))
 
             AddLogs("hal", "2026-05-01", Raw("LogType=0", "ComputerName=pc5", "DateTimeStamp=12:00:00", "PathNameOfExe=maps.exe"))
-            Dim q = f.Proxy.iLogQueryAccess
+            Dim q = m_Fixture.Proxy.iLogQueryAccess
             Dim query = Function() q.GetFullApplicationLogAsync(New DTO.LogViewerQuery With {.DateStart = #2026-05-01#, .DateEnd = #2026-05-01#, .User = "hal"}, 10)
-            f.Flush(query, 1)
+            m_Fixture.Flush(query, 1)
             Assert.Equal("maps.exe", CType(Assert.Single(query().Result), ApplicationResult).Path)
             Using c As New System.Data.SQLite.SQLiteConnection("Data Source=" & archived.FilePath)
                 c.Open()
@@ -340,8 +340,8 @@ Namespace DorsaTra
             AddLogs("ian", "2026-05-02",
                     Raw("LogType=4", "ComputerName=pc6", "DateTimeStamp=13:00:00", "DocumentTitle=essay.docx", "PrinterName=Lab", "PrintoutCopies=2", "PrintoutPages=3"),
                     Raw("LogType=4", "ComputerName=pc7", "DateTimeStamp=13:05:00", "DocumentTitle=notes.txt", "PrinterName=Lab", "PrintoutCopies=1", "PrintoutPages=1"))
-            Dim q = f.Proxy.iLogQueryAccess
-            f.Flush(Function() q.GetPrintSummary("2026-05-02", {7}.ToList()), 2)
+            Dim q = m_Fixture.Proxy.iLogQueryAccess
+            m_Fixture.Flush(Function() q.GetPrintSummary("2026-05-02", {7}.ToList()), 2)
 
             Assert.Equal(2, q.GetPrintSummary("2026-05-02", Nothing).Result.Count())
             Dim onPc6 = CType(Assert.Single(q.GetPrintSummary("2026-05-02" & ChrW(2) & "comp" & ChrW(2) & "pc6,pc8", {7}.ToList()).Result), PrintSummaryResult)
