@@ -56,14 +56,14 @@ namespace utils
         string filenameFullLogPath;
         private void CreateFileName()
         {
-            string thing = "Client";
+            string clientOrServer = "Client";
             if (Application.ExecutablePath.ToLowerInvariant().Contains("server"))
             {
-                thing = "Server"; 
+                clientOrServer = "Server"; 
             }
 
             DateTime now = DateTime.Today; // new day every day for log-filename
-            filenameFullLogPath = String.Format("{0}_{1}.log", Path.Combine(Log.LogRoot, "taltetra" + thing) + "_" + _FileName, now.ToString("yyyy-MM-dd"));
+            filenameFullLogPath = String.Format("{0}_{1}.log", Path.Combine(Log.LogRoot, "taltetra" + clientOrServer) + "_" + _FileName, now.ToString("yyyy-MM-dd"));
         }
 
         public void WriteLn(LogLevel level, string format, params object[] args)
