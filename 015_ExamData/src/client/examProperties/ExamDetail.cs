@@ -217,7 +217,7 @@ namespace examdata.client.examProperties
             int ret = 0;
             if (IsMarkLater)
             {
-                return -2;
+                return StaticValues.MARK_NEEDSMARKING;
             }
             foreach (uint storeID in questionsStoreIndexIds)
             {
@@ -225,7 +225,7 @@ namespace examdata.client.examProperties
                 if (myQuestion != null && myQuestion.answerDetail != null)
                 {
                     int tmp = myQuestion.answerDetail.mark();
-                    if (tmp != -2 && tmp != -1)
+                    if (tmp != StaticValues.MARK_NEEDSMARKING && tmp != StaticValues.MARK_UNANSWERED)
                     {
                         ret += tmp;
                     }

@@ -66,7 +66,7 @@ namespace examdata.client.examProperties.answers
         {
             // This question will be manually marked
             if (this.MarkLater)
-                return -2;
+                return StaticValues.MARK_NEEDSMARKING;
 
             int correctKeywordInAnswer = 0;
 
