@@ -282,7 +282,7 @@ namespace ClientExam
         private void ThreadedRecalcExamTime(object obj)
         {
             int examTime = _exam.TimeAllowed;
-            if (examTime != -1)
+            if (examTime != examdata.StaticValues.TIMING_UNLIMITED_RECORD)
             {
                 int timeForQuests = ExamDetail.getTotalQuestionTimesForExam(_exam);
                 if (examTime < timeForQuests)

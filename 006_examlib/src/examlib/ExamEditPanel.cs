@@ -103,7 +103,7 @@ namespace examlib
 		private void setupTimingButtons(int TimeAllowed)
 		{
 			this.numTimeAllowed.Enabled = false;
-			if (TimeAllowed == -1)
+			if (TimeAllowed == StaticValues.TIMING_UNLIMITED_RECORD)
 			{
 				TimingState = State.UNLIMIT;
 				btnTiming.Text = ClientShell.getLanguagePhrase("Unlimited Time");

@@ -132,7 +132,7 @@ namespace examlib.UserControls
         /// </summary>
         private void setupTimingDisplay(int TimeAllowed)
         {
-            if (TimeAllowed == -1)
+            if (TimeAllowed == examdata.StaticValues.TIMING_UNLIMITED_RECORD)
             {
                 TimingState = State.UNLIMIT;
                 btnTiming.Text = ClientShell.getLanguagePhrase("Unlimited Time"); 

@@ -116,7 +116,7 @@ namespace examdata.client.examProperties
         public string Computer { get; set; }
 
         private int timeTaken = 0;
-        private int _timeAllowed = -1;
+        private int _timeAllowed = StaticValues.TIMING_UNLIMITED_RECORD;
 
         public int TimeAllowed
         {
@@ -136,12 +136,12 @@ namespace examdata.client.examProperties
             foreach (uint storeID in exam.questionsStoreIndexIds)
             {
                 int tmp = exam.massStore.getQuestion(storeID).answerDetail.TimeAllowed;
-                if (tmp != -1)
+                if (tmp != StaticValues.TIMING_UNLIMITED_RECORD)
                 {
                     returntime += tmp;
                 }
             }
-            if (returntime == 0) returntime = -1;
+            if (returntime == 0) returntime = StaticValues.TIMING_UNLIMITED_RECORD;
             return returntime;
         }
 
