@@ -22,7 +22,6 @@ Partial Public Class frmCollectFile
     Dim m_DownloadsLocation As String = "" 'member
     Dim m_DownloadsLocationOther As String = "" 'member
     Dim m_NumOfClients As Integer = NumOfClients
-    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     Public Sub New()
 
@@ -148,11 +147,7 @@ Partial Public Class frmCollectFile
 
             Dim bmp As Bitmap = My.Resources.action_collect_file
             scaleIcon(bmp, 0.5, Me.Icon)
-            Dim hIcon As IntPtr = My.Resources.send_file.GetHicon
-            Using tmpIcon As Icon = Icon.FromHandle(hIcon)
-                Me.Icon = CType(tmpIcon.Clone(), Icon)
-            End Using
-            DestroyIcon(hIcon)
+            Me.Icon = IconFromBitmap(My.Resources.send_file)
 
             MessageBoxEx.EnableGlass = False
 

@@ -64,19 +64,25 @@ Module modMain
                     ' Draws one pixel past the target on each axis so the scaled image reaches the
                     ' right and bottom edges.
                     g.DrawImage(thisbitmap, 0, 0, newbitmap.Width + 1, newbitmap.Height + 1)
-                    ' The HICON created here is copied into an icon that owns its own handle,
-                    ' and the original HICON is then destroyed.
-                    Dim hIcon As IntPtr = newbitmap.GetHicon()
-                    Using tempIcon As Icon = Icon.FromHandle(hIcon)
-                        TargetIcon = CType(tempIcon.Clone(), Icon)
-                    End Using
-                    DestroyIcon(hIcon)
+                    TargetIcon = IconFromBitmap(newbitmap)
 
 
                 End Using
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The HICON made from the bitmap is copied into an icon that owns its own handle, and the
+    ''' original HICON is then destroyed.
+    ''' </summary>
+    Public Function IconFromBitmap(ByVal bmp As Bitmap) As Icon
+        Dim hIcon As IntPtr = bmp.GetHicon()
+        Using tempIcon As Icon = Icon.FromHandle(hIcon)
+            IconFromBitmap = CType(tempIcon.Clone(), Icon)
+        End Using
+        DestroyIcon(hIcon)
+    End Function
 
 
     Public Sub Main()
