@@ -155,7 +155,7 @@ Partial Public Class FrmLogViewerMain
         For Each n In tvViolations.Nodes
             sLine = ""
             For Each c As DevComponents.AdvTree.Cell In n.Cells
-                sLine = sLine & CsvCell(c.Text) & ","
+                sLine = sLine & CsvField(c.Text) & ","
 
             Next
             sLines.Add(sLine)
@@ -178,7 +178,7 @@ Partial Public Class FrmLogViewerMain
         For Each n In tvPrintouts.Nodes
             sLine = ""
             For Each c As DevComponents.AdvTree.Cell In n.Cells
-                sLine = sLine & CsvCell(c.Text) & ","
+                sLine = sLine & CsvField(c.Text) & ","
 
             Next
             sLines.Add(sLine)
@@ -244,7 +244,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvWindows.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -259,7 +259,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvWebsites.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -274,7 +274,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvApplications.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -289,7 +289,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvPrintouts.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -304,7 +304,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvDeletedFiles.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -319,7 +319,7 @@ Partial Public Class FrmLogViewerMain
             For Each n As Node In tvViolations.Nodes
                 Dim sLine As String = ""
                 For Each c As DevComponents.AdvTree.Cell In n.Cells
-                    sLine = sLine & CsvCell(c.Text) & ","
+                    sLine = sLine & CsvField(c.Text) & ","
 
                 Next
                 sLines.Add(sLine)
@@ -509,14 +509,6 @@ Partial Public Class FrmLogViewerMain
             Throw New ArgumentException("The logged address is not a web address.", "p_Address")
         End If
         Return siteUri
-    End Function
-
-    Private Function CsvCell(p_Text As String) As String
-        Dim text As String = If(p_Text, "")
-        If text.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then
-            Return text
-        End If
-        Return """" & text.Replace("""", """""") & """"
     End Function
 
 End Class

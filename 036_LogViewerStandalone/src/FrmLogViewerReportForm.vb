@@ -413,12 +413,6 @@ Public Class FrmLogViewerReportForm
         End If
     End Sub
 
-    Private Function CsvField(strValue As String) As String
-        If strValue Is Nothing Then Return ""
-        If strValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return strValue
-        Return """" & strValue.Replace("""", """""") & """"
-    End Function
-
     ''' <summary>
     ''' This handler is attached in the constructor with AddHandler, not with Handles. It tells the
     ''' main form that the report form has closed.

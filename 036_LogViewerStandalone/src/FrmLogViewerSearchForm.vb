@@ -373,11 +373,6 @@ Public Class frmLogViewerSearchForm
 
     End Sub
 
-    Private Function CsvField(ByVal value As String) As String
-        If value Is Nothing OrElse value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
-        Return """" & value.Replace("""", """""") & """"
-    End Function
-
     Private Sub ComboBox_searchIn_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox_searchIn.SelectedIndexChanged
 
     End Sub

@@ -161,4 +161,14 @@ Module modMain
         End Try
     End Function
 
+    ''' <summary>
+    ''' One CSV field: text holding a comma, quote or line break is quoted, its quotes doubled;
+    ''' Nothing gives "".
+    ''' </summary>
+    Public Function CsvField(ByVal value As String) As String
+        If value Is Nothing Then Return ""
+        If value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
+    End Function
+
 End Module
