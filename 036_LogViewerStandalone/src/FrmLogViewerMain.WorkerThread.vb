@@ -288,16 +288,11 @@ Partial Public Class FrmLogViewerMain
             Catch
             End Try
             Try
-                InvokeLabel.BeginInvoke(New MethodInvoker(AddressOf OperationFailedUI))
+                HideWaitForm()
             Catch
             End Try
         End Try
 
-    End Sub
-
-    Private Sub OperationFailedUI()
-        m_GettingUsersForDate = False
-        HideWaitForm()
     End Sub
 
     Private Sub UpdateLogDatesUI(ByVal lstLogDates As List(Of String))
