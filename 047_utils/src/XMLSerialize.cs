@@ -235,10 +235,12 @@ namespace utils
                 try
                 {
                     XmlSerializer xmlSerializer = new XmlSerializer(t);
-                    TextReader txtReader = new StreamReader(File);
-                    object obj = xmlSerializer.Deserialize(txtReader);
-                    txtReader.Close();
-                    return obj;
+                    using (TextReader txtReader = new StreamReader(File))
+                    {
+                        object obj = xmlSerializer.Deserialize(txtReader);
+                        txtReader.Close();
+                        return obj;
+                    }
                 }
                 catch (InvalidOperationException eIO)
                 {

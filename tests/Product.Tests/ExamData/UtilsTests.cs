@@ -60,6 +60,8 @@ namespace Product.Tests.ExamData
 
                 File.WriteAllText(Path.Combine(dir, "bad.xml"), "<not-a-list");
                 Assert.Throws<InvalidFileException>(() => XMLSerialize.FileDeserialize(Path.Combine(dir, "bad.xml"), typeof(List<string>), false, false));
+                // the unreadable file is not left open: a backup copies back over it
+                File.Copy(Path.Combine(dir, "False_False.xml"), Path.Combine(dir, "bad.xml"), true);
                 // an encrypted file read back as compressed does not decompress
                 Assert.Null(XMLSerialize.FileDeserialize(Path.Combine(dir, "True_False.xml"), typeof(List<string>), true, true));
             }
