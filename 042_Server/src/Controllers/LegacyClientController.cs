@@ -133,7 +133,7 @@ namespace Server.Controllers
         }
 
         [ConnectionServicePost("client/SetThumbnailSize")]
-        public ApiResponse SetThumbnailSize(ThumbnailSize[] thumbnailSizeMessage)
+        public ApiResponse SetThumbnailSize(RequestContext context, ThumbnailSize[] thumbnailSizeMessage)
         {
             var taskList = new List<Task>();
             var responses = new ConcurrentList<ApiResponse>();
@@ -141,6 +141,17 @@ namespace Server.Controllers
             foreach (var thumbnailSize in thumbnailSizeMessage)
             {
                 var client = GetClient(thumbnailSize.ClientId);
+                if (client == null)
+                {
+                    responses.AddItem(ClientNotFound(thumbnailSize.ConnectionId));
+                    continue;
+                }
+
+                if (!IsAllowedToViewThumbnails(client, context.User))
+                {
+                    responses.AddItem(AccessDenied(thumbnailSize.ConnectionId));
+                    continue;
+                }
 
                 Task distributeThumbnailSizesTask = Task.Run(() =>
                 {

@@ -103,5 +103,25 @@ namespace Product.Tests.Server
             Assert.False((bool)_fixture.Call(controller, "Post:thumbnail/stop", "teacher", new { clientId = 1, connectionId = "c7" })["success"]);
             Assert.Single(_fixture.Amy.Sent);
         }
+
+        [Fact]
+        public void ThumbnailSetSize_ReachesTheClientForATeacher_NotForAUserWithoutConsoleRights()
+        {
+            _fixture.Rights.GetAccessRightForEntity("teacher").BypassRemoteControlSecurity = true;
+            AnswerRequests(request => new JObject());
+            var channel = new ClientChannel(_handler);
+            var size = new { thumbnailSizeMessage = new[] { new { clientId = 1, connectionId = "c7", width = 320, height = 200 } } };
+
+            foreach (var (controller, route) in new (object, string)[] {
+                (new ThumbnailController(_fixture.Clients, channel, null, _fixture.Access, _fixture.Data), "Post:thumbnail/setsize"),
+                (new LegacyClientController(_fixture.Clients, channel, null, _fixture.Access), "Post:client/SetThumbnailSize") })
+            {
+                _fixture.Amy.Sent.Clear();
+                Assert.False((bool)_fixture.Call(controller, route, "stranger", size)["success"]);
+                Assert.Empty(_fixture.Amy.Sent);
+                Assert.True((bool)_fixture.Call(controller, route, "teacher", size)["success"]);
+                Assert.Equal("ClientRequest\u0001SetThumbnailSize", Assert.Single(_fixture.Amy.Sent).Split('|')[0]);
+            }
+        }
     }
 }
