@@ -333,7 +333,7 @@ namespace Server.Controllers
             {
                 ClientSocketID = -1,
                 ConfirmationID = -1,
-                DataForServer = command + "\0301" + requestingUser + '\u0002' + groupName + '\u0001' + data,
+                DataForServer = command + "\u0001-1\u0001-1\u0001" + requestingUser + '\u0002' + groupName + '\u0001' + data,
                 ReturnData = "",
                 TheData = groupName + '\u0001' + data,
                 ThisCommandArgs = new string[4]

@@ -34,6 +34,7 @@ namespace Product.Tests.Server
             Assert.True((bool)reply["success"], reply.ToString());
             var message = Assert.Single(_handler.Console);
             Assert.Equal(new[] { "ADDGROUPMEMBERS", "-1", "-1", "webapi:teacher" }, message.ThisCommandArgs);
+            Assert.StartsWith("ADDGROUPMEMBERS\u0001-1\u0001-1\u0001webapi:teacher\u0002Screens Locked\u0001", message.DataForServer);
             Assert.StartsWith("Screens Locked\u0001", message.TheData);
             Assert.Contains("<MemberName>amy</MemberName>", message.TheData);
         }
