@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using ApplicationDataDLL;
 using FenviRen;
@@ -18,7 +19,10 @@ namespace Server.Services
 
         public Stream GetScreenshot(string screenshot)
         {
-            var screenshotFilePath = Path.Combine(Data.TaltetraSettings.LogFileLocation, Images + "\\" + screenshot);
+            var imagesFolder = Path.GetFullPath(Path.Combine(Data.TaltetraSettings.LogFileLocation, Images));
+            var screenshotFilePath = Path.GetFullPath(Path.Combine(imagesFolder, screenshot));
+            if (!screenshotFilePath.StartsWith(imagesFolder + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
+                throw new UnauthorizedAccessException("Screenshot is outside the images folder: " + screenshot);
             return File.Open(screenshotFilePath);
         }
     }
