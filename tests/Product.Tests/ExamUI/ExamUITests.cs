@@ -207,6 +207,20 @@ namespace Product.Tests.ExamUI
         }
 
         [Fact]
+        public void OrderRankCtrl_CalcMinSize_KeepsTheSizeOnTheAnswer()
+        {
+            var s = new Product.Tests.ExamData.MemStore();
+            var o = new OrderRank(s);
+            for (int i = 0; i < 3; i++) o.addAnswer(new Item(s, "step" + i));
+            using (var ctrl = new examlib.UserControls.OrderRankUI.OrderRankCtrl())
+            {
+                ctrl.QuestionToDisplay = new Question(0, s) { answerDetail = o };
+                ctrl.calcMinSize();
+            }
+            Assert.Equal(new Size(220 + 16, (40 + 8) * 3 + 8), o.MinSize);
+        }
+
+        [Fact]
         public void PreviewMarkAndPrint_ShowMarkTakeTheTeachersMarkAndListQuestions()
         {
             var (store, exam, q) = NewExam("Mark");

@@ -93,6 +93,7 @@ namespace examlib.UserControls.OrderRankUI
                     size = new Size(size.Width, imsize.Height);
                 }
             }
+            _answer.MinSize = size;
         }
 
 
