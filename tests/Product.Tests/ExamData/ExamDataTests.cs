@@ -31,6 +31,14 @@ namespace Product.Tests.ExamData
         public override void updateExam(uint curInd, ExamDetail updatedExam) => Exams[curInd] = updatedExam;
     }
 
+    // a store where the user edits each item again while its background save runs
+    class EditDuringSaveStore : MemStore
+    {
+        public override void updateQuestion(uint curInd, Question updatedQuestion) { base.updateQuestion(curInd, updatedQuestion); updatedQuestion.updateMeInStore(); }
+        public override void updateGrade(uint curInd, GradingScheme updatedGrade) { base.updateGrade(curInd, updatedGrade); updatedGrade.updateMeInStore(); }
+        public override void updateExam(uint curInd, ExamDetail updatedExam) { base.updateExam(curInd, updatedExam); updatedExam.updateMeInStore(); }
+    }
+
     public class ExamDataTests
     {
         internal static Question MultiChoiceQuestion(IExamMassStore s, string text, int correct, int user)
@@ -139,6 +147,28 @@ namespace Product.Tests.ExamData
 
             exam.IsMarkLater = true;
             Assert.Equal(-2, exam.Mark());
+        }
+
+        [Fact]
+        public void BackgroundSave_AnEditDuringTheSaveStaysToBeSaved()
+        {
+            var s = new EditDuringSaveStore();
+            var q = MultiChoiceQuestion(s, "q", 0, -1);
+            var exam = s.AddExam();
+            var scheme = s.AddGradeScheme();
+            q.updateMeInStore();
+            exam.updateMeInStore();
+            scheme.updateMeInStore();
+            using (var saved = new System.Threading.CountdownEvent(3))
+            {
+                q.UpdateQuestionInStoreUIThreadSafe((o, e) => saved.Signal());
+                exam.UpdateExamInStoreUIThreadSafe((o, e) => saved.Signal());
+                scheme.UpdateGradeInStoreUIThreadSafe((o, e) => saved.Signal());
+                Assert.True(saved.Wait(10000));
+            }
+            Assert.True(q.changed);
+            Assert.True(exam.changed);
+            Assert.True(scheme.changed);
         }
 
         static int MarkOf(AnswerDetail a) => a.mark();

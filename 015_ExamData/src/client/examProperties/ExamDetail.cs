@@ -90,13 +90,12 @@ namespace examdata.client.examProperties
             if (obj is object[])
             {
                 object[] args = (object[])obj;
+                ItemChanged = false;
                 if (args[0] is uint)
                 {
                     uint storeID = (uint)args[0];
                     massStore.updateExam(storeID, this);
                 }
-
-                ItemChanged = false;
 
                 if (args[1] is EventHandler mEvent)
                 {

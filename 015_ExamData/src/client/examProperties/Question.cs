@@ -106,13 +106,13 @@ namespace examdata.client.examProperties
             if (obj is object[])
             {
                 object[] dataArray = (object[])obj;
+                ItemChanged = false;
                 if (dataArray[0] is uint)
                 {
                     uint id = (uint)dataArray[0];
                     massStore.updateQuestion(id, this);
                 }
 
-                ItemChanged = false;
                 EventHandler eh = dataArray[1] as EventHandler;
                 if (eh != null)
                     eh(this, new EventArgs());//notify the caller when the item save has finished
