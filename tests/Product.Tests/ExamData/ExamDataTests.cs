@@ -307,6 +307,17 @@ namespace Product.Tests.ExamData
             Assert.Equal(0, MarkOf(Make("Plants use Light for photosynthesis", 0, false)));
             Assert.Equal(2, MarkOf(Make("photosynthesis needs daylight", 2)));
             Assert.Equal(-2, MarkOf(new Essay(new MemStore()) { MarkLater = true }));
+
+            var coloured = Make("light", 0);
+            coloured.BackColor = Color.Navy;
+            coloured.ForeColor = Color.Gold;
+            var sb = new StringBuilder();
+            using (var w = XmlWriter.Create(sb)) coloured.XmlSerialize(w);
+            var back = new Essay(new MemStore());
+            back.PopulateFromXmlSerializer(XmlReader.Create(new StringReader(sb.ToString())));
+            Assert.Equal("light", back.UserText);
+            Assert.Equal(Color.Navy.ToArgb(), back.BackColor.ToArgb());
+            Assert.Equal(Color.Gold.ToArgb(), back.ForeColor.ToArgb());
         }
 
         [Fact]
@@ -342,6 +353,16 @@ namespace Product.Tests.ExamData
             Assert.Equal(-2, MarkOf(handedIn));
             handedIn.setMark(4);
             Assert.Equal(4, MarkOf(handedIn));
+
+            handedIn.BackColor = Color.Navy;
+            handedIn.ForeColor = Color.Gold;
+            var sb = new StringBuilder();
+            using (var w = XmlWriter.Create(sb)) handedIn.XmlSerialize(w);
+            var back = new Attachment(s);
+            back.PopulateFromXmlSerializer(XmlReader.Create(new StringReader(sb.ToString())));
+            Assert.Equal("see file", back.comment);
+            Assert.Equal(Color.Navy.ToArgb(), back.BackColor.ToArgb());
+            Assert.Equal(Color.Gold.ToArgb(), back.ForeColor.ToArgb());
         }
 
         [Fact]

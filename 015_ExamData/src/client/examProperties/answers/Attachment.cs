@@ -150,6 +150,12 @@ namespace examdata.client.examProperties.answers
                                     case XML_CommentTag:
                                         comment = reader.Value;
                                         break;
+                                    case XML_BackColor:
+                                        this.BackColor = SerializeHelper.XMLDeserializeColorFromString(reader.Value);
+                                        break;
+                                    case XML_ForeColor:
+                                        this.ForeColor = SerializeHelper.XMLDeserializeColorFromString(reader.Value);
+                                        break;
                                 }
                             }
                         }

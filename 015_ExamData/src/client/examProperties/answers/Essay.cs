@@ -202,6 +202,12 @@ namespace examdata.client.examProperties.answers
                             case XML_CorrectTag:
                                 this.correctKeywords.AddRange(reader.Value.Split(new char[] { ',' }));
                                 break;
+                            case XML_BackColor:
+                                this.BackColor = SerializeHelper.XMLDeserializeColorFromString(reader.Value);
+                                break;
+                            case XML_ForeColor:
+                                this.ForeColor = SerializeHelper.XMLDeserializeColorFromString(reader.Value);
+                                break;
                             default:
                                 break;
                         }
