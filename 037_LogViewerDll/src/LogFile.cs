@@ -534,7 +534,7 @@ namespace LogViewerDll
                         }
                     break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     Entry_SearchResult result = new Entry_SearchResult();
                     result.Date = _date;
@@ -577,7 +577,7 @@ namespace LogViewerDll
                         }
                     break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     Entry_SearchResult result = new Entry_SearchResult();
                     result.Date = _date;
@@ -620,7 +620,7 @@ namespace LogViewerDll
                         }
                     break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     Entry_SearchResult result = new Entry_SearchResult();
                     result.Date = _date;
@@ -663,7 +663,7 @@ namespace LogViewerDll
                         }
                         break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     Entry_SearchResult result = new Entry_SearchResult();
                     result.Date = _date;
@@ -715,7 +715,7 @@ namespace LogViewerDll
                         }
                         break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     Entry_SearchResult result = new Entry_SearchResult();
                     result.Date = _date;
@@ -761,6 +761,10 @@ namespace LogViewerDll
             List<Entry_LogontimeComputerAndEntryTime> listLogonSessions = new List<Entry_LogontimeComputerAndEntryTime>();
             foreach (Entry_LogontimeComputerAndEntryTime logonAndComputer in _listLogonAndComputerEntry)
             {
+                if (IsInWindow(logonAndComputer.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime) == false)
+                {
+                    continue;
+                }
                 bool bAddNew = true;
                 foreach (Entry_LogontimeComputerAndEntryTime pc in listLogonSessions)
                 {
@@ -827,7 +831,7 @@ namespace LogViewerDll
                         }
                         break;
                 }
-                if (bAdd == true)
+                if (bAdd == true && IsInWindow(entry.EntryTime, strStartDate, strEndDate, strStartTime, strEndTime))
                 {
                     bool bPcAlreadyListed = false;
                     foreach (Entry_SearchResult sr in listResults)
@@ -850,6 +854,24 @@ namespace LogViewerDll
                 }
             }
             return listResults;
+        }
+
+        // The log's date must lie from strStartDate to strEndDate, the entry's time (HH:mm:ss) from
+        // strStartTime to strEndTime (HH:mm, the end minute included); a value that is not a date or time limits nothing.
+        private bool IsInWindow(string strEntryTime, string strStartDate, string strEndDate, string strStartTime, string strEndTime)
+        {
+            DateTime date, dtStart, dtEnd;
+            TimeSpan time, tsStart, tsEnd;
+            if (DateTime.TryParse(_date, out date) && ((DateTime.TryParse(strStartDate, out dtStart) && date < dtStart) || (DateTime.TryParse(strEndDate, out dtEnd) && date > dtEnd)))
+            {
+                return false;
+            }
+            if (TimeSpan.TryParse(strEntryTime, out time) == false)
+            {
+                return true;
+            }
+            return (TimeSpan.TryParse(strStartTime, out tsStart) == false || time >= tsStart) &&
+                   (TimeSpan.TryParse(strEndTime, out tsEnd) == false || time < tsEnd.Add(TimeSpan.FromMinutes(1)));
         }
     }
 }

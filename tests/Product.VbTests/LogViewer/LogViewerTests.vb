@@ -478,6 +478,14 @@ Namespace LogViewer
             Assert.Empty(Rows(Of Entry_SearchResult)(server.Search_Serialize("www.example", CInt(Enums.SearchOption.Websites).ToString(), m_Yesterday, m_Today, "00:00", "23:59", CInt(Enums.SearchType.ExactIncludingCase).ToString())))
         End Sub
 
+        <Fact>
+        Public Sub LogFile_SearchEntriesKeepsTheDateAndTimeWindow()
+            Dim log As New LogFile With {.Date = m_Yesterday, .ShortName = "alice", .ListURLEntry = New List(Of Entry_WebsiteURL) From {
+                New Entry_WebsiteURL With {.URL = "www.example.com", .EntryTime = "08:02:30"}, New Entry_WebsiteURL With {.URL = "www.example.org", .EntryTime = "08:03:00"}}}
+            Assert.Empty(log.SearchEntries("example", Enums.SearchOption.URLS, m_Today, m_Today, "00:00", "23:59", Enums.SearchType.CONTAINS))
+            Assert.Equal({"www.example.com"}, log.SearchEntries("example", Enums.SearchOption.URLS, m_Yesterday, m_Today, "08:00", "08:02", Enums.SearchType.CONTAINS).Select(Function(r) r.Caption).ToArray())
+        End Sub
+
     End Class
 
 End Namespace
