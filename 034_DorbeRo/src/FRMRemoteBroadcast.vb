@@ -20,7 +20,9 @@ Public Class FRMRemoteBroadcast
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, _
        ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
-        If keyData <> Keys.Alt OrElse keyData <> Keys.F4 Then
+        ' Every command key but Alt+F4 is swallowed; Alt+F4 goes on to close the form, which FormClosing
+        ' refuses while closing is not allowed.
+        If keyData <> (Keys.Alt Or Keys.F4) Then
             Return True
         Else
             Return MyBase.ProcessCmdKey(msg, keyData)

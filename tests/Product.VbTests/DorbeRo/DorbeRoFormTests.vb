@@ -173,6 +173,15 @@ Namespace DorbeRo
             End Try
         End Sub
 
+        <Fact>
+        Public Sub RemoteBroadcastSwallowsCommandKeysButPassesAltF4OnToClose()
+            Using broadcast As New Global.DorbeRo.FRMRemoteBroadcast
+                Dim processCmdKey As Reflection.MethodInfo = GetType(Form).GetMethod("ProcessCmdKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Assert.True(CBool(processCmdKey.Invoke(broadcast, {New Message(), Keys.Tab})))
+                Assert.False(CBool(processCmdKey.Invoke(broadcast, {New Message(), Keys.Alt Or Keys.F4})))
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
