@@ -40,9 +40,8 @@ Public Class clsRefreshBrowsers
                         hwndIeServer = FindWindowEx(hwndShellDObjView, IntPtr.Zero, "Internet Explorer_Server", Nothing)
                         If hwndIeServer <> IntPtr.Zero Then
                             oIE = clsWin32Functions.IEDOMFromhWnd(hwndIeServer)
-                            If oIE Is Nothing Then Exit Sub
                             Try
-                                If oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
+                                If oIE IsNot Nothing AndAlso oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
                             Catch ex As Exception
                             End Try
                             oIE = Nothing
@@ -54,9 +53,8 @@ Public Class clsRefreshBrowsers
                             hwndIeServer = FindWindowEx(hwndShellDObjView, IntPtr.Zero, "Internet Explorer_Server", Nothing)
                             If hwndIeServer <> IntPtr.Zero Then
                                 oIE = clsWin32Functions.IEDOMFromhWnd(hwndIeServer)
-                                If oIE Is Nothing Then Exit Sub
                                 Try
-                                    If oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
+                                    If oIE IsNot Nothing AndAlso oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
                                 Catch ex As Exception
                                 End Try
                                 oIE = Nothing
@@ -71,9 +69,8 @@ Public Class clsRefreshBrowsers
                         hwndIeServer = FindWindowEx(hwndShellDObjView, IntPtr.Zero, "Internet Explorer_Server", Nothing)
                         If hwndIeServer <> IntPtr.Zero Then
                             oIE = clsWin32Functions.IEDOMFromhWnd(hwndIeServer)
-                            If oIE Is Nothing Then Exit Sub
                             Try
-                                If oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
+                                If oIE IsNot Nothing AndAlso oIE.title.IndexOf("") <= 0 Then oIE.title = oIE.title + ""
                             Catch ex As Exception
                             End Try
                             oIE = Nothing
