@@ -7,7 +7,7 @@ Public Class frmLock
     Public m_AllowedToClose As Boolean = False
     Public UnlockPassword As String = ""
     ''' <summary>
-    ''' Started in Load. Each Elapsed sets TopMost again.
+    ''' Started in Load, stopped in FormClosed. Each Elapsed sets TopMost again.
     ''' </summary>
     Private WithEvents tmrTopMost As New Timers.Timer
 
@@ -49,6 +49,7 @@ Public Class frmLock
     ''' </summary>
     Private Sub frmLock_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         clsUtils.DebugToFile("winlogin-formLock_formclosed")
+        tmrTopMost.Stop()
         Me.Dispose()
     End Sub
 
@@ -169,6 +170,11 @@ Public Class frmLock
     End Sub
 
     Private Sub tmrTopMost_Tick(sender As Object, e As EventArgs) Handles tmrTopMost.Elapsed
-        Me.TopMost = True
+        ' Elapsed is raised on a pool thread, so TopMost is set on the UI thread.
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New EventHandler(AddressOf tmrTopMost_Tick), sender, e)
+        Else
+            Me.TopMost = True
+        End If
     End Sub
 End Class
