@@ -211,6 +211,11 @@ Public Class FRMRemoteBroadcast
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles timer1.Elapsed
+        ' Elapsed is raised on a pool thread, so TopMost is set on the UI thread.
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New EventHandler(AddressOf Timer1_Tick), sender, e)
+            Exit Sub
+        End If
         ' Stays top-most only while iAmLocked is False.
         If iAmLocked = False Then
             Me.TopMost = True
