@@ -25,6 +25,8 @@ Namespace DataAccess
             Dim q As New DataAccessLayer.Models.QueueObjects.QueryOperations.SimpleQueryOperation("PrintLogs")
 
             q.Fields.AddField("Printer")
+            ' Grouping lists each printer once, however many print logs name it.
+            q.Grouping.AddGrouping("Printer")
 
             q.BindingType = GetType(DTO.QueryResults.DistinctPrinter)
             ' MinValue to MaxValue puts no time limit on the search, so printers from every log

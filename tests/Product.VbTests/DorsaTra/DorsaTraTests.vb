@@ -347,6 +347,7 @@ Namespace DorsaTra
             Dim onPc6 = CType(Assert.Single(q.GetPrintSummary("2026-05-02" & ChrW(2) & "comp" & ChrW(2) & "pc6,pc8", {7}.ToList()).Result), PrintSummaryResult)
             Assert.Equal({"essay.docx", "13:00:00", "2", "3"}, {onPc6.DocumentTitle, onPc6.TimeOfLog, CStr(onPc6.Copies), CStr(onPc6.Pages)})
             Assert.Empty(q.GetPrintSummary("2026-05-02", {8}.ToList()).Result)
+            Assert.Single(iLogQueryHighLevelAPI.DistinctPrinters().Result, Function(p) p = "Lab")
         End Sub
     End Class
 End Namespace
