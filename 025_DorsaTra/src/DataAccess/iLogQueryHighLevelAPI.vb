@@ -285,12 +285,11 @@ Namespace DataAccess
                                             .GroupIdList = groupIdList
                                         }
 
-            ' "HH" is the 24-hour clock, so 2:05:09 pm is written as "14:05:09". "MMM" is the
-            ' abbreviated month name, and with no culture given it follows the current culture.
-            ' The stored DateTime strings must use the same layout, or the on-or-after comparison
-            ' will not line up.
+            ' "HH" is the 24-hour clock, so 2:05:09 pm is written as "14:05:09". The month is a
+            ' number and the culture invariant, so the text sorts in date order for the
+            ' on-or-after comparison. The stored DateTime strings must use the same layout.
             Dim result = Await RunLog2QueryAsync(Of ViolationCountDto)(
-                Function(iLogHistoryApi, passedParams) iLogVersion2.log.Where(column.DateTime, whereValueOnOrAfter(passedParams.DateTimeRequired.ToString("yyyy-MMM-dd HH:mm:ss")), column.GroupId, whereEquals(passedParams.GroupIdList), column.OtherData, column.Pattern) _
+                Function(iLogHistoryApi, passedParams) iLogVersion2.log.Where(column.DateTime, whereValueOnOrAfter(passedParams.DateTimeRequired.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)), column.GroupId, whereEquals(passedParams.GroupIdList), column.OtherData, column.Pattern) _
                                 .GroupBy(column.Pattern).Select(Of ViolationCountDto)(column.Pattern, count(), column.Pattern) _
                                 .execute() _
                                 .ToList() _
