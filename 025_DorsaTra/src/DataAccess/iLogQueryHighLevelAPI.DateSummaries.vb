@@ -132,8 +132,9 @@ Partial Public Class iLogQueryHighLevelAPI
         time = BuildTableAndFieldParamerter("ViolationLogs", "DateOfRecord")
 
         qry_obj = New SimpleQueryOperation("ViolationLogs")
-        ' Unlike the print summary, this join is added even when groups is Nothing, so only
-        ' violations that have a matching GroupToCommonId row are returned.
+        ' Outputs are set below, so the query is compiled in its log viewer form, which leaves
+        ' this join out and filters groups by a CommonID sub-select: with groups Nothing every
+        ' violation is returned, as in the print summary.
         qry_obj.Joining.AddJoining(
             "GroupToCommonId",
             GetFullCommonIdQueryText("GroupToCommonId"),
