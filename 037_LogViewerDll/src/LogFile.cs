@@ -861,17 +861,11 @@ namespace LogViewerDll
         private bool IsInWindow(string strEntryTime, string strStartDate, string strEndDate, string strStartTime, string strEndTime)
         {
             DateTime date, dtStart, dtEnd;
-            TimeSpan time, tsStart, tsEnd;
             if (DateTime.TryParse(_date, out date) && ((DateTime.TryParse(strStartDate, out dtStart) && date < dtStart) || (DateTime.TryParse(strEndDate, out dtEnd) && date > dtEnd)))
             {
                 return false;
             }
-            if (TimeSpan.TryParse(strEntryTime, out time) == false)
-            {
-                return true;
-            }
-            return (TimeSpan.TryParse(strStartTime, out tsStart) == false || time >= tsStart) &&
-                   (TimeSpan.TryParse(strEndTime, out tsEnd) == false || time < tsEnd.Add(TimeSpan.FromMinutes(1)));
+            return LogManager_Server.InTime(strEntryTime, strStartTime, strEndTime);
         }
     }
 }

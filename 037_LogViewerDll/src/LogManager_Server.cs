@@ -95,8 +95,7 @@ namespace LogViewerDll
             var searchType = (Enums.SearchType) int.Parse(strSearchType);
             var results = new List<Entry_SearchResult>();
             foreach (var log in GetLogs(strStartDate, strEndDate))
-                results.AddRange(log.SearchEntries(strWhat, eWhere, strStartDate, strEndDate, strStartTime, strEndTime, searchType)
-                    .Where(r => InTime(r.EntryTime, strStartTime, strEndTime)));
+                results.AddRange(log.SearchEntries(strWhat, eWhere, strStartDate, strEndDate, strStartTime, strEndTime, searchType));
             return clsXMLSerialise.Serialise(results, null);
         }
 
@@ -287,7 +286,7 @@ namespace LogViewerDll
         ///     Entry times are HH:mm:ss; the window runs from strStartTime to strEndTime (HH:mm, the end minute included).
         ///     Results without an entry time (users, computers) always pass.
         /// </summary>
-        private static bool InTime(string strEntryTime, string strStartTime, string strEndTime)
+        internal static bool InTime(string strEntryTime, string strStartTime, string strEndTime)
         {
             if (!TimeSpan.TryParse(strEntryTime ?? "", out var t)) return true;
             if (!TimeSpan.TryParse(strStartTime ?? "", out var from)) from = TimeSpan.Zero;
