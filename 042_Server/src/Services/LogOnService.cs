@@ -44,7 +44,7 @@ namespace Server.Services
             return
                 "ECHO" + EchoDelimiter +
                 string.Format("{0}{1}", EchoDelimiter, client.Id) +
-                  "" +
+                  EchoDelimiter + "LOGON" + EchoDelimiter + "manage/logon" + MessageDelimiter +
                   messagePayload + TimeoutDelimiter + "false";
         }
 

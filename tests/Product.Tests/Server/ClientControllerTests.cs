@@ -73,6 +73,7 @@ namespace Product.Tests.Server
             Assert.Contains("amy", message.TheData);
             Assert.Contains("WINDOWS", message.TheData);
             Assert.EndsWith("false", message.TheData);
+            Assert.Equal("ECHO\u0001\u00011\u0001LOGON\u0001manage/logon\u0002" + message.TheData, message.DataForServer);
         }
 
         [Fact]
