@@ -100,6 +100,8 @@ namespace Product.Tests.ExamData
             var lost = s.AddExam();
             lost.AddQuestion(new Question(99, s), 0);
             Assert.Equal(ValidateResult.Good, lost.validate());
+            Assert.Equal(ValidateResult.MissingQuestionText, new Question(7, s).Validate());
+            Assert.Equal(ValidateResult.MissingAnAnswer, new Question(7, s) { questionDetail = new QuestionDetail(s, "t", new List<uint>()) }.Validate());
             ((MultiChoice)s.Questions[1].answerDetail).ClearCorrectAnswers();
             Assert.Equal(ValidateResult.MissingCorrectAnswer, exam.validate());
             s.Questions[1].questionDetail.text = "";

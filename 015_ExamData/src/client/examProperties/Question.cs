@@ -142,14 +142,14 @@ namespace examdata.client.examProperties
         /// Test the question has what it needs.
         /// </summary>
         /// <returns>the question detail's result if it is not good,
-        /// otherwise the answer detail's result.</returns>
+        /// otherwise the answer detail's result (missing text or answer when there is no detail).</returns>
         public ValidateResult Validate()
         {
-            ValidateResult result = questionDetail.Validate();
+            ValidateResult result = questionDetail?.Validate() ?? ValidateResult.MissingQuestionText;
             if (ValidateResult.Good != result)
                 return result;
 
-            return answerDetail.Validate();
+            return answerDetail?.Validate() ?? ValidateResult.MissingAnAnswer;
         }
 
         /// <summary>
