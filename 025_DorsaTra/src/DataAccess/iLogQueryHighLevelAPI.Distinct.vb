@@ -116,7 +116,7 @@ Namespace DataAccess
             Return values
 
         End Function
-        Public Async Function GetDistinctWindowLogsAsync(userName As String, groupId As Integer) As Task(Of IEnumerable(Of Object))
+        Public Async Function GetDistinctWindowLogsAsync(dateOfLog As String, userName As String, groupId As Integer) As Task(Of IEnumerable(Of Object))
             Dim query As New SimpleQueryOperation("WindowLogs")
             ' The field is qualified with its table because the query joins a second table.
             Dim timeOfLogTableAndField As Object = BuildTableAndFieldParamerter("WindowLogs", "DateOfRecord")
@@ -134,10 +134,10 @@ Namespace DataAccess
             Dim params As New Dictionary(Of String, Object)
 
             'add user parameters
-            AddCommonUserQueryParameters(userName, Nothing, Nothing, query, params, New List(Of Integer) From {groupId})
+            AddCommonUserQueryParameters(dateOfLog, userName, Nothing, query, params, New List(Of Integer) From {groupId})
 
             'add where parameters for whether the tabs are finished loading
-            query.Conditions.AddParameter("Status")
+            query.Conditions.AddParameter("Status", EqualityOperator.Equals)
             ' The key must match the name of the Status condition added above.
             params.Add("@Status", 1)
 

@@ -132,6 +132,7 @@ Namespace DorsaTra
             Assert.Contains(Date.Parse(day), q.GetAllDatesForSpecific({7}, LogTree.ItemType.Group).Result.Cast(Of DistinctGroupDate).Select(Function(d) d.DateOfRecord))
             Assert.Equal("pc10", CType(Assert.Single(q.GetComputersForUser("kay", day, {7}.ToList()).Result), DistinctComputer).Computer)
             Assert.Contains("Library", iLogQueryHighLevelAPI.DistinctPrinters().Result)
+            Assert.Equal("Homework - Word", CType(Assert.Single(q.GetDistinctWindowLogsAsync(day, "kay", 7).Result), UserWindowLogResult).WindowCaption)
             Dim deleted = CType(Assert.Single(q.GetUserDeletedLogs(day, "pc10", "kay", {7}.ToList()).Result), UserDeletedLogsResult)
             Assert.Equal({"14:03:00", "C:\temp\old.txt"}, {deleted.TimeOfLog, deleted.Path})
             Assert.Equal(4, groupDay().Result.Count())
