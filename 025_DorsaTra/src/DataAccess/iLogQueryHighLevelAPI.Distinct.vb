@@ -82,8 +82,9 @@ Namespace DataAccess
                 query.Joining.AddJoining("GroupToCommonId", GetFullCommonIdQueryText("GroupToCommonId"), GetFullCommonIdQueryText("ViolationLogs"))
             End If
 
-            ' Counts log IDs for each User and Hostname pair set by the grouping below.
-            query.Fields.AddField($"{query.Table}.ID", "Count", FieldModifier.Count)
+            ' Counts log IDs for each User and Hostname pair set by the grouping below, each ID once
+            ' even when the join repeats it for several of the given groups.
+            query.Fields.AddField($"{query.Table}.ID", "Count", FieldModifier.CountDistinct)
             query.Fields.AddField("User")
             query.Fields.AddField("Hostname", "Computer")
             ' The date is compared as text, so the parameter must be formatted the same way as

@@ -160,14 +160,24 @@ Namespace DorsaTra
         Public Sub ViolationCountBySeverity_CountsAndListsTheViolations()
             Dim violation = Function(time As String, reason As String, severity As Integer) Raw("LogType=3", "ComputerName=pc11", "DateTimeStamp=" & time, "ViolationReason=" & reason, "ViolationSeverityLevel=" & severity)
             AddLogs("ola", "2026-07-01", violation("09:00:00", "game", 2), violation("09:05:00", "game", 2), violation("09:10:00", "chat", 1))
+            ' pia's violation is linked to a user group and a computer group.
+            Dim dal = m_Fixture.Proxy.iLogDataAccess
+            Dim linked = dal.CreateLogDTOObject(violation("09:20:00", "chat", 1), "", "").Single()
+            linked.Username = "pia"
+            linked.TodaysDate = "2026-07-01"
+            linked.CommonLogId = dal.CreateCommonLogRowId()
+            dal.AddNewLog(linked)
+            dal.CreateGroupToCommonIdLinkRecords(linked.CommonLogId, {New ClientLogGroup("lab", "Lab", ApplicationDataDLL.LogGroupType.UserGroup, 7), New ClientLogGroup("pcs", "Pcs", ApplicationDataDLL.LogGroupType.ComputerGroup, 8)}.ToList())
             Dim r = m_Fixture.Proxy.iLogReportAccess
             Dim request = Function(custom As String, extended As Boolean) New DTO.ReportRequest(LogViewerReportType.ViolationCountBySeverity, String.Join(ChrW(1), {"", "ola", "", "2026-07-01", "", "", "", custom}), 0, "", extended)
             m_Fixture.Flush(Function() r.PerformReport(request("", True)), 3)
+            m_Fixture.Flush(Function() m_Fixture.Proxy.iLogQueryAccess.GetDistinctViolationsForDetailsAsync("2026-07-01", "pia", 8), 1)
 
             Assert.Equal({"2 Severe", "1 Moderate"}, r.PerformReport(request("", False)).Result.Cast(Of TopViolationsSeverity).Select(Function(v) v.Total & " " & v.Severity.ToString()))
             Assert.Equal({"09:00:00", "09:05:00"}, r.PerformReport(request("Severe", True)).Result.Cast(Of ExtendedViolation).Select(Function(v) v.TimeOfLog).OrderBy(Function(t) t))
             Assert.Equal({"chat", "game", "game"}, m_Fixture.Proxy.iLogQueryAccess.GetDistinctViolationsForDetailsAsync("2026-07-01", "ola", 7).Result.Cast(Of ViolationSummaryResult).Select(Function(v) v.Reason).OrderBy(Function(t) t))
             Assert.Equal(2, m_Fixture.Proxy.iLogQueryAccess.GetViolationSessionHistoryForUser("2026-07-01", "pc11", "ola", Nothing, 2).Result.Count())
+            Assert.Equal({"1 pia"}, m_Fixture.Proxy.iLogQueryAccess.GetDistinctViolationUsersAsync(#2026-07-01#, {7, 8}.ToList()).Result.Cast(Of ViolationCounts).Where(Function(c) c.User = "pia").Select(Function(c) c.Count & " " & c.User))
         End Sub
         <Fact>
         Public Sub UpdateData_ChangesTheViolationFoundByItsRecordId()
