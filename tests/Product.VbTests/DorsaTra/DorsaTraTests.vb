@@ -160,6 +160,8 @@ Namespace DorsaTra
         Public Sub ViolationCountBySeverity_CountsAndListsTheViolations()
             Dim violation = Function(time As String, reason As String, severity As Integer) Raw("LogType=3", "ComputerName=pc11", "DateTimeStamp=" & time, "ViolationReason=" & reason, "ViolationSeverityLevel=" & severity)
             AddLogs("ola", "2026-07-01", violation("09:00:00", "game", 2), violation("09:05:00", "game", 2), violation("09:10:00", "chat", 1))
+            ' A violation of the next day is not among the day's details.
+            AddLogs("ola", "2026-07-02", violation("09:00:00", "quiz", 1))
             ' pia's violation is linked to a user group and a computer group.
             Dim dal = m_Fixture.Proxy.iLogDataAccess
             Dim linked = dal.CreateLogDTOObject(violation("09:20:00", "chat", 1), "", "").Single()
