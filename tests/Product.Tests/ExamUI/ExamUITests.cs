@@ -198,6 +198,33 @@ namespace Product.Tests.ExamUI
                 Assert.Equal(new[] { 1 }, Enumerable.Range(0, 3).Where(mc.UserAnswersContains));
                 Assert.Equal(2, mc.mark());
             }
+
+            // pictures the answers name: one no longer in the store (the text stays) and a line, shrunk below a pixel high
+            var mem = ClientExamMassStore.ConvertOldExamFormatToNew(new ExamDll.Exam().GetSerialized(), "Pictures");
+            var line = new AttachmentItem { AttachType = AttachmentType.IMAGE, FileName = "line.png" };
+            using (var bmp = new Bitmap(1000, 1)) using (var ms = new MemoryStream()) { bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png); line.rawFile = ms.ToArray(); }
+            var choices = new MultiChoice(mem);
+            choices.addAnswer(new Item(mem, "gone", 77), 0, true);
+            var match = new Match(mem);
+            match.addAnswer(new ItemLocation(mem, new Point(8, 8), new Size(60, 40), "gone", 77), 0);
+            var hotspot = new HotSpot(mem);
+            hotspot.setBackgroundImage(mem.getFileStore().addFile(line).GetID());
+            foreach (var detail in new AnswerDetail[] { choices, match, hotspot })
+                using (var form = new Form())
+                {
+                    var qa = new QuestionAndAnswerControl(false) { Dock = DockStyle.Fill };
+                    form.Controls.Add(qa);
+                    form.Show();
+                    var shown = mem.AddQuestion();
+                    shown.questionDetail = new QuestionDetail(mem, "Pick", new List<uint>());
+                    shown.answerDetail = detail;
+                    qa.QuestionToDisplay = shown;
+                    // the picture lookup each answer control queues, run here in turn: a picture missing from the store leaves the text alone
+                    if (detail == choices) { var chk = Find<CheckBox>(qa.AnswerControl); chk.BackgroundImage = new Bitmap(1, 1); examlib.Usercontrols.DrawingUtils.SetDisplayImageThreaded(new object[] { 77u, chk, mem }); Assert.Null(chk.BackgroundImage); }
+                    if (detail == match) { var pic = Find<PictureBox>(qa.AnswerControl); pic.Image = null; examlib.Usercontrols.DrawingUtils.SetPicBoxImageThreaded(new object[] { 77u, pic, mem, "gone", pic.Font }); Assert.NotNull(pic.Image); }
+                    if (detail == hotspot) { ExamShellFixture.Pump(() => qa.AnswerControl.MinimumSize.Width > 0); Assert.InRange(qa.AnswerControl.MinimumSize.Width, 1, qa.WidthAnswer); }
+                }
+
             foreach (string type in Question.getListOfTypes())
             {
                 var ans = Question.getAnswer(store, type);

@@ -128,7 +128,7 @@ namespace examlib.Usercontrols
 
             if (id != uint.MaxValue)
             {
-                im = _store.getFileStore().getFileByID(id).getImageObject();
+                im = _store.getFileStore().getFileByID(id)?.getImageObject();
             }
             SetDisplayImage(sender, im);
         }
@@ -168,7 +168,7 @@ namespace examlib.Usercontrols
             uint id = (uint)param[0];
             PictureBox sender = (PictureBox)param[1];
             IExamMassStore _store = (IExamMassStore)param[2];
-            Image im = _store.getFileStore().getFileByID(id).getImageObject();
+            Image im = _store.getFileStore().getFileByID(id)?.getImageObject();
             string text = (string)param[3];
             Font ft = (Font)param[4];
             UpdatePicBox(sender, im, text, ft);
@@ -188,7 +188,8 @@ namespace examlib.Usercontrols
             Bitmap tmpImage = new Bitmap(pic.Width, pic.Height);
             using (Graphics g = Graphics.FromImage(tmpImage))
             {
-                g.DrawImageUnscaled(LanviRo.clsUtils.scaleImageDownWtAspectRatio(im, pic.Size), 0, 0);
+                if (im != null)
+                    g.DrawImageUnscaled(LanviRo.clsUtils.scaleImageDownWtAspectRatio(im, pic.Size), 0, 0);
                 g.DrawString(text, ft, Brushes.DarkBlue, new Rectangle(0, 0, pic.Width, pic.Height));
             }
             pic.Image = tmpImage;
@@ -797,7 +798,7 @@ namespace examlib.Usercontrols
         #region resize image
         internal static Image resizeImage(Image im, Size size)
         {
-            if (size.Width < 0 || size.Height < 0)
+            if (size.Width <= 0 || size.Height <= 0)
             {
                 return im;
             }
