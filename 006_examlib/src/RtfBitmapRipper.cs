@@ -119,10 +119,10 @@ static class RtfBitmapRipper {
     {
         RawBitmapData returnBitmap = new RawBitmapData();
 
-        int endOfImgHeader = imgRTF.IndexOf("\n");
+        int endOfImgHeader = imgRTF.IndexOfAny(new char[] { ' ', '\r', '\n' }, imgRTF.LastIndexOf('\\')); //The space or line break after the last control word.
         String imgDataHex = imgRTF.Substring(endOfImgHeader + 1, imgRTF.Length - (endOfImgHeader+1));
 
-        RetrieveRawBitmapHeaderData(imgRTF.Substring(0, endOfImgHeader), ref returnBitmap);
+        RetrieveRawBitmapHeaderData(imgRTF.Substring(0, endOfImgHeader + 1), ref returnBitmap);
 
 
         returnBitmap.imgByteArray = ToBinary(imgDataHex);

@@ -282,14 +282,17 @@ namespace Product.Tests.ExamUI
             string png;
             using (var bmp = new Bitmap(4, 3)) using (var ms = new MemoryStream()) { bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png); png = BitConverter.ToString(ms.ToArray()).Replace("-", ""); }
             var q3 = new ExamDll.Question("{\\rtf1\\ansi Look {\\pict{\\*\\blipuid 00112233445566778899aabbccddeeff}\\pngblip\\picw4\\pich3\\picwgoal60\\pichgoal45 \n" + png + "}}", 3) { QuestionType = ExamDll.EQuestionType.TYPE_WRITTEN };
+            var q4 = new ExamDll.Question("{\\rtf1\\ansi Look {\\pict\\pngblip\\picw4\\pich3\\picwgoal60\\pichgoal45 " + png + "}}", 4) { QuestionType = ExamDll.EQuestionType.TYPE_WRITTEN };
             old.AddQuestion(q1);
             old.AddQuestion(q2);
             old.AddQuestion(q3);
+            old.AddQuestion(q4);
 
             var converted = ClientExamMassStore.ConvertOldExamFormatToNew(old.GetSerialized(), "Old exam");
             var oldExam = converted.getExam(0);
-            Assert.Equal(3, oldExam.GetNumberOfQuestions());
+            Assert.Equal(4, oldExam.GetNumberOfQuestions());
             Assert.Equal(1, oldExam.GetQuestionByIndexInThisExam(2).questionDetail.getNumOfAttachments()); // the picture in its RTF
+            Assert.Equal(1, oldExam.GetQuestionByIndexInThisExam(3).questionDetail.getNumOfAttachments()); // its hex data after a space alone
             var mc = Assert.IsType<MultiChoice>(oldExam.GetQuestionByIndexInThisExam(0).answerDetail);
             Assert.Equal("Paris", mc.getAnswer(mc.getCorrectAnswer(0)).Text);
             Assert.IsType<Essay>(oldExam.GetQuestionByIndexInThisExam(1).answerDetail);
@@ -297,7 +300,7 @@ namespace Product.Tests.ExamUI
             var store = f.Run(() => ClientExamMassStore.getClientExamMassStore(f.Shell, true));
             uint id = f.Run(() => store.ImportNewExam(oldExam, true));
             var onServer = ServerExamMassStore().getExam(id);
-            Assert.Equal(3, onServer.questionsStoreIndexIds.Count);
+            Assert.Equal(4, onServer.questionsStoreIndexIds.Count);
             Assert.IsType<Essay>(ServerExamMassStore().getQuestion(onServer.questionsStoreIndexIds[1]).answerDetail);
         }
 
