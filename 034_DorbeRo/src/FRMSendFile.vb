@@ -278,11 +278,14 @@ Public Class FRMSendFile
         Thread.Sleep(1000)
 
         setBtnSendEnabled(False)
-        lblSendProgress.Visible = True
-        PBSend.Value = 0
-        PBSend.Maximum = 100
-        PBSend.Visible = True
-        PBSend.Text = LanguageResources.GetPhrase("Zipping file(s)")
+        ' This runs on a pool thread, so the progress controls are set on the UI thread.
+        Me.BeginInvoke(New MethodInvoker(Sub()
+                                             lblSendProgress.Visible = True
+                                             PBSend.Value = 0
+                                             PBSend.Maximum = 100
+                                             PBSend.Visible = True
+                                             PBSend.Text = LanguageResources.GetPhrase("Zipping file(s)")
+                                         End Sub))
 
         'Zip up the file
         Dim args As Object() = CType(obj, Object())
@@ -326,7 +329,7 @@ Public Class FRMSendFile
 
             'Get the port the server will be listening to from TaltetraServer
             'Start the client and upload the file, passing in a callback method where we can setup the command to send to the machines
-            PBSend.Text = "0%"
+            updateProgress(0, "")
 
             ' The reply is either "false" (checked case-insensitively) or "host:port,remoteName".
             ' For example, "host:9000,abc" gives port 9000 and remote name "abc".
