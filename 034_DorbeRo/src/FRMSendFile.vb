@@ -248,7 +248,9 @@ Public Class FRMSendFile
 
             Dim args As Object() = {filenames, paramsList}
 
-            ' Zipping and uploading run on a pool thread so the dialog stays responsive.
+            ' Zipping and uploading run on a pool thread so the dialog stays responsive. Sending is
+            ' disabled first, so a second click cannot start another send until this one ends.
+            setBtnSendEnabled(False)
             ThreadPool.QueueUserWorkItem(AddressOf Me.zipupFilesAndSend, args)
         Catch ex As Exception
             clsUtils.LogToFile("exception=" & ex.ToString(), "C:\TaltetraCriticalErrors.txt")
@@ -391,6 +393,7 @@ Public Class FRMSendFile
         End If
 
         btnSend.Enabled = enabled
+        ButtonX1.Enabled = enabled
         PBSend.Visible = Not enabled
         PBSend.Value = 0
         lblSendProgress.Visible = Not enabled
