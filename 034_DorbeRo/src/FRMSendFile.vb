@@ -339,6 +339,7 @@ Public Class FRMSendFile
 
             If serverIPandPort.ToLower = "false" Then
                 MessageBox.Show(LanguageResources.GetPhrase("Error sending message to server."))
+                File.Delete(m_tempFileName)
                 setBtnSendEnabled(True)
                 Exit Sub
             End If
@@ -376,9 +377,14 @@ Public Class FRMSendFile
                 .Connect()
 
                 ' The upload starts only when the connection succeeded. Otherwise FileComplete
-                ' never runs for this archive.
+                ' never runs for this archive, so the failure is reported, the archive deleted
+                ' and sending enabled again here.
                 If m_FileSender.IsConnected Then
                     .Send()
+                Else
+                    MessageBox.Show(LanguageResources.GetPhrase("Error sending message to server."))
+                    File.Delete(m_tempFileName)
+                    setBtnSendEnabled(True)
                 End If
             End With
         End If
