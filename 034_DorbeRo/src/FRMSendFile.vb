@@ -305,15 +305,15 @@ Public Class FRMSendFile
             For Each filename As String In filenames
                 If File.Exists(filename) Then
                     zipFiles.Add(filename)
-                    ' Files go into the "." directory of the archive, so two selected files with
-                    ' the same name get the same entry path.
-                    zip.AddFile(filename, ".")
+                    ' Files go into the archive's root; of two selected files with the same name
+                    ' the second goes in as "name (2).ext".
+                    clsUtils.AddToZipRoot(zip, filename)
                     packingSuccessful = True
                 ElseIf Directory.Exists(filename) Then
                     ' A folder keeps its own name below the archive root. For example,
-                    ' "C:\Data\Reports" is stored under ".\Reports", because Substring keeps the
-                    ' separator.
-                    zip.AddDirectory(filename, "." + filename.Substring(filename.LastIndexOf(System.IO.Path.DirectorySeparatorChar)))
+                    ' "C:\Data\Reports" is stored under "Reports" (a second folder of that name
+                    ' under "Reports (2)").
+                    clsUtils.AddToZipRoot(zip, filename)
                     packingSuccessful = True
                     zipFiles.Add(filename)
                 End If

@@ -49,10 +49,8 @@ Public Class clsFileRunner
             lTempFile = Path.Combine(Path.GetTempPath, lUser & zipFileExtention)
             Using zip As ZipFile = New ZipFile(System.Text.Encoding.UTF8)
                 For Each lName As String In lChooser.FileFolderBrowser1.SelectedFilesOrFolders
-                    If File.Exists(lName) Then
-                        zip.AddFile(lName, ".")
-                    ElseIf Directory.Exists(lName) Then
-                        zip.AddDirectory(lName, Path.GetFileName(lName))
+                    If File.Exists(lName) OrElse Directory.Exists(lName) Then
+                        clsUtils.AddToZipRoot(zip, lName)
                     End If
                 Next
                 zip.Save(lTempFile)

@@ -341,6 +341,32 @@ Partial Public Class clsUtils
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Adds a selected file, or a folder with what it holds, to the archive's root under its own
+    ''' name or, when the archive already holds one of that name (the same name in another folder),
+    ''' as "name (2).ext", "name (3).ext", ..., so that both are sent.
+    ''' </summary>
+    Public Shared Sub AddToZipRoot(ByVal pZip As Ionic.Zip.ZipFile, ByVal pPath As String)
+        Dim lFolder As Boolean = Directory.Exists(pPath)
+        Dim lExtension As String = If(lFolder, "", Path.GetExtension(pPath))
+        Dim lOwnName As String = Path.GetFileName(pPath)
+        Dim lName As String = lOwnName
+        Dim lCopy As Integer = 1
+        ' A folder's entry is its name followed by "/".
+        Do While pZip.ContainsEntry(lName & If(lFolder, "/", ""))
+            lCopy += 1
+            lName = lOwnName.Substring(0, lOwnName.Length - lExtension.Length) & " (" & lCopy & ")" & lExtension
+        Loop
+        If lFolder Then
+            pZip.AddDirectory(pPath, lName)
+        ElseIf lCopy = 1 Then
+            pZip.AddFile(pPath, ".")
+        Else
+            ' AddFile keeps the file's own name; this entry reads the file when the archive is saved.
+            pZip.AddEntry(lName, Function(n) File.OpenRead(pPath), Sub(n, s) s.Dispose())
+        End If
+    End Sub
+
     Public Shared Function GetFileVersion(pFilename As String) As String
 
         ' pFilename must not be Nothing, since this check runs before the Try.
