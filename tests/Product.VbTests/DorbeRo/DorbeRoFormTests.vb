@@ -28,21 +28,32 @@ Namespace DorbeRo
             Return CType(Find(Of Control)(form, "FileFolderBrowser1").Controls(0), AdvTree).Nodes.Count = 3
         End Function
 
-        ''' <summary>Picks a file in a FileFolderBrowser as a user does: Computer, the root drive, then each folder.</summary>
-        Private Shared Sub PickFile(browser As Control, filePath As String)
+        ''' <summary>
+        ''' Picks files in a FileFolderBrowser as a user does: Computer, the root drive, then each folder;
+        ''' each file after the first is added to the selection (Ctrl+click).
+        ''' </summary>
+        Private Shared Sub PickFile(browser As Control, ParamArray filePaths As String())
             Dim tree As AdvTree = CType(browser.Controls(0), AdvTree)
-            Dim node As Node = tree.Nodes(2).Nodes.Cast(Of Node)().First(Function(n) CStr(n.Tag) = "/")
-            For Each part As String In filePath.Split("/"c).Where(Function(s) s <> "")
-                node.Expand()
-                node = node.Nodes.Cast(Of Node)().First(Function(n) n.Text = part)
+            For Each filePath As String In filePaths
+                Dim node As Node = tree.Nodes(2).Nodes.Cast(Of Node)().First(Function(n) CStr(n.Tag) = "/")
+                For Each part As String In filePath.Split("/"c).Where(Function(s) s <> "")
+                    node.Expand()
+                    node = node.Nodes.Cast(Of Node)().First(Function(n) n.Text = part)
+                Next
+                If filePath Is filePaths(0) Then tree.SelectedNode = node Else tree.SelectedNodes.Add(node)
             Next
-            tree.SelectedNode = node
         End Sub
 
         Private Shared Function NewFile(text As String) As String
             Dim file As String = Path.Combine(NewTempDir(), "essay.txt")
             IO.File.WriteAllText(file, text)
             Return file
+        End Function
+
+        Private Shared Function Sent(client As PipeServer, prefix As String) As String()
+            SyncLock client.Requests
+                Return client.Requests.Where(Function(r) r.StartsWith(prefix)).ToArray()
+            End SyncLock
         End Function
 
         Private Shared Function ZipEntries(zipPath As String) As List(Of String)
@@ -123,11 +134,19 @@ Namespace DorbeRo
             Using client As New PipeServer("IMPERONPC" & Session, Function(r) If(r.StartsWith("UPLOADFILEFORTRANSFER"), "127.0.0.1:" & server.Port & ",remote1", "True"))
                 Dim form As New Global.DorbeRo.FRMSendFile
                 form.Show()
+                ' As on Windows under a debugger, a control used from a thread other than its own throws.
+                Control.CheckForIllegalCrossThreadCalls = True
                 Try
                     Assert.True(WaitFor(Function() BrowserReady(form), 10000))
                     Dim file As String = NewFile("worksheet")
+                    Dim other As String = NewFile("answers")
                     PickFile(Find(Of Control)(form, "FileFolderBrowser1"), file)
-                    Find(Of Button)(form, "btnSend").PerformClick()
+                    Dim send As Button = Find(Of Button)(form, "btnSend")
+                    send.PerformClick()
+                    ' Sending is off at once (as is the Send of the Mac install page), so a second click
+                    ' cannot start a second send beside this one.
+                    Assert.False(send.Enabled)
+                    Assert.False(Find(Of Button)(form, "ButtonX1").Enabled)
                     Assert.True(WaitFor(Function() client.First("SENDFILE" & Chr(2)) IsNot Nothing, 20000))
                     Dim command As String() = client.First("SENDFILE" & Chr(2)).Substring(9).Split(Chr(1))
                     ' Temp archive, save path, run flag, user, password, parameters, file to run, remote name, True, files.
@@ -135,7 +154,33 @@ Namespace DorbeRo
                     Assert.True(WaitFor(Function() server.NumClientsDone = 1, 10000))
                     Dim uploaded As String = Path.Combine(recv, Path.GetFileName(command(0)))
                     Assert.Equal({"essay.txt"}, ZipEntries(uploaded).ToArray())
+
+                    ' Two files of the same name from two folders both go.
+                    Assert.True(WaitFor(Function() send.Enabled, 10000))
+                    PickFile(Find(Of Control)(form, "FileFolderBrowser1"), file, other)
+                    send.PerformClick()
+                    Assert.True(WaitFor(Function() Sent(client, "SENDFILE" & Chr(2)).Length = 2 AndAlso server.NumClientsDone = 2, 20000))
+                    command = Sent(client, "SENDFILE" & Chr(2))(1).Substring(9).Split(Chr(1))
+                    Assert.Equal(file & ", " & other, command(9))
+                    Assert.Equal({"essay.txt", "essay (2).txt"}, ZipEntries(Path.Combine(recv, Path.GetFileName(command(0)))).ToArray())
+                    Assert.True(WaitFor(Function() send.Enabled, 10000))
+
+                    ' With no transfer server to take the upload, the send ends with an error and can be tried again.
+                    server.Stop()
+                    ' Mono's modal box disables the forms of every thread, so the check is off for it.
+                    Control.CheckForIllegalCrossThreadCalls = False
+                    send.PerformClick()
+                    Dim box As Form = Nothing
+                    Assert.True(WaitFor(Function()
+                                            box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso f.InvokeRequired)
+                                            Return box IsNot Nothing
+                                        End Function, 20000))
+                    Assert.Equal("Error sending message to server.", CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+                    box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+                    Assert.True(WaitFor(Function() send.Enabled, 10000))
+                    Assert.False(IO.File.Exists(Sent(client, "UPLOADFILEFORTRANSFER").Last().Split(Chr(2))(1)))
                 Finally
+                    Control.CheckForIllegalCrossThreadCalls = False
                     form.Close()
                     server.Stop()
                 End Try
@@ -149,14 +194,20 @@ Namespace DorbeRo
             console.Listen("TaltetraFileTransfer")
             Assert.True(WaitFor(Function() console.Listening, 5000))
             Dim file As String = NewFile("handed in")
-            ' The user picks the file in the chooser and presses Select.
+            Dim other As String = NewFile("handed in too")
+            Dim notes As String() = {Path.Combine(NewTempDir(), "notes"), Path.Combine(NewTempDir(), "notes")}
+            For Each folder As String In notes
+                Directory.CreateDirectory(folder)
+                IO.File.WriteAllText(Path.Combine(folder, "page.txt"), folder)
+            Next
+            ' The user picks two files and two folders (each two of the same name) in the chooser and presses Select.
             Dim user As New Timer With {.Interval = 300}
             AddHandler user.Tick,
                 Sub()
                     Dim chooser As Form = Application.OpenForms.OfType(Of Global.DorbeRo.FRMSendFile)().FirstOrDefault()
                     If chooser Is Nothing OrElse Not chooser.Visible OrElse Not BrowserReady(chooser) Then Return
                     user.Stop()
-                    PickFile(Find(Of Control)(chooser, "FileFolderBrowser1"), file)
+                    PickFile(Find(Of Control)(chooser, "FileFolderBrowser1"), file, other, notes(0), notes(1))
                     Find(Of Button)(chooser, "btnChooserSelect").PerformClick()
                 End Sub
             user.Start()
@@ -166,7 +217,7 @@ Namespace DorbeRo
                 Assert.True(WaitFor(Function() console.NumClientsDone = 1, 10000))
                 Dim handedIn As String() = Directory.GetFiles(recv, Environment.UserName & "-*" & Global.DorbeRo.clsFileRunner.zipFileExtention)
                 Assert.Single(handedIn)
-                Assert.Equal({"essay.txt"}, ZipEntries(handedIn(0)).ToArray())
+                Assert.Equal({"essay.txt", "essay (2).txt", "notes/", "notes/page.txt", "notes (2)/", "notes (2)/page.txt"}, ZipEntries(handedIn(0)).ToArray())
             Finally
                 user.Dispose()
                 console.Stop()
