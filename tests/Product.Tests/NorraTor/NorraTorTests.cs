@@ -297,6 +297,15 @@ namespace Product.Tests.NorraTor
                 Assert.Equal("{\"Command\":\"StopThumbnails\",\"Payload\":\"{\\u0022Key\\u0022:\\u0022x\\u0022,\\u0022IsBackspace\\u0022:false}\",\"IsProxy\":true}",
                     await ReceiveText(ws));
 
+                // Sends that each start before the last one ends, on a socket that takes one at a time (Mono's ClientWebSocket).
+                var quick = await ConnectClient(server.Port);
+                Assert.True(accepted.Sockets.TryTake(out var quickServerSocket, Timeout));
+                var quickConnection = new ClientConnection(NullLogger<ClientConnection>.Instance, quick, new Uri("ws://127.0.0.1/"));
+                var sends = await Task.Run(() => Enumerable.Range(0, 400).Select(i => quickConnection.Send("RemoteCtrlKeyCommand", new KeyEvent(new string('k', i * 30), false), true)).ToArray());
+                for (var i = 0; i < sends.Length; i++)
+                    Assert.Equal(i * 30, JsonDocument.Parse(JsonSerializer.Deserialize<Message>(await ReceiveText(quickServerSocket)).Payload).RootElement.GetProperty("Key").GetString().Length);
+                await Task.WhenAll(sends);
+
                 await ws.CloseAsync(WebSocketCloseStatus.NormalClosure, "bye", new CancellationTokenSource(Timeout).Token);
                 Assert.True(closed.Wait(Timeout));
                 Assert.Same(listening, await Task.WhenAny(listening, Task.Delay(Timeout)));

@@ -16,6 +16,7 @@ namespace NorraTor.Comms.Connections.Client
         private readonly WebSocket _webSocket;
         private readonly Uri _uri;
         private readonly CancellationTokenSource _cancellationTokenSource;
+        private readonly SemaphoreSlim _sendLock = new SemaphoreSlim(1, 1);
 
         internal ClientConnection(ILogger<ClientConnection> logger, WebSocket webSocket, Uri uri)
         {
@@ -58,7 +59,7 @@ namespace NorraTor.Comms.Connections.Client
                 {
                     _logger.LogWarning($"Connection error. Client disconnected? ({_uri})");
                     currentMessage.Clear();
-                    this.Close();
+                    await this.Close();
                 }
             }
         }
@@ -70,7 +71,15 @@ namespace NorraTor.Comms.Connections.Client
 
         public async Task Send(string message)
         {
-            await _webSocket.SendAsync(new ArraySegment<byte>(System.Text.Encoding.UTF8.GetBytes(message)), WebSocketMessageType.Text, true, CancellationToken.None);
+            await _sendLock.WaitAsync();
+            try
+            {
+                await _webSocket.SendAsync(new ArraySegment<byte>(System.Text.Encoding.UTF8.GetBytes(message)), WebSocketMessageType.Text, true, CancellationToken.None);
+            }
+            finally
+            {
+                _sendLock.Release();
+            }
         }
 
         public async Task Send(string command, object payload, bool isProxyMessage = false)
