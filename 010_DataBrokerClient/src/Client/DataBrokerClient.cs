@@ -410,7 +410,7 @@ namespace DataBrokerClient.Client
             {
                 Log.InfoFormat("Post data to broker");
                 Log.InfoFormat("Posting respone to {0}", uri);
-                IHttpClientWrapper httpClientWrapper = GetHttpClient();
+                using IHttpClientWrapper httpClientWrapper = GetHttpClient();
                 ITimeChecker checker = _timeCheckerFactory.Build(timeout);
                 var writer = _streamableDataProviderFactory.OfType(dataType).Build(data.Data, maxDataSize, postPageSize, checker);
                 int page = 0;
@@ -469,8 +469,9 @@ namespace DataBrokerClient.Client
         private void PostClientConnected(string uri, string serverID, string source)
         {
             Log.InfoFormat("Post data to broker");
+            using var httpClientWrapper = GetHttpClient();
             var response =
-                GetHttpClient()
+                httpClientWrapper
                     .PostAsync(string.Format("{0}?serverID={1}&source={2}", uri, serverID, source), "client_connected")
                     .Result;
             if (!response.IsSuccessStatusCode)
@@ -511,7 +512,8 @@ namespace DataBrokerClient.Client
 
         private async Task PostBlobData(BlobData blob)
         {
-            var response = await GetHttpClient().PostAsJsonAsync(BlobUrl, blob);
+            using var httpClientWrapper = GetHttpClient();
+            var response = await httpClientWrapper.PostAsJsonAsync(BlobUrl, blob);
             if (!response.IsSuccessStatusCode)
             {
                 Log.WarnFormat("Data not posted to broker: {0}", response.ReasonPhrase);

@@ -62,5 +62,10 @@ namespace DataBrokerClient.Client
         {
             return _httpClient.GetStringAsync(url);
         }
+
+        public void Dispose()
+        {
+            _httpClient.Dispose();
+        }
     }
 }

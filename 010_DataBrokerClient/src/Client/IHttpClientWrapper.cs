@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace DataBrokerClient.Client
 {
-	public interface IHttpClientWrapper
+	public interface IHttpClientWrapper : IDisposable
 	{
 		TimeSpan Timeout { get; set; }
 		Task<HttpResponseMessage> PostAsJsonAsync<T>(string requestUri, T value);

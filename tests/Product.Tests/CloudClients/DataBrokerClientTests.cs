@@ -79,6 +79,11 @@ namespace Product.Tests.CloudClients
             }
         }
 
+        // Our sockets to the broker that it has closed and we keep open (CLOSE_WAIT).
+        private int SocketsLeftOpen() => File.ReadAllLines("/proc/net/tcp").Skip(1)
+            .Select(line => line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
+            .Count(c => c[2].EndsWith(":" + _broker.Port.ToString("X4")) && c[3] == "08");
+
         private void Connect()
         {
             _client.Start(SelfSignedCertificate.Create("school-server")).Wait(TimeSpan.FromSeconds(20));
@@ -104,6 +109,7 @@ namespace Product.Tests.CloudClients
             _broker.Call("srv-1", "PostData", "students", new Dictionary<string, string> { ["requestid"] = "r2", ["data_type"] = "csv" });
             _broker.Call("srv-1", "PostData", "students", new Dictionary<string, string> { ["requestid"] = "r3", ["data_limit"] = "300" });
             WaitFor(() => new[] { "r1", "r2", "r3" }.All(r => _broker.Posts.TryGetValue(r, out var p) && p.Finished));
+            WaitFor(() => SocketsLeftOpen() == 0, 5);
 
             var json = JArray.Parse(_broker.Posts["r1"].Text);
             Assert.Equal(40, json.Count);
