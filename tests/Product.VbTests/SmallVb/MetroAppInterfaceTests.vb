@@ -25,6 +25,11 @@ Namespace SmallVb
             m_Discovery = New PackageDiscovery()
             Form1.PackageDiscovery = m_Discovery
             m_Discovery.PackagesDiscovered.Add(FullName, New MetroPackage With {.FriendlyName = FullName, .AppUserModelId = "Microsoft.WindowsCalculator_8wekyb3d8bbwe!App"})
+            ' The pipe's listening thread binds its name (an abstract socket of the kernel32 stand-in) in the background.
+            Dim until As Date = Date.Now.AddSeconds(5)
+            While Not File.ReadAllText("/proc/net/unix").Contains("TaltetraNPMet" & Process.GetCurrentProcess().SessionId) AndAlso Date.Now < until
+                Threading.Thread.Sleep(50)
+            End While
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
