@@ -26,10 +26,7 @@ Namespace SmallVb
             Form1.PackageDiscovery = m_Discovery
             m_Discovery.PackagesDiscovered.Add(FullName, New MetroPackage With {.FriendlyName = FullName, .AppUserModelId = "Microsoft.WindowsCalculator_8wekyb3d8bbwe!App"})
             ' The pipe's listening thread binds its name (an abstract socket of the kernel32 stand-in) in the background.
-            Dim until As Date = Date.Now.AddSeconds(5)
-            While Not File.ReadAllText("/proc/net/unix").Contains("TaltetraNPMet" & Process.GetCurrentProcess().SessionId) AndAlso Date.Now < until
-                Threading.Thread.Sleep(50)
-            End While
+            DorbeRo.WaitFor(Function() File.ReadAllText("/proc/net/unix").Contains("TaltetraNPMet" & Process.GetCurrentProcess().SessionId), 5000)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
